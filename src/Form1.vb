@@ -142,6 +142,11 @@ Partial Public Class Form1
         End If
     End Sub
 
+    Sub Startup()
+        ' Runs once, on the first timer tick, so that the Loading window is shown before the work starts.
+        FinishUp()
+    End Sub
+
     Protected Overrides Sub OnPaintBackground(ByVal e As PaintEventArgs)
         ' After start-up the screen bitmap fills the window, so the background erase is skipped.
         ' This keeps the window from clearing to black before each repaint.

@@ -221,7 +221,7 @@ Public Class GameLoopMainWindowClass
             classicStyle = True
         End If
         If game.Data.RuleVar(839) = 1 Then
-            Me.Heading2Text = Me.AddSubPart(New TextPartClass(s1, font, 724, 40, True, -1, "", False, False, -1, Not classicStyle), 150, 360, 724, 30, 0)
+            Me.Heading2Text = Me.AddSubPart(New ATTextPartClass(s1, font, 724, 40, True, -1, "", False, False, -1, Not classicStyle), 150, 360, 724, 30, 0)
         Else
             Me.Heading2Text = Me.AddSubPart(New ATTextPartClass(s1, font, 724, 40, True, -1, "", False, False, -1, Not classicStyle), 150, 150, 724, 30, 0)
         End If
@@ -445,7 +445,7 @@ Public Class GameLoopMainWindowClass
                 Loop Until ArrowCounter > 0
             End If
             If height > -1 Then
-                Me.TextId(0) = Me.AddSubPart(New TextPartClass(sPart(0), New Font("Times New Roman", 25, FontStyle.Bold, GraphicsUnit.Pixel), 800, 30, True, -1, "", False, False, -1, False), 100, 55, 800, 30, 0)
+                Me.TextId(0) = Me.AddSubPart(New ATTextPartClass(sPart(0), New Font("Times New Roman", 25, FontStyle.Bold, GraphicsUnit.Pixel), 800, 30, True, -1, "", False, False, -1, False), 100, 55, 800, 30, 0)
             End If
 
             textheight = 95
@@ -475,9 +475,9 @@ Public Class GameLoopMainWindowClass
                         Me.ButId(t) = Me.AddSubPart(New ButtonPartClass(game.OKBALL, 0, "", -1, -1), 500, textheight + ((t - 1) * 25) + 5, 35, 35, 1)
                         textheight = textheight + 40
                         c = c + 1
-                        Me.TextId(t) = Me.AddSubPart(New TextPartClass(s1, New Font("Times New Roman", 16, FontStyle.Bold, GraphicsUnit.Pixel), 800, 25, True, -1, "", False, False, -1, False), 110, textheight + ((t - 1) * 25), 800, 20, 0)
+                        Me.TextId(t) = Me.AddSubPart(New ATTextPartClass(s1, New Font("Times New Roman", 16, FontStyle.Bold, GraphicsUnit.Pixel), 800, 25, True, -1, "", False, False, -1, False), 110, textheight + ((t - 1) * 25), 800, 20, 0)
                     Else
-                        Me.TextId(t) = Me.AddSubPart(New TextPartClass(sPart(t), New Font("Times New Roman", 16, FontStyle.Bold, GraphicsUnit.Pixel), 800, 25, True, -1, "", False, False, -1, False), 110, textheight + ((t - 1) * 25), 800, 20, 0)
+                        Me.TextId(t) = Me.AddSubPart(New ATTextPartClass(sPart(t), New Font("Times New Roman", 16, FontStyle.Bold, GraphicsUnit.Pixel), 800, 25, True, -1, "", False, False, -1, False), 110, textheight + ((t - 1) * 25), 800, 20, 0)
                     End If
                 Next t
             End If

@@ -260,7 +260,7 @@ Partial Public Class HandyFunctionsclass
 
 			If game.Data.RuleVar(324) = 1 Then
 				Do While hq > -1
-					hexlist.Add(hq)
+					hexlist.Add(hq, 0)
 					hq = game.Data.UnitObj(hq).HQ
 				Loop
 

@@ -803,7 +803,7 @@ Partial Public Class HandyFunctionsclass
 
         Dim zipStream As ICSharpCode.SharpZipLib.Zip.ZipOutputStream
         Dim Buffer() As Byte
-        Dim Crc32 As New ICSharpCode.SharpZipLib.Checksums.Crc32()
+        Dim Crc32 As New ICSharpCode.SharpZipLib.Checksum.Crc32()
         System.GC.Collect()
         Dim Entry As ZipEntry
         Dim fileInputStream As FileStream

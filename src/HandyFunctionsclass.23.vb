@@ -6,7 +6,7 @@ Partial Public Class HandyFunctionsclass
 
     Public Sub ZipFileExport(ByVal FileName As String, ByVal slist() As String)
 
-        Dim crc As New ICSharpCode.SharpZipLib.Checksums.Crc32
+        Dim crc As New ICSharpCode.SharpZipLib.Checksum.Crc32
         Dim filedata(1) As Byte
 
         Dim zips As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(System.IO.File.Create(FileName))
@@ -231,7 +231,7 @@ Partial Public Class HandyFunctionsclass
         System.IO.File.Copy(ZipFile, tempzip)
 
         Dim ZipStream As ICSharpCode.SharpZipLib.Zip.ZipInputStream = New ICSharpCode.SharpZipLib.Zip.ZipInputStream(System.IO.File.OpenRead(tempzip))
-        ZipStream.Password = "ZIP_PASSWORD_PLACEHOLDER"
+        ZipStream.Password = "<zip-password>"
         Dim CurrentEntry As ICSharpCode.SharpZipLib.Zip.ZipEntry
         Try
             CurrentEntry = ZipStream.GetNextEntry

@@ -404,10 +404,10 @@ Partial Public Class HandyFunctionsclass
         Dim tempsingle As Double
         Dim res3 As String
 
-        a = GetDiskFreeSpaceEx(DriveOrFolder, TotalNumberOfBytesAvailableToMe, TotalNumberOfBytes, TotalNumberOffreeBytes)
+        TotalNumberOffreeBytes = New System.IO.DriveInfo(System.IO.Path.GetPathRoot(System.IO.Path.GetFullPath(DriveOrFolder & "."))).TotalFreeSpace : a = 1
 
-        ' GetDiskFreeSpaceEx returns 0 on failure, and 999 is then returned in place of a real
-        ' figure.
+        ' The free space is read from the framework (the drive holding DriveOrFolder, "" being the
+        ' current folder's); a stays 1, so the 999 below is no longer reached.
         If a <> 0 Then
             res1 = Format(TotalNumberOffreeBytes, "###,###,##") & " bytes )"
             ' Uses the total free bytes on the volume, not the caller's quota, converted to MB and

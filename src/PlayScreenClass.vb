@@ -118,7 +118,7 @@ Public Class PlayScreenClass
         Else
             ' The default bottom panel is full width and 210 high. It starts 10 pixels above the
             ' 200-high panels, so it overlaps the bottom of the order bar.
-            WDown = AddWindow(New PlayExtraWindowClass(tgame, OwnBackground, 0, Game.ScreenHeight - 210), 0, Game.ScreenHeight - 210, Game.ScreenWidth, 210)
+            WDown = AddWindow(New PlayExtraWindowClass2(tgame, OwnBackground, 0, Game.ScreenHeight - 210), 0, Game.ScreenHeight - 210, Game.ScreenWidth, 210)
             WLeft = AddWindow(New PlayMainWindowClass(tgame, 0), Game.ScreenWidth - 220, 0, 220, Game.ScreenHeight - 270)
             If Game.EditObj.Layout = 1 Then Wleft2 = AddWindow(New PlaySecondMainWindowClass(tgame, 0), 0, 35, 220, Game.ScreenHeight - 305)
             If Game.EditObj.Layout = 1 Then
@@ -324,7 +324,7 @@ Public Class PlayScreenClass
                                     If w.CommandData(i2) = 63 Then WDown = AddWindow(New ChangeModelWindowClass(Game, OwnBackground, OffSetX, Game.ScreenHeight - 200), OffSetX, Game.ScreenHeight - 200, 1024, 200)
                                     If w.CommandData(i2) = 51 Then WDown = AddWindow(New AirSupplyWindowClass(Game, OwnBackground, OffSetX, Game.ScreenHeight - 200), OffSetX, Game.ScreenHeight - 200, 1024, 200)
                                     If w.CommandData(i2) = 35 Then WDown = AddWindow(New StrategicWindowClass(Game, OwnBackground, OffSetX, Game.ScreenHeight - 200), OffSetX, Game.ScreenHeight - 200, 1024, 200)
-                                    If w.CommandData(i2) = 20 Then WDown = AddWindow(New PlayExtraWindowClass(Game, OwnBackground, 0, Game.ScreenHeight - 210), 0, Game.ScreenHeight - 210, Game.ScreenWidth, 210)
+                                    If w.CommandData(i2) = 20 Then WDown = AddWindow(New PlayExtraWindowClass2(Game, OwnBackground, 0, Game.ScreenHeight - 210), 0, Game.ScreenHeight - 210, Game.ScreenWidth, 210)
                                     If w.CommandData(i2) = 45 Then WDown = AddWindow(New PrefsWindowClass(Game, OwnBackground, OffSetX, Game.ScreenHeight - 200), OffSetX, Game.ScreenHeight - 200, 1024, 200)
                                     If w.CommandData(i2) = 37 Then WDown = AddWindow(New OldResearchWindowClass(Game), OffSetX, OffSetY, 1024, 768)
                                     If w.CommandData(i2) = 65 Then WDown = AddWindow(New SFDesignWindowClass(Game, OwnBackground, OffSetX, Game.ScreenHeight - 200, -1, -1), OffSetX, Game.ScreenHeight - 200, 1024, 200)
@@ -669,7 +669,7 @@ Public Class PlayScreenClass
                             If w.CommandData(i2) = 63 Then WDown = AddWindow(New ChangeModelWindowClass(Game, OwnBackground, OffSetX, Game.ScreenHeight - 200), OffSetX, Game.ScreenHeight - 200, 1024, 200)
                             If w.CommandData(i2) = 51 Then WDown = AddWindow(New AirSupplyWindowClass(Game, OwnBackground, OffSetX, Game.ScreenHeight - 200), OffSetX, Game.ScreenHeight - 200, 1024, 200)
                             If w.CommandData(i2) = 35 Then WDown = AddWindow(New StrategicWindowClass(Game, OwnBackground, OffSetX, Game.ScreenHeight - 200), OffSetX, Game.ScreenHeight - 200, 1024, 200)
-                            If w.CommandData(i2) = 20 Then WDown = AddWindow(New PlayExtraWindowClass(Game, OwnBackground, 0, Game.ScreenHeight - 210), 0, Game.ScreenHeight - 210, Game.ScreenWidth, 210)
+                            If w.CommandData(i2) = 20 Then WDown = AddWindow(New PlayExtraWindowClass2(Game, OwnBackground, 0, Game.ScreenHeight - 210), 0, Game.ScreenHeight - 210, Game.ScreenWidth, 210)
                             If w.CommandData(i2) = 45 Then WDown = AddWindow(New PrefsWindowClass(Game, OwnBackground, OffSetX, Game.ScreenHeight - 200), OffSetX, Game.ScreenHeight - 200, 1024, 200)
                             ' Here code 38 opens the research panel over the centred 1024x768
                             ' area.

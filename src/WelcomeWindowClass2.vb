@@ -341,9 +341,9 @@ Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Intege
                                 Else
                                     If game.ModButType(i) = 3 Then
 
-                                        scenariorespond = game.HandyFunctionsObj.LoadSomething("All Advanced Tactics Files|*.at2;*.pt2;*.ptmaster;*.pthidden|AT2 Scenario file (*.at2)|*.at2|AT Scenario file (*.pt2)|*.pt2|AT Master File (*.ptmaster)|*.ptmaster|AT Hidden File (*.pthidden)|*.pthidden", "Pick a scenario to load...", game.AppPath + game.ModButDatastring(i))
+                                        scenariorespond = game.HandyFunctionsObj.LoadSomething("All Advanced Tactics Files|*.at2;*.pt2;*.ptmaster;*.pthidden|AT2 Scenario file (*.at2)|*.at2|AT Scenario file (*.pt2)|*.pt2|AT Master File (*.ptmaster)|*.ptmaster|AT Hidden File (*.pthidden)|*.pthidden", "Pick a scenario to load...", game.AppPath + game.ModButDatastring(i), False)
                                     Else
-                                        scenariorespond = game.HandyFunctionsObj.LoadSomething("All Advanced Tactics Files|*.at2;*.pt2;*.ptmaster;*.pthidden|AT2 Scenario file (*.at2)|*.at2|AT Scenario file (*.pt2)|*.pt2|AT Master File (*.ptmaster)|*.ptmaster|AT Hidden File (*.pthidden)|*.pthidden", "Pick a scenario to load...", game.AppPath + "savedgames\")
+                                        scenariorespond = game.HandyFunctionsObj.LoadSomething("All Advanced Tactics Files|*.at2;*.pt2;*.ptmaster;*.pthidden|AT2 Scenario file (*.at2)|*.at2|AT Scenario file (*.pt2)|*.pt2|AT Master File (*.ptmaster)|*.ptmaster|AT Hidden File (*.pthidden)|*.pthidden", "Pick a scenario to load...", game.AppPath + "savedgames\", False)
                                     End If
                                 End If
                                 If System.IO.File.Exists(scenariorespond) = True Then
@@ -409,7 +409,7 @@ Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Intege
                                             MsgBox("Wrong Password. You cannot Load this file", , "Advanced Tactics : Gold Edition")
                                             game.Data = New DataClass(25, 25)
                                             Me.RemoveSubPart(TempText)
-                                            TempText = Me.AddSubPart(New TextPartClass(game.Data.Name + " is loaded instead." _
+                                            TempText = Me.AddSubPart(New ATTextPartClass(game.Data.Name + " is loaded instead." _
                                  , New Font("Times New Roman", 16, FontStyle.Regular, GraphicsUnit.Pixel), 400, 20, True, -1, "", False, False, -1, False), 0, 41, 400, 19, 0)
                                             returnObj.SetFlag(True)
                                             Return returnObj
@@ -458,7 +458,7 @@ Overloads Sub Import()
     Dim temp As String
     Dim tempimage As String
     Dim testtitle As String
-    testtitle = game.HandyFunctionsObj.LoadSomething("All files|*.*", "Pick a zip archive or scenario file to install...", game.AppPath)
+    testtitle = game.HandyFunctionsObj.LoadSomething("All files|*.*", "Pick a zip archive or scenario file to install...", game.AppPath, False)
     Dim newtitle As String
     If IsNothing(testtitle) = True Then
         Exit Sub

@@ -38,6 +38,7 @@ Public Class CombatAnalysis
         Dim defregime As Int32
         Dim attregime As Int32
         Dim defsurv As String
+        Dim counter As Integer
         attregime = game.TempCombat.AttackerRegime
         defregime = game.TempCombat.DefenderRegime
         For counter = 0 To game.TempCombat.ICounter

@@ -1,0 +1,50 @@
+''' <summary>
+''' The rows an ATListSubPartClass shows: as ListClass, plus an optional small bitmap per row and
+''' a background colour (ListR -1 for none). ListCount is the highest used index, -1 when empty.
+''' </summary>
+Public Class ATListClass
+
+    Public ListCount As Integer
+    Public ListName(0) As String
+    Public ListData(0) As Integer
+    Public ListValue(0) As String
+    Public ListValue2(0) As String
+    Public ListValue3(0) As String
+    Public ListValue4(0) As String
+    Public ListColor(0) As Integer
+    Public ListBmp(0) As Bitmap
+    Public ListR(0) As Integer
+    Public ListG(0) As Integer
+    Public ListB(0) As Integer
+
+    Public Sub New()
+        ListCount = -1
+    End Sub
+
+    Public Sub add(ByVal tname As String, ByVal tdata As Integer, ByVal tvalue As String, ByVal tvalue2 As String, ByVal tvalue3 As String, ByVal tvalue4 As String, ByVal tcolor As Integer, ByVal tbmp As Bitmap, ByVal tred As Integer, ByVal tgreen As Integer, ByVal tblue As Integer)
+        ListCount += 1
+        ReDim Preserve ListName(ListCount)
+        ReDim Preserve ListData(ListCount)
+        ReDim Preserve ListValue(ListCount)
+        ReDim Preserve ListValue2(ListCount)
+        ReDim Preserve ListValue3(ListCount)
+        ReDim Preserve ListValue4(ListCount)
+        ReDim Preserve ListColor(ListCount)
+        ReDim Preserve ListBmp(ListCount)
+        ReDim Preserve ListR(ListCount)
+        ReDim Preserve ListG(ListCount)
+        ReDim Preserve ListB(ListCount)
+        ListName(ListCount) = tname
+        ListData(ListCount) = tdata
+        ListValue(ListCount) = tvalue
+        ListValue2(ListCount) = tvalue2
+        ListValue3(ListCount) = tvalue3
+        ListValue4(ListCount) = tvalue4
+        ListColor(ListCount) = tcolor
+        ListBmp(ListCount) = tbmp
+        ListR(ListCount) = tred
+        ListG(ListCount) = tgreen
+        ListB(ListCount) = tblue
+    End Sub
+
+End Class

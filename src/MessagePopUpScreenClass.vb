@@ -1,0 +1,150 @@
+''' <summary>
+''' Screen code 10: a pop-up over the stored screen. EditObj.PopupValue selects its content: 0 the
+''' new messages, 1 and 3 choosing an area or a unit for a card, 2 and 4 card views, 6 troop
+''' detail, 7 combat, 8 combat detail and 9 the credits. The window closes the pop-up with command
+''' (6, 0) and may open another with (5, code) or switch screens with (3, code).
+''' </summary>
+Public Class MessagePopUpScreenClass
+    Inherits ScreenClass
+    Dim WPopUp As Integer
+
+    Public Sub New(ByRef tGame As GameClass, ByVal tformref As Form1)
+        MyBase.New(tGame, tGame.BACKGROUND1, tformref)
+        ShowStoredScreen(Me, tformref)
+        Dim w As WindowClass = MakePopUpWindow(tGame)
+        WPopUp = AddWindow(w, CInt(Int((tGame.ScreenWidth - w.OwnBitmap.Width) / 2)), CInt(Int((tGame.ScreenHeight - w.OwnBitmap.Height) / 2)), w.OwnBitmap.Width, w.OwnBitmap.Height)
+    End Sub
+
+    ''' <summary>
+    ''' The screen that waits below the pop-up (Form1.StoredScreeny) is drawn as the pop-up's
+    ''' background. A pop-up opened on key up has none stored and keeps its own background.
+    ''' </summary>
+    Friend Shared Sub ShowStoredScreen(ByVal popup As ScreenClass, ByVal tformref As Form1)
+        If IsNothing(tformref.StoredScreeny) Then Exit Sub
+        Dim g As Graphics = Graphics.FromImage(popup.OwnBackground)
+        g.DrawImage(tformref.StoredScreeny.Paint(), 0, 0)
+        g.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' The window for EditObj.PopupValue: the windows in the files where one serves the value, and
+    ''' PopUpInfoWindowClass naming from the game data what the value is about otherwise.
+    ''' </summary>
+    Friend Shared Function MakePopUpWindow(ByVal game As GameClass) As WindowClass
+        Dim i As Integer
+        Dim title As String = ""
+        Dim s As String = ""
+        With game
+            Select Case .EditObj.PopupValue
+                Case 9
+                    Return New ATCreditsInfoWindowClass(game)
+                Case 7
+                    Return New CombatResultWindowClass2(game, 768)
+                Case 0
+                    ' The messages of the regime on turn from FromMessage, the count the caller
+                    ' read after the messages came in, to the last one.
+                    For i = .EditObj.FromMessage To .Data.RegimeObj(.Data.Turn).MessCounter
+                        If i > -1 Then
+                            If Len(s) > 0 Then s &= " "
+                            s &= .Data.RegimeObj(.Data.Turn).MessString(i)
+                        End If
+                    Next i
+                    .EditObj.QuestionText = s
+                    .EditObj.AnswerCount = 1
+                    ReDim .EditObj.AnswerText(9)
+                    ReDim .EditObj.AnswerTextMouseOver(9)
+                    .EditObj.AnswerText(1) = "OK"
+                    .EditObj.AnswerTextMouseOver(1) = "Close the message. [SPACE]"
+                    Return New ATFlexMessageWindowClass(game)
+                Case 1, 3
+                    If .EditObj.PopupValue = 1 Then
+                        title = "CHOOSE AN AREA"
+                    Else
+                        title = "CHOOSE A UNIT"
+                    End If
+                    If .EditObj.DoCardSlot > -1 Then
+                        s = "Card: " & .Data.ActionCardObj(.EditObj.DoCardSlot).Title & vbCrLf & .Data.ActionCardObj(.EditObj.DoCardSlot).Text
+                    End If
+                Case 2
+                    title = "CARD"
+                    If .EditObj.HandCard > -1 Then
+                        s = .Data.ActionCardObj(.EditObj.HandCard).Title & vbCrLf & .Data.ActionCardObj(.EditObj.HandCard).Text
+                    End If
+                Case 4
+                    title = "CARDS IN HAND"
+                    For i = 0 To .Data.RegimeObj(.Data.Turn).ActionCardCounter
+                        s &= .Data.ActionCardObj(.Data.RegimeObj(.Data.Turn).ActionCard(i)).Title & vbCrLf
+                    Next i
+                Case 6
+                    title = "TROOPS"
+                    If .EditObj.SFSelected > -1 Then
+                        With .Data.SFObj(.EditObj.SFSelected)
+                            s = game.Data.SFTypeObj(.Type).Name & vbCrLf & "Quantity: " & Trim(Str(.Qty)) & vbCrLf & "Readiness: " & Trim(Str(.Rdn)) & vbCrLf & "Experience: " & Trim(Str(.Xp)) & vbCrLf & "Morale: " & Trim(Str(.Mor)) & vbCrLf & "Entrenchment: " & Trim(Str(.CurrentEntrench))
+                        End With
+                    End If
+                Case 8
+                    title = "COMBAT DETAIL"
+                    s = "Round: " & Trim(Str(.TempCombat.CombatRound)) & vbCrLf
+                    s &= "Attacker: " & .Data.RegimeObj(.TempCombat.AttackerRegime).Name & vbCrLf
+                    s &= "Defender: " & .Data.RegimeObj(.TempCombat.DefenderRegime).Name & vbCrLf
+                    For i = 0 To .TempCombat.UCounter
+                        s &= .Data.UnitObj(.TempCombat.UList(i).UNr).Name & vbCrLf
+                    Next i
+            End Select
+        End With
+        Return New PopUpInfoWindowClass(game, title, s)
+    End Function
+
+    ''' <summary>
+    ''' The plainest pop-up window: a title, the text the pop-up value names from the game data,
+    ''' and OK, which closes the pop-up with command (6, 0), as do Esc and Space.
+    ''' </summary>
+    Friend Class PopUpInfoWindowClass
+        Inherits WindowClass
+        Dim OkId As Integer
+        Dim TextId As Integer
+
+        Public Sub New(ByRef tGame As GameClass, ByVal title As String, ByVal text As String)
+            MyBase.New(tGame, 600, 400, 8)
+            NewBackGroundAndClearAll(600, 400)
+            Dim g As Graphics = Graphics.FromImage(OwnBitmap)
+            DrawMod.DrawMessFrame(OwnBitmap, g, 0, 0, 600, 400)
+            BackBitmap = OwnBitmap.Clone
+            DrawMod.DrawTextColouredBradatro(g, title, game.BradatroFont2, 30, 20, Color.White)
+            TextId = AddSubPart(New TextAreaClass2(game, 540, 12, game.BradatroFont8, text, 17, OwnBitmap, 30, 60, False, False, 0, False), 30, 60, 540, 251, 0)
+            OkId = AddSubPart(New TextButtonPartClass("OK", 100, "Close. [ESC]", OwnBitmap, 250, 345, False, False, 35), 250, 345, 100, 36, 1)
+            g.Dispose()
+        End Sub
+
+        Public Overrides Function HandleKeyPress(ByVal nr As Integer) As WindowReturnClass
+            Dim wrc As New WindowReturnClass
+            If nr = 27 Or nr = 32 Then
+                wrc.AddCommand(6, 0)
+                wrc.SetFlag(True)
+            End If
+            Return wrc
+        End Function
+
+        Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
+            Dim wrc As New WindowReturnClass
+            Dim i As Integer
+            For i = 0 To SubPartCounter
+                If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) Then
+                    If y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
+                        If SubPartID(i) = OkId Then
+                            wrc.AddCommand(6, 0)
+                            wrc.SetFlag(True)
+                        End If
+                        If SubPartID(i) = TextId Then
+                            SubPartList(i).Click(x - SubPartX(i), y - SubPartY(i))
+                            SubPartFlag(i) = True
+                            wrc.SetFlag(True)
+                        End If
+                        Return wrc
+                    End If
+                End If
+            Next i
+            Return wrc
+        End Function
+    End Class
+End Class

@@ -1,0 +1,18 @@
+''' <summary>
+''' Bottom panel of the play screen (code 25): production at the selected location. The three list
+''' values are the EditObj.TempProdList1-3 the play screen passes on when it returns from this
+''' panel, -1 when it is opened fresh.
+''' </summary>
+Public Class ProdWindowClass
+    Inherits WindowClass
+    Dim ProdList1 As Integer
+    Dim ProdList2 As Integer
+    Dim ProdList3 As Integer
+
+    Public Sub New(ByRef tGame As GameClass, ByVal screenbitmap As Bitmap, ByVal sx As Integer, ByVal sy As Integer, ByVal tProdList1 As Integer, ByVal tProdList2 As Integer, ByVal tProdList3 As Integer)
+        MyBase.New(tGame, 1024, 200, 99, -1, False, 0, True, "", True, screenbitmap, sx, sy, False)
+        ProdList1 = tProdList1
+        ProdList2 = tProdList2
+        ProdList3 = tProdList3
+    End Sub
+End Class

@@ -1,0 +1,3 @@
+Public Enum TriggerType
+    TimeCheck
+End Enum
