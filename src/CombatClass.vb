@@ -58,9 +58,6 @@ Public Class CombatClass
         UCounter = -1
         ICounter = -1
         AttackSides = New Neighbours
-        result.BattleX = target.x
-        result.BattleY = target.y
-        result.BattleMap = target.map
 
         If attackers.counter < 0 Then
             result.OK = False
@@ -101,7 +98,8 @@ Public Class CombatClass
             Return result
         End If
 
-        ConcentricBonus = game.HandyFunctionsObj.GetConcentricBonus(AttackSides, False)
+        ' Attacks from several sides (and under several HQs) get the concentric bonus.
+        ConcentricBonus = game.HandyFunctionsObj.GetConcentricBonus(AttackSides, game.HandyFunctionsObj.GetHQsInUnitList(attackers) > 1)
 
         ' Retreat hexes are known only once all attack sides are. A unit outside the target hex
         ' stays where it stands; a unit in it needs a free hex away from the attack.
@@ -122,7 +120,6 @@ Public Class CombatClass
         Next counter
 
         result.OK = True
-        result.BattleUnit = attackers.unr(0)
         Return result
     End Function
 

@@ -12,8 +12,8 @@ Public Class ImmoveableForm
         ' dragged or moved from its system menu; 0xA1 is WM_NCLBUTTONDOWN, with 2 for a press on
         ' the caption.
         If Not Moveable Then
-            If m.Msg = &H112 And (m.WParam.ToInt32() And &HFFF0) = &HF010 Then Exit Sub
-            If m.Msg = &HA1 And m.WParam.ToInt32() = 2 Then Exit Sub
+            If m.Msg = &H112 AndAlso (m.WParam.ToInt64() And &HFFF0L) = &HF010L Then Exit Sub
+            If m.Msg = &HA1 AndAlso m.WParam.ToInt64() = 2 Then Exit Sub
         End If
         MyBase.WndProc(m)
     End Sub

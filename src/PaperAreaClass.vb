@@ -18,6 +18,7 @@ Public Class PaperAreaClass
                    ByVal tMarginLeft As Integer, ByVal tPicture As Integer)
         MyBase.New(twidth, (tlines + 1) * tlineheight)
         Margin = tMarginLeft
+        TitleCenter = tTitleCenter
         Picture = tPicture
         Setup(tgame, tlines, tfont, ttitle, ttext, tcolor, tStartLine, tlineheight, tbackbitmap, bbx, bby, tCenter, tNoScroll, False)
     End Sub

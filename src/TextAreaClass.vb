@@ -19,16 +19,18 @@ Public Class TextAreaClass
     Protected NoScroll As Boolean
     Protected Bradatro As Boolean
     Protected Margin As Integer
+    Protected TitleCenter As Boolean
     Protected backbitmap As Bitmap
     Protected TextLine() As String
     Protected LineCount As Integer
     Const ScrollWidth As Integer = 16
 
     ''' <summary>
-    ''' ttitle, when given, is shown as the first line. tcolor is the text colour; tbackbitmap at
-    ''' bbx, bby is the background under the area (copied once). tCenter centres each line,
-    ''' tNoScroll leaves out the scroll column, tBradatro draws in the Bradatro text style. tStartLine
-    ''' is the first line shown; tMarginLeft pixels are kept free left of the text.
+    ''' ttitle, when given, is shown as the first line, centred with tTitleCenter. tcolor is the
+    ''' text colour; tbackbitmap at bbx, bby is the background under the area (copied once).
+    ''' tCenter centres each line, tNoScroll leaves out the scroll column, tBradatro draws in the
+    ''' Bradatro text style. tStartLine is the first line shown; tMarginLeft pixels are kept free
+    ''' left of the text.
     ''' </summary>
     Public Sub New(ByVal tgame As GameClass, ByVal twidth As Integer, ByVal tlines As Integer, ByVal tfont As Font, ByVal ttitle As String, _
                    ByVal tTitleCenter As Boolean, ByVal ttext As String, ByVal tcolor As Color, ByVal tStartLine As Integer, ByVal tlineheight As Integer, _
@@ -36,6 +38,7 @@ Public Class TextAreaClass
                    Optional ByVal tMarginLeft As Integer = 0, Optional ByVal tBradatro As Boolean = False)
         MyBase.New(twidth, (tlines + 1) * tlineheight)
         Margin = tMarginLeft
+        TitleCenter = tTitleCenter
         Setup(tgame, tlines, tfont, ttitle, ttext, tcolor, tStartLine, tlineheight, tbackbitmap, bbx, bby, tCenter, tNoScroll, tBradatro)
     End Sub
 
@@ -135,7 +138,7 @@ Public Class TextAreaClass
         Dim row As Integer = 0
         For i As Integer = TopLine To Math.Min(LineCount, TopLine + VisibleLines - 1)
             Dim tx As Integer = 2 + Margin
-            If CenterText Then tx = Margin + CInt((textw - Margin - g.MeasureString(TextLine(i), OwnFont).Width) / 2)
+            If CenterText Or (TitleCenter And i = 0 And Len(Title) > 0) Then tx = Margin + CInt((textw - Margin - g.MeasureString(TextLine(i), OwnFont).Width) / 2)
             Dim ty As Integer = row * LineHeight + CInt((LineHeight - OwnFont.GetHeight(g)) / 2)
             If Bradatro Then
                 DrawMod.DrawTextColouredBradatro(g, TextLine(i), OwnFont, tx, ty, TextColor, False)

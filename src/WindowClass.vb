@@ -55,7 +55,6 @@ Public MustInherit Class WindowClass
     Public MouseCounter As Integer
 
     Dim BackgroundStyle As Integer
-    Dim BackgroundSprite As Integer
     Dim ScreenBitmap As Bitmap
     Dim ScreenX As Integer
     Dim ScreenY As Integer
@@ -65,8 +64,9 @@ Public MustInherit Class WindowClass
     ''' twidth and theight give the window's size. tBackgroundStyle -1 gives the background sprite
     ''' tBackgroundSprite (or nothing when -1); 99 copies the window's part of the screen's bitmap
     ''' screenbitmap at sx, sy; other styles start empty for the window to draw on (and take
-    ''' LowerWindow's picture when it has one). The other arguments have the same values at every
-    ''' caller and change nothing here.
+    ''' LowerWindow's picture when it has one). tPopUp is True for the pop-up message windows; it
+    ''' changes nothing here, nor do tFrameStyle, tShowFrame, tTitle, tClearBack and tTransparent,
+    ''' which have the same value at every caller.
     ''' </summary>
     Public Sub New(ByRef tGame As GameClass, ByVal twidth As Integer, ByVal theight As Integer, ByVal tBackgroundStyle As Integer, _
                    Optional ByVal tBackgroundSprite As Integer = -1, Optional ByVal tPopUp As Boolean = False, Optional ByVal tFrameStyle As Integer = 0, _
@@ -76,7 +76,6 @@ Public MustInherit Class WindowClass
         game = tGame
         If Not IsNothing(tGame) Then formref = tGame.FormRef
         BackgroundStyle = tBackgroundStyle
-        BackgroundSprite = tBackgroundSprite
         ScreenBitmap = screenbitmap
         ScreenX = sx
         ScreenY = sy
@@ -427,6 +426,9 @@ Public MustInherit Class WindowClass
         Return CInt(tsize)
     End Function
 
+    ''' <summary>
+    ''' The screen is closed: the window lets go of its parts.
+    ''' </summary>
     Public Sub Dispose()
         For i As Integer = 0 To SubPartCounter
             SubPartList(i) = Nothing

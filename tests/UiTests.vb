@@ -200,6 +200,61 @@ Public Class UiTests
         Assert.Equal(Color.Black.ToArgb(), bmp.GetPixel(400, 250).ToArgb())
     End Sub
 
+    <Fact>
+    Public Sub ArrowKeyScrollsTheMapOnceWhateverOtherWindowsTheScreenHolds()
+        Dim game As GameClass = NewGame()
+        Dim screen As New ProbeScreen(game)
+        screen.AddWindow(New PartsWindow(game), 0, 600, 300, 150)
+        Dim mapwin As Integer = screen.AddWindow(New MapWindowClass(game, 305, 220, -2), 0, 35, game.ScreenWidth - 220, game.ScreenHeight - 305)
+        screen.AddWindow(New PartsWindow(game), 700, 600, 300, 150)
+        game.CornerX = 0
+        game.CornerY = 0
+        screen.Paint()
+
+        Dim cs As ScreenReturnClass = screen.HandleKeyPress(Keys.Right)
+
+        ' The map window alone scrolls, by two columns so the corner stays on an even column.
+        Assert.Equal(2, game.CornerX)
+        Assert.True(screen.WindowFlag(screen.GetNr(mapwin)))
+        Assert.True(cs.flag)
+        screen.HandleKeyPress(Keys.Left)
+        screen.HandleKeyPress(Keys.Left)
+        Assert.Equal(0, game.CornerX)
+    End Sub
+
+    <Fact>
+    Public Sub MapClickFindsTheHexUnderThePixelAtEveryZoom()
+        Dim game As GameClass = NewGame()
+        Dim map As New MapPartClass(800, 460, game, False, -2)
+        game.CornerX = 2
+        game.CornerY = 4
+        ' Column step and row height per zoom: 27/24 at -1, 53/48 at 0, 106/96 at 1; odd columns
+        ' sit half a row lower.
+        Dim zooms() As Integer = {-1, 0, 1}
+        Dim stepx() As Integer = {27, 53, 106}
+        Dim rowh() As Integer = {24, 48, 96}
+        For z As Integer = 0 To 2
+            game.EditObj.Zoom = zooms(z)
+            ' The middle of hex 5, 6 (an odd column) relative to the corner hex 2, 4.
+            Dim px As Integer = (5 - 2) * stepx(z) + stepx(z) \ 2 + 2
+            Dim py As Integer = (6 - 4) * rowh(z) + rowh(z) \ 2 + rowh(z) \ 2
+            Dim c As Coordinate = map.ClickMap(px, py)
+            Assert.Equal(5, c.x)
+            Assert.Equal(6, c.y)
+            Assert.True(c.onmap)
+            ' A quarter row lower in the even column 4 is already in that column's row 7, since even
+            ' columns sit half a row higher.
+            c = map.ClickMap(px - stepx(z), py + rowh(z) \ 4)
+            Assert.Equal(4, c.x)
+            Assert.Equal(7, c.y)
+        Next
+        ' Left of and above the map's first hex is off the map.
+        game.CornerX = 0
+        game.CornerY = 0
+        game.EditObj.Zoom = 0
+        Assert.False(map.ClickMap(10, -30).onmap)
+    End Sub
+
     Private Shared Function SamePixels(ByVal a As Bitmap, ByVal b As Bitmap) As Boolean
         For x As Integer = 0 To a.Width - 1
             For y As Integer = 0 To a.Height - 1
