@@ -197,6 +197,11 @@ Public Class EditClass
         HisLossDefReg = -1
         HisRegimeWon = -1
         LastHistoryStep = -1
+        ' The per-map matrices grow to the map count when they are first redimensioned.
+        ReDim TempValue(0)
+        ReDim TempValue2(0)
+        ReDim TempValue3(0)
+        ReDim TempValueSpecial(0)
 
         SoundOn = True
         IntroSoundOn = True
