@@ -5,8 +5,8 @@ Partial Public Class CustomBitmapClass
     ''' 128 x 96 at zoom 1), in game.EditObj.Zoom when drawn on toG and small (zoom -1) when toG is
     ''' Nothing, the size the minimap and the AI's screenshot grid take their tile from. With toG
     ''' the picture is also drawn there at posx, posy with alpha (255 = opaque).
-    ''' Layers, in order: landscape sprite (BasicSpriteID of the hex's SpriteNr, else the landscape
-    ''' colour), the special picture or the location's picture (PictureLT / PictureSprite), roads
+    ''' Layers, in order: the landscape colour under its sprite (BasicSpriteID of the hex's
+    ''' SpriteNr), the special picture or the location's picture (PictureLT / PictureSprite), roads
     ''' (the road type's sprite per side), rivers along their sides with bridges across them, the
     ''' owner's colour on the hex edge, and with showUnits the counter of the top unit forRegime
     ''' can see (-1 = the regime on turn). With showShroud, in play, a hex forRegime never saw is
@@ -68,11 +68,8 @@ Partial Public Class CustomBitmapClass
                 If spr < 0 Or spr > game.Data.LandscapeTypeObj(lt).BasicSpriteCounter Then spr = 0
                 id = game.Data.LandscapeTypeObj(lt).BasicSpriteID(spr)
             End If
-            If id > 0 Then
-                DrawMod.DrawScaled(g, BitmapStore.GetBitmap(id, zoom), 0, 0, w, h)
-            Else
-                g.FillPolygon(New SolidBrush(Color.FromArgb(255, game.Data.LandscapeTypeObj(lt).Red, game.Data.LandscapeTypeObj(lt).Green, game.Data.LandscapeTypeObj(lt).Blue)), pts)
-            End If
+            g.FillPolygon(New SolidBrush(Color.FromArgb(255, game.Data.LandscapeTypeObj(lt).Red, game.Data.LandscapeTypeObj(lt).Green, game.Data.LandscapeTypeObj(lt).Blue)), pts)
+            If id > 0 Then DrawMod.DrawScaled(g, BitmapStore.GetBitmap(id, zoom), 0, 0, w, h)
         End If
 
         ' Special picture, else the location's picture.

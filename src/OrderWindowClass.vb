@@ -1,10 +1,226 @@
 ''' <summary>
-''' The order bar of the play screen (refresh code 44).
+''' The order bar of the play screen (refresh code 44), one row of buttons:
+''' - the orders MapWindowClass carries out on the next map click by EditObj.OrderType: MOVE (1)
+'''   moves the selected unit, GROUP (48) every unit of its regime that shares its Historical, and
+'''   CANCEL drops the order;
+''' - the bottom panels PlayScreenClass swaps in by command type 2 (a swap is the remove (1, 5)
+'''   followed by the add (2, code)), and MINIMAP / MAP, which swaps the map slot ((1, 3) with
+'''   (2, 53) or (2, 12)) and takes the side columns away (1, 2) or back (2, 18) with it;
+''' - END TURN, which hands the turn to the game loop (screen 4).
 ''' </summary>
 Public Class OrderWindowClass
     Inherits WindowClass
+    Dim w As Integer
+    Dim h As Integer
+    Dim MoveId, GroupId, CancelId, MapSlotId, EndTurnId As Integer
+    ''' <summary>
+    ''' The panel buttons: the command type 2 code each swaps in, its label, its tooltip and its
+    ''' sub part id.
+    ''' </summary>
+    Dim PanelCode(13) As Integer
+    Dim PanelName(13) As String
+    Dim PanelText(13) As String
+    Dim PanelId(13) As Integer
+    Dim PanelCounter As Integer
+    ''' <summary>
+    ''' The code of the bottom panel showing now, and of the window in the map slot (12 the map,
+    ''' 53 the big minimap, 52 the production flap).
+    ''' </summary>
+    Dim CurrentPanel As Integer
+    Dim MapSlot As Integer
 
     Public Sub New(ByRef tGame As GameClass)
-        MyBase.New(tGame, tGame.ScreenWidth, 40, -1, -1, False, 0, True, "", True, Nothing, -1, -1, False)
+        MyBase.New(tGame, tGame.ScreenWidth, 40, -1, tGame.MARCBOTBAR, False, 0, True, "", True, Nothing, -1, -1, False)
+        w = tGame.ScreenWidth
+        h = 40
+        PanelCounter = -1
+        AddPanel(20, "UNIT", "Unit panel: the selected unit in detail.")
+        AddPanel(25, "PROD", "Production panel. Click one of your locations on the map to see its production.")
+        AddPanel(48, "BUILD", "Build panel.")
+        AddPanel(28, "NEW", "New unit panel.")
+        AddPanel(59, "NEW 2", "Second new unit panel.")
+        AddPanel(30, "TRANSF", "Transfer panel.")
+        AddPanel(61, "OFFIC", "Officer pool panel.")
+        AddPanel(63, "MODEL", "Change model panel.")
+        AddPanel(51, "AIRSUP", "Air supply panel.")
+        AddPanel(35, "STRAT", "Strategic transfer panel.")
+        AddPanel(45, "PREFS", "Preferences panel.")
+        AddPanel(37, "RESRCH", "Research panel.")
+        AddPanel(65, "DESIGN", "Troop type design panel.")
+        AddPanel(39, "DIPLO", "Diplomacy panel.")
+        ' The play screen is built with the bottom panel that CameFrom selects (it resets CameFrom
+        ' after this bar is made), and with the production flap in the map slot under ProdFlap.
+        If game.EditObj.CameFrom = 25 Or game.EditObj.CameFrom = 65 Or game.EditObj.CameFrom = 45 Then
+            CurrentPanel = game.EditObj.CameFrom
+        Else
+            CurrentPanel = 20
+        End If
+        MapSlot = 12
+        If game.EditObj.CameFrom = 25 And game.EditObj.ProdFlap Then MapSlot = 52
+        DoStuff()
     End Sub
+
+    Private Sub AddPanel(ByVal code As Integer, ByVal name As String, ByVal text As String)
+        PanelCounter += 1
+        PanelCode(PanelCounter) = code
+        PanelName(PanelCounter) = name
+        PanelText(PanelCounter) = text
+    End Sub
+
+    Public Overrides Sub DoRefresh()
+        DoStuff()
+    End Sub
+
+    ''' <summary>
+    ''' The MOVE and GROUP orders are open to a unit of the regime on turn in play (GROUP needs a
+    ''' unit with a Historical); the button of the running order and of the showing panel is lit.
+    ''' </summary>
+    Public Sub DoStuff()
+        Dim g As Graphics
+        Dim x, unr As Integer
+        Dim canmove, cangroup As Boolean
+        Dim s As String
+
+        If MoveId > 0 Then RemoveSubPart(MoveId)
+        If GroupId > 0 Then RemoveSubPart(GroupId)
+        If CancelId > 0 Then RemoveSubPart(CancelId)
+        If MapSlotId > 0 Then RemoveSubPart(MapSlotId)
+        If EndTurnId > 0 Then RemoveSubPart(EndTurnId)
+        For i As Integer = 0 To PanelCounter
+            If PanelId(i) > 0 Then RemoveSubPart(PanelId(i))
+        Next
+        ClearMouse()
+        NewBackGroundAndClearAll(w, h, game.MARCBOTBAR)
+        g = Graphics.FromImage(OwnBitmap)
+        DrawMod.DrawBlockGradient2(g, 0, 0, w - 1, h - 1, game.BradatroCol1, game.BradatroCol2)
+        g.Dispose()
+
+        unr = game.EditObj.UnitSelected
+        canmove = False
+        cangroup = False
+        If unr > -1 And game.Data.Round > 0 Then
+            If game.Data.UnitObj(unr).Regime = game.Data.Turn And game.Data.UnitObj(unr).X > -1 Then
+                canmove = True
+                If game.Data.UnitObj(unr).Historical > -1 Then cangroup = True
+            End If
+        End If
+
+        x = 3
+        MoveId = AddSubPart(New TextButtonPartClass("MOVE", 50, "Move the selected unit: click a hex within reach.", OwnBitmap, x, 5, Not canmove, game.EditObj.OrderType = 1, 30, 10), x, 5, 50, 30, 1)
+        x += 52
+        GroupId = AddSubPart(New TextButtonPartClass("GROUP", 50, "Move every unit of the selected unit's group: click a hex.", OwnBitmap, x, 5, Not cangroup, game.EditObj.OrderType = 48, 30, 10), x, 5, 50, 30, 1)
+        x += 52
+        CancelId = AddSubPart(New TextButtonPartClass("CANCEL", 50, "Cancel the current order.", OwnBitmap, x, 5, game.EditObj.OrderType = 0, False, 30, 10), x, 5, 50, 30, 1)
+        x += 58
+        For i As Integer = 0 To PanelCounter
+            PanelId(i) = AddSubPart(New TextButtonPartClass(PanelName(i), 50, PanelText(i), OwnBitmap, x, 5, False, CurrentPanel = PanelCode(i), 30, 10), x, 5, 50, 30, 1)
+            x += 52
+        Next
+        If MapSlot = 53 Then
+            s = "MAP"
+        Else
+            s = "MINIMAP"
+        End If
+        MapSlotId = AddSubPart(New TextButtonPartClass(s, 56, "Switch between the map and the big minimap. A click on the minimap centres the map there.", OwnBitmap, x, 5, False, MapSlot = 53, 30, 10), x, 5, 56, 30, 1)
+        x = w - 83
+        EndTurnId = AddSubPart(New TextButtonPartClass("END TURN", 80, "End your turn and hand it to the next regime.", OwnBitmap, x, 5, False, False, 30, 11), x, 5, 80, 30, 1)
+    End Sub
+
+    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
+        Dim ret As New WindowReturnClass
+        Dim id, unr As Integer
+
+        For i As Integer = 0 To SubPartCounter
+            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) Then
+                If y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
+                    id = SubPartID(i)
+                    unr = game.EditObj.UnitSelected
+                    If id = MoveId Or id = GroupId Then
+                        If unr = -1 Or game.Data.Round = 0 Then Return ret
+                        If Not game.Data.UnitObj(unr).Regime = game.Data.Turn Or game.Data.UnitObj(unr).X = -1 Then Return ret
+                        If id = GroupId And game.Data.UnitObj(unr).Historical = -1 Then Return ret
+                        ' The reachable hexes and their AP costs go into EditObj.TempValue, where the
+                        ' map shows them and reads them on the click that carries out the order. A
+                        ' group move makes each member's prediction itself on that click.
+                        game.EditObj.OrderUnit = unr
+                        game.EditObj.OrderX = game.Data.UnitObj(unr).X
+                        game.EditObj.OrderY = game.Data.UnitObj(unr).Y
+                        game.EditObj.OrderMap = game.Data.UnitObj(unr).Map
+                        game.HandyFunctionsObj.MakeMovePrediction(unr, game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1)
+                        game.EditObj.TempCoordList = New CoordList
+                        If id = MoveId Then
+                            game.EditObj.OrderType = 1
+                        Else
+                            game.EditObj.OrderType = 48
+                        End If
+                        DoStuff()
+                        ret.AddCommand(4, 12)
+                        ret.AddCommand(4, 18)
+                        ret.AddCommand(4, 20)
+                        ret.AddCommand(4, 29)
+                        ret.SetFlag(True)
+                        Return ret
+                    End If
+                    If id = CancelId Then
+                        If game.EditObj.OrderType = 0 Then Return ret
+                        game.EditObj.OrderType = 0
+                        game.EditObj.TempCoordList = New CoordList
+                        DoStuff()
+                        ret.AddCommand(4, 12)
+                        ret.AddCommand(4, 18)
+                        ret.AddCommand(4, 20)
+                        ret.AddCommand(4, 29)
+                        ret.SetFlag(True)
+                        Return ret
+                    End If
+                    For p As Integer = 0 To PanelCounter
+                        If id = PanelId(p) Then
+                            ' A panel swap ends a running map order; the production panel gets the
+                            ' SetBase order (6), whose map click picks the location it shows.
+                            game.EditObj.TempCoordList = New CoordList
+                            If PanelCode(p) = 25 Then
+                                game.EditObj.OrderType = 6
+                            Else
+                                game.EditObj.OrderType = 0
+                            End If
+                            CurrentPanel = PanelCode(p)
+                            DoStuff()
+                            ret.AddCommand(1, 5)
+                            ret.AddCommand(2, PanelCode(p))
+                            ret.AddCommand(4, 12)
+                            ret.SetFlag(True)
+                            Return ret
+                        End If
+                    Next
+                    If id = MapSlotId Then
+                        ' The big minimap fills the whole band, so the side columns go while it
+                        ' shows and come back with the map.
+                        If MapSlot = 53 Then
+                            MapSlot = 12
+                            ret.AddCommand(1, 3)
+                            ret.AddCommand(2, 12)
+                            ret.AddCommand(2, 18)
+                        Else
+                            MapSlot = 53
+                            ret.AddCommand(1, 2)
+                            ret.AddCommand(1, 3)
+                            ret.AddCommand(2, 53)
+                        End If
+                        DoStuff()
+                        ret.SetFlag(True)
+                        Return ret
+                    End If
+                    If id = EndTurnId Then
+                        game.EditObj.OrderType = 0
+                        game.EditObj.TempCoordList = New CoordList
+                        ret.AddCommand(3, 4)
+                        ret.SetFlag(True)
+                        Return ret
+                    End If
+                    Return ret
+                End If
+            End If
+        Next
+        Return ret
+    End Function
 End Class

@@ -24,8 +24,8 @@ Public MustInherit Class WindowClass
     ''' </summary>
     Public mapframe As Boolean
     ''' <summary>
-    ''' A window laid over another (a tab) takes its background from LowerWindow's picture at
-    ''' LowerRect.
+    ''' A window laid over another (a tab) takes its background from LowerWindow's OwnBitmap:
+    ''' LowerRect is the part of that bitmap the tab covers (in the lower window's coordinates).
     ''' </summary>
     Public LowerWindow As WindowClass
     Public LowerRect As Rectangle
@@ -61,12 +61,12 @@ Public MustInherit Class WindowClass
     Dim Picture As Bitmap
 
     ''' <summary>
-    ''' twidth and theight give the window's size. tBackgroundStyle -1 gives the background sprite
-    ''' tBackgroundSprite (or nothing when -1); 99 copies the window's part of the screen's bitmap
-    ''' screenbitmap at sx, sy; other styles start empty for the window to draw on (and take
-    ''' LowerWindow's picture when it has one). tPopUp is True for the pop-up message windows; it
-    ''' changes nothing here, nor do tFrameStyle, tShowFrame, tTitle, tClearBack and tTransparent,
-    ''' which have the same value at every caller.
+    ''' twidth and theight give the window's size. tBackgroundSprite (a BitmapStore id, -1 for
+    ''' none) is tiled over the window as its background. Without it, tBackgroundStyle 99 copies the
+    ''' window's part of the screen's bitmap screenbitmap at sx, sy, and the other styles (-1, 8)
+    ''' start empty for the window to draw on, or with LowerWindow's bitmap when it has one. tPopUp
+    ''' is True for the pop-up message windows; it changes nothing here, nor do tFrameStyle,
+    ''' tShowFrame, tTitle, tClearBack and tTransparent, which have the same value at every caller.
     ''' </summary>
     Public Sub New(ByRef tGame As GameClass, ByVal twidth As Integer, ByVal theight As Integer, ByVal tBackgroundStyle As Integer, _
                    Optional ByVal tBackgroundSprite As Integer = -1, Optional ByVal tPopUp As Boolean = False, Optional ByVal tFrameStyle As Integer = 0, _
