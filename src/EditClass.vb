@@ -202,6 +202,8 @@ Public Class EditClass
         ReDim TempValue2(0)
         ReDim TempValue3(0)
         ReDim TempValueSpecial(0)
+        ReDim TempCameFrom(0)
+        TempUnitList = New UnitList
 
         SoundOn = True
         IntroSoundOn = True

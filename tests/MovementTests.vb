@@ -4,10 +4,6 @@ Public Class MovementTests
     <Fact>
     Public Sub MovePredictionMarksReachableHexesWithTheirApCost()
         Dim game As GameClass = TestGame.NewGame()
-        ' EditClass leaves the prediction grids unallocated, and RedimTempValue and its siblings
-        ' need the outer arrays to exist (reported to the game-state helper).
-        ReDim game.EditObj.TempValue(0) : ReDim game.EditObj.TempValue2(0) : ReDim game.EditObj.TempValueSpecial(0) : ReDim game.EditObj.TempCameFrom(0)
-
         ' Regime 0 on turn in round 1, owning and seeing the whole map; every hex costs 10 AP.
         Dim data As DataClass = game.Data
         data.AddSFType()
