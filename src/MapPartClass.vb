@@ -88,6 +88,8 @@ Public Class MapPartClass
     ''' Draws hex x, y of map tmap at its place, on toG or on the part's own bitmap.
     ''' </summary>
     Public Overrides Sub PaintCoordinate(ByVal toG As Graphics, ByVal x As Integer, ByVal y As Integer, ByVal tmap As Integer, ByVal talpha As Integer)
+        ' No hex is selected yet (-1) when the first click repaints the old selection.
+        If x < 0 Or y < 0 Then Exit Sub
         Dim g As Graphics = toG
         If IsNothing(toG) Then g = Graphics.FromImage(OwnBitmap)
         Dim p As Point = HexPosition(x, y)

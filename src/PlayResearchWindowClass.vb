@@ -1,13 +1,15 @@
 ''' <summary>
 ''' The research window of SFScreenClass and SFScreenClass2. SFScreenClass2 asks for the Bradatro
-''' look with True.
+''' look with True. It is the research window of OldResearchWindowClass on the Bradatro background;
+''' BACK asks for the second play screen (11) in the Bradatro look and for the play screen (3)
+''' otherwise.
 ''' </summary>
 Public Class PlayResearchWindowClass
-    Inherits WindowClass
+    Inherits OldResearchWindowClass
     Dim Bradatro As Boolean
 
     Public Sub New(ByRef tGame As GameClass, Optional ByVal tBradatro As Boolean = False)
-        MyBase.New(tGame, 1024, 768, -1, tGame.BACKGROUND1BRADATRO, False, 0, True, "", True, Nothing, -1, -1, False)
+        MyBase.New(tGame, -1, tGame.BACKGROUND1BRADATRO, If(tBradatro, 11, 3))
         Bradatro = tBradatro
     End Sub
 End Class

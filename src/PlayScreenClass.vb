@@ -211,10 +211,16 @@ Public Class PlayScreenClass
                                 ' slot.
                                 If w.CommandType(i2) = 4 Then
                                     If w.CommandData(i2) = 18 Then
-                                        WindowList(GetNr(WLeft)).DoRefresh()
-                                        WindowFlag(GetNr(WLeft)) = True
-                                        WindowList(GetNr(Wleft2)).DoRefresh()
-                                        WindowFlag(GetNr(Wleft2)) = True
+                                        ' A side column that is not there (Layout 0, ProdFlap, a
+                                        ' remove 2) is skipped.
+                                        If GetNr(WLeft) > -1 Then
+                                            WindowList(GetNr(WLeft)).DoRefresh()
+                                            WindowFlag(GetNr(WLeft)) = True
+                                        End If
+                                        If GetNr(Wleft2) > -1 Then
+                                            WindowList(GetNr(Wleft2)).DoRefresh()
+                                            WindowFlag(GetNr(Wleft2)) = True
+                                        End If
                                     End If
                                     If w.CommandData(i2) = 40 Then
                                         WindowList(GetNr(WDown)).DoRefresh()
@@ -565,10 +571,14 @@ Public Class PlayScreenClass
                         End If
                         If w.CommandType(i2) = 4 Then
                             If w.CommandData(i2) = 18 Then
-                                WindowList(GetNr(WLeft)).DoRefresh()
-                                WindowList(GetNr(Wleft2)).DoRefresh()
-                                WindowFlag(GetNr(Wleft2)) = True
-                                WindowFlag(GetNr(WLeft)) = True
+                                If GetNr(WLeft) > -1 Then
+                                    WindowList(GetNr(WLeft)).DoRefresh()
+                                    WindowFlag(GetNr(WLeft)) = True
+                                End If
+                                If GetNr(Wleft2) > -1 Then
+                                    WindowList(GetNr(Wleft2)).DoRefresh()
+                                    WindowFlag(GetNr(Wleft2)) = True
+                                End If
                             End If
                             If w.CommandData(i2) = 40 Then
                                 WindowList(GetNr(WDown)).DoRefresh()

@@ -1,0 +1,193 @@
+' Tests of the order panels of the play screen and of the research and design windows (issue 8):
+' each job through its window as the program uses it, by clicking its list rows and buttons.
+Public Class OrderPanelTests
+
+    ' Clicks the middle of the window's part whose tooltip is descript.
+    Private Shared Function ClickButton(ByVal w As WindowClass, ByVal descript As String) As WindowReturnClass
+        For i As Integer = 0 To w.SubPartCounter
+            If w.SubPartList(i).Descript = descript Then
+                Return w.HandleMouseClick(w.SubPartX(i) + w.SubPartW(i) \ 2, w.SubPartY(i) + w.SubPartH(i) \ 2, 1)
+            End If
+        Next
+        Throw New Exception("no part " & descript)
+    End Function
+
+    ' Clicks row 'row' (from 0) of the nr-th list (from 0) of the window.
+    Private Shared Function ClickRow(ByVal w As WindowClass, ByVal nr As Integer, ByVal row As Integer) As WindowReturnClass
+        For i As Integer = 0 To w.SubPartCounter
+            If TypeOf w.SubPartList(i) Is ATListSubPartClass Then
+                If nr = 0 Then Return w.HandleMouseClick(w.SubPartX(i) + 20, w.SubPartY(i) + 16 * (row + 1) + 8, 1)
+                nr -= 1
+            End If
+        Next
+        Throw New Exception("no list")
+    End Function
+
+    ' A game of two regimes at peace on the test map, regime 0 on turn in round 1.
+    Private Shared Function SmallGame() As GameClass
+        Dim game As GameClass = TestGame.NewGame()
+        Dim data As DataClass = game.Data
+        ' The new game holds regime 0; a second one is added.
+        data.AddRegime()
+        data.RegimeObj(0).Name = "North"
+        data.RegimeObj(1).Name = "South"
+        data.RegimeObj(0).RegimeRel(1) = 1
+        data.RegimeObj(1).RegimeRel(0) = 1
+        data.Round = 1
+        data.Turn = 0
+        ' The new data's rules call event 1 after each order; this game has no events.
+        data.RuleVar(843) = 0
+        Return game
+    End Function
+
+    <Fact>
+    Public Sub WarIsDeclaredAndPeaceMadeInTheDiplomacyPanel()
+        Dim game As GameClass = SmallGame()
+        Dim w As New DipWindowClass(game, New Bitmap(1024, 768), 0, 568)
+        ClickRow(w, 0, 0)
+        ClickButton(w, "Declare war on South")
+        Assert.Equal(0, game.Data.RegimeObj(0).RegimeRel(1))
+        Assert.Equal(0, game.Data.RegimeObj(1).RegimeRel(0))
+        ClickButton(w, "Make peace with South")
+        Assert.Equal(1, game.Data.RegimeObj(0).RegimeRel(1))
+        Assert.Equal(1, game.Data.RegimeObj(1).RegimeRel(0))
+    End Sub
+
+    <Fact>
+    Public Sub APreferenceToggledInThePanelIsSaved()
+        Dim game As GameClass = SmallGame()
+        Dim w As New PrefsWindowClass(game, New Bitmap(1024, 768), 0, 568)
+        Dim before As Boolean = game.EditObj.AutoSave
+        ClickButton(w, "Save the game automatically")
+        Assert.Equal(Not before, New EditClass(game.AppPath & "editobj.txt").AutoSave)
+        ClickButton(w, "Save the game automatically")
+        Assert.Equal(before, New EditClass(game.AppPath & "editobj.txt").AutoSave)
+    End Sub
+
+    <Fact>
+    Public Sub AResearchFieldIsBoughtInTheResearchWindow()
+        Dim game As GameClass = SmallGame()
+        Dim data As DataClass = game.Data
+        data.AddResearch()
+        data.ResearchObj(0).Name = "Tanks"
+        data.ResearchObj(0).PointCost(0) = 30
+        data.RegimeObj(0).ResPts = 50
+        Dim w As New OldResearchWindowClass(game)
+        ClickRow(w, 0, 0)
+        ClickButton(w, "Buy Tanks")
+        Assert.True(data.RegimeObj(0).ResField(0))
+        Assert.Equal(20, data.RegimeObj(0).ResPts)
+    End Sub
+
+    <Fact>
+    Public Sub ANewUnitIsRaisedInTheNewUnitPanel()
+        Dim game As GameClass = SmallGame()
+        Dim data As DataClass = game.Data
+        data.MapObj(0).HexObj(5, 6).Regime = 0
+        data.RegimeObj(0).ResPts = 10
+        game.SelectX = 5
+        game.SelectY = 6
+        Dim w As New NewUnitWindowClass(game, New Bitmap(1024, 768), 0, 568)
+        ClickButton(w, "Raise a new unit at the selected hex")
+        Assert.Equal(0, data.UnitCounter)
+        Assert.Equal(0, data.UnitObj(0).Regime)
+        Assert.Equal(0, data.MapObj(0).HexObj(5, 6).UnitList(0))
+        Assert.Equal(10 - data.RuleVar(46), data.RegimeObj(0).ResPts)
+    End Sub
+
+    <Fact>
+    Public Sub BuildingOnAHexBuildsItAndSpendsItsCost()
+        Dim game As GameClass = SmallGame()
+        Dim data As DataClass = game.Data
+        data.AddLocType()
+        data.LocTypeObj(0).Name = "Depot"
+        data.LocTypeObj(0).Buildable = True
+        data.LocTypeObj(0).PPCost = 4
+        data.LocTypeObj(0).UpgradeNr = -1
+        data.LocTypeObj(0).PeopleGroup(0) = True
+        data.LocTypeObj(0).BuildgroundType(data.LandscapeTypeObj(data.MapObj(0).HexObj(7, 7).LandscapeType).BuildGround) = True
+        data.MapObj(0).HexObj(7, 7).Regime = 0
+        data.RegimeObj(0).ResPts = 10
+        game.SelectX = 7
+        game.SelectY = 7
+        Dim w As New BuildWindowClass(game, New Bitmap(1024, 768), 0, 568)
+        ClickRow(w, 0, 0)
+        ClickButton(w, "Build a Depot on the selected hex")
+        Dim loc As Integer = data.MapObj(0).HexObj(7, 7).Location
+        Assert.True(loc > -1)
+        Assert.Equal(0, data.LocObj(loc).Type)
+        Assert.Equal(6, data.RegimeObj(0).ResPts)
+    End Sub
+
+    <Fact>
+    Public Sub SettingProductionAtALocationChangesWhatTheNextRoundProduces()
+        Dim game As GameClass = SmallGame()
+        Dim data As DataClass = game.Data
+        ' A factory without HQ on a hex of regime 0 that may make item 0.
+        data.AddLocType()
+        data.LocTypeObj(0).Name = "Factory"
+        data.LocTypeObj(0).NoHQ = True
+        data.LocTypeObj(0).PeopleGroup(0) = True
+        data.LocTypeObj(0).ItemGroup(0) = True
+        data.PeopleObj(0).ProdMod(0) = 100
+        data.AddItemType()
+        data.ItemTypeObj(0).Name = "Rifles"
+        data.ItemTypeObj(0).PeopleGroup(0) = True
+        data.ItemTypeObj(0).ProdWeight = 10
+        data.AddLoc(4, 4, 0)
+        data.MapObj(0).HexObj(4, 4).Location = 0
+        data.MapObj(0).HexObj(4, 4).Regime = 0
+        game.SelectX = 4
+        game.SelectY = 4
+        Dim w As New ProdWindowClass(game, New Bitmap(1024, 768), 0, 568, -1, -1, -1)
+        Assert.Equal(0, data.LocObj(0).TempProdPredict(0))
+        ClickRow(w, 0, 0)
+        ClickRow(w, 1, 0)
+        ClickButton(w, "Put Rifles on line 1")
+        Assert.Equal(0, data.LocObj(0).Production(0))
+        Assert.Equal(100, data.LocObj(0).ProdPercent(0))
+        Assert.True(data.LocObj(0).TempProdPredict(0) > 0)
+    End Sub
+
+    ' A unit of regime 0 at x, y with qty troops of type sftype.
+    Private Shared Function AddUnitWithTroops(ByVal game As GameClass, ByVal x As Integer, ByVal y As Integer, ByVal sftype As Integer, ByVal qty As Integer) As Integer
+        Dim data As DataClass = game.Data
+        Dim u As Integer = data.AddUnit(x, y, 0)
+        data.UnitObj(u).Regime = 0
+        data.UnitObj(u).Name = "Unit " & u
+        If qty > 0 Then
+            Dim sf As Integer = data.AddSF(u)
+            data.SFObj(sf).Type = sftype
+            data.SFObj(sf).Qty = qty
+            data.SFObj(sf).Ap = 100
+        End If
+        Return u
+    End Function
+
+    <Fact>
+    Public Sub ATransferMovesTroopsBetweenTwoUnits()
+        Dim game As GameClass = SmallGame()
+        ReDim game.EditObj.TempValue(0) : ReDim game.EditObj.TempValue2(0) : ReDim game.EditObj.TempValueSpecial(0) : ReDim game.EditObj.TempCameFrom(0)
+        Dim data As DataClass = game.Data
+        ' Types are added before the game starts (AddSFType in a started game also grows the
+        ' per-round statistics).
+        data.Round = 0
+        data.AddSFType()
+        data.Round = 1
+        data.SFTypeObj(0).Name = "Infantry"
+        Dim giver As Integer = AddUnitWithTroops(game, 3, 3, 0, 5)
+        Dim taker As Integer = AddUnitWithTroops(game, 3, 3, 0, 0)
+        data.UnitObj(taker).IsHQ = True
+        game.EditObj.UnitSelected = giver
+        Dim w As New TransferWindowClass(game, New Bitmap(1024, 768), 0, 568)
+        ' The receiving unit is chosen on the map; the map asks the panel to refresh.
+        game.EditObj.UnitSelected = taker
+        w.DoRefresh()
+        ClickRow(w, 0, 0)
+        ClickButton(w, "Transfer all Infantry to Unit 1")
+        Assert.Equal(-1, data.UnitObj(giver).SFCount)
+        Assert.Equal(0, data.UnitObj(taker).SFCount)
+        Assert.Equal(5, data.SFObj(data.UnitObj(taker).SFList(0)).Qty)
+    End Sub
+
+End Class

@@ -1,0 +1,165 @@
+' Tests of the play screen (code 3) as Form1's table creates it: its panels, a click on a hex,
+' END TURN on the order bar and the arrow keys.
+Public Class PlayScreenTests
+
+    ' A small game in play, built from the program's own classes: regime 0 ("Blue", on turn) owns
+    ' the west of a 25x25 map, regime 1 ("Red") the east; one Blue unit stands at 5,5.
+    Private Shared Function SmallGame(ByRef unr As Integer) As GameClass
+        Dim game As GameClass = TestGame.NewGame()
+        Dim data As New DataClass(25, 25)
+        game.Data = data
+        data.AddRegime()
+        data.RegimeObj(0).Name = "Blue"
+        data.RegimeObj(1).Name = "Red"
+        data.RegimeObj(0).ResPts = 120
+        data.AddSFType()
+        data.SFTypeObj(0).Name = "Infantry"
+        For x As Integer = 0 To data.MapObj(0).MapWidth
+            For y As Integer = 0 To data.MapObj(0).MapHeight
+                If x < 12 Then data.MapObj(0).HexObj(x, y).Regime = 0 Else data.MapObj(0).HexObj(x, y).Regime = 1
+                data.MapObj(0).HexObj(x, y).SeeNow(0) = 1
+            Next
+        Next
+        unr = data.AddUnit(5, 5, 0)
+        data.UnitObj(unr).Name = "1st Division"
+        data.UnitObj(unr).Regime = 0
+        Dim sf As Integer = data.AddSF(unr)
+        data.SFObj(sf).Type = 0
+        data.SFObj(sf).Qty = 10
+        data.SFObj(sf).Ap = 25
+        data.Round = 1
+        data.Turn = 0
+        data.InTurn = True
+        ' As loading a game does: one move matrix per map.
+        ReDim game.EditObj.TempValue(data.MapCounter)
+        ReDim game.EditObj.TempValue2(data.MapCounter)
+        For l As Integer = 0 To data.MapCounter
+            game.EditObj.TempValue(l) = New MapMatrix2(data.MapObj(l).MapWidth, data.MapObj(l).MapHeight)
+            game.EditObj.TempValue2(l) = New MapMatrix2(data.MapObj(l).MapWidth, data.MapObj(l).MapHeight)
+        Next
+        game.SelectX = -1
+        game.SelectY = -1
+        game.EditObj.UnitSelected = -1
+        game.EditObj.OrderType = 0
+        game.CornerX = 0
+        game.CornerY = 0
+        Return game
+    End Function
+
+    Private Shared Function FindWindow(Of T As WindowClass)(ByVal screen As ScreenClass) As Integer
+        For i As Integer = 0 To screen.WindowCounter
+            If TypeOf screen.WindowList(i) Is T Then Return i
+        Next
+        Return -1
+    End Function
+
+    ' The screen pixel of the centre of hex x, y on the map, found through the map part itself.
+    Private Shared Function HexPixel(ByVal screen As ScreenClass, ByVal hx As Integer, ByVal hy As Integer) As Point
+        Dim nr As Integer = FindWindow(Of MapWindowClass)(screen)
+        Dim part As SubPartClass = screen.WindowList(nr).SubPartList(0)
+        Dim sx As Integer = 0, sy As Integer = 0, n As Integer = 0
+        For px As Integer = 1 To screen.WindowW(nr) - 2 Step 2
+            For py As Integer = 1 To screen.WindowH(nr) - 2 Step 2
+                Dim c As Coordinate = part.ClickMap(px, py)
+                If c.onmap And c.x = hx And c.y = hy Then
+                    sx += px : sy += py : n += 1
+                End If
+            Next
+        Next
+        Assert.True(n > 0)
+        Return New Point(screen.WindowX(nr) + sx \ n, screen.WindowY(nr) + sy \ n)
+    End Function
+
+    Private Shared Function ColoursIn(ByVal bmp As Bitmap, ByVal r As Rectangle) As Integer
+        Dim seen As New HashSet(Of Integer)
+        For x As Integer = r.X To r.Right - 1 Step 3
+            For y As Integer = r.Y To r.Bottom - 1 Step 3
+                seen.Add(bmp.GetPixel(x, y).ToArgb())
+            Next
+        Next
+        Return seen.Count
+    End Function
+
+    <Fact>
+    Public Sub PlayScreenPaintsAllItsPanelsForAGame()
+        Dim unr As Integer
+        Dim game As GameClass = SmallGame(unr)
+        game.SelectX = 5
+        game.SelectY = 5
+        game.EditObj.UnitSelected = unr
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+
+        Dim bmp As Bitmap = screen.Paint()
+
+        Assert.Equal(game.ScreenWidth, bmp.Width)
+        ' Bottom panel, side column, map, info bar, resource bar and order bar.
+        Assert.Equal(5, screen.WindowCounter)
+        For Each t As Type In New Type() {GetType(PlayExtraWindowClass2), GetType(PlayMainWindowClass), GetType(MapWindowClass), GetType(InfoWindowClass), GetType(ResourceWindowClass), GetType(OrderWindowClass)}
+            Dim found As Integer = -1
+            For i As Integer = 0 To screen.WindowCounter
+                If screen.WindowList(i).GetType() Is t Then found = i
+            Next
+            Assert.True(found > -1, t.Name)
+            ' Each panel drew something of its own (text, frames, buttons) where it sits.
+            Assert.True(ColoursIn(bmp, New Rectangle(screen.WindowX(found), screen.WindowY(found), screen.WindowW(found), Math.Min(screen.WindowH(found), bmp.Height - screen.WindowY(found)))) > 1, t.Name)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ClickOnAHexSelectsItAndItsUnitAndTheSideColumnShowsTheUnit()
+        Dim unr As Integer
+        Dim game As GameClass = SmallGame(unr)
+        ' As the game loop does when it starts the turn and opens this screen.
+        game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        screen.Paint()
+        Dim p As Point = HexPixel(screen, 5, 5)
+
+        Dim ret As ScreenReturnClass = screen.HandleMouseClick(p.X, p.Y, 1)
+
+        Assert.True(ret.flag)
+        Assert.Equal(5, game.SelectX)
+        Assert.Equal(5, game.SelectY)
+        Assert.Equal(unr, game.EditObj.UnitSelected)
+        ' The side column lists the hex's units with the selected one chosen, and shows it below.
+        Dim side As WindowClass = screen.WindowList(FindWindow(Of PlayMainWindowClass)(screen))
+        Dim list As SubPartClass = Nothing
+        For i As Integer = 0 To side.SubPartCounter
+            If TypeOf side.SubPartList(i) Is ATListSubPartClass Then list = side.SubPartList(i)
+        Next
+        Assert.NotNull(list)
+        Assert.Equal(unr, list.GetSelect())
+        Assert.Contains("SELECTED UNIT", side.MouseTitle)
+        screen.Paint()
+    End Sub
+
+    <Fact>
+    Public Sub EndTurnOnTheOrderBarHandsTheTurnToTheGameLoop()
+        Dim unr As Integer
+        Dim game As GameClass = SmallGame(unr)
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        Dim nr As Integer = FindWindow(Of OrderWindowClass)(screen)
+
+        ' END TURN is the rightmost button of the bar.
+        Dim ret As ScreenReturnClass = screen.HandleMouseClick(screen.WindowX(nr) + screen.WindowW(nr) - 40, screen.WindowY(nr) + 20, 1)
+
+        Assert.Equal(4, ret.NewScreen)
+        Assert.False(ret.OpenPopUp)
+    End Sub
+
+    <Fact>
+    Public Sub ArrowKeysScrollTheMap()
+        Dim unr As Integer
+        Dim game As GameClass = SmallGame(unr)
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+
+        screen.HandleKeyPress(Keys.Right)
+        screen.HandleKeyPress(Keys.Down)
+
+        Assert.Equal(2, game.CornerX)
+        Assert.Equal(2, game.CornerY)
+        screen.HandleKeyPress(Keys.Left)
+        Assert.Equal(0, game.CornerX)
+    End Sub
+
+End Class
