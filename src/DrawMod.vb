@@ -94,12 +94,18 @@ Public Module DrawMod
         attributes.Dispose()
     End Sub
 
+    ' Callers pass brightened channels (the minimap outlines units in the regime colour doubled),
+    ' so each channel is held to 0..255.
+    Private Function ChannelColor(ByVal alpha As Integer, ByVal red As Integer, ByVal green As Integer, ByVal blue As Integer) As Color
+        Return Color.FromArgb(Math.Max(0, Math.Min(255, alpha)), Math.Max(0, Math.Min(255, red)), Math.Max(0, Math.Min(255, green)), Math.Max(0, Math.Min(255, blue)))
+    End Function
+
     Public Sub Clear(ByVal g As Graphics, ByVal red As Integer, ByVal green As Integer, ByVal blue As Integer, ByVal alpha As Integer)
-        g.Clear(Color.FromArgb(alpha, red, green, blue))
+        g.Clear(ChannelColor(alpha, red, green, blue))
     End Sub
 
     Public Sub DrawBlock(ByVal g As Graphics, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal h As Integer, ByVal red As Integer, ByVal green As Integer, ByVal blue As Integer, ByVal alpha As Integer)
-        Dim brush As New SolidBrush(Color.FromArgb(alpha, red, green, blue))
+        Dim brush As New SolidBrush(ChannelColor(alpha, red, green, blue))
         g.FillRectangle(brush, x, y, w, h)
         brush.Dispose()
     End Sub
@@ -126,13 +132,13 @@ Public Module DrawMod
     End Sub
 
     Public Sub DrawRectangle(ByVal g As Graphics, ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal h As Integer, ByVal red As Integer, ByVal green As Integer, ByVal blue As Integer, ByVal alpha As Integer, Optional ByVal linewidth As Integer = 1)
-        Dim pen As New Pen(Color.FromArgb(alpha, red, green, blue), linewidth)
+        Dim pen As New Pen(ChannelColor(alpha, red, green, blue), linewidth)
         g.DrawRectangle(pen, x, y, w, h)
         pen.Dispose()
     End Sub
 
     Public Sub drawLine(ByVal g As Graphics, ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer, ByVal red As Integer, ByVal green As Integer, ByVal blue As Integer, ByVal alpha As Integer, ByVal linewidth As Integer)
-        Dim pen As New Pen(Color.FromArgb(alpha, red, green, blue), linewidth)
+        Dim pen As New Pen(ChannelColor(alpha, red, green, blue), linewidth)
         g.DrawLine(pen, x1, y1, x2, y2)
         pen.Dispose()
     End Sub

@@ -102,16 +102,21 @@ Public Class MessagePopUpScreenClass
     Friend Class PopUpInfoWindowClass
         Inherits WindowClass
         Dim OkId As Integer
-        Dim TextId As Integer
 
         Public Sub New(ByRef tGame As GameClass, ByVal title As String, ByVal text As String)
             MyBase.New(tGame, 600, 400, 8)
+            Dim i As Integer
             NewBackGroundAndClearAll(600, 400)
             Dim g As Graphics = Graphics.FromImage(OwnBitmap)
             DrawMod.DrawMessFrame(OwnBitmap, g, 0, 0, 600, 400)
             BackBitmap = OwnBitmap.Clone
             DrawMod.DrawTextColouredBradatro(g, title, game.BradatroFont2, 30, 20, Color.White)
-            TextId = AddSubPart(New TextAreaClass2(game, 540, 12, game.BradatroFont8, text, 17, OwnBitmap, 30, 60, False, False, 0, False), 30, 60, 540, 251, 0)
+            ' One line of text every 20 pixels from y 70; the lines that do not fit above OK are
+            ' left out.
+            Dim lines() As String = Split(text, vbCrLf)
+            For i = 0 To Math.Min(lines.GetUpperBound(0), 12)
+                DrawMod.DrawTextColouredBradatro(g, lines(i), game.BradatroFont4, 30, 70 + i * 20, Color.White)
+            Next i
             OkId = AddSubPart(New TextButtonPartClass("OK", 100, "Close. [ESC]", OwnBitmap, 250, 345, False, False, 35), 250, 345, 100, 36, 1)
             g.Dispose()
         End Sub
@@ -133,11 +138,6 @@ Public Class MessagePopUpScreenClass
                     If y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
                         If SubPartID(i) = OkId Then
                             wrc.AddCommand(6, 0)
-                            wrc.SetFlag(True)
-                        End If
-                        If SubPartID(i) = TextId Then
-                            SubPartList(i).Click(x - SubPartX(i), y - SubPartY(i))
-                            SubPartFlag(i) = True
                             wrc.SetFlag(True)
                         End If
                         Return wrc

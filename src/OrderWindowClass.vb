@@ -111,19 +111,19 @@ Public Class OrderWindowClass
         GroupId = AddSubPart(New TextButtonPartClass("GROUP", 50, "Move every unit of the selected unit's group: click a hex.", OwnBitmap, x, 5, Not cangroup, game.EditObj.OrderType = 48, 30, 10), x, 5, 50, 30, 1)
         x += 52
         CancelId = AddSubPart(New TextButtonPartClass("CANCEL", 50, "Cancel the current order.", OwnBitmap, x, 5, game.EditObj.OrderType = 0, False, 30, 10), x, 5, 50, 30, 1)
-        x += 58
+        x += 56
         For i As Integer = 0 To PanelCounter
-            PanelId(i) = AddSubPart(New TextButtonPartClass(PanelName(i), 50, PanelText(i), OwnBitmap, x, 5, False, CurrentPanel = PanelCode(i), 30, 10), x, 5, 50, 30, 1)
-            x += 52
+            PanelId(i) = AddSubPart(New TextButtonPartClass(PanelName(i), 48, PanelText(i), OwnBitmap, x, 5, False, CurrentPanel = PanelCode(i), 30, 10), x, 5, 48, 30, 1)
+            x += 50
         Next
         If MapSlot = 53 Then
             s = "MAP"
         Else
             s = "MINIMAP"
         End If
-        MapSlotId = AddSubPart(New TextButtonPartClass(s, 56, "Switch between the map and the big minimap. A click on the minimap centres the map there.", OwnBitmap, x, 5, False, MapSlot = 53, 30, 10), x, 5, 56, 30, 1)
-        x = w - 83
-        EndTurnId = AddSubPart(New TextButtonPartClass("END TURN", 80, "End your turn and hand it to the next regime.", OwnBitmap, x, 5, False, False, 30, 11), x, 5, 80, 30, 1)
+        MapSlotId = AddSubPart(New TextButtonPartClass(s, 62, "Switch between the map and the big minimap. A click on the minimap centres the map there.", OwnBitmap, x, 5, False, MapSlot = 53, 30, 10), x, 5, 62, 30, 1)
+        x = w - 81
+        EndTurnId = AddSubPart(New TextButtonPartClass("END TURN", 78, "End your turn and hand it to the next regime.", OwnBitmap, x, 5, False, False, 30, 11), x, 5, 78, 30, 1)
     End Sub
 
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass

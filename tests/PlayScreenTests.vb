@@ -12,8 +12,15 @@ Public Class PlayScreenTests
         data.RegimeObj(0).Name = "Blue"
         data.RegimeObj(1).Name = "Red"
         data.RegimeObj(0).ResPts = 120
+        data.RegimeObj(0).Red = 40 : data.RegimeObj(0).Green = 40 : data.RegimeObj(0).Blue = 120
+        data.RegimeObj(1).Red = 120 : data.RegimeObj(1).Green = 40 : data.RegimeObj(1).Blue = 40
         data.AddSFType()
         data.SFTypeObj(0).Name = "Infantry"
+        ' Every hex costs 10 AP to enter, and no event is set to run after a move.
+        For i As Integer = 0 To data.LandscapeTypeCounter
+            data.LandscapeTypeObj(i).MoveCost(0) = 10
+        Next
+        data.RuleVar(843) = 0
         For x As Integer = 0 To data.MapObj(0).MapWidth
             For y As Integer = 0 To data.MapObj(0).MapHeight
                 If x < 12 Then data.MapObj(0).HexObj(x, y).Regime = 0 Else data.MapObj(0).HexObj(x, y).Regime = 1
@@ -68,6 +75,19 @@ Public Class PlayScreenTests
         Next
         Assert.True(n > 0)
         Return New Point(screen.WindowX(nr) + sx \ n, screen.WindowY(nr) + sy \ n)
+    End Function
+
+    ' The screen pixel inside the order bar's button whose tooltip begins with tip.
+    Private Shared Function OrderButton(ByVal screen As ScreenClass, ByVal tip As String) As Point
+        Dim nr As Integer = FindWindow(Of OrderWindowClass)(screen)
+        Dim bar As WindowClass = screen.WindowList(nr)
+        For i As Integer = 0 To bar.SubPartCounter
+            If bar.SubPartList(i).Descript.StartsWith(tip) Then
+                Return New Point(screen.WindowX(nr) + bar.SubPartX(i) + bar.SubPartW(i) \ 2, screen.WindowY(nr) + bar.SubPartY(i) + bar.SubPartH(i) \ 2)
+            End If
+        Next
+        Assert.True(False, tip)
+        Return Nothing
     End Function
 
     Private Shared Function ColoursIn(ByVal bmp As Bitmap, ByVal r As Rectangle) As Integer
@@ -138,13 +158,64 @@ Public Class PlayScreenTests
         Dim unr As Integer
         Dim game As GameClass = SmallGame(unr)
         Dim screen As New PlayScreenClass(game, game.FormRef)
-        Dim nr As Integer = FindWindow(Of OrderWindowClass)(screen)
-
-        ' END TURN is the rightmost button of the bar.
-        Dim ret As ScreenReturnClass = screen.HandleMouseClick(screen.WindowX(nr) + screen.WindowW(nr) - 40, screen.WindowY(nr) + 20, 1)
+        Dim b As Point = OrderButton(screen, "End your turn")
+        Dim ret As ScreenReturnClass = screen.HandleMouseClick(b.X, b.Y, 1)
 
         Assert.Equal(4, ret.NewScreen)
         Assert.False(ret.OpenPopUp)
+    End Sub
+
+    <Fact>
+    Public Sub MoveOrderShowsTheReachableHexesAndAClickMovesTheUnitThere()
+        Dim unr As Integer
+        Dim game As GameClass = SmallGame(unr)
+        game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        Dim p As Point = HexPixel(screen, 5, 5)
+        screen.HandleMouseClick(p.X, p.Y, 1)
+        Dim b As Point = OrderButton(screen, "Move the selected unit")
+        screen.HandleMouseClick(b.X, b.Y, 1)
+
+        Assert.Equal(1, game.EditObj.OrderType)
+        Assert.Equal(unr, game.EditObj.OrderUnit)
+        ' 25 AP at 10 a hex: two hexes away is within reach, three is not.
+        Assert.Equal(20, game.EditObj.TempValue(0).Value(7, 5))
+        Assert.Equal(9999, game.EditObj.TempValue(0).Value(8, 5))
+
+        p = HexPixel(screen, 7, 5)
+        screen.HandleMouseClick(p.X, p.Y, 1)
+
+        Assert.Equal(7, game.Data.UnitObj(unr).X)
+        Assert.Equal(5, game.Data.UnitObj(unr).Y)
+        Assert.Equal(5, game.Data.SFObj(game.Data.UnitObj(unr).SFList(0)).Ap)
+        Assert.Equal(unr, game.Data.MapObj(0).HexObj(7, 5).UnitList(0))
+        Assert.Equal(-1, game.Data.MapObj(0).HexObj(5, 5).UnitCounter)
+        Assert.Equal(0, game.EditObj.OrderType)
+        screen.Paint()
+    End Sub
+
+    <Fact>
+    Public Sub MinimapOnTheOrderBarCentresTheMapWhereItIsClicked()
+        Dim unr As Integer
+        Dim game As GameClass = SmallGame(unr)
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        Dim b As Point = OrderButton(screen, "Switch between the map")
+
+        screen.HandleMouseClick(b.X, b.Y, 1)
+
+        Dim nr As Integer = FindWindow(Of BigMiniMapWindowClass)(screen)
+        Assert.True(nr > -1)
+        Assert.Equal(-1, FindWindow(Of MapWindowClass)(screen))
+        ' A click on the lower right of the minimap moves the view there.
+        screen.HandleMouseClick(screen.WindowX(nr) + screen.WindowW(nr) * 3 \ 4, screen.WindowY(nr) + screen.WindowH(nr) * 3 \ 4, 1)
+        Assert.True(game.CornerX > 0)
+        Assert.True(game.CornerY > 0)
+        ' MAP brings the map and the side column back.
+        screen.HandleMouseClick(b.X, b.Y, 1)
+        Assert.True(FindWindow(Of MapWindowClass)(screen) > -1)
+        Assert.True(FindWindow(Of PlayMainWindowClass)(screen) > -1)
+        Assert.Equal(-1, FindWindow(Of BigMiniMapWindowClass)(screen))
+        screen.Paint()
     End Sub
 
     <Fact>

@@ -313,4 +313,30 @@ Public Class SecondScreenTests
         game.EditObj.Save(game.AppPath & "editobj.txt")
     End Sub
 
+    <Fact>
+    Public Sub MiniMapTabSwapsTheMapForTheBigMiniMapWhoseClickCentresTheMap()
+        Dim hq, enemy As Integer
+        Dim game As GameClass = SmallGame(hq, enemy)
+        Dim screen As New PlayScreenClass2(game, game.FormRef)
+        screen.Paint()
+
+        ClickTab(screen, game, 7)
+
+        Assert.Equal(-1, FindWindow(Of MapWindowClass2)(screen))
+        Dim mini As Integer = FindWindow(Of BigMiniMapWindowClass)(screen)
+        Assert.True(mini > -1)
+        Assert.Equal(35, screen.WindowY(mini))
+        screen.Paint()
+        ' A click on the far lower right of the minimap centres the map there.
+        Dim ret As ScreenReturnClass = screen.HandleMouseClick(screen.WindowX(mini) + screen.WindowW(mini) - 5, screen.WindowY(mini) + screen.WindowH(mini) - 5, 1)
+        Assert.True(ret.flag)
+        Assert.True(game.CornerX > 0)
+        Assert.True(game.CornerY > 0)
+
+        ClickTab(screen, game, 7)
+        Assert.Equal(-1, FindWindow(Of BigMiniMapWindowClass)(screen))
+        Assert.True(FindWindow(Of MapWindowClass2)(screen) > -1)
+        screen.Paint()
+    End Sub
+
 End Class
