@@ -44,10 +44,8 @@ Public Class MessagePopUpScreenClass
                     ' The messages of the regime on turn from FromMessage, the count the caller
                     ' read after the messages came in, to the last one.
                     For i = .EditObj.FromMessage To .Data.RegimeObj(.Data.Turn).MessCounter
-                        If i > -1 Then
-                            If Len(s) > 0 Then s &= " "
-                            s &= .Data.RegimeObj(.Data.Turn).MessString(i)
-                        End If
+                        If Len(s) > 0 Then s &= " "
+                        s &= .Data.RegimeObj(.Data.Turn).MessString(i)
                     Next i
                     .EditObj.QuestionText = s
                     .EditObj.AnswerCount = 1

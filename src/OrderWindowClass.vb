@@ -3,6 +3,10 @@
 ''' - the orders MapWindowClass carries out on the next map click by EditObj.OrderType: MOVE (1)
 '''   moves the selected unit, GROUP (48) every unit of its regime that shares its Historical, and
 '''   CANCEL drops the order;
+''' - ATTACK, the land attack (order 2, a land battle for CombatClass): the selected unit becomes
+'''   the attacker (EditObj.TempUnitList); a map click on a neighbouring hex with units at war makes
+'''   it the target (TargetX/Y/Map) and the unit panel shows the combat view; the button, now
+'''   STRIKE, starts the battle countdown that MapWindowClass's timer turns into the battle;
 ''' - the bottom panels PlayScreenClass swaps in by command type 2 (a swap is the remove (1, 5)
 '''   followed by the add (2, code)), and MINIMAP / MAP, which swaps the map slot ((1, 3) with
 '''   (2, 53) or (2, 12)) and takes the side columns away (1, 2) or back (2, 18) with it;
@@ -12,7 +16,7 @@ Public Class OrderWindowClass
     Inherits WindowClass
     Dim w As Integer
     Dim h As Integer
-    Dim MoveId, GroupId, CancelId, MapSlotId, EndTurnId As Integer
+    Dim MoveId, GroupId, AttackId, CancelId, MapSlotId, EndTurnId As Integer
     ''' <summary>
     ''' The panel buttons: the command type 2 code each swaps in, its label, its tooltip and its
     ''' sub part id.
@@ -83,6 +87,7 @@ Public Class OrderWindowClass
 
         If MoveId > 0 Then RemoveSubPart(MoveId)
         If GroupId > 0 Then RemoveSubPart(GroupId)
+        If AttackId > 0 Then RemoveSubPart(AttackId)
         If CancelId > 0 Then RemoveSubPart(CancelId)
         If MapSlotId > 0 Then RemoveSubPart(MapSlotId)
         If EndTurnId > 0 Then RemoveSubPart(EndTurnId)
@@ -106,25 +111,62 @@ Public Class OrderWindowClass
         End If
 
         x = 3
-        MoveId = AddSubPart(New TextButtonPartClass("MOVE", 50, "Move the selected unit: click a hex within reach.", OwnBitmap, x, 5, Not canmove, game.EditObj.OrderType = 1, 30, 10), x, 5, 50, 30, 1)
-        x += 52
-        GroupId = AddSubPart(New TextButtonPartClass("GROUP", 50, "Move every unit of the selected unit's group: click a hex.", OwnBitmap, x, 5, Not cangroup, game.EditObj.OrderType = 48, 30, 10), x, 5, 50, 30, 1)
-        x += 52
-        CancelId = AddSubPart(New TextButtonPartClass("CANCEL", 50, "Cancel the current order.", OwnBitmap, x, 5, game.EditObj.OrderType = 0, False, 30, 10), x, 5, 50, 30, 1)
-        x += 56
+        MoveId = AddSubPart(New TextButtonPartClass("MOVE", 48, "Move the selected unit: click a hex within reach.", OwnBitmap, x, 5, Not canmove, game.EditObj.OrderType = 1, 30, 10), x, 5, 48, 30, 1)
+        x += 50
+        GroupId = AddSubPart(New TextButtonPartClass("GROUP", 48, "Move every unit of the selected unit's group: click a hex.", OwnBitmap, x, 5, Not cangroup, game.EditObj.OrderType = 48, 30, 10), x, 5, 48, 30, 1)
+        x += 50
+        If game.EditObj.OrderType = 2 Then
+            ' The map's click on a hex with units at war next to the attacker makes it the target,
+            ' which the unit panel's combat view (2) then shows with the attackers.
+            game.EditObj.TargetX = -1
+            If IsTarget(game.SelectX, game.SelectY, game.EditObj.MapSelected) Then
+                game.EditObj.TargetX = game.SelectX
+                game.EditObj.TargetY = game.SelectY
+                game.EditObj.TargetMap = game.EditObj.MapSelected
+                game.EditObj.SetViewMode = 2
+            ElseIf game.EditObj.SetViewMode = 2 Then
+                game.EditObj.SetViewMode = 0
+            End If
+        End If
+        If game.EditObj.OrderType = 2 And game.EditObj.TargetX > -1 Then
+            AttackId = AddSubPart(New TextButtonPartClass("STRIKE", 48, "Attack the chosen hex.", OwnBitmap, x, 5, game.EditObj.BattleTimerActive, True, 30, 10), x, 5, 48, 30, 1)
+        Else
+            AttackId = AddSubPart(New TextButtonPartClass("ATTACK", 48, "Attack with the selected unit: click a neighbouring enemy hex, then STRIKE.", OwnBitmap, x, 5, Not canmove And Not game.EditObj.OrderType = 2, game.EditObj.OrderType = 2, 30, 10), x, 5, 48, 30, 1)
+        End If
+        x += 50
+        CancelId = AddSubPart(New TextButtonPartClass("CANCEL", 48, "Cancel the current order.", OwnBitmap, x, 5, game.EditObj.OrderType = 0, False, 30, 10), x, 5, 48, 30, 1)
+        x += 53
         For i As Integer = 0 To PanelCounter
-            PanelId(i) = AddSubPart(New TextButtonPartClass(PanelName(i), 48, PanelText(i), OwnBitmap, x, 5, False, CurrentPanel = PanelCode(i), 30, 10), x, 5, 48, 30, 1)
-            x += 50
+            PanelId(i) = AddSubPart(New TextButtonPartClass(PanelName(i), 46, PanelText(i), OwnBitmap, x, 5, False, CurrentPanel = PanelCode(i), 30, 10), x, 5, 46, 30, 1)
+            x += 48
         Next
         If MapSlot = 53 Then
             s = "MAP"
         Else
             s = "MINIMAP"
         End If
-        MapSlotId = AddSubPart(New TextButtonPartClass(s, 62, "Switch between the map and the big minimap. A click on the minimap centres the map there.", OwnBitmap, x, 5, False, MapSlot = 53, 30, 10), x, 5, 62, 30, 1)
-        x = w - 81
-        EndTurnId = AddSubPart(New TextButtonPartClass("END TURN", 78, "End your turn and hand it to the next regime.", OwnBitmap, x, 5, False, False, 30, 11), x, 5, 78, 30, 1)
+        MapSlotId = AddSubPart(New TextButtonPartClass(s, 60, "Switch between the map and the big minimap. A click on the minimap centres the map there.", OwnBitmap, x, 5, False, MapSlot = 53, 30, 10), x, 5, 60, 30, 1)
+        x = w - 80
+        EndTurnId = AddSubPart(New TextButtonPartClass("END TURN", 77, "End your turn and hand it to the next regime.", OwnBitmap, x, 5, False, False, 30, 11), x, 5, 77, 30, 1)
     End Sub
+
+    ''' <summary>
+    ''' True for a hex next to the first attacker that holds a unit of a regime at war with the
+    ''' regime on turn (RegimeRel 0), as CombatClass takes its defenders.
+    ''' </summary>
+    Private Function IsTarget(ByVal tx As Integer, ByVal ty As Integer, ByVal tmap As Integer) As Boolean
+        Dim unr, reg As Integer
+        If tx < 0 Or ty < 0 Or game.EditObj.TempUnitList.counter < 0 Then Return False
+        unr = game.EditObj.TempUnitList.unr(0)
+        If game.HandyFunctionsObj.HexFacing(game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, tx, ty, tmap) < 1 Then Return False
+        For i As Integer = 0 To game.Data.MapObj(tmap).HexObj(tx, ty).UnitCounter
+            reg = game.Data.UnitObj(game.Data.MapObj(tmap).HexObj(tx, ty).UnitList(i)).Regime
+            If reg > -1 And reg <> game.Data.Turn Then
+                If game.Data.RegimeObj(game.Data.Turn).RegimeRel(reg) = 0 Then Return True
+            End If
+        Next
+        Return False
+    End Function
 
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
         Dim ret As New WindowReturnClass
@@ -161,9 +203,42 @@ Public Class OrderWindowClass
                         ret.SetFlag(True)
                         Return ret
                     End If
+                    If id = AttackId Then
+                        If game.EditObj.OrderType = 2 Then
+                            ' STRIKE: the countdown runs on the map's timer, which then fights the
+                            ' battle at TargetX/Y/Map with TempUnitList under this order type.
+                            If game.EditObj.TargetX = -1 Or game.EditObj.BattleTimerActive Then Return ret
+                            game.EditObj.BattleAnimNr = 0
+                            game.EditObj.BattleTimer = Date.Now.AddSeconds(1)
+                            game.EditObj.BattleTimerActive = True
+                            DoStuff()
+                            ret.AddCommand(4, 12)
+                            ret.AddCommand(4, 20)
+                            ret.SetFlag(True)
+                            Return ret
+                        End If
+                        If unr = -1 Or game.Data.Round = 0 Then Return ret
+                        If Not game.Data.UnitObj(unr).Regime = game.Data.Turn Or game.Data.UnitObj(unr).X = -1 Then Return ret
+                        game.EditObj.OrderType = 2
+                        game.EditObj.OrderUnit = unr
+                        game.EditObj.OrderX = game.Data.UnitObj(unr).X
+                        game.EditObj.OrderY = game.Data.UnitObj(unr).Y
+                        game.EditObj.OrderMap = game.Data.UnitObj(unr).Map
+                        game.EditObj.TempUnitList = New UnitList
+                        game.EditObj.TempUnitList.add(unr, -1)
+                        game.EditObj.TempCoordList = New CoordList
+                        DoStuff()
+                        ret.AddCommand(4, 12)
+                        ret.AddCommand(4, 18)
+                        ret.AddCommand(4, 20)
+                        ret.AddCommand(4, 29)
+                        ret.SetFlag(True)
+                        Return ret
+                    End If
                     If id = CancelId Then
-                        If game.EditObj.OrderType = 0 Then Return ret
+                        If game.EditObj.OrderType = 0 Or game.EditObj.BattleTimerActive Then Return ret
                         game.EditObj.OrderType = 0
+                        game.EditObj.TargetX = -1
                         game.EditObj.TempCoordList = New CoordList
                         DoStuff()
                         ret.AddCommand(4, 12)

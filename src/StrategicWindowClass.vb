@@ -1,10 +1,101 @@
 ''' <summary>
-''' Bottom panel of the play screen (code 35): strategic transfer of the selected unit.
+''' Bottom panel of the play screen (code 35): strategic transfer of the selected unit. The unit
+''' selected when the panel opens is the one moved (EditObj.OrderTarget) and its HQ, or the unit
+''' itself when it is an HQ, carries it (EditObj.OrderUnit). The panel sets OrderType 18, so the
+''' next hex clicked on the map becomes the target (TargetX, TargetY). BY LAND, BY SEA and BY AIR
+''' call DoStrategicTransfer in that theater, paid from the HQ's capacity shown; the line at the
+''' bottom shows the result.
 ''' </summary>
 Public Class StrategicWindowClass
     Inherits WindowClass
+    Dim LandId As Integer
+    Dim SeaId As Integer
+    Dim AirId As Integer
+    Dim ResultText As String
 
     Public Sub New(ByRef tGame As GameClass, ByVal screenbitmap As Bitmap, ByVal sx As Integer, ByVal sy As Integer)
         MyBase.New(tGame, 1024, 200, 99, -1, False, 0, True, "", True, screenbitmap, sx, sy, False)
+        Dim unr As Integer = game.EditObj.UnitSelected
+        game.EditObj.OrderTarget = unr
+        game.EditObj.OrderUnit = -1
+        If unr > -1 And unr <= game.Data.UnitCounter Then
+            If game.Data.UnitObj(unr).IsHQ Then
+                game.EditObj.OrderUnit = unr
+            Else
+                game.EditObj.OrderUnit = game.Data.UnitObj(unr).HQ
+            End If
+        End If
+        game.EditObj.OrderType = 18
+        game.EditObj.TargetX = -1
+        game.EditObj.TargetY = -1
+        ResultText = ""
+        dostuff()
     End Sub
+
+    Public Overrides Sub DoRefresh()
+        dostuff()
+    End Sub
+
+    Public Sub dostuff()
+        Dim g As Graphics
+        Dim unrS, unrH As Integer
+        If LandId > 0 Then RemoveSubPart(LandId) : LandId = 0
+        If SeaId > 0 Then RemoveSubPart(SeaId) : SeaId = 0
+        If AirId > 0 Then RemoveSubPart(AirId) : AirId = 0
+        NewBackGroundAndClearAll(1024, 200, -1)
+        g = Graphics.FromImage(OwnBitmap)
+        DrawMod.DrawBlock(g, 0, 0, 1024, 200, 0, 0, 0, 170)
+        DrawMod.DrawTextColoured(g, "STRATEGIC TRANSFER", game.VicFont2, 10, 5, Color.White)
+        unrS = game.EditObj.OrderTarget
+        unrH = game.EditObj.OrderUnit
+        If unrS < 0 Or unrS > game.Data.UnitCounter Or unrH < 0 Or unrH > game.Data.UnitCounter Then
+            DrawMod.DrawTextColoured(g, "Select a unit with an HQ before opening this panel.", game.VicFont3, 10, 35, Color.White)
+            g.Dispose()
+            Exit Sub
+        End If
+        DrawMod.DrawTextColoured(g, "Unit: " & game.Data.UnitObj(unrS).Name & " at " & game.Data.UnitObj(unrS).X & "," & game.Data.UnitObj(unrS).Y, game.VicFont3, 10, 35, Color.White)
+        DrawMod.DrawTextColoured(g, "Carried by " & game.Data.UnitObj(unrH).Name & ": land " & game.Data.UnitObj(unrH).LandCap & ", sea " & game.Data.UnitObj(unrH).NavyCap & ", air " & game.Data.UnitObj(unrH).AirCap, game.VicFont3, 10, 55, Color.White)
+        If game.EditObj.TargetX > -1 And game.EditObj.TargetY > -1 Then
+            DrawMod.DrawTextColoured(g, "Target: " & game.EditObj.TargetX & "," & game.EditObj.TargetY, game.VicFont3, 10, 75, Color.White)
+            LandId = AddSubPart(New TextButtonPartClass("BY LAND", 160, "Transfer the unit to the target by land", OwnBitmap, 10, 100), 10, 100, 160, 35, 1)
+            SeaId = AddSubPart(New TextButtonPartClass("BY SEA", 160, "Transfer the unit to the target by sea", OwnBitmap, 180, 100), 180, 100, 160, 35, 1)
+            AirId = AddSubPart(New TextButtonPartClass("BY AIR", 160, "Transfer the unit to the target by air", OwnBitmap, 350, 100), 350, 100, 160, 35, 1)
+        Else
+            DrawMod.DrawTextColoured(g, "Click the target hex on the map.", game.VicFont3, 10, 75, Color.White)
+        End If
+        DrawMod.DrawTextColoured(g, ResultText, game.VicFont3, 10, 150, Color.White)
+        g.Dispose()
+    End Sub
+
+    Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
+        Dim tempreturn As New WindowReturnClass
+        Dim i, id, theater As Integer
+        Dim res As OrderResult
+        For i = 0 To SubPartCounter
+            If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
+                id = SubPartID(i)
+                theater = -1
+                If id = LandId Then theater = 0
+                If id = SeaId Then theater = 1
+                If id = AirId Then theater = 2
+                If theater > -1 Then
+                    res = game.ProcessingObj.DoStrategicTransfer(game.EditObj.OrderUnit, game.EditObj.OrderTarget, theater, game.EditObj.TargetX, game.EditObj.TargetY, game.EditObj.MapSelected)
+                    If res.OK Then
+                        ResultText = game.Data.UnitObj(game.EditObj.OrderTarget).Name & " transferred."
+                    Else
+                        ResultText = res.ErrorString & ""
+                    End If
+                    game.EditObj.TargetX = -1
+                    game.EditObj.TargetY = -1
+                    dostuff()
+                    tempreturn.AddCommand(4, 12)
+                    tempreturn.AddCommand(4, 18)
+                    tempreturn.AddCommand(4, 66)
+                    tempreturn.SetFlag(True)
+                    Return tempreturn
+                End If
+            End If
+        Next
+        Return tempreturn
+    End Function
 End Class

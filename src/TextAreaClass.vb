@@ -88,7 +88,7 @@ Public Class TextAreaClass
         LineCount = -1
         ReDim TextLine(0)
         If Len(Title) > 0 Then AddLine(Title)
-        Dim paragraphs() As String = Replace(OwnText, vbCrLf, vbLf).Split(CChar(vbLf))
+        Dim paragraphs() As String = (OwnText & "").Replace(vbCrLf, vbLf).Split(CChar(vbLf))
         For Each para As String In paragraphs
             Dim words() As String = para.Split(" "c)
             Dim current As String = ""

@@ -1,8 +1,8 @@
 Imports System.IO
 
 ' Tests of the first screen (issue 4): the menu of GameClass's table, its credits pop-up, loading
-' a scenario and its set-up, and the set-up's START. Each begins behind the licence check, with the
-' game as Form1.FinishUp builds it after the check.
+' a scenario and its set-up, the set-up's START, and loading a saved game through the menu. Each
+' begins behind the licence check, with the game as Form1.FinishUp builds it after the check.
 Public Class FirstScreenTests
 
     ' The first screen as FinishUp picks it by ModIntroType.
@@ -193,6 +193,34 @@ Public Class FirstScreenTests
         Assert.Contains("rulevar(839)", shown)
         Assert.Equal(0, ret.NewScreen)
         Assert.Equal(0, game.Data.Round)
+        form.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub LoadingASavedGameNotInTurnAsksForTheGameLoop()
+        Dim game As GameClass = TestGame.NewGame()
+        Dim form As Form1 = game.FormRef
+        Dim screen As ScreenClass = FirstScreen(game, form)
+        screen.Paint()
+
+        ' A saved game in round 3 between turns, written as the program saves (serialize, then zip).
+        Dim path As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "firstscreentest.at2")
+        ' Product 2 marks a file of this edition: loading ends the program for products 0 and 1.
+        Dim saved As New DataClass(25, 25)
+        saved.Product = 2
+        saved.Round = 3
+        saved.Turn = 0
+        saved.InTurn = False
+        saved.serialize(path)
+        game.HandyFunctionsObj.ZipFile(path)
+
+        ' LOAD SAVED GAME, with the file dialog's choice coming from the test.
+        Dim ret As ScreenReturnClass = Nothing
+        RunAnsweringDialogs(Sub() ret = ClickMenuEntry(screen, game, MenuEntry(game, 4)), path)
+        Assert.Equal(13, ret.NewScreen)
+        Assert.False(ret.OpenPopUp)
+        Assert.Equal(3, game.Data.Round)
+        File.Delete(path)
         form.Dispose()
     End Sub
 

@@ -190,4 +190,35 @@ Public Class OrderPanelTests
         Assert.Equal(5, data.SFObj(data.UnitObj(taker).SFList(0)).Qty)
     End Sub
 
+    <Fact>
+    Public Sub AStrategicTransferMovesAUnit()
+        Dim game As GameClass = SmallGame()
+        ReDim game.EditObj.TempValue(0) : ReDim game.EditObj.TempValue2(0) : ReDim game.EditObj.TempValueSpecial(0) : ReDim game.EditObj.TempCameFrom(0)
+        Dim data As DataClass = game.Data
+        data.Round = 0
+        data.AddSFType()
+        data.Round = 1
+        For x As Integer = 0 To 25
+            For y As Integer = 0 To 25
+                data.MapObj(0).HexObj(x, y).Regime = 0
+            Next
+        Next
+        Dim hq As Integer = AddUnitWithTroops(game, 2, 2, 0, 0)
+        data.UnitObj(hq).IsHQ = True
+        data.UnitObj(hq).LandCap = 100000
+        Dim mover As Integer = AddUnitWithTroops(game, 3, 3, 0, 2)
+        data.UnitObj(mover).HQ = hq
+        game.EditObj.UnitSelected = mover
+        Dim w As New StrategicWindowClass(game, New Bitmap(1024, 768), 0, 568)
+        ' The target hex is clicked on the map, which asks the panel to refresh.
+        game.EditObj.TargetX = 10
+        game.EditObj.TargetY = 12
+        w.DoRefresh()
+        ClickButton(w, "Transfer the unit to the target by land")
+        Assert.Equal(10, data.UnitObj(mover).X)
+        Assert.Equal(12, data.UnitObj(mover).Y)
+        Assert.Contains(mover, data.MapObj(0).HexObj(10, 12).UnitList)
+        Assert.True(data.UnitObj(hq).LandCap < 100000)
+    End Sub
+
 End Class

@@ -195,6 +195,41 @@ Public Class PlayScreenTests
     End Sub
 
     <Fact>
+    Public Sub AttackOnANeighbouringEnemyHexStartsTheBattle()
+        Dim unr As Integer
+        Dim game As GameClass = SmallGame(unr)
+        Dim enemy As Integer = game.Data.AddUnit(6, 5, 0)
+        game.Data.UnitObj(enemy).Name = "Red Guard"
+        game.Data.UnitObj(enemy).Regime = 1
+        Dim sf As Integer = game.Data.AddSF(enemy)
+        game.Data.SFObj(sf).Type = 0
+        game.Data.SFObj(sf).Qty = 5
+        game.Data.RegimeObj(0).RegimeRel(1) = 0
+        game.Data.RegimeObj(1).RegimeRel(0) = 0
+        game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        Dim p As Point = HexPixel(screen, 5, 5)
+        screen.HandleMouseClick(p.X, p.Y, 1)
+        Dim b As Point = OrderButton(screen, "Attack with the selected unit")
+
+        screen.HandleMouseClick(b.X, b.Y, 1)
+        p = HexPixel(screen, 6, 5)
+        screen.HandleMouseClick(p.X, p.Y, 1)
+
+        Assert.Equal(2, game.EditObj.OrderType)
+        Assert.Equal(6, game.EditObj.TargetX)
+        Assert.Equal(5, game.EditObj.TargetY)
+        Assert.Equal(unr, game.EditObj.TempUnitList.unr(0))
+        ' STRIKE (the same button) starts the countdown; the map's timer then opens the battle.
+        screen.HandleMouseClick(b.X, b.Y, 1)
+        Assert.True(game.EditObj.BattleTimerActive)
+        Threading.Thread.Sleep(1100)
+        Dim ret As ScreenReturnClass = screen.HandleTimer()
+        Assert.Equal(5, ret.NewScreen)
+        Assert.NotNull(game.TempCombat)
+    End Sub
+
+    <Fact>
     Public Sub MinimapOnTheOrderBarCentresTheMapWhereItIsClicked()
         Dim unr As Integer
         Dim game As GameClass = SmallGame(unr)
