@@ -76,8 +76,9 @@ Public Class OrderWindowClass
     End Sub
 
     ''' <summary>
-    ''' The MOVE and GROUP orders are open to a unit of the regime on turn in play (GROUP needs a
-    ''' unit with a Historical); the button of the running order and of the showing panel is lit.
+    ''' The MOVE, GROUP and ATTACK orders are open to a unit of the regime on turn in play (GROUP
+    ''' needs a unit with a Historical); the button of the running order and of the showing panel
+    ''' is lit. The map's click refreshes this bar (44), which is when an attack takes its target.
     ''' </summary>
     Public Sub DoStuff()
         Dim g As Graphics

@@ -221,4 +221,102 @@ Public Class OrderPanelTests
         Assert.True(data.UnitObj(hq).LandCap < 100000)
     End Sub
 
+    <Fact>
+    Public Sub AnOfficerIsRecruitedAndAssigned()
+        Dim game As GameClass = SmallGame()
+        Dim data As DataClass = game.Data
+        ' The regime's officer list: one row of weight 1, an officer of PP 2 and staff 50.
+        data.AddStringList()
+        Dim sl As StringListClass = data.StringListObj(0)
+        For c As Integer = 0 To 16
+            sl.AddCol(sl.Width, "")
+        Next
+        sl.AddRow(sl.Length)
+        sl.Data(0, 0) = "1"
+        sl.Data(0, 2) = "2"
+        sl.Data(0, 3) = "50"
+        data.RegimeObj(0).OfficerPool = sl.ID
+        data.RegimeObj(0).ResPts = 20
+        Dim u As Integer = data.AddUnit(6, 6, 0)
+        data.UnitObj(u).Regime = 0
+        data.UnitObj(u).Name = "1st Corps"
+        game.EditObj.UnitSelected = u
+        Dim w As New OfficerPoolWindowClass(game, New Bitmap(1024, 768), 0, 568)
+        ClickButton(w, "Recruit an officer for " & data.RuleVar(345) & " political points")
+        Assert.Equal(0, data.HistoricalUnitCounter)
+        Assert.True(data.HistoricalUnitObj(0).Pool)
+        Assert.Equal(50, data.HistoricalUnitObj(0).StaffSize)
+        Assert.Equal(20 - data.RuleVar(345), data.RegimeObj(0).ResPts)
+        ClickRow(w, 0, 0)
+        ClickButton(w, "Put the chosen officer on 1st Corps")
+        Assert.Equal(0, data.UnitObj(u).Historical)
+        Assert.False(data.HistoricalUnitObj(0).Pool)
+    End Sub
+
+    <Fact>
+    Public Sub AUnitIsUpgraded()
+        Dim game As GameClass = SmallGame()
+        Dim data As DataClass = game.Data
+        ' Rifles upgrade to machine guns, which an item of the regime's people can make.
+        data.Round = 0
+        data.AddSFType()
+        data.AddSFType()
+        data.Round = 1
+        data.SFTypeObj(0).Name = "Rifles"
+        data.SFTypeObj(0).UpgradeToo = 1
+        data.SFTypeObj(0).UpgradeCost = 100
+        data.SFTypeObj(1).Name = "Machine guns"
+        data.SFTypeObj(1).PeopleGroup(0) = True
+        data.AddItemType()
+        data.ItemTypeObj(0).IsSFType = 1
+        data.ItemTypeObj(0).PeopleGroup(0) = True
+        ' An HQ with supply and four rifles.
+        Dim u As Integer = AddUnitWithTroops(game, 8, 8, 0, 4)
+        data.UnitObj(u).IsHQ = True
+        data.UnitObj(u).Supply = 1000
+        game.EditObj.UnitSelected = u
+        Dim w As New ChangeModelWindowClass(game, New Bitmap(1024, 768), 0, 568)
+        ClickRow(w, 0, 0)
+        ClickButton(w, "Upgrade 1 Rifles")
+        Dim qty(1) As Integer
+        For i As Integer = 0 To data.UnitObj(u).SFCount
+            qty(data.SFObj(data.UnitObj(u).SFList(i)).Type) += data.SFObj(data.UnitObj(u).SFList(i)).Qty
+        Next
+        Assert.Equal(3, qty(0))
+        Assert.Equal(1, qty(1))
+        Assert.Equal(1000 - 100 \ data.RuleVar(77), data.UnitObj(u).Supply)
+    End Sub
+
+    <Fact>
+    Public Sub ANewTroopModelIsMade()
+        Dim game As GameClass = SmallGame()
+        Dim data As DataClass = game.Data
+        ' A base type anyone may design from, its model names in a string list.
+        data.Round = 0
+        data.AddSFType()
+        data.Round = 1
+        ' The per-round statistics as the round start sizes them.
+        game.HandyFunctionsObj.RedimStats()
+        data.AddStringList()
+        Dim names As StringListClass = data.StringListObj(0)
+        names.AddCol(names.Width, "")
+        names.AddCol(names.Width, "")
+        names.AddRow(names.Length)
+        names.Data(0, 0) = "1"
+        names.Data(0, 1) = "Panther"
+        data.SFTypeObj(0).Name = "Tank"
+        data.SFTypeObj(0).ModelIsBase = True
+        data.SFTypeObj(0).ModelCost = 30
+        data.SFTypeObj(0).ModelNameList = names.ID
+        data.RegimeObj(0).ResPts = 50
+        Dim w As New SFDesignWindowClass(game, New Bitmap(1024, 768), 0, 568, -1, -1)
+        ClickRow(w, 0, 0)
+        ClickButton(w, "Design a new model of Tank for 30")
+        Assert.Equal(1, data.SFTypeCounter)
+        Assert.Equal("Panther", data.SFTypeObj(1).Name)
+        Assert.Equal(0, data.SFTypeObj(1).ModelRegime)
+        Assert.Equal(0, data.SFTypeObj(1).ModelBaseModel)
+        Assert.Equal(20, data.RegimeObj(0).ResPts)
+    End Sub
+
 End Class

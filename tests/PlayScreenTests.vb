@@ -107,14 +107,16 @@ Public Class PlayScreenTests
         game.SelectX = 5
         game.SelectY = 5
         game.EditObj.UnitSelected = unr
+        ' Layout 1 has the second side column on the left.
+        game.EditObj.Layout = 1
         Dim screen As New PlayScreenClass(game, game.FormRef)
 
         Dim bmp As Bitmap = screen.Paint()
 
         Assert.Equal(game.ScreenWidth, bmp.Width)
-        ' Bottom panel, side column, map, info bar, resource bar and order bar.
-        Assert.Equal(5, screen.WindowCounter)
-        For Each t As Type In New Type() {GetType(PlayExtraWindowClass2), GetType(PlayMainWindowClass), GetType(MapWindowClass), GetType(InfoWindowClass), GetType(ResourceWindowClass), GetType(OrderWindowClass)}
+        ' Bottom panel, two side columns, map, info bar, resource bar and order bar.
+        Assert.Equal(6, screen.WindowCounter)
+        For Each t As Type In New Type() {GetType(PlayExtraWindowClass2), GetType(PlayMainWindowClass), GetType(PlaySecondMainWindowClass), GetType(MapWindowClass), GetType(InfoWindowClass), GetType(ResourceWindowClass), GetType(OrderWindowClass)}
             Dim found As Integer = -1
             For i As Integer = 0 To screen.WindowCounter
                 If screen.WindowList(i).GetType() Is t Then found = i
@@ -163,6 +165,8 @@ Public Class PlayScreenTests
 
         Assert.Equal(4, ret.NewScreen)
         Assert.False(ret.OpenPopUp)
+        ' The turn is still marked as being played, which tells the game loop to end it.
+        Assert.True(game.Data.InTurn)
     End Sub
 
     <Fact>
