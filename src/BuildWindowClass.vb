@@ -4,7 +4,9 @@
 ''' point cost; BUILD calls Build with the chosen one. The builder is the selected unit when it is
 ''' one of the regime's and stands on the hex (it then pays the supply and engineering points),
 ''' otherwise none. With a builder on a hex holding a location, REPAIR and BLOW UP call
-''' RepairLocation and BlowLocation. The line at the bottom shows the result.
+''' RepairLocation and BlowLocation, and for each side of the hex (1 to 6) INFRA calls BuildInfra
+''' where CanConstructBridge or CanAddRoadToHex allow a bridge or road that way, and BLOW calls
+''' BlowBridge where CanBlowBridge allows it. The line at the bottom shows the result.
 ''' </summary>
 Public Class BuildWindowClass
     Inherits WindowClass
@@ -13,6 +15,8 @@ Public Class BuildWindowClass
     Dim BuildId As Integer
     Dim RepairId As Integer
     Dim BlowId As Integer
+    Dim InfraId(5) As Integer
+    Dim BlowBridgeId(5) As Integer
     Dim DetailNr As Integer
     Dim ResultText As String
 
@@ -41,11 +45,16 @@ Public Class BuildWindowClass
     Public Sub dostuff()
         Dim g As Graphics
         Dim i, sel, unr, x, y, map As Integer
+        Dim nb As Coordinate
         Dim reg As Integer = game.Data.Turn
         If ListId > 0 Then RemoveSubPart(ListId) : ListId = 0
         If BuildId > 0 Then RemoveSubPart(BuildId) : BuildId = 0
         If RepairId > 0 Then RemoveSubPart(RepairId) : RepairId = 0
         If BlowId > 0 Then RemoveSubPart(BlowId) : BlowId = 0
+        For i = 0 To 5
+            If InfraId(i) > 0 Then RemoveSubPart(InfraId(i)) : InfraId(i) = 0
+            If BlowBridgeId(i) > 0 Then RemoveSubPart(BlowBridgeId(i)) : BlowBridgeId(i) = 0
+        Next
         NewBackGroundAndClearAll(1024, 200, -1)
         g = Graphics.FromImage(OwnBitmap)
         DrawMod.DrawBlock(g, 0, 0, 1024, 200, 0, 0, 0, 170)
@@ -82,13 +91,26 @@ Public Class BuildWindowClass
             RepairId = AddSubPart(New TextButtonPartClass("REPAIR", 160, "Repair the location on the selected hex", OwnBitmap, 600, 60), 600, 60, 160, 35, 1)
             BlowId = AddSubPart(New TextButtonPartClass("BLOW UP", 160, "Blow up the location on the selected hex", OwnBitmap, 770, 60), 770, 60, 160, 35, 1)
         End If
-        DrawMod.DrawTextColoured(g, ResultText, game.VicFont3, 430, 110, Color.White)
+        If unr > -1 Then
+            For i = 0 To 5
+                nb = game.HandyFunctionsObj.HexNeighbourSameMap(x, y, map, i + 1)
+                If nb.onmap Then
+                    If game.HandyFunctionsObj.CanConstructBridge(unr, x, y, map, i) Or game.HandyFunctionsObj.CanAddRoadToHex(nb.x, nb.y, map, unr, New CoordList) Then
+                        InfraId(i) = AddSubPart(New TextButtonPartClass("INFRA " & i + 1, 90, "Build a road or bridge on side " & i + 1 & " of the selected hex", OwnBitmap, 430 + i * 95, 100), 430 + i * 95, 100, 90, 30, 1)
+                    End If
+                    If game.HandyFunctionsObj.CanBlowBridge(unr, x, y, map, i) Then
+                        BlowBridgeId(i) = AddSubPart(New TextButtonPartClass("BLOW " & i + 1, 90, "Blow the bridge on side " & i + 1 & " of the selected hex", OwnBitmap, 430 + i * 95, 135), 430 + i * 95, 135, 90, 30, 1)
+                    End If
+                End If
+            Next
+        End If
+        DrawMod.DrawTextColoured(g, ResultText, game.VicFont3, 430, 172, Color.White)
         g.Dispose()
     End Sub
 
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
         Dim tempreturn As New WindowReturnClass
-        Dim i, id, nr As Integer
+        Dim i, id, nr, f As Integer
         Dim res As OrderResult = Nothing
         For i = 0 To SubPartCounter
             If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
@@ -112,6 +134,16 @@ Public Class BuildWindowClass
                 ElseIf id = BlowId Then
                     res = game.ProcessingObj.BlowLocation(Builder(), game.SelectX, game.SelectY, game.EditObj.MapSelected)
                     If res.OK Then ResultText = "Location blown up."
+                Else
+                    For f = 0 To 5
+                        If id = InfraId(f) Then
+                            res = game.ProcessingObj.BuildInfra(Builder(), game.SelectX, game.SelectY, game.EditObj.MapSelected, f)
+                            If res.OK Then ResultText = "Built on side " & f + 1 & "."
+                        ElseIf id = BlowBridgeId(f) Then
+                            res = game.ProcessingObj.BlowBridge(Builder(), game.SelectX, game.SelectY, game.EditObj.MapSelected, f)
+                            If res.OK Then ResultText = "Bridge on side " & f + 1 & " blown."
+                        End If
+                    Next
                 End If
                 If Not IsNothing(res) Then
                     If Not res.OK Then ResultText = res.ErrorString & ""

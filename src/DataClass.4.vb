@@ -335,7 +335,7 @@ Partial Public Class DataClass
                 Next
             Next
         Next
-        For c1 As Integer = 0 To RegimeCounter - 1
+        For c1 As Integer = 0 To RegimeCounter
             RegimeObj(c1).Removeregime(nr)
         Next
         If RegimeCounter <> -1 Then

@@ -539,10 +539,11 @@ Partial Public Class DataClass
 
         For t As Integer = 0 To RegimeCounter
 
-            For a As Integer = 0 To RegimeObj(t).ActionCardCounter
+            ' Downwards, so removing a hand slot does not shift a slot still to be visited.
+            For a As Integer = RegimeObj(t).ActionCardCounter To 0 Step -1
 
-                ' Removal is handed to each regime's RemoveActionCard rather than writing -1 into
-                ' its ActionCard list.
+                ' Removal is handed to each regime's RemoveActionCard (which takes the hand slot)
+                ' rather than writing -1 into its ActionCard list.
                 If Newnr > -1 Then
 
                     If RegimeObj(t).ActionCard(a) = Oldnr Then
@@ -551,7 +552,7 @@ Partial Public Class DataClass
 
                 Else
 
-                    RegimeObj(t).RemoveActionCard(Oldnr)
+                    If RegimeObj(t).ActionCard(a) = Oldnr Then RegimeObj(t).RemoveActionCard(a)
                 End If
 
             Next

@@ -320,7 +320,7 @@ Partial Public Class EventRelatedClass
         ' The directory is chosen in this order: the scenario's own directory, then the mod
         ' directory, then "scenarios". A setting of one character or less counts as unset.
         Dim filen As String = game.AppPath & "scenarios\" & datastring
-        If game.Data.ScenarioDir.Length > 1 Then
+        If Len(game.Data.ScenarioDir) > 1 Then
             filen = game.AppPath + game.Data.ScenarioDir + "\" & datastring
         Else
             If game.ModScenarioDir.Length > 1 Then

@@ -160,8 +160,10 @@ Imports System.Runtime.Serialization
             PermanentOverlayName = "systemgraphics/trans.bmp"
             PermanentOverlayUse = False
 
-            ' A fresh scenario always carries the version of the running program.
+            ' A fresh scenario always carries the version and product (2, as the loading
+            ' constructor expects) of the running program.
             Version = CONSTVERSION
+            Product = 2
             LandscapeTypeCounter = 1
             ' ReDim takes the upper bound, so a counter of 1 gives two landscape types, at index 0
             ' and index 1.

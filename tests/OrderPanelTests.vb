@@ -123,7 +123,7 @@ Public Class OrderPanelTests
     Public Sub SettingProductionAtALocationChangesWhatTheNextRoundProduces()
         Dim game As GameClass = SmallGame()
         Dim data As DataClass = game.Data
-        ' A factory without HQ on a hex of regime 0 that may make item 0.
+        ' A factory without HQ on a hex of regime 0 that may make item 0, political points.
         data.AddLocType()
         data.LocTypeObj(0).Name = "Factory"
         data.LocTypeObj(0).NoHQ = True
@@ -131,22 +131,30 @@ Public Class OrderPanelTests
         data.LocTypeObj(0).ItemGroup(0) = True
         data.PeopleObj(0).ProdMod(0) = 100
         data.AddItemType()
-        data.ItemTypeObj(0).Name = "Rifles"
+        data.ItemTypeObj(0).Name = "Political points"
         data.ItemTypeObj(0).PeopleGroup(0) = True
         data.ItemTypeObj(0).ProdWeight = 10
+        data.ItemTypeObj(0).IsResPt = True
         data.AddLoc(4, 4, 0)
         data.MapObj(0).HexObj(4, 4).Location = 0
         data.MapObj(0).HexObj(4, 4).Regime = 0
+        ' The per-round statistics as the round start sizes them.
+        game.HandyFunctionsObj.RedimStats()
         game.SelectX = 4
         game.SelectY = 4
         Dim w As New ProdWindowClass(game, New Bitmap(1024, 768), 0, 568, -1, -1, -1)
         Assert.Equal(0, data.LocObj(0).TempProdPredict(0))
         ClickRow(w, 0, 0)
         ClickRow(w, 1, 0)
-        ClickButton(w, "Put Rifles on line 1")
+        ClickButton(w, "Put Political points on line 1")
         Assert.Equal(0, data.LocObj(0).Production(0))
         Assert.Equal(100, data.LocObj(0).ProdPercent(0))
-        Assert.True(data.LocObj(0).TempProdPredict(0) > 0)
+        Dim predicted As Integer = data.LocObj(0).TempProdPredict(0)
+        Assert.True(predicted > 0)
+        ' The next round's production makes what the panel predicted.
+        Dim before As Integer = data.RegimeObj(0).ResPts
+        game.ProcessingObj.LocationProduction()
+        Assert.Equal(before + predicted, data.RegimeObj(0).ResPts)
     End Sub
 
     ' A unit of regime 0 at x, y with qty troops of type sftype.
