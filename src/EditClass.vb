@@ -204,6 +204,8 @@ Public Class EditClass
         ReDim TempValueSpecial(0)
         ReDim TempCameFrom(0)
         TempUnitList = New UnitList
+        ' Each event run clears RemoveReinforce(0 To 99).
+        ReDim RemoveReinforce(99)
         ' Loading a saved game draws the small minimap into it.
         MiniMap = New Bitmap(200, 150)
 

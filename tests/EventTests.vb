@@ -6,8 +6,6 @@ Public Class EventTests
     ' Every event run (DoCheckSpecificEvent) clears EditObj.RemoveReinforce(0 To 99), which EditClass
     ' declares but never allocates, so it throws before any command; the tests that run events wait
     ' for EditClass.New to allocate it (ReDim RemoveReinforce(99)) and pass once it does.
-    Private Const BlockedByEditClass As String = "EditClass leaves RemoveReinforce unallocated (reported with issue 9)"
-
     ' A new command line of the given kind (1 check, 2 end check, 3 exec) at the end of the event.
     Private Function AddLine(ByVal ev As EventClass, ByVal kind As Integer) As CommandClass
         ev.CommandCounter += 1
@@ -64,7 +62,7 @@ Public Class EventTests
         Return game
     End Function
 
-    <Fact(Skip:=BlockedByEditClass)>
+    <Fact>
     Public Sub AnEventWhoseCheckHoldsRunsItsCommandsAndOneWhoseCheckFailsDoesNot()
         Dim game As GameClass = TwoRegimeGame()
         ' The unit that ExecAddUnit copies: predefined unit 3, off the map, one sub formation.
@@ -111,7 +109,7 @@ Public Class EventTests
         Assert.Equal(-1, game.Data.MapObj(0).HexObj(8, 8).Regime)
     End Sub
 
-    <Fact(Skip:=BlockedByEditClass)>
+    <Fact>
     Public Sub ALoginEventRunsWhenTheRegimeLogsIn()
         Dim game As GameClass = TwoRegimeGame()
         Dim login As EventClass = NewEvent(game, "Briefing", TriggerType.Login)
@@ -130,7 +128,7 @@ Public Class EventTests
         Assert.Equal(-1, game.Data.MapObj(0).HexObj(8, 8).Regime)
     End Sub
 
-    <Fact(Skip:=BlockedByEditClass)>
+    <Fact>
     Public Sub AQuestionIsShownWithItsAnswersAndTheChosenAnswerRunsItsEvent()
         Dim game As GameClass = TwoRegimeGame()
         ' Event 0 asks regime 0 a question: a message whose lines "*answer@event" are answers that
@@ -162,7 +160,7 @@ Public Class EventTests
         Assert.Equal(3, ret.CommandData(0))
     End Sub
 
-    <Fact(Skip:=BlockedByEditClass)>
+    <Fact>
     Public Sub ExecLoadLoadsTheNextScenarioWhenTheMessageIsAcknowledged()
         Dim game As GameClass = TwoRegimeGame()
         ' The next scenario, saved as the program saves scenarios, in the scenarios folder.
