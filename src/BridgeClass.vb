@@ -4,11 +4,9 @@
 ''' </summary>
 <Serializable()> Public Class BridgeClass
 
-    Public Name As String
     Public EPCost As Integer
 
     Public Sub New(ByVal hardcoded As Integer)
-        Name = "Default Bridge"
         EPCost = 100
     End Sub
 

@@ -386,7 +386,7 @@ Partial Public Class DataClass
             If UnitObj(t).Map = Oldnr And Newnr > -1 Then
                 UnitObj(t).Map = Newnr
             End If
-            If Newnr = -1 Then
+            If Newnr = -1 And UnitObj(t).Map = Oldnr Then
                 RemoveUnit(t, Nothing)
             End If
         Next
@@ -396,7 +396,7 @@ Partial Public Class DataClass
             If LocObj(t).Map = Oldnr And Newnr > -1 Then
                 LocObj(t).Map = Newnr
             End If
-            If Newnr = -1 Then
+            If Newnr = -1 And LocObj(t).Map = Oldnr Then
                 RemoveLoc(t)
             End If
         Next

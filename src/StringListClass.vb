@@ -6,7 +6,6 @@
 <Serializable()> Public Class StringListClass
 
     Public ID As Integer
-    Public Name As String
     Public Length As Integer
     Public Width As Integer
     Public Data(0, 0) As String
@@ -14,7 +13,6 @@
 
     Public Sub New(ByVal tid As Integer)
         ID = tid
-        Name = "New List"
         Length = -1
         Width = -1
     End Sub
