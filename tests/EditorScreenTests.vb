@@ -14,13 +14,6 @@ Public Class EditorScreenTests
         Return game
     End Function
 
-    Private Shared Function FindWindow(Of T As WindowClass)(ByVal screen As ScreenClass) As Integer
-        For i As Integer = 0 To screen.WindowCounter
-            If TypeOf screen.WindowList(i) Is T Then Return i
-        Next
-        Return -1
-    End Function
-
     ' The rows a list part shows (its ATListClass).
     Private Shared Function Rows(ByVal part As SubPartClass) As ATListClass
         Return GetType(ATListSubPartClass).GetField("ListObj", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(part)
@@ -40,23 +33,6 @@ Public Class EditorScreenTests
         Dim w As WindowClass = screen.WindowList(wnr)
         Dim i As Integer = Array.IndexOf(w.SubPartList, part)
         Return screen.HandleMouseClick(screen.WindowX(wnr) + w.SubPartX(i) + 20, screen.WindowY(wnr) + w.SubPartY(i) + 16 * (r + 1) + 8, 1)
-    End Function
-
-    ' The screen pixel of the centre of hex x, y, found through the map part itself.
-    Private Shared Function HexPixel(ByVal screen As ScreenClass, ByVal hx As Integer, ByVal hy As Integer) As Point
-        Dim nr As Integer = FindWindow(Of MapWindowClass)(screen)
-        Dim part As SubPartClass = screen.WindowList(nr).SubPartList(0)
-        Dim sx As Integer = 0, sy As Integer = 0, n As Integer = 0
-        For px As Integer = 1 To screen.WindowW(nr) - 2 Step 2
-            For py As Integer = 1 To screen.WindowH(nr) - 2 Step 2
-                Dim c As Coordinate = part.ClickMap(px, py)
-                If c.onmap And c.x = hx And c.y = hy Then
-                    sx += px : sy += py : n += 1
-                End If
-            Next
-        Next
-        Assert.True(n > 0)
-        Return New Point(screen.WindowX(nr) + sx \ n, screen.WindowY(nr) + sy \ n)
     End Function
 
     ' Runs the action while a timer answers each input box it shows with the next of answers.
@@ -110,7 +86,7 @@ Public Class EditorScreenTests
         Assert.Equal("Forest", values.ListName(1))
         ClickRow(screen, bar, Lists(screen.WindowList(bar))(0), 1)
         Assert.Equal(1, game.EditObj.PencilData1)
-        Dim p As Point = HexPixel(screen, 5, 5)
+        Dim p As Point = HexPixel(Of MapWindowClass)(screen, 5, 5)
         Dim ret As ScreenReturnClass = screen.HandleMouseClick(p.X, p.Y, 1)
         Assert.True(ret.flag)
         Assert.Equal(1, game.Data.MapObj(0).HexObj(5, 5).LandscapeType)
@@ -121,7 +97,7 @@ Public Class EditorScreenTests
         screen.HandleMouseClick(screen.WindowX(bar) + 6 + 6 * 101 + 40, screen.WindowY(bar) + 20, 1)
         Assert.Equal(4, game.EditObj.PencilType)
         Assert.Equal("Town", Rows(Lists(screen.WindowList(bar))(0)).ListName(0))
-        p = HexPixel(screen, 8, 8)
+        p = HexPixel(Of MapWindowClass)(screen, 8, 8)
         AnsweringInputBoxes(New String() {"0", "Harbour"}, Sub() screen.HandleMouseClick(p.X, p.Y, 1))
         Assert.Equal(0, game.Data.LocCounter)
         Assert.Equal(0, game.Data.MapObj(0).HexObj(8, 8).Location)

@@ -53,30 +53,6 @@ Public Class PlayScreenTests
         Return game
     End Function
 
-    Private Shared Function FindWindow(Of T As WindowClass)(ByVal screen As ScreenClass) As Integer
-        For i As Integer = 0 To screen.WindowCounter
-            If TypeOf screen.WindowList(i) Is T Then Return i
-        Next
-        Return -1
-    End Function
-
-    ' The screen pixel of the centre of hex x, y on the map, found through the map part itself.
-    Private Shared Function HexPixel(ByVal screen As ScreenClass, ByVal hx As Integer, ByVal hy As Integer) As Point
-        Dim nr As Integer = FindWindow(Of MapWindowClass)(screen)
-        Dim part As SubPartClass = screen.WindowList(nr).SubPartList(0)
-        Dim sx As Integer = 0, sy As Integer = 0, n As Integer = 0
-        For px As Integer = 1 To screen.WindowW(nr) - 2 Step 2
-            For py As Integer = 1 To screen.WindowH(nr) - 2 Step 2
-                Dim c As Coordinate = part.ClickMap(px, py)
-                If c.onmap And c.x = hx And c.y = hy Then
-                    sx += px : sy += py : n += 1
-                End If
-            Next
-        Next
-        Assert.True(n > 0)
-        Return New Point(screen.WindowX(nr) + sx \ n, screen.WindowY(nr) + sy \ n)
-    End Function
-
     ' The screen pixel inside the order bar's button whose tooltip begins with tip.
     Private Shared Function OrderButton(ByVal screen As ScreenClass, ByVal tip As String) As Point
         Dim nr As Integer = FindWindow(Of OrderWindowClass)(screen)
@@ -135,7 +111,7 @@ Public Class PlayScreenTests
         game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
         Dim screen As New PlayScreenClass(game, game.FormRef)
         screen.Paint()
-        Dim p As Point = HexPixel(screen, 5, 5)
+        Dim p As Point = HexPixel(Of MapWindowClass)(screen, 5, 5)
 
         Dim ret As ScreenReturnClass = screen.HandleMouseClick(p.X, p.Y, 1)
 
@@ -175,7 +151,7 @@ Public Class PlayScreenTests
         Dim game As GameClass = SmallGame(unr)
         game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
         Dim screen As New PlayScreenClass(game, game.FormRef)
-        Dim p As Point = HexPixel(screen, 5, 5)
+        Dim p As Point = HexPixel(Of MapWindowClass)(screen, 5, 5)
         screen.HandleMouseClick(p.X, p.Y, 1)
         Dim b As Point = OrderButton(screen, "Move the selected unit")
         screen.HandleMouseClick(b.X, b.Y, 1)
@@ -186,7 +162,7 @@ Public Class PlayScreenTests
         Assert.Equal(20, game.EditObj.TempValue(0).Value(7, 5))
         Assert.Equal(9999, game.EditObj.TempValue(0).Value(8, 5))
 
-        p = HexPixel(screen, 7, 5)
+        p = HexPixel(Of MapWindowClass)(screen, 7, 5)
         screen.HandleMouseClick(p.X, p.Y, 1)
 
         Assert.Equal(7, game.Data.UnitObj(unr).X)
@@ -212,12 +188,12 @@ Public Class PlayScreenTests
         game.Data.RegimeObj(1).RegimeRel(0) = 0
         game.HandyFunctionsObj.SetInitialXY(game.Data.Turn)
         Dim screen As New PlayScreenClass(game, game.FormRef)
-        Dim p As Point = HexPixel(screen, 5, 5)
+        Dim p As Point = HexPixel(Of MapWindowClass)(screen, 5, 5)
         screen.HandleMouseClick(p.X, p.Y, 1)
         Dim b As Point = OrderButton(screen, "Attack with the selected unit")
 
         screen.HandleMouseClick(b.X, b.Y, 1)
-        p = HexPixel(screen, 6, 5)
+        p = HexPixel(Of MapWindowClass)(screen, 6, 5)
         screen.HandleMouseClick(p.X, p.Y, 1)
 
         Assert.Equal(2, game.EditObj.OrderType)

@@ -88,30 +88,6 @@ Public Class SecondScreenTests
         Return unr
     End Function
 
-    Private Shared Function FindWindow(Of T As WindowClass)(ByVal screen As ScreenClass) As Integer
-        For i As Integer = 0 To screen.WindowCounter
-            If TypeOf screen.WindowList(i) Is T Then Return i
-        Next
-        Return -1
-    End Function
-
-    ' The screen pixel of the centre of hex x, y on the map, found through the map part itself.
-    Private Shared Function HexPixel(ByVal screen As ScreenClass, ByVal hx As Integer, ByVal hy As Integer) As Point
-        Dim nr As Integer = FindWindow(Of MapWindowClass2)(screen)
-        Dim part As SubPartClass = screen.WindowList(nr).SubPartList(0)
-        Dim sx As Integer = 0, sy As Integer = 0, n As Integer = 0
-        For px As Integer = 1 To screen.WindowW(nr) - 2 Step 2
-            For py As Integer = 1 To screen.WindowH(nr) - 2 Step 2
-                Dim c As Coordinate = part.ClickMap(px, py)
-                If c.onmap And c.x = hx And c.y = hy Then
-                    sx += px : sy += py : n += 1
-                End If
-            Next
-        Next
-        Assert.True(n > 0)
-        Return New Point(screen.WindowX(nr) + sx \ n, screen.WindowY(nr) + sy \ n)
-    End Function
-
     ' A click on tab header n of the strip above the bottom panel (slot n at x 100 * (n - 1)).
     Private Shared Function ClickTab(ByVal screen As ScreenClass, ByVal game As GameClass, ByVal n As Integer) As ScreenReturnClass
         Dim bottom As Integer = FindWindow(Of PlayExtraWindowClass2)(screen)
@@ -161,7 +137,7 @@ Public Class SecondScreenTests
         Dim game As GameClass = SmallGame(hq, enemy)
         Dim screen As New PlayScreenClass2(game, game.FormRef)
         screen.Paint()
-        Dim p As Point = HexPixel(screen, 5, 5)
+        Dim p As Point = HexPixel(Of MapWindowClass2)(screen, 5, 5)
 
         Dim ret As ScreenReturnClass = screen.HandleMouseClick(p.X, p.Y, 1)
 
@@ -205,13 +181,13 @@ Public Class SecondScreenTests
         Dim game As GameClass = SmallGame(hq, enemy)
         Dim screen As New PlayScreenClass2(game, game.FormRef)
         screen.Paint()
-        screen.HandleMouseClick(HexPixel(screen, 5, 5).X, HexPixel(screen, 5, 5).Y, 1)
+        screen.HandleMouseClick(HexPixel(Of MapWindowClass2)(screen, 5, 5).X, HexPixel(Of MapWindowClass2)(screen, 5, 5).Y, 1)
         ' The move order as the order bar gives it: the reachable hexes in EditObj.TempValue.
         game.EditObj.OrderUnit = hq
         game.HandyFunctionsObj.MakeMovePrediction(hq, 5, 5, 0, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1)
         game.EditObj.OrderType = 1
         Assert.Equal(20, game.EditObj.TempValue(0).Value(7, 5))
-        Dim p As Point = HexPixel(screen, 7, 5)
+        Dim p As Point = HexPixel(Of MapWindowClass2)(screen, 7, 5)
 
         Dim ret As ScreenReturnClass = screen.HandleMouseClick(p.X, p.Y, 1)
 

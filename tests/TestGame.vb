@@ -18,4 +18,28 @@ Public Module TestGame
         Return game
     End Function
 
+    Public Function FindWindow(Of T As WindowClass)(ByVal screen As ScreenClass) As Integer
+        For i As Integer = 0 To screen.WindowCounter
+            If TypeOf screen.WindowList(i) Is T Then Return i
+        Next
+        Return -1
+    End Function
+
+    ' The screen pixel of the centre of hex x, y on the map window of type T, found through its map part.
+    Public Function HexPixel(Of T As WindowClass)(ByVal screen As ScreenClass, ByVal hx As Integer, ByVal hy As Integer) As Point
+        Dim nr As Integer = FindWindow(Of T)(screen)
+        Dim part As SubPartClass = screen.WindowList(nr).SubPartList(0)
+        Dim sx As Integer = 0, sy As Integer = 0, n As Integer = 0
+        For px As Integer = 1 To screen.WindowW(nr) - 2 Step 2
+            For py As Integer = 1 To screen.WindowH(nr) - 2 Step 2
+                Dim c As Coordinate = part.ClickMap(px, py)
+                If c.onmap And c.x = hx And c.y = hy Then
+                    sx += px : sy += py : n += 1
+                End If
+            Next
+        Next
+        Assert.True(n > 0)
+        Return New Point(screen.WindowX(nr) + sx \ n, screen.WindowY(nr) + sy \ n)
+    End Function
+
 End Module
