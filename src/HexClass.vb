@@ -152,7 +152,7 @@
 
     ''' <summary>
     ''' Takes unit number unr off the hex; the later entries move down one. The array keeps its
-    ''' size and the freed slot holds -1.
+    ''' size and the freed slot keeps its old value (the AI reads UnitList(0) of emptied hexes).
     ''' </summary>
     Public Sub RemoveUnitFromList(ByVal unr As Integer)
         Dim a As Integer
@@ -162,7 +162,6 @@
                 For b = a To UnitCounter - 1
                     UnitList(b) = UnitList(b + 1)
                 Next b
-                UnitList(UnitCounter) = -1
                 UnitCounter -= 1
                 Exit Sub
             End If

@@ -126,6 +126,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
         Regime = 0
         HQ = -1
         PreDef = -1
+        TempOwner = -1
         Historical = -1
         HistoricalSubPart = -1
         SFCount = -1
