@@ -13,13 +13,17 @@ Public Class FirstScreenClass
     Dim MenuShown As Boolean
 
     Public Sub New(ByRef tGame As GameClass, ByVal tformref As Form1)
-        MyBase.New(tGame, tGame.BACKGROUND1, tformref)
+        Me.New(tGame, tformref, tGame.BACKGROUND1, False)
+    End Sub
+
+    Protected Sub New(ByRef tGame As GameClass, ByVal tformref As Form1, ByVal background As Integer, ByVal Bradatro As Boolean)
+        MyBase.New(tGame, background, tformref)
         Dim xx As Integer = CInt(Int((tGame.ScreenWidth - 1024) / 2))
         Dim yy As Integer = CInt(Int((tGame.ScreenHeight - 768) / 2))
         ' Form1 clears ShownWelcome at start-up, and the quit and BACK paths set ShowInitialMenu, so
         ' both come to the menu. Any other arrival with a scenario at Round 0 is its set-up.
         If game.EditObj.ShowInitialMenu Or game.EditObj.ShownWelcome = False Or game.Data.Round > 0 Then
-            WMenu = AddWindow(New WelcomeWindowClass2(tGame, game.EditObj.ShowInitialMenu, Me, False), xx, yy, 1024, 768)
+            WMenu = AddWindow(New WelcomeWindowClass2(tGame, game.EditObj.ShowInitialMenu, Me, Bradatro), xx, yy, 1024, 768)
             MenuShown = True
             game.EditObj.ShowInitialMenu = False
             game.EditObj.ShownWelcome = True

@@ -14,8 +14,11 @@ Public Class GameLoopScreenClass
     Dim WatchAI As Boolean
 
     Public Sub New(ByRef tGame As GameClass, ByVal tformref As Form1)
-        MyBase.New(tGame, tGame.BACKGROUND1, tformref)
-        Dim w As GameLoopMainWindowClass = New GameLoopMainWindowClass(tGame)
+        Me.New(tGame, tformref, tGame.BACKGROUND1, New GameLoopMainWindowClass(tGame))
+    End Sub
+
+    Protected Sub New(ByRef tGame As GameClass, ByVal tformref As Form1, ByVal background As Integer, ByVal w As GameLoopMainWindowClass)
+        MyBase.New(tGame, background, tformref)
         WLoop = AddWindow(w, CInt(Int((tGame.ScreenWidth - 1024) / 2)), CInt(Int((tGame.ScreenHeight - 768) / 2)), 1024, 768)
         Dim round As Integer = game.Data.Round
         If game.Data.Round = 0 Then

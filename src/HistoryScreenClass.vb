@@ -9,8 +9,12 @@ Public Class HistoryScreenClass
     Dim WHistory As Integer
 
     Public Sub New(ByRef tGame As GameClass)
-        MyBase.New(tGame, tGame.BACKGROUND1, tGame.FormRef)
-        WMap = AddWindow(New MapWindowClass(tGame, 250, 0, -2), 0, 0, tGame.ScreenWidth, tGame.ScreenHeight - 250)
+        Me.New(tGame, tGame.FormRef, tGame.BACKGROUND1, New MapWindowClass(tGame, 250, 0, -2))
+    End Sub
+
+    Protected Sub New(ByRef tGame As GameClass, ByVal tformref As Form1, ByVal background As Integer, ByVal mapwindow As WindowClass)
+        MyBase.New(tGame, background, tformref)
+        WMap = AddWindow(mapwindow, 0, 0, tGame.ScreenWidth, tGame.ScreenHeight - 250)
         WHistory = AddWindow(New HistoryWindowClass(tGame, OwnBackground, 0, tGame.ScreenHeight - 250), 0, tGame.ScreenHeight - 250, tGame.ScreenWidth, 250)
     End Sub
 
