@@ -254,9 +254,10 @@ Partial Public Class NewAIClass
     ''' gains (hex occupation and HQ, attacks on the planned positions, entrenchment, closing in on
     ''' the markers, reconquest of the leadership hexes) are added and the enemy's answers
     ''' (counterattacks, counter moves, being encircled) taken off. The order is the one the parts
-    ''' need: attacks reset TempAttacked before entrenchment reads it, counterattacks rebuild
-    ''' TempCounterOwner from TempOwner before counter moves claim hexes in it, and encirclement and
-    ''' reconquest read those claims.
+    ''' need: attacks reset TempAttacked before entrenchment and moving in read it, counterattacks
+    ''' fill CounterAttackPossible (sized to the map on their first call) before entrenchment reads
+    ''' it and rebuild TempCounterOwner from TempOwner before counter moves claim hexes in it, and
+    ''' encirclement and reconquest read those claims.
     ''' </summary>
     Public Function GetMoveScore(ByVal tmove As SimpleList, Optional ByVal makelog As Boolean = False) As Integer
         Dim n, u As Integer
@@ -281,9 +282,9 @@ Partial Public Class NewAIClass
 
         score = GetScoreForHexOccupationAndHQ2(tmove, makelog)
         score += GetScoreForAttacks(True, makelog)
+        score -= GetCounterAttackScore(tmove, makelog)
         score += GetScoreForEntrench(tmove, makelog)
         score += GetScoreForMovingIn(tmove, makelog)
-        score -= GetCounterAttackScore(tmove, makelog)
         score -= GetCounterMoveScore(tmove, makelog)
         score -= GetOurSelvesEncircledScore(tmove, makelog)
         score += GetScoreForReconquestOfImportance()

@@ -155,6 +155,8 @@ Imports System.Runtime.Serialization.Formatters.Binary
         Version = DataClass.CONSTVERSION
         UberRegime = -1
         OfficerPool = -1
+        ' 100%, the neutral value the AI divides by (ExecAIConservative sets percent / 100).
+        AIConservative = 1
         ExtraGraphicUse = -1
         Red = 128
         Green = 128
