@@ -10,6 +10,8 @@ Public Class CombatScreenClass
     Public Sub New(ByRef tGame As GameClass)
         MyBase.New(tGame, tGame.BACKGROUND1, tGame.FormRef)
         WCombat = AddWindow(New CombatResultWindowClass2(tGame, 768), CInt(Int((tGame.ScreenWidth - 1010) / 2)), CInt(Int((tGame.ScreenHeight - 768) / 2)), 1010, 768)
+        ' The window's DETAIL opens pop-up 14 without leaving a refresh; Form1 calls MyDelegate when it closes.
+        tGame.EditObj.MyDelegate = AddressOf CType(WindowList(GetNr(WCombat)), CombatResultWindowClass2).PopUpRefresh
     End Sub
 
     Private Function DoCommands(ByVal wr As WindowReturnClass, ByVal tmpreturn As ScreenReturnClass) As Boolean
