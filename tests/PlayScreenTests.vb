@@ -234,7 +234,7 @@ Public Class PlayScreenTests
     End Sub
 
     <Fact>
-    Public Sub ArrowKeysScrollTheMap()
+    Public Sub ArrowKeysAndTheScreenEdgeScrollTheMap()
         Dim unr As Integer
         Dim game As GameClass = SmallGame(unr)
         Dim screen As New PlayScreenClass(game, game.FormRef)
@@ -246,6 +246,12 @@ Public Class PlayScreenTests
         Assert.Equal(2, game.CornerY)
         screen.HandleKeyPress(Keys.Left)
         Assert.Equal(0, game.CornerX)
+
+        ' The pointer at the screen's right edge: Form1 sets ScrollDir, the map's timer scrolls once.
+        game.EditObj.ScrollDir = 2
+        screen.HandleTimer()
+        Assert.Equal(2, game.CornerX)
+        Assert.Equal(0, game.EditObj.ScrollDir)
     End Sub
 
 End Class
