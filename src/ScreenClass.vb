@@ -254,7 +254,7 @@ Public MustInherit Class ScreenClass
     ''' <summary>
     ''' Turns a window's commands 3, 5 and 6 into the screen's return; True when one was found.
     ''' </summary>
-    Protected Function TakeScreenCommand(ByVal w As WindowReturnClass, ByVal cs As ScreenReturnClass) As Boolean
+    Protected Overridable Function TakeScreenCommand(ByVal w As WindowReturnClass, ByVal cs As ScreenReturnClass) As Boolean
         For c As Integer = 0 To w.Counter
             If w.CommandType(c) = 3 Then
                 cs.NewScreen = w.CommandData(c)
