@@ -1179,15 +1179,17 @@ Public Class MapWindowClass
                                                             game.SelectY).Location).Type).MaxProd > 0 Then
                                                                 game.EditObj.OrderLoc = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, _
                                                                 game.SelectY).Location
-                                                                ReturnValue.AddCommand(4, 44)
-                                                                ReturnValue.AddCommand(4, 25)
-                                                                If game.EditObj.ProdFlap = False Then
-                                                                    ReturnValue.AddCommand(4, 18)
-                                                                End If
                                                             End If
                                                         End If
                                                     End If
                                                 End If
+                                            End If
+                                            ' Any other hex is selected as well (an HQ for SET HQ),
+                                            ' so the panels follow every click, not only a base.
+                                            ReturnValue.AddCommand(4, 44)
+                                            ReturnValue.AddCommand(4, 25)
+                                            If game.EditObj.ProdFlap = False Then
+                                                ReturnValue.AddCommand(4, 18)
                                             End If
                                         ElseIf game.EditObj.OrderType = 45 Then 'SetMobileHQFromMap
                                             If game.EditObj.UnitSelected > -1 Then
@@ -1356,7 +1358,7 @@ Public Class MapWindowClass
                                 ' description branches.
                                 game.EditObj.MouseOverX = temspr.x
                                 game.EditObj.MouseOverY = temspr.y
-                                If game.EditObj.OrderType = 0 Then
+                                If game.EditObj.OrderType = 0 Or game.EditObj.OrderType = 6 Then
                                     If game.EditObj.LayerSupplyOn = False Then
 
                                         Dim x1, x2, x3 As Integer
