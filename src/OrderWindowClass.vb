@@ -10,6 +10,7 @@
 ''' - the bottom panels PlayScreenClass swaps in by command type 2 (a swap is the remove (1, 5)
 '''   followed by the add (2, code)), and MINIMAP / MAP, which swaps the map slot ((1, 3) with
 '''   (2, 53) or (2, 12)) and takes the side columns away (1, 2) or back (2, 18) with it;
+''' - RESRCH, which opens the research screen (screen 8 under order 23);
 ''' - END TURN, which hands the turn to the game loop (screen 4).
 ''' </summary>
 Public Class OrderWindowClass
@@ -49,7 +50,7 @@ Public Class OrderWindowClass
         AddPanel(51, "AIRSUP", "Air supply panel.")
         AddPanel(35, "STRAT", "Strategic transfer panel.")
         AddPanel(45, "PREFS", "Preferences panel.")
-        AddPanel(37, "RESRCH", "Research panel.")
+        AddPanel(37, "RESRCH", "Research: buy new research fields.")
         AddPanel(65, "DESIGN", "Troop type design panel.")
         AddPanel(39, "DIPLO", "Diplomacy panel.")
         ' The play screen is built with the bottom panel that CameFrom selects (it resets CameFrom
@@ -251,6 +252,15 @@ Public Class OrderWindowClass
                     End If
                     For p As Integer = 0 To PanelCounter
                         If id = PanelId(p) Then
+                            ' Research is the screen SFScreenClass (8) builds for order 23, over
+                            ' the whole screen; its BACK brings the play screen back.
+                            If PanelCode(p) = 37 Then
+                                game.EditObj.OrderType = 23
+                                game.EditObj.TempCoordList = New CoordList
+                                ret.AddCommand(3, 8)
+                                ret.SetFlag(True)
+                                Return ret
+                            End If
                             ' A panel swap ends a running map order; the production panel gets the
                             ' SetBase order (6), whose map click picks the location it shows.
                             game.EditObj.TempCoordList = New CoordList

@@ -30,12 +30,14 @@ Public Class PlayScreenClass2
     ''' <summary>
     ''' The tab headers are 100 wide, slot n at x = 100 * (n - 1), the steps DrawBackTab gives a
     ''' tab number: 1 to 4 are the views of the bottom panel (EditObj.SetViewMode 0 troops, 1
-    ''' detail, 2 combat, 3 officer), 7 swaps the map for BigMiniMapWindowClass and back, and 8 is
-    ''' the preferences tab (EditObj.SetViewMode2 = 8 while it is open).
+    ''' detail, 2 combat, 3 officer), 5 asks for the research screen (15), 7 swaps the map for
+    ''' BigMiniMapWindowClass and back, and 8 is the preferences tab (EditObj.SetViewMode2 = 8 while
+    ''' it is open).
     ''' </summary>
     Private Const StripH As Integer = 24
     Private Const TabPrefsNr As Integer = 8
     Private Const TabMiniMapNr As Integer = 7
+    Private Const TabResearchNr As Integer = 5
     Private Const TabPrefsW As Integer = 400
     Private Const TabPrefsH As Integer = 290
 
@@ -72,7 +74,7 @@ Public Class PlayScreenClass2
     ''' </summary>
     Private Sub DrawTabStrip()
         Dim g As Graphics = Graphics.FromImage(OwnBackground)
-        Dim titles() As String = {"TROOPS", "DETAIL", "COMBAT", "OFFICER", "", "", "MINIMAP", "PREFS"}
+        Dim titles() As String = {"TROOPS", "DETAIL", "COMBAT", "OFFICER", "RESEARCH", "", "MINIMAP", "PREFS"}
         Dim n As Integer
         Dim lit As Boolean
         Dim mapnr As Integer = GetNr(WMap)
@@ -111,6 +113,8 @@ Public Class PlayScreenClass2
         If n <= 4 Then
             Game.EditObj.SetViewMode = n - 1
             w.AddCommand(4, 69)
+        ElseIf n = TabResearchNr Then
+            w.AddCommand(3, 15)
         ElseIf n = TabMiniMapNr Then
             w.AddCommand(1, 3)
             If TypeOf WindowList(GetNr(WMap)) Is BigMiniMapWindowClass Then

@@ -4,7 +4,8 @@
 ''' The list holds every production location of the regime on turn with its four lines
 ''' (item and percentage) and what LocationProductionPrognosis predicts for next round; choosing
 ''' one selects it (SelectX/SelectY and EditObj.OrderLoc) and refreshes the production panel, where
-''' its lines are set. ProdList1 is the chosen location.
+''' its lines are set. ProdList1 is the chosen location. BACK TO MAP ends ProdFlap and asks for the
+''' play screen with EditObj.CameFrom 25, which builds it again with the map and the production panel.
 ''' </summary>
 Public Class ProdFlapWindowClass
     Inherits WindowClass
@@ -15,6 +16,7 @@ Public Class ProdFlapWindowClass
     Dim H As Integer
     Dim ListId As Integer
     Dim ListObj As ATListClass
+    Dim BackId As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByVal tminheight As Integer, ByVal screenbitmap As Bitmap, ByVal sx As Integer, ByVal sy As Integer, ByVal tProdList1 As Integer, ByVal tProdList2 As Integer, ByVal tProdList3 As Integer)
         MyBase.New(tGame, tGame.ScreenWidth, tGame.ScreenHeight - tminheight, 99, -1, False, 0, True, "", True, screenbitmap, sx, sy, False)
@@ -35,10 +37,12 @@ Public Class ProdFlapWindowClass
         Dim i, s, sel, listsize As Integer
         Dim lines As String
         If ListId > 0 Then RemoveSubPart(ListId) : ListId = 0
+        If BackId > 0 Then RemoveSubPart(BackId) : BackId = 0
         NewBackGroundAndClearAll(W, H, -1)
         g = Graphics.FromImage(OwnBitmap)
         DrawMod.DrawBlock(g, 0, 0, W, H, 0, 0, 0, 170)
         DrawMod.DrawTextColoured(g, "PRODUCTION OF ALL LOCATIONS", game.VicFont2, 10, 5, Color.White)
+        BackId = AddSubPart(New TextButtonPartClass("BACK TO MAP", 150, "Back to the map and the production panel", OwnBitmap, W - 164, 2, False, False, 26, 11), W - 164, 2, 150, 26, 1)
         ListObj = New ATListClass
         sel = -1
         For i = 0 To game.Data.LocCounter
@@ -76,6 +80,12 @@ Public Class ProdFlapWindowClass
                         dostuff()
                         tempreturn.AddCommand(4, 25)
                     End If
+                    tempreturn.SetFlag(True)
+                    Return tempreturn
+                ElseIf SubPartID(i) = BackId Then
+                    game.EditObj.ProdFlap = False
+                    game.EditObj.CameFrom = 25
+                    tempreturn.AddCommand(3, 3)
                     tempreturn.SetFlag(True)
                     Return tempreturn
                 End If

@@ -9,6 +9,8 @@
 ''' line, +10% and -10% change its percentage (all lines together at most 100), CLEAR LINE empties
 ''' it and SET HQ makes the selected HQ the location's (SetProdHq). Each change runs the prognosis
 ''' again. ProdList1 and ProdList2 are the chosen line and item, and go back into TempProdList1-2.
+''' ALL LOCATIONS puts the production flap (ProdFlapWindowClass, 52) in the map band, with the map
+''' and side columns taken away and the resource bar over the full width, as EditObj.ProdFlap asks.
 ''' </summary>
 Public Class ProdWindowClass
     Inherits WindowClass
@@ -24,6 +26,7 @@ Public Class ProdWindowClass
     Dim MinId As Integer
     Dim ClearId As Integer
     Dim HqId As Integer
+    Dim FlapId As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByVal screenbitmap As Bitmap, ByVal sx As Integer, ByVal sy As Integer, ByVal tProdList1 As Integer, ByVal tProdList2 As Integer, ByVal tProdList3 As Integer)
         MyBase.New(tGame, 1024, 200, 99, -1, False, 0, True, "", True, screenbitmap, sx, sy, False)
@@ -62,9 +65,11 @@ Public Class ProdWindowClass
         If MinId > 0 Then RemoveSubPart(MinId) : MinId = 0
         If ClearId > 0 Then RemoveSubPart(ClearId) : ClearId = 0
         If HqId > 0 Then RemoveSubPart(HqId) : HqId = 0
+        If FlapId > 0 Then RemoveSubPart(FlapId) : FlapId = 0
         NewBackGroundAndClearAll(1024, 200, -1)
         g = Graphics.FromImage(OwnBitmap)
         DrawMod.DrawBlock(g, 0, 0, 1024, 200, 0, 0, 0, 170)
+        If Not game.EditObj.ProdFlap Then FlapId = AddSubPart(New TextButtonPartClass("ALL LOCATIONS", 140, "Production of all your locations", OwnBitmap, 870, 150), 870, 150, 140, 35, 1)
         locnr = CurrentLoc()
         If locnr = -1 Then
             DrawMod.DrawTextColoured(g, "PRODUCTION", game.VicFont2, 10, 5, Color.White)
@@ -130,6 +135,17 @@ Public Class ProdWindowClass
                         game.EditObj.TempProdList2 = ProdList2
                         dostuff()
                     End If
+                    tempreturn.SetFlag(True)
+                    Return tempreturn
+                End If
+                If id = FlapId Then
+                    game.EditObj.ProdFlap = True
+                    dostuff()
+                    tempreturn.AddCommand(1, 2)
+                    tempreturn.AddCommand(1, 3)
+                    tempreturn.AddCommand(1, 66)
+                    tempreturn.AddCommand(2, 52)
+                    tempreturn.AddCommand(2, 66)
                     tempreturn.SetFlag(True)
                     Return tempreturn
                 End If

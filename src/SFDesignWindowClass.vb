@@ -7,6 +7,9 @@
 ''' MakeSFTypeModelImprovement and MakeSFTypeModelUpgrade for the chosen one when the regime can pay
 ''' (research points, or the regime slot ModelCostType names). ProdList1 is the chosen type and
 ''' goes back into TempProdList1. The line at the bottom shows the result.
+''' As a bottom panel it also offers the screens of SFScreenClass (8): TROOP TYPES (SFWindowClass)
+''' and MODEL DESIGNER (order 47); leaving for them sets EditObj.CameFrom 65, so their BACK brings
+''' the play screen back with this panel.
 ''' </summary>
 Public Class SFDesignWindowClass
     Inherits WindowClass
@@ -22,6 +25,8 @@ Public Class SFDesignWindowClass
     Dim ImproveId As Integer
     Dim UpgradeId As Integer
     Dim BackId As Integer
+    Dim TypesId As Integer
+    Dim DesignerId As Integer
     Dim ResultText As String
 
     Public Sub New(ByRef tGame As GameClass, ByVal screenbitmap As Bitmap, ByVal sx As Integer, ByVal sy As Integer, ByVal tProdList1 As Integer, ByVal tProdList2 As Integer)
@@ -74,11 +79,17 @@ Public Class SFDesignWindowClass
         If ImproveId > 0 Then RemoveSubPart(ImproveId) : ImproveId = 0
         If UpgradeId > 0 Then RemoveSubPart(UpgradeId) : UpgradeId = 0
         If BackId > 0 Then RemoveSubPart(BackId) : BackId = 0
+        If TypesId > 0 Then RemoveSubPart(TypesId) : TypesId = 0
+        If DesignerId > 0 Then RemoveSubPart(DesignerId) : DesignerId = 0
         NewBackGroundAndClearAll(W, H, BackSprite)
         g = Graphics.FromImage(OwnBitmap)
         DrawMod.DrawBlock(g, 0, 0, W, H, 0, 0, 0, 170)
         DrawMod.DrawTextColoured(g, "TROOP TYPE DESIGN", game.VicFont2, 10, 5, Color.White)
         If BackScreen > -1 Then BackId = AddSubPart(New TextButtonPartClass("BACK", 150, "Back to the map", OwnBitmap, W - 164, H - 48), W - 164, H - 48, 150, 35, 1)
+        If BackScreen = -1 Then
+            TypesId = AddSubPart(New TextButtonPartClass("TROOP TYPES", 160, "All troop types", OwnBitmap, 480, 150), 480, 150, 160, 35, 1)
+            DesignerId = AddSubPart(New TextButtonPartClass("MODEL DESIGNER", 160, "The model designer over the whole screen", OwnBitmap, 650, 150), 650, 150, 160, 35, 1)
+        End If
         If reg < 0 Or reg > game.Data.RegimeCounter Then
             g.Dispose()
             Exit Sub
@@ -137,6 +148,12 @@ Public Class SFDesignWindowClass
                 ElseIf id = BackId Then
                     game.EditObj.OrderType = 0
                     tempreturn.AddCommand(3, BackScreen)
+                    tempreturn.SetFlag(True)
+                    Return tempreturn
+                ElseIf id = TypesId Or id = DesignerId Then
+                    If id = DesignerId Then game.EditObj.OrderType = 47 Else game.EditObj.OrderType = 0
+                    game.EditObj.CameFrom = 65
+                    tempreturn.AddCommand(3, 8)
                     tempreturn.SetFlag(True)
                     Return tempreturn
                 Else
