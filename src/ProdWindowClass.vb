@@ -10,7 +10,8 @@
 ''' it and SET HQ makes the selected HQ the location's (SetProdHq). Each change runs the prognosis
 ''' again. ProdList1 and ProdList2 are the chosen line and item, and go back into TempProdList1-2.
 ''' ALL LOCATIONS puts the production flap (ProdFlapWindowClass, 52) in the map band, with the map
-''' and side columns taken away and the resource bar over the full width, as EditObj.ProdFlap asks.
+''' and side columns taken away and the resource bar over the full width, as EditObj.ProdFlap asks;
+''' while it shows, each change here refreshes it.
 ''' </summary>
 Public Class ProdWindowClass
     Inherits WindowClass
@@ -172,6 +173,7 @@ Public Class ProdWindowClass
                 End If
                 game.ProcessingObj.LocationProductionPrognosis()
                 dostuff()
+                If game.EditObj.ProdFlap Then tempreturn.AddCommand(4, 52)
                 tempreturn.AddCommand(4, 18)
                 tempreturn.AddCommand(4, 66)
                 tempreturn.SetFlag(True)

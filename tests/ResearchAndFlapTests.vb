@@ -113,6 +113,15 @@ Public Class ResearchAndFlapTests
         Assert.True(FindWindow(Of SFDesignWindowClass)(screen) > -1)
     End Sub
 
+    ' The rows of the production flap's list.
+    Private Shared Function FlapRows(ByVal screen As ScreenClass) As ATListClass
+        Dim flap As WindowClass = screen.WindowList(FindWindow(Of ProdFlapWindowClass)(screen))
+        For i As Integer = 0 To flap.SubPartCounter
+            If TypeOf flap.SubPartList(i) Is ATListSubPartClass Then Return GetType(ATListSubPartClass).GetField("ListObj", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(flap.SubPartList(i))
+        Next
+        Return Nothing
+    End Function
+
     <Fact>
     Public Sub TheProductionFlapShowsEveryLocationAndSetsOnesProduction()
         Dim game As GameClass = SmallGame()
@@ -139,16 +148,11 @@ Public Class ResearchAndFlapTests
         Click(Of OrderWindowClass)(screen, "Production panel. Click one of your locations on the map to see its production.")
 
         Click(Of ProdWindowClass)(screen, "Production of all your locations")
-        Dim flap As Integer = FindWindow(Of ProdFlapWindowClass)(screen)
         Assert.Equal(-1, FindWindow(Of MapWindowClass)(screen))
         Assert.Equal(-1, FindWindow(Of PlayMainWindowClass)(screen))
         ' Blue's two locations (ListCount is the highest row index).
-        Dim rows As ATListClass = Nothing
-        For i As Integer = 0 To screen.WindowList(flap).SubPartCounter
-            If TypeOf screen.WindowList(flap).SubPartList(i) Is ATListSubPartClass Then rows = GetType(ATListSubPartClass).GetField("ListObj", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(screen.WindowList(flap).SubPartList(i))
-        Next
-        Assert.Equal(1, rows.ListCount)
-        Assert.Equal(1, rows.ListData(1))
+        Assert.Equal(1, FlapRows(screen).ListCount)
+        Assert.Equal(1, FlapRows(screen).ListData(1))
 
         ClickRow(Of ProdFlapWindowClass)(screen, 0, 1)
         ClickRow(Of ProdWindowClass)(screen, 0, 0)
@@ -157,6 +161,7 @@ Public Class ResearchAndFlapTests
         Assert.Equal(0, data.LocObj(1).Production(0))
         Assert.Equal(100, data.LocObj(1).ProdPercent(0))
         Assert.Equal(-1, data.LocObj(0).Production(0))
+        Assert.StartsWith("Political points 100%", FlapRows(screen).ListValue(1))
 
         Assert.Equal(3, Click(Of ProdFlapWindowClass)(screen, "Back to the map and the production panel").NewScreen)
         screen = New PlayScreenClass(game, game.FormRef)
