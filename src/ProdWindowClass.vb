@@ -70,7 +70,7 @@ Public Class ProdWindowClass
         NewBackGroundAndClearAll(1024, 200, -1)
         g = Graphics.FromImage(OwnBitmap)
         DrawMod.DrawBlock(g, 0, 0, 1024, 200, 0, 0, 0, 170)
-        If Not game.EditObj.ProdFlap Then FlapId = AddSubPart(New TextButtonPartClass("ALL LOCATIONS", 140, "Production of all your locations", OwnBitmap, 870, 150), 870, 150, 140, 35, 1)
+        FlapId = AddSubPart(New TextButtonPartClass("ALL LOCATIONS", 140, "Production of all your locations", OwnBitmap, 870, 150), 870, 150, 140, 35, 1)
         locnr = CurrentLoc()
         If locnr = -1 Then
             DrawMod.DrawTextColoured(g, "PRODUCTION", game.VicFont2, 10, 5, Color.White)
