@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Bottom panel of the play screen (code 51): air supply for the selected unit. The unit selected
-''' when the panel opens gives the supply; the panel sets OrderType 34, so a hex clicked on the
+''' when the panel opens, when it is one of the regime on turn, gives the supply; the panel sets OrderType 34, so a hex clicked on the
 ''' map becomes the drop hex. DROP 100, DROP 500 and DROP ALL call DisperseAirSupply there, which
 ''' shares the points among the regime's units in air range by their need; the giving unit pays
 ''' what they received. The line at the bottom shows the result.
@@ -17,6 +17,9 @@ Public Class AirSupplyWindowClass
         MyBase.New(tGame, 1024, 200, 99, -1, False, 0, True, "", True, screenbitmap, sx, sy, False)
         UnitNr = game.EditObj.UnitSelected
         If UnitNr > game.Data.UnitCounter Then UnitNr = -1
+        If UnitNr > -1 Then
+            If game.Data.UnitObj(UnitNr).Regime <> game.Data.Turn Then UnitNr = -1
+        End If
         game.EditObj.OrderType = 34
         ResultText = ""
         dostuff()
@@ -36,7 +39,7 @@ Public Class AirSupplyWindowClass
         DrawMod.DrawBlock(g, 0, 0, 1024, 200, 0, 0, 0, 170)
         DrawMod.DrawTextColoured(g, "AIR SUPPLY", game.VicFont2, 10, 5, Color.White)
         If UnitNr = -1 Then
-            DrawMod.DrawTextColoured(g, "Select the unit that gives the supply before opening this panel.", game.VicFont3, 10, 35, Color.White)
+            DrawMod.DrawTextColoured(g, "Select the unit of yours that gives the supply before opening this panel.", game.VicFont3, 10, 35, Color.White)
             g.Dispose()
             Exit Sub
         End If

@@ -1,12 +1,13 @@
 ''' <summary>
 ''' Bottom panel of the play screen (code 48): building on the selected hex. The list holds the
-''' location types that CanConstructLoc allows there for the regime on turn, with their political
-''' point cost; BUILD calls Build with the chosen one. The builder is the selected unit when it is
+''' location types that CanConstructLoc allows there for the regime on turn (none when the builder
+''' can't build, CanUnitBuild), with their political point cost; BUILD calls Build with the chosen one. The builder is the selected unit when it is
 ''' one of the regime's and stands on the hex (it then pays the supply and engineering points),
 ''' otherwise none. With a builder on a hex holding a location, REPAIR and BLOW UP call
 ''' RepairLocation and BlowLocation, and for each side of the hex (1 to 6) INFRA calls BuildInfra
-''' where CanConstructBridge or CanAddRoadToHex allow a bridge or road that way, and BLOW calls
-''' BlowBridge where CanBlowBridge allows it. The line at the bottom shows the result.
+''' where the builder CanUnitInfra and CanConstructBridge or CanAddRoadToHex allow a bridge or road
+''' that way, and BLOW calls BlowBridge where CanWeBlowBridge and CanBlowBridge allow it; the hexes
+''' across the bridges are then marked on the map (BlowBridgeHexHighlight). The line at the bottom shows the result.
 ''' </summary>
 Public Class BuildWindowClass
     Inherits WindowClass
@@ -46,6 +47,7 @@ Public Class BuildWindowClass
         Dim g As Graphics
         Dim i, sel, unr, x, y, map As Integer
         Dim nb As Coordinate
+        Dim caninfra, canblow As Boolean
         Dim reg As Integer = game.Data.Turn
         If ListId > 0 Then RemoveSubPart(ListId) : ListId = 0
         If BuildId > 0 Then RemoveSubPart(BuildId) : BuildId = 0
@@ -70,7 +72,7 @@ Public Class BuildWindowClass
         unr = Builder()
         ListObj = New ATListClass
         sel = -1
-        If game.Data.MapObj(map).HexObj(x, y).Regime = reg Then
+        If game.Data.MapObj(map).HexObj(x, y).Regime = reg And (unr = -1 OrElse game.HandyFunctionsObj.CanUnitBuild(unr)) Then
             For i = 0 To game.Data.LocTypeCounter
                 If game.HandyFunctionsObj.CanConstructLoc(i, x, y, map, reg, unr) Then
                     ListObj.add(game.Data.LocTypeObj(i).Name, i, Str(game.Data.LocTypeObj(i).PPCost), "", "", "", 0, Nothing, -1, -1, -1)
@@ -92,13 +94,19 @@ Public Class BuildWindowClass
             BlowId = AddSubPart(New TextButtonPartClass("BLOW UP", 160, "Blow up the location on the selected hex", OwnBitmap, 770, 60), 770, 60, 160, 35, 1)
         End If
         If unr > -1 Then
+            canblow = game.HandyFunctionsObj.CanWeBlowBridge(x, y, map)
+            If canblow Then
+                game.EditObj.TempCoordList = New CoordList
+                game.HandyFunctionsObj.BlowBridgeHexHighlight(x, y, map)
+            End If
+            caninfra = game.HandyFunctionsObj.CanUnitInfra(unr)
             For i = 0 To 5
                 nb = game.HandyFunctionsObj.HexNeighbourSameMap(x, y, map, i + 1)
                 If nb.onmap Then
-                    If game.HandyFunctionsObj.CanConstructBridge(unr, x, y, map, i) Or game.HandyFunctionsObj.CanAddRoadToHex(nb.x, nb.y, map, unr, New CoordList) Then
+                    If caninfra AndAlso (game.HandyFunctionsObj.CanConstructBridge(unr, x, y, map, i) Or game.HandyFunctionsObj.CanAddRoadToHex(nb.x, nb.y, map, unr, New CoordList)) Then
                         InfraId(i) = AddSubPart(New TextButtonPartClass("INFRA " & i + 1, 90, "Build a road or bridge on side " & i + 1 & " of the selected hex", OwnBitmap, 430 + i * 95, 100), 430 + i * 95, 100, 90, 30, 1)
                     End If
-                    If game.HandyFunctionsObj.CanBlowBridge(unr, x, y, map, i) Then
+                    If canblow AndAlso game.HandyFunctionsObj.CanBlowBridge(unr, x, y, map, i) Then
                         BlowBridgeId(i) = AddSubPart(New TextButtonPartClass("BLOW " & i + 1, 90, "Blow the bridge on side " & i + 1 & " of the selected hex", OwnBitmap, 430 + i * 95, 135), 430 + i * 95, 135, 90, 30, 1)
                     End If
                 End If

@@ -1,11 +1,12 @@
 ''' <summary>
 ''' Bottom panel of the play screen (code 61): the officer pool. The unit selected when the panel
-''' opens is the one it works on. The list holds the officers waiting in the pool of the regime on
+''' opens, when it is one of the regime on turn, is the one it works on. The list holds the officers waiting in the pool of the regime on
 ''' turn (historical records with Pool set for that regime). RECRUIT calls RecruitOfficer, which
 ''' pays RuleVar(345) and adds one from the regime's officer list; ASSIGN puts the chosen officer on
 ''' the unit with SwapOfficer (a unit that has an officer trades records with the pool). MAKE HQ
 ''' calls DoMakeHQ on the unit. The panel sets OrderType 45, so an HQ clicked on the map becomes
-''' EditObj.OrderUnit, and SET HQ calls SetUnitHq to put the unit under it. The line at the bottom
+''' EditObj.OrderUnit, and SET HQ calls SetUnitHq to put the unit under it where CanUnitBecomeHQfor
+''' allows it. The line at the bottom
 ''' shows the result.
 ''' </summary>
 Public Class OfficerPoolWindowClass
@@ -24,6 +25,9 @@ Public Class OfficerPoolWindowClass
         MyBase.New(tGame, 1024, 200, 99, -1, False, 0, True, "", True, screenbitmap, sx, sy, False)
         UnitNr = game.EditObj.UnitSelected
         If UnitNr > game.Data.UnitCounter Then UnitNr = -1
+        If UnitNr > -1 Then
+            If game.Data.UnitObj(UnitNr).Regime <> game.Data.Turn Then UnitNr = -1
+        End If
         game.EditObj.OrderType = 45
         game.EditObj.OrderUnit = -1
         DetailNr = -1
@@ -75,7 +79,11 @@ Public Class OfficerPoolWindowClass
             End If
             MakeHqId = AddSubPart(New TextButtonPartClass("MAKE HQ", 160, "Make " & game.Data.UnitObj(UnitNr).Name & " an HQ or a unit again", OwnBitmap, 600, 75), 600, 75, 160, 35, 1)
             If game.EditObj.OrderUnit > -1 And game.EditObj.OrderUnit <> UnitNr Then
-                SetHqId = AddSubPart(New TextButtonPartClass("SET HQ", 160, "Put " & game.Data.UnitObj(UnitNr).Name & " under " & game.Data.UnitObj(game.EditObj.OrderUnit).Name, OwnBitmap, 770, 75), 770, 75, 160, 35, 1)
+                If Not game.HandyFunctionsObj.CanUnitBecomeHQfor(game.EditObj.OrderUnit, UnitNr) Then
+                    DrawMod.DrawTextColoured(g, game.Data.UnitObj(game.EditObj.OrderUnit).Name & " can't be the HQ of " & game.Data.UnitObj(UnitNr).Name & ".", game.VicFont3, 430, 120, Color.White)
+                Else
+                    SetHqId = AddSubPart(New TextButtonPartClass("SET HQ", 160, "Put " & game.Data.UnitObj(UnitNr).Name & " under " & game.Data.UnitObj(game.EditObj.OrderUnit).Name, OwnBitmap, 770, 75), 770, 75, 160, 35, 1)
+                End If
             Else
                 DrawMod.DrawTextColoured(g, "Click an HQ on the map to choose it.", game.VicFont3, 770, 120, Color.White)
             End If

@@ -76,14 +76,14 @@ Public Class OrderWindowClass
     End Sub
 
     ''' <summary>
-    ''' The MOVE, GROUP and ATTACK orders are open to a unit of the regime on turn in play (GROUP
-    ''' needs a unit with a Historical); the button of the running order and of the showing panel
-    ''' is lit. The map's click refreshes this bar (44), which is when an attack takes its target.
+    ''' The MOVE, GROUP and ATTACK orders are open to a unit of the regime on turn in play (MOVE
+    ''' and GROUP to one that CanUnitMove, GROUP to one with a Historical); the button of the
+    ''' running order and of the showing panel is lit. The map's click refreshes this bar (44), which is when an attack takes its target.
     ''' </summary>
     Public Sub DoStuff()
         Dim g As Graphics
         Dim x, unr As Integer
-        Dim canmove, cangroup As Boolean
+        Dim own, canmove, cangroup As Boolean
         Dim s As String
 
         If MoveId > 0 Then RemoveSubPart(MoveId)
@@ -102,12 +102,14 @@ Public Class OrderWindowClass
         g.Dispose()
 
         unr = game.EditObj.UnitSelected
+        own = False
         canmove = False
         cangroup = False
         If unr > -1 And game.Data.Round > 0 Then
             If game.Data.UnitObj(unr).Regime = game.Data.Turn And game.Data.UnitObj(unr).X > -1 Then
-                canmove = True
-                If game.Data.UnitObj(unr).Historical > -1 Then cangroup = True
+                own = True
+                canmove = game.HandyFunctionsObj.CanUnitMove(unr)
+                If canmove And game.Data.UnitObj(unr).Historical > -1 Then cangroup = True
             End If
         End If
 
@@ -132,7 +134,7 @@ Public Class OrderWindowClass
         If game.EditObj.OrderType = 2 And game.EditObj.TargetX > -1 Then
             AttackId = AddSubPart(New TextButtonPartClass("STRIKE", 48, "Attack the chosen hex.", OwnBitmap, x, 5, game.EditObj.BattleTimerActive, True, 30, 10), x, 5, 48, 30, 1)
         Else
-            AttackId = AddSubPart(New TextButtonPartClass("ATTACK", 48, "Attack with the selected unit: click a neighbouring enemy hex, then STRIKE.", OwnBitmap, x, 5, Not canmove And Not game.EditObj.OrderType = 2, game.EditObj.OrderType = 2, 30, 10), x, 5, 48, 30, 1)
+            AttackId = AddSubPart(New TextButtonPartClass("ATTACK", 48, "Attack with the selected unit: click a neighbouring enemy hex, then STRIKE.", OwnBitmap, x, 5, Not own And Not game.EditObj.OrderType = 2, game.EditObj.OrderType = 2, 30, 10), x, 5, 48, 30, 1)
         End If
         x += 50
         CancelId = AddSubPart(New TextButtonPartClass("CANCEL", 48, "Cancel the current order.", OwnBitmap, x, 5, game.EditObj.OrderType = 0, False, 30, 10), x, 5, 48, 30, 1)
@@ -153,13 +155,24 @@ Public Class OrderWindowClass
 
     ''' <summary>
     ''' True for a hex next to the first attacker that holds a unit of a regime at war with the
-    ''' regime on turn (RegimeRel 0), as CombatClass takes its defenders.
+    ''' regime on turn (RegimeRel 0), as CombatClass takes its defenders, and that the attacker's
+    ''' kind may attack: an air strike for a unit with air troops, a sea or sea artillery attack for
+    ''' one with ships, a land or artillery attack otherwise.
     ''' </summary>
     Private Function IsTarget(ByVal tx As Integer, ByVal ty As Integer, ByVal tmap As Integer) As Boolean
         Dim unr, reg As Integer
+        Dim c As Coordinate
         If tx < 0 Or ty < 0 Or game.EditObj.TempUnitList.counter < 0 Then Return False
         unr = game.EditObj.TempUnitList.unr(0)
         If game.HandyFunctionsObj.HexFacing(game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, tx, ty, tmap) < 1 Then Return False
+        c.x = tx : c.y = ty : c.map = tmap : c.onmap = True
+        If game.HandyFunctionsObj.HasUnitAirSF(unr, False, False, False) Then
+            If Not game.HandyFunctionsObj.CanDoAirStrike(unr, c) Then Return False
+        ElseIf game.HandyFunctionsObj.HasUnitNavySF(unr) Then
+            If Not game.HandyFunctionsObj.CanDoSeaAttack(unr, c) And Not game.HandyFunctionsObj.CanDoSeaArtAttack(unr, c) Then Return False
+        ElseIf Not game.HandyFunctionsObj.CanDoLandAttack(unr, c) And Not game.HandyFunctionsObj.CanDoArtAttack(unr, c, False) Then
+            Return False
+        End If
         For i As Integer = 0 To game.Data.MapObj(tmap).HexObj(tx, ty).UnitCounter
             reg = game.Data.UnitObj(game.Data.MapObj(tmap).HexObj(tx, ty).UnitList(i)).Regime
             If reg > -1 And reg <> game.Data.Turn Then
@@ -182,14 +195,20 @@ Public Class OrderWindowClass
                         If unr = -1 Or game.Data.Round = 0 Then Return ret
                         If Not game.Data.UnitObj(unr).Regime = game.Data.Turn Or game.Data.UnitObj(unr).X = -1 Then Return ret
                         If id = GroupId And game.Data.UnitObj(unr).Historical = -1 Then Return ret
+                        If Not game.HandyFunctionsObj.CanUnitMove(unr) Then Return ret
                         ' The reachable hexes and their AP costs go into EditObj.TempValue, where the
                         ' map shows them and reads them on the click that carries out the order. A
-                        ' group move makes each member's prediction itself on that click.
+                        ' group shows the hexes its members all reach (MakeMovePredictionGroup); the
+                        ' map makes each member's own prediction on that click.
                         game.EditObj.OrderUnit = unr
                         game.EditObj.OrderX = game.Data.UnitObj(unr).X
                         game.EditObj.OrderY = game.Data.UnitObj(unr).Y
                         game.EditObj.OrderMap = game.Data.UnitObj(unr).Map
-                        game.HandyFunctionsObj.MakeMovePrediction(unr, game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1)
+                        If id = GroupId Then
+                            game.HandyFunctionsObj.MakeMovePredictionGroup(unr, game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1)
+                        Else
+                            game.HandyFunctionsObj.MakeMovePrediction(unr, game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1)
+                        End If
                         game.EditObj.TempCoordList = New CoordList
                         If id = MoveId Then
                             game.EditObj.OrderType = 1

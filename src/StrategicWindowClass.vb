@@ -1,6 +1,7 @@
 ''' <summary>
 ''' Bottom panel of the play screen (code 35): strategic transfer of the selected unit. The unit
-''' selected when the panel opens is the one moved (EditObj.OrderTarget) and its HQ, or the unit
+''' selected when the panel opens, when it is one of the regime on turn that
+''' CanBeStrategiclyTransferred, is the one moved (EditObj.OrderTarget) and its HQ, or the unit
 ''' itself when it is an HQ, carries it (EditObj.OrderUnit). The panel sets OrderType 18, so the
 ''' next hex clicked on the map becomes the target (TargetX, TargetY). BY LAND, BY SEA and BY AIR
 ''' call DoStrategicTransfer in that theater, paid from the HQ's capacity shown; the line at the
@@ -16,9 +17,13 @@ Public Class StrategicWindowClass
     Public Sub New(ByRef tGame As GameClass, ByVal screenbitmap As Bitmap, ByVal sx As Integer, ByVal sy As Integer)
         MyBase.New(tGame, 1024, 200, 99, -1, False, 0, True, "", True, screenbitmap, sx, sy, False)
         Dim unr As Integer = game.EditObj.UnitSelected
+        If unr > game.Data.UnitCounter Then unr = -1
+        If unr > -1 Then
+            If game.Data.UnitObj(unr).Regime <> game.Data.Turn Or Not game.NewAIObj.CanBeStrategiclyTransferred(unr) Then unr = -1
+        End If
         game.EditObj.OrderTarget = unr
         game.EditObj.OrderUnit = -1
-        If unr > -1 And unr <= game.Data.UnitCounter Then
+        If unr > -1 Then
             If game.Data.UnitObj(unr).IsHQ Then
                 game.EditObj.OrderUnit = unr
             Else
@@ -49,7 +54,7 @@ Public Class StrategicWindowClass
         unrS = game.EditObj.OrderTarget
         unrH = game.EditObj.OrderUnit
         If unrS < 0 Or unrS > game.Data.UnitCounter Or unrH < 0 Or unrH > game.Data.UnitCounter Then
-            DrawMod.DrawTextColoured(g, "Select a unit with an HQ before opening this panel.", game.VicFont3, 10, 35, Color.White)
+            DrawMod.DrawTextColoured(g, "Select a unit of yours that can be transferred, with an HQ, before opening this panel.", game.VicFont3, 10, 35, Color.White)
             g.Dispose()
             Exit Sub
         End If

@@ -1,10 +1,13 @@
 ''' <summary>
 ''' Bottom panel of the play screen (code 30): transfer of troops between units. The unit selected
-''' when the panel opens gives its troops (EditObj.OrderUnit); the panel sets OrderType 12, so the
-''' next unit chosen on the map is the one that receives them. The list holds the giving unit's
-''' subformations; TRANSFER 1 and TRANSFER ALL call DoTransfer with the chosen one, carried in its
-''' own theater. LOAD, UNLOAD and PARADROP call LoadUnit on the receiving unit, and unLoadUnit or
-''' paradropUnit on the selected hex. The line at the bottom shows the result.
+''' when the panel opens, when it is one of the regime on turn, gives its troops
+''' (EditObj.OrderUnit); the panel sets OrderType 12, so the next unit chosen on the map is the one
+''' that receives them. The list holds the giving unit's subformations; TRANSFER 1 and TRANSFER ALL
+''' call DoTransfer with the chosen one, carried in its own theater, where CanUnitReceiveTransfer
+''' lets the receiver take them. LOAD calls LoadUnit on a receiving unit that CanUnitLoadaUnit,
+''' UNLOAD and PARADROP call unLoadUnit or paradropUnit on the selected hex. DISBAND calls DoDisband
+''' on the chosen troops and DISBAND UNIT DoDisbandUnit on the giving unit. The line at the bottom
+''' shows the result.
 ''' </summary>
 Public Class TransferWindowClass
     Inherits WindowClass
@@ -15,12 +18,17 @@ Public Class TransferWindowClass
     Dim LoadId As Integer
     Dim UnloadId As Integer
     Dim DropId As Integer
+    Dim DisbandId As Integer
+    Dim DisbandUnitId As Integer
     Dim DetailNr As Integer
     Dim ResultText As String
 
     Public Sub New(ByRef tGame As GameClass, ByVal screenbitmap As Bitmap, ByVal sx As Integer, ByVal sy As Integer)
         MyBase.New(tGame, 1024, 200, 99, -1, False, 0, True, "", True, screenbitmap, sx, sy, False)
-        game.EditObj.OrderUnit = game.EditObj.UnitSelected
+        game.EditObj.OrderUnit = -1
+        If game.EditObj.UnitSelected > -1 And game.EditObj.UnitSelected <= game.Data.UnitCounter Then
+            If game.Data.UnitObj(game.EditObj.UnitSelected).Regime = game.Data.Turn Then game.EditObj.OrderUnit = game.EditObj.UnitSelected
+        End If
         game.EditObj.OrderType = 12
         DetailNr = -1
         ResultText = ""
@@ -51,13 +59,16 @@ Public Class TransferWindowClass
         If LoadId > 0 Then RemoveSubPart(LoadId) : LoadId = 0
         If UnloadId > 0 Then RemoveSubPart(UnloadId) : UnloadId = 0
         If DropId > 0 Then RemoveSubPart(DropId) : DropId = 0
+        If DisbandId > 0 Then RemoveSubPart(DisbandId) : DisbandId = 0
+        If DisbandUnitId > 0 Then RemoveSubPart(DisbandUnitId) : DisbandUnitId = 0
         NewBackGroundAndClearAll(1024, 200, -1)
         g = Graphics.FromImage(OwnBitmap)
         DrawMod.DrawBlock(g, 0, 0, 1024, 200, 0, 0, 0, 170)
         unr = game.EditObj.OrderUnit
         If unr < 0 Or unr > game.Data.UnitCounter Then
             DrawMod.DrawTextColoured(g, "TRANSFER", game.VicFont2, 10, 5, Color.White)
-            DrawMod.DrawTextColoured(g, "Select the unit that gives troops before opening this panel.", game.VicFont3, 10, 35, Color.White)
+            DrawMod.DrawTextColoured(g, "Select the unit of yours that gives troops before opening this panel.", game.VicFont3, 10, 35, Color.White)
+            DrawMod.DrawTextColoured(g, ResultText, game.VicFont3, 10, 60, Color.White)
             g.Dispose()
             Exit Sub
         End If
@@ -74,10 +85,17 @@ Public Class TransferWindowClass
         If unrT > -1 Then
             DrawMod.DrawTextColoured(g, "To " & game.Data.UnitObj(unrT).Name, game.VicFont3, 430, 30, Color.White)
             If sel > -1 Then
-                OneId = AddSubPart(New TextButtonPartClass("TRANSFER 1", 160, "Transfer 1 " & game.Data.SFTypeObj(game.Data.SFObj(DetailNr).Type).Name & " to " & game.Data.UnitObj(unrT).Name, OwnBitmap, 430, 55), 430, 55, 160, 35, 1)
-                AllId = AddSubPart(New TextButtonPartClass("TRANSFER ALL", 160, "Transfer all " & game.Data.SFTypeObj(game.Data.SFObj(DetailNr).Type).Name & " to " & game.Data.UnitObj(unrT).Name, OwnBitmap, 600, 55), 600, 55, 160, 35, 1)
+                If game.HandyFunctionsObj.CanUnitReceiveTransfer(unrT, game.Data.SFObj(DetailNr).Type, 1, game.Data.SFObj(DetailNr).People) Then
+                    OneId = AddSubPart(New TextButtonPartClass("TRANSFER 1", 160, "Transfer 1 " & game.Data.SFTypeObj(game.Data.SFObj(DetailNr).Type).Name & " to " & game.Data.UnitObj(unrT).Name, OwnBitmap, 430, 55), 430, 55, 160, 35, 1)
+                End If
+                If game.HandyFunctionsObj.CanUnitReceiveTransfer(unrT, game.Data.SFObj(DetailNr).Type, game.Data.SFObj(DetailNr).Qty, game.Data.SFObj(DetailNr).People) Then
+                    AllId = AddSubPart(New TextButtonPartClass("TRANSFER ALL", 160, "Transfer all " & game.Data.SFTypeObj(game.Data.SFObj(DetailNr).Type).Name & " to " & game.Data.UnitObj(unrT).Name, OwnBitmap, 600, 55), 600, 55, 160, 35, 1)
+                End If
+                If OneId = 0 Then DrawMod.DrawTextColoured(g, game.Data.UnitObj(unrT).Name & " can't receive these troops.", game.VicFont3, 430, 65, Color.White)
             End If
-            LoadId = AddSubPart(New TextButtonPartClass("LOAD", 160, "Load " & game.Data.UnitObj(unr).Name & " on " & game.Data.UnitObj(unrT).Name, OwnBitmap, 770, 55), 770, 55, 160, 35, 1)
+            If game.HandyFunctionsObj.CanUnitLoadaUnit(unrT) Then
+                LoadId = AddSubPart(New TextButtonPartClass("LOAD", 160, "Load " & game.Data.UnitObj(unr).Name & " on " & game.Data.UnitObj(unrT).Name, OwnBitmap, 770, 55), 770, 55, 160, 35, 1)
+            End If
         Else
             DrawMod.DrawTextColoured(g, "Choose the unit that receives the troops on the map.", game.VicFont3, 430, 30, Color.White)
         End If
@@ -85,6 +103,10 @@ Public Class TransferWindowClass
             UnloadId = AddSubPart(New TextButtonPartClass("UNLOAD", 160, "Unload " & game.Data.UnitObj(unr).Name & " on the selected hex", OwnBitmap, 430, 95), 430, 95, 160, 35, 1)
             DropId = AddSubPart(New TextButtonPartClass("PARADROP", 160, "Paradrop " & game.Data.UnitObj(unr).Name & " on the selected hex", OwnBitmap, 600, 95), 600, 95, 160, 35, 1)
         End If
+        If sel > -1 Then
+            DisbandId = AddSubPart(New TextButtonPartClass("DISBAND", 160, "Disband the " & game.Data.SFTypeObj(game.Data.SFObj(DetailNr).Type).Name & " of " & game.Data.UnitObj(unr).Name, OwnBitmap, 770, 95), 770, 95, 160, 35, 1)
+        End If
+        DisbandUnitId = AddSubPart(New TextButtonPartClass("DISBAND UNIT", 160, "Disband " & game.Data.UnitObj(unr).Name, OwnBitmap, 770, 135), 770, 135, 160, 35, 1)
         DrawMod.DrawTextColoured(g, ResultText, game.VicFont3, 430, 140, Color.White)
         g.Dispose()
     End Sub
@@ -123,6 +145,20 @@ Public Class TransferWindowClass
                 ElseIf id = DropId Then
                     res = game.ProcessingObj.paradropUnit(unr, game.Data.UnitObj(unr).OnBoard, game.SelectX, game.SelectY, game.EditObj.MapSelected)
                     If res.OK Then ResultText = game.Data.UnitObj(unr).Name & " dropped."
+                ElseIf id = DisbandId Then
+                    res = game.ProcessingObj.DoDisband(unr, DetailNr)
+                    If res.OK Then ResultText = "Troops disbanded. " & res.ErrorString
+                    DetailNr = -1
+                ElseIf id = DisbandUnitId Then
+                    ' The unit goes and the later units move down one number, so nothing stays
+                    ' selected.
+                    ResultText = game.Data.UnitObj(unr).Name & " disbanded."
+                    game.ProcessingObj.DoDisbandUnit(unr)
+                    game.EditObj.OrderUnit = -1
+                    game.EditObj.UnitSelected = -1
+                    DetailNr = -1
+                    res = New OrderResult
+                    res.OK = True
                 End If
                 If Not IsNothing(res) Then
                     If Not res.OK Then ResultText = res.ErrorString & ""
