@@ -163,6 +163,7 @@ Public Class TransferWindowClass
                 If Not IsNothing(res) Then
                     If Not res.OK Then ResultText = res.ErrorString & ""
                     dostuff()
+                    tempreturn.AddCommand(4, 44)
                     tempreturn.AddCommand(4, 12)
                     tempreturn.AddCommand(4, 18)
                     tempreturn.AddCommand(4, 66)
