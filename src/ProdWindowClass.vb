@@ -7,7 +7,7 @@
 ''' production lines (item, percentage, what LocationProductionPrognosis predicts for next round),
 ''' the second the items CanProduceItem allows there. SET LINE puts the chosen item on the chosen
 ''' line, +10% and -10% change its percentage (all lines together at most 100), CLEAR LINE empties
-''' it and SET HQ makes the selected HQ the location's (SetProdHq). Each change runs the prognosis
+''' it and SET HQ makes the selected HQ the location's (SetProdHq) where CanUnitBecomeHQforLoc allows. Each change runs the prognosis
 ''' again. ProdList1 and ProdList2 are the chosen line and item, and go back into TempProdList1-2.
 ''' ALL LOCATIONS puts the production flap (ProdFlapWindowClass, 52) in the map band, with the map
 ''' and side columns taken away and the resource bar over the full width, as EditObj.ProdFlap asks;
@@ -113,7 +113,7 @@ Public Class ProdWindowClass
             ClearId = AddSubPart(New TextButtonPartClass("CLEAR LINE", 140, "Empty line " & ProdList1 + 1, OwnBitmap, 720, 110), 720, 110, 140, 35, 1)
         End If
         If game.EditObj.UnitSelected > -1 And game.EditObj.UnitSelected <= game.Data.UnitCounter Then
-            If game.Data.UnitObj(game.EditObj.UnitSelected).IsHQ And game.Data.UnitObj(game.EditObj.UnitSelected).Regime = game.Data.Turn Then
+            If game.HandyFunctionsObj.CanUnitBecomeHQforLoc(game.EditObj.UnitSelected, locnr) Then
                 HqId = AddSubPart(New TextButtonPartClass("SET HQ", 140, "Make " & game.Data.UnitObj(game.EditObj.UnitSelected).Name & " the HQ of this location", OwnBitmap, 870, 30), 870, 30, 140, 35, 1)
             End If
         End If
