@@ -299,7 +299,8 @@ Public Class OrderWindowClass
                     Next
                     If id = MapSlotId Then
                         ' The big minimap fills the whole band, so the side columns go while it
-                        ' shows and come back with the map.
+                        ' shows and come back with the map; either takes the production flap's place.
+                        game.EditObj.ProdFlap = False
                         If MapSlot = 53 Then
                             MapSlot = 12
                             ret.AddCommand(1, 3)
@@ -317,6 +318,7 @@ Public Class OrderWindowClass
                     End If
                     If id = EndTurnId Then
                         game.EditObj.OrderType = 0
+                        game.EditObj.ProdFlap = False
                         game.EditObj.TempCoordList = New CoordList
                         ret.AddCommand(3, 4)
                         ret.SetFlag(True)
