@@ -34,6 +34,10 @@ Public Class CombatClass
     ' The sides of the target hex the attack comes from (1 = attacked, -1 = not).
     Dim AttackSides As Neighbours
     Dim ConcentricBonus As Single
+    ' Experience points each troop earned (RuleVar 119 a kill, 120 a retreat it caused), and the
+    ' power points each UList entry destroyed (officer xp, RuleVar 35).
+    Dim IScore() As Single
+    Dim UKillPts() As Integer
 
     Public Sub New(ByRef tgame As GameClass)
         game = tgame
@@ -57,6 +61,8 @@ Public Class CombatClass
         BattleEnded = 0
         UCounter = -1
         ICounter = -1
+        ReDim IScore(0)
+        ReDim UKillPts(0)
         AttackSides = New Neighbours
 
         If attackers.counter < 0 Then
@@ -89,6 +95,20 @@ Public Class CombatClass
                 End If
             End If
         Next counter
+
+        ' An air attack takes fire from the anti-air units in reach of the hex (they shoot, but are
+        ' not attacked), and interceptors of the attacker's enemies join the air battle.
+        If CountDefenders() > 0 And (CombatType = 5 Or CombatType = 6) Then
+            For unr = 0 To game.Data.UnitCounter
+                If FindUnit(unr) = -1 And game.Data.UnitObj(unr).X > -1 Then
+                    If game.HandyFunctionsObj.HasUnitAA(unr) > 0 And game.HandyFunctionsObj.CanUnitAA(unr, target, AttackerRegime) Then
+                        AddBattleUnit(unr, 0, 1, False)
+                    ElseIf game.HandyFunctionsObj.CanUnitIntercept(unr, target, AttackerRegime) Then
+                        AddBattleUnit(unr, 0, 0, True)
+                    End If
+                End If
+            Next unr
+        End If
 
         If CountDefenders() = 0 Then
             result.OK = False
@@ -164,7 +184,7 @@ Public Class CombatClass
     Private Function CountDefenders() As Integer
         Dim counter, tot As Integer
         For counter = 0 To UCounter
-            If UList(counter).Uattacker = 0 Then tot += 1
+            If UList(counter).Uattacker = 0 And UList(counter).UAA = 0 And Not UList(counter).UDefIntercept Then tot += 1
         Next counter
         Return tot
     End Function
@@ -174,28 +194,47 @@ Public Class CombatClass
     End Function
 
     ''' <summary>
-    ''' Does a sub-formation of this type fight on this side in this kind of battle? Artillery
-    ''' attacks bring only types with an ArtRange, air attacks only air types (theater 2), other
-    ''' attacks everything but air. Defenders are all in it.
+    ''' Does a sub-formation of this type fight for this UList entry, dist hexes from the target?
+    ''' Artillery attacks bring only types whose ArtRange reaches, air attacks only air types
+    ''' (theater 2), other attacks everything but air. Defenders are all in it, but an anti-air
+    ''' unit around the hex only with the types whose AARange reaches, an interceptor only with
+    ''' its air types.
     ''' </summary>
-    Private Function TakesPart(ByVal sftype As Integer, ByVal attacker As Integer) As Boolean
-        If attacker = 0 Then Return True
-        If CombatType = 3 Or CombatType = 4 Then Return game.Data.SFTypeObj(sftype).ArtRange > 0
+    Private Function TakesPart(ByVal sftype As Integer, ByVal ulistnr As Integer, ByVal dist As Integer) As Boolean
+        If UList(ulistnr).UAA = 1 Then Return game.Data.SFTypeObj(sftype).AARange >= dist
+        If UList(ulistnr).UDefIntercept Then Return game.Data.SFTypeObj(sftype).Theater = 2
+        If UList(ulistnr).Uattacker = 0 Then Return True
+        If CombatType = 3 Or CombatType = 4 Then Return game.Data.SFTypeObj(sftype).ArtRange >= Math.Max(1, dist)
         If CombatType = 5 Or CombatType = 6 Then Return game.Data.SFTypeObj(sftype).Theater = 2
         Return game.Data.SFTypeObj(sftype).Theater <> 2
     End Function
 
-    Private Sub AddBattleUnit(ByVal unr As Integer, ByVal attacker As Integer)
-        Dim counter, sfnr, sftype, troop As Integer
+    Private Sub AddBattleUnit(ByVal unr As Integer, ByVal attacker As Integer, Optional ByVal aa As Integer = 0, Optional ByVal intercept As Boolean = False)
+        Dim counter, sfnr, sftype, troop, dist As Integer
 
         UCounter += 1
         ReDim Preserve UList(UCounter)
+        ReDim Preserve UKillPts(UCounter)
         UList(UCounter).Uattacker = attacker
         UList(UCounter).UNr = unr
+        UList(UCounter).UAA = aa
+        UList(UCounter).UDefIntercept = intercept
         UList(UCounter).UStaffMod = game.HandyFunctionsObj.GetCombatImprovePercent(unr)
+        UList(UCounter).UStaffXpMod = StaffXpMod(unr)
+        dist = game.HandyFunctionsObj.Distance(game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, CombatTarget.x, CombatTarget.y, CombatTarget.map)
         If attacker = 1 Then
             UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestAp(unr, False)
-            If Not InTargetHex(unr) Then
+            If Not InTargetHex(unr) And (CombatType = 3 Or CombatType = 4) Then
+                ' Artillery fires from where it stands, by the ranged rule of CanDoArtAttack: 10
+                ' AP of the sub-formations whose range reaches the target.
+                If CombatType = 3 Then UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestlandartAp(unr, dist)
+                If CombatType = 4 Then UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestseaartAp(unr, dist)
+                UList(UCounter).UApMoveCost = 10
+            ElseIf Not InTargetHex(unr) And (CombatType = 5 Or CombatType = 6) Then
+                ' Aircraft pay their flight to the target out of their air AP.
+                UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestAirAp(unr)
+                UList(UCounter).UApMoveCost = dist * game.NewAIObj.GetSlowestAirSpeed(unr)
+            ElseIf Not InTargetHex(unr) Then
                 UList(UCounter).UApMoveCost = game.HandyFunctionsObj.MoveApCostPreview(unr, game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, CombatTarget.x, CombatTarget.y, CombatTarget.map, True, False, False, False, False, False, False, False, -1, 0, 0).x
             End If
             ' A unit that cannot pay for the attack does not join the fight.
@@ -210,10 +249,12 @@ Public Class CombatClass
         For counter = 0 To game.Data.UnitObj(unr).SFCount
             sfnr = game.Data.UnitObj(unr).SFList(counter)
             sftype = game.Data.SFObj(sfnr).Type
-            If TakesPart(sftype, attacker) Then
+            If TakesPart(sftype, UCounter, dist) Then
                 For troop = 1 To game.Data.SFObj(sfnr).Qty
                     ICounter += 1
                     If ICounter > IList.GetUpperBound(0) Then ReDim Preserve IList(ICounter + 99)
+                    If ICounter > IScore.GetUpperBound(0) Then ReDim Preserve IScore(IList.GetUpperBound(0))
+                    IScore(ICounter) = 0
                     IList(ICounter) = New Individual
                     IList(ICounter).IID = ICounter
                     IList(ICounter).IUnr = unr
@@ -231,6 +272,17 @@ Public Class CombatClass
             End If
         Next counter
     End Sub
+
+    ''' <summary>
+    ''' The staff's share in the experience a unit's troops gain: 1 plus RuleVar 75 times the
+    ''' staff level (staff points to staff needed, at most 100%) of the unit's HQ, as
+    ''' GetCombatImprovePercent weighs the staff for combat. 1 without an HQ.
+    ''' </summary>
+    Private Function StaffXpMod(ByVal unr As Integer) As Single
+        If game.Data.UnitObj(unr).IsHQ = False Then unr = game.Data.UnitObj(unr).HQ
+        If unr = -1 Then Return 1
+        Return 1 + game.Data.RuleVar(75) * Math.Min(1, game.HandyFunctionsObj.GetStaffPoints(unr) / Math.Max(1, game.HandyFunctionsObj.GetStaffNeeded(unr)))
+    End Function
 
     Private Function IsActive(ByVal nr As Integer) As Boolean
         Return IList(nr).IKilled = 0 And IList(nr).IRetreat = 0 And IList(nr).IRetreated = 0
@@ -291,12 +343,13 @@ Public Class CombatClass
 
     ''' <summary>
     ''' Does this individual shoot in this round? Attackers always; defenders not in an artillery
-    ''' attack (unless RuleVar 142 allows fire back), and in an air attack only anti-air types.
+    ''' attack (unless RuleVar 142 allows fire back), and in an air attack only anti-air types and
+    ''' interceptors.
     ''' </summary>
     Private Function Fires(ByVal nr As Integer) As Boolean
         If IList(nr).IAttacker = 1 Then Return True
         If CombatType = 3 Or CombatType = 4 Then Return game.Data.RuleVar(142) = 1
-        If CombatType = 5 Or CombatType = 6 Then Return game.Data.SFTypeObj(IList(nr).ISFType).AARange > 0
+        If CombatType = 5 Or CombatType = 6 Then Return game.Data.SFTypeObj(IList(nr).ISFType).AARange > 0 Or UList(IList(nr).IUlistNr).UDefIntercept
         Return True
     End Function
 
@@ -331,7 +384,7 @@ Public Class CombatClass
             Next counter
         End If
 
-        ' Who can still be shot at, per side.
+        ' Who can still be shot at, per side (not the anti-air units around the hex).
         For side = 0 To 1
             targets(side) = New Integer(ICounter + 1) {}
             tcount(side) = -1
@@ -339,8 +392,10 @@ Public Class CombatClass
         For counter = 0 To ICounter
             If IsActive(counter) Then
                 side = IList(counter).IAttacker
-                tcount(side) += 1
-                targets(side)(tcount(side)) = counter
+                If UList(IList(counter).IUlistNr).UAA = 0 Then
+                    tcount(side) += 1
+                    targets(side)(tcount(side)) = counter
+                End If
                 IList(counter).IBattleRounds += 1
                 IList(counter).AttackCount = 0
                 IList(counter).AttackedCount = 0
@@ -381,6 +436,14 @@ Public Class CombatClass
                             KillIndividual(counter)
                         ElseIf roll < game.Data.SFTypeObj(IList(counter).ISFType).KillPercent + game.Data.SFTypeObj(IList(counter).ISFType).RetreatPercent Then
                             RetreatIndividual(counter)
+                        End If
+                        ' The shooter scores the kill or the retreat (xp points and, for the
+                        ' officer, the power points destroyed).
+                        If IList(counter).IKilled > 0 Then
+                            IScore(shotby(counter)) += game.Data.RuleVar(119)
+                            UKillPts(IList(shotby(counter)).IUlistNr) += game.Data.SFTypeObj(IList(counter).ISFType).PowerPts
+                        ElseIf IList(counter).IRetreat > 0 Then
+                            IScore(shotby(counter)) += game.Data.RuleVar(120)
                         End If
                     End If
                 Next tries
@@ -494,7 +557,7 @@ Public Class CombatClass
         Dim canharm As Boolean
 
         For counter = 0 To ICounter
-            If IsActive(counter) Then active(IList(counter).IAttacker) += 1
+            If IsActive(counter) And UList(IList(counter).IUlistNr).UAA = 0 Then active(IList(counter).IAttacker) += 1
         Next counter
 
         If active(0) = 0 And active(1) > 0 Then
@@ -597,6 +660,7 @@ Public Class CombatClass
                 AddStatistics(sftype, lossreg, killreg)
             End If
         Next counter
+        GainExperience()
 
         ' AP spent, readiness for a panicked unit's morale, and the attack is on record.
         For counter = 0 To UCounter
@@ -707,6 +771,47 @@ Public Class CombatClass
                 IList(counter).ISFNr = sfnr - nr
             End If
         Next counter
+    End Sub
+
+    ''' <summary>
+    ''' Experience from the battle. A surviving troop gains its xp points (RuleVar 119 a kill, 120
+    ''' a retreat it caused) times its unit's staff modifier (RuleVar 75), times its side's power
+    ''' modifier (enemy power points to its own side's, held between RuleVar 117 and 118), times
+    ''' the growth modifier (1 - xp/100) ^ RuleVar 80; a sub-formation takes the average xp of its
+    ''' surviving troops, at most RuleVar 81. An officer (the unit's historical unit) gains 1 xp
+    ''' per RuleVar 35 power points his unit destroyed.
+    ''' </summary>
+    Private Sub GainExperience()
+        Dim counter, sfnr, side, his As Integer
+        Dim pts(1), powermod(1), gain As Single
+        Dim xpsum(game.Data.SFCounter) As Single
+        Dim xpn(game.Data.SFCounter) As Integer
+
+        For counter = 0 To ICounter
+            pts(IList(counter).IAttacker) += game.Data.SFTypeObj(IList(counter).ISFType).PowerPts
+        Next counter
+        For side = 0 To 1
+            If pts(side) > 0 Then powermod(side) = pts(1 - side) / pts(side)
+            powermod(side) = Math.Min(Math.Max(powermod(side), game.Data.RuleVar(117)), game.Data.RuleVar(118))
+        Next side
+        For counter = 0 To ICounter
+            If IList(counter).IKilled = 0 Then
+                gain = IScore(counter) * UList(IList(counter).IUlistNr).UStaffXpMod * powermod(IList(counter).IAttacker)
+                gain = gain * Math.Max(0, 1 - IList(counter).IXp / 100) ^ game.Data.RuleVar(80)
+                sfnr = IList(counter).ISFNr
+                xpsum(sfnr) += IList(counter).IXp + gain
+                xpn(sfnr) += 1
+            End If
+        Next counter
+        For sfnr = 0 To game.Data.SFCounter
+            If xpn(sfnr) > 0 Then game.Data.SFObj(sfnr).Xp = Math.Min(game.Data.RuleVar(81), Int(xpsum(sfnr) / xpn(sfnr)))
+        Next sfnr
+        If game.Data.RuleVar(35) > 0 Then
+            For counter = 0 To UCounter
+                his = game.Data.UnitObj(UList(counter).UNr).Historical
+                If his > -1 Then game.Data.HistoricalUnitObj(his).Xp += Int(UKillPts(counter) / game.Data.RuleVar(35))
+            Next counter
+        End If
     End Sub
 
     Private Function IsInList(ByVal list() As Integer, ByVal listcounter As Integer, ByVal value As Integer) As Boolean

@@ -425,8 +425,10 @@ Partial Public Class NewAIClass
     ''' The subformation item type that best fills AI role `role` (highest AIRoleScore, above 0) for
     ''' the location's production, only items the location can produce when mustBeProducible.
     ''' randomPercent lets each score vary by up to that percentage, so equal choices alternate.
-    ''' The unit and the production points say what the item is for and don't change the pick.
-    ''' -1 when no item fits.
+    ''' The item is for unit unr: a type of the reinforcement type its troops are made of scores
+    ''' more, by that share of the unit's power (GetReinforcementTypePercent). With prodpts
+    ''' given, an item costing more than prodpts scores by the part of it they pay. -1 when no
+    ''' item fits.
     ''' </summary>
     Public Function FindBestSuitedItemType(ByVal unr As Integer, ByVal role As Integer, ByVal prodpts As Integer, ByVal loc As Integer, ByVal mustBeProducible As Boolean, ByVal randomPercent As Integer) As Integer
         Dim best As Integer = -1
@@ -437,6 +439,8 @@ Partial Public Class NewAIClass
                 Dim sc As Single = game.Data.SFTypeObj(sft).AIRoleScore(role)
                 If sc > 0 Then
                     If mustBeProducible = False OrElse game.HandyFunctionsObj.CanProduceItem(loc, game.Data.Turn, it, -1, False, True).result = True Then
+                        If unr > -1 Then sc = sc * (1 + GetReinforcementTypePercent(unr, game.Data.SFTypeObj(sft).ReinforcementType) / 100)
+                        If prodpts > 0 And game.Data.ItemTypeObj(it).ProdWeight > prodpts Then sc = sc * prodpts / game.Data.ItemTypeObj(it).ProdWeight
                         sc = sc * (1 + Rnd() * randomPercent / 100)
                         If sc > bestscore Then
                             bestscore = sc
