@@ -771,6 +771,45 @@ Public Class CombatClass
                 IList(counter).ISFNr = sfnr - nr
             End If
         Next counter
+        CargoLoss()
+    End Sub
+
+    ''' <summary>
+    ''' A transport that was hit loses the cargo beyond what it can still carry
+    ''' (HandyFunctionsclass CheckCargoLoss); passengers and transports left with nothing are
+    ''' removed. Troops in IList follow their sub-formations to the numbers they have after it.
+    ''' </summary>
+    Private Sub CargoLoss()
+        Dim counter, k, sfcount As Integer
+        Dim ul As New UnitList
+        Dim sfs(ICounter + 1) As SFClass
+
+        For counter = 0 To ICounter
+            If IList(counter).ISFNr > -1 Then sfs(counter) = game.Data.SFObj(IList(counter).ISFNr)
+        Next counter
+        sfcount = game.Data.SFCounter
+        For counter = 0 To UCounter
+            If UList(counter).UDead > 0 Then
+                If game.HandyFunctionsObj.CheckCargoLoss(UList(counter).UNr, ul, AttackerRegime, DefenderRegime) = 1 Then ul.add(UList(counter).UNr, -1)
+            End If
+        Next counter
+        If game.Data.SFCounter < sfcount Then
+            For counter = 0 To ICounter
+                If IList(counter).ISFNr > -1 Then
+                    IList(counter).ISFNr = -1
+                    For k = 0 To game.Data.SFCounter
+                        If game.Data.SFObj(k) Is sfs(counter) Then IList(counter).ISFNr = k
+                    Next k
+                End If
+            Next counter
+        End If
+        SortDown(ul.unr, ul.counter)
+        For counter = 0 To ul.counter
+            If counter = 0 OrElse ul.unr(counter) <> ul.unr(counter - 1) Then
+                game.Data.RemoveUnit(ul.unr(counter), game)
+                DropUnitFromLists(ul.unr(counter))
+            End If
+        Next counter
     End Sub
 
     ''' <summary>
