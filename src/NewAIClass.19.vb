@@ -212,7 +212,7 @@ Partial Public Class NewAIClass
 
                         ' The walk ends when the real value reaches 0 or the chain leaves the map.
                         ' A start hex with value 0 means no walk and no penalty.
-                        Do While cpoint.onmap = True And EasyOK = True And SupplyMatrixReal(cpoint.x, cpoint.y) <> 0
+                        Do While cpoint.onmap = True AndAlso EasyOK = True AndAlso SupplyMatrixReal(cpoint.x, cpoint.y) <> 0
                             EasyOK = False
                             If SupplyMatrixReal(cpoint.x, cpoint.y) <= game.Data.RuleVar(52) Then
                                 cpoint2 = SupplyMatrixRealCameFrom(cpoint.x, cpoint.y)

@@ -250,7 +250,7 @@ Partial Public Class NewAIClass
     ''' <summary>
     ''' Scores one plan of moves (Data1 the move-matrix slot, Data3/Data4 the planned hex, Weight 1
     ''' or more for a real move). The planned hexes become the units' TempX/TempY (a unit of the
-    ''' move matrix without a move in the plan stays on its hex), then the
+    ''' move matrix without a move in the plan gets -1, "no planned move"), then the
     ''' gains (hex occupation and HQ, attacks on the planned positions, entrenchment, closing in on
     ''' the markers, reconquest of the leadership hexes) are added and the enemy's answers
     ''' (counterattacks, counter moves, being encircled) taken off. The order is the one the parts
@@ -265,8 +265,8 @@ Partial Public Class NewAIClass
         For n = 1 To MoveMatrixCounter
             u = MoveMatrixUnit(n)
             If u > -1 Then
-                game.Data.UnitObj(u).TempX = game.Data.UnitObj(u).X
-                game.Data.UnitObj(u).TempY = game.Data.UnitObj(u).Y
+                game.Data.UnitObj(u).TempX = -1
+                game.Data.UnitObj(u).TempY = -1
             End If
         Next n
         If IsNothing(tmove) Then Return -9999
