@@ -901,6 +901,10 @@ Partial Public Class NewAIClass
 
                 tempx = game.Data.UnitObj(mu).TempX
                 tempy = game.Data.UnitObj(mu).TempY
+                If tempx = -1 Then
+                    tempx = game.Data.UnitObj(mu).X
+                    tempy = game.Data.UnitObj(mu).Y
+                End If
                 ' Every HQ in the move matrix with an AIGroup is penalised at its planned hex,
                 ' and all penalties come off the same pts.
                 If game.Data.UnitObj(mu).IsHQ And game.Data.UnitObj(mu).AIGroup > -1 Then

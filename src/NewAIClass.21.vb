@@ -147,6 +147,12 @@ Partial Public Class NewAIClass
         For dd = 1 To MoveMatrixCounter
             u = MoveMatrixUnit(dd)
             If game.Data.UnitObj(u).IsHQ = True Or game.Data.UnitObj(u).TempCategory = 3 Then
+                xx = game.Data.UnitObj(u).TempX
+                yy = game.Data.UnitObj(u).TempY
+                If xx = -1 Then
+                    xx = game.Data.UnitObj(u).X
+                    yy = game.Data.UnitObj(u).Y
+                End If
                 mindist = 0
                 dist = 0
                 Enemy = 0
@@ -167,8 +173,8 @@ Partial Public Class NewAIClass
                     If game.Data.RuleVar(362) > 0 Then range = game.Data.RuleVar(362)
                 End If
                 mindist = 99
-                For x1 = game.Data.UnitObj(u).TempX - range To game.Data.UnitObj(u).TempX + range
-                    For y1 = game.Data.UnitObj(u).TempY - range To game.Data.UnitObj(u).TempY + range
+                For x1 = xx - range To xx + range
+                    For y1 = yy - range To yy + range
                         ' The square scan is a bounding box only. The hex distance below is what
                         ' decides whether an enemy is within range.
                         If x1 > -1 And y1 > -1 And x1 <= game.Data.MapObj(0).MapWidth And y1 <= game.Data.MapObj(0).MapHeight Then
@@ -199,7 +205,7 @@ Partial Public Class NewAIClass
                                     Next
 
                                     If Enemy = 1 Then
-                                        dist = game.HandyFunctionsObj.Distance(game.Data.UnitObj(u).TempX, game.Data.UnitObj(u).TempY, 0, x1, y1, 0, 9999)
+                                        dist = game.HandyFunctionsObj.Distance(xx, yy, 0, x1, y1, 0, 9999)
                                         If dist < mindist Then mindist = dist
                                     End If
                                 End If
@@ -232,7 +238,7 @@ Partial Public Class NewAIClass
                         End If
                     End If
                 End If
-                If game.HandyFunctionsObj.IsHexPort(game.Data.UnitObj(u).TempX, game.Data.UnitObj(u).TempY, 0) Then
+                If game.HandyFunctionsObj.IsHexPort(xx, yy, 0) Then
                     If makelog = True Then AddLog("HQ or Air unit in port hex. ")
                     weight = 100
                     If game.Data.RuleVar(364) > 0 Then weight = game.Data.RuleVar(364)

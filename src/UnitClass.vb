@@ -138,6 +138,10 @@ Imports System.Runtime.Serialization.Formatters.Binary
         FreeCombatY = -1
         LastAP = -1
         LastSupplyPercent = -1
+        AIAttack = -1
+        AIDefend = -1
+        AIFallback = -1
+        AIFollowup = -1
         AIGroup = -1
         AIUnitGoal = AIGoal.None
         FinalX = -1

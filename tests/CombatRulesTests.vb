@@ -154,4 +154,49 @@ Public Class CombatRulesTests
         Assert.Equal(1, game.AIObj.FindBestSuitedItemType(first, NewAIClass.ROLEINFANTRY, 20, -1, False, 0))
     End Sub
 
+    <Fact>
+    Public Sub AnAIUnitThePlanLeavesInPlaceIsNotMoved()
+        ' Red (the AI) holds the east, Blue's prize 5,5 the west; Red's division stands at 7,5 and
+        ' its HQ, which can't move (move type 1 costs 9999), in the corner 9,9, where no marker lies.
+        MakeScenario(True)
+        For x As Integer = 0 To 10
+            For y As Integer = 0 To 10
+                If x < 6 Then game.Data.MapObj(0).HexObj(x, y).Regime = 1
+            Next
+        Next
+        game.Data.RuleVar(357) = 1
+        game.Data.MapObj(0).HexObj(5, 5).VP = 5
+        game.Data.MapObj(0).HexObj(8, 5).VP = 1
+        game.Data.SFTypeObj(3).MoveType = 1
+        game.Data.LandscapeTypeObj(0).MoveCost(1) = 9999
+        Dim c As Coordinate
+        c.x = 7 : c.y = 5
+        Dim red As Integer = AddUnit(c, 0, 0, 10)
+        c.x = 9 : c.y = 9
+        Dim hq As Integer = AddUnit(c, 0, 3, 1)
+        game.Data.UnitObj(hq).IsHQ = True
+        game.Data.UnitObj(red).HQ = hq
+        AddUnit(target, 1, 0, 2)
+        game.Data.RuleVar(843) = 0
+        game.Data.DontShowAIMove = True
+        game.Data.Round = 0
+        game.EditObj.AutoSave = False
+        ReDim game.EditObj.TempValue(0)
+        game.EditObj.TempValue(0) = New MapMatrix2(10, 10)
+
+        ' The game loop runs Red's turn on the AI thread; a plan that leaves the HQ out scores it
+        ' with TempX -1 ("no planned move").
+        Dim screen As New GameLoopScreenClass(game, game.FormRef)
+        Dim ret As ScreenReturnClass = screen.HandleTimer()
+        Dim started As Date = Now
+        Do While ret.NewScreen = 0 And Now.Subtract(started).TotalSeconds < 300
+            System.Threading.Thread.Sleep(50)
+            ret = screen.HandleTimer()
+        Loop
+        Assert.Equal(4, ret.NewScreen)
+        Assert.Equal(9, game.Data.UnitObj(hq).X)
+        Assert.Equal(9, game.Data.UnitObj(hq).Y)
+        Assert.Equal(-1, game.Data.UnitObj(hq).TempX)
+    End Sub
+
 End Class
