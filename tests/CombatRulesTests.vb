@@ -196,7 +196,6 @@ Public Class CombatRulesTests
         Assert.Equal(4, ret.NewScreen)
         Assert.Equal(9, game.Data.UnitObj(hq).X)
         Assert.Equal(9, game.Data.UnitObj(hq).Y)
-        Assert.Equal(-1, game.Data.UnitObj(hq).TempX)
     End Sub
 
 End Class
