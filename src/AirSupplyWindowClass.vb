@@ -15,11 +15,7 @@ Public Class AirSupplyWindowClass
 
     Public Sub New(ByRef tGame As GameClass, ByVal screenbitmap As Bitmap, ByVal sx As Integer, ByVal sy As Integer)
         MyBase.New(tGame, 1024, 200, 99, -1, False, 0, True, "", True, screenbitmap, sx, sy, False)
-        UnitNr = game.EditObj.UnitSelected
-        If UnitNr > game.Data.UnitCounter Then UnitNr = -1
-        If UnitNr > -1 Then
-            If game.Data.UnitObj(UnitNr).Regime <> game.Data.Turn Then UnitNr = -1
-        End If
+        UnitNr = OwnSelectedUnit()
         game.EditObj.OrderType = 34
         ResultText = ""
         dostuff()

@@ -36,9 +36,8 @@ Public Class BuildWindowClass
     ''' The selected unit when it belongs to the regime on turn and stands on the selected hex, else -1.
     ''' </summary>
     Private Function Builder() As Integer
-        Dim unr As Integer = game.EditObj.UnitSelected
-        If unr < 0 Or unr > game.Data.UnitCounter Then Return -1
-        If game.Data.UnitObj(unr).Regime <> game.Data.Turn Then Return -1
+        Dim unr As Integer = OwnSelectedUnit()
+        If unr = -1 Then Return -1
         If game.Data.UnitObj(unr).X <> game.SelectX Or game.Data.UnitObj(unr).Y <> game.SelectY Or game.Data.UnitObj(unr).Map <> game.EditObj.MapSelected Then Return -1
         Return unr
     End Function

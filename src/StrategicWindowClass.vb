@@ -16,10 +16,9 @@ Public Class StrategicWindowClass
 
     Public Sub New(ByRef tGame As GameClass, ByVal screenbitmap As Bitmap, ByVal sx As Integer, ByVal sy As Integer)
         MyBase.New(tGame, 1024, 200, 99, -1, False, 0, True, "", True, screenbitmap, sx, sy, False)
-        Dim unr As Integer = game.EditObj.UnitSelected
-        If unr > game.Data.UnitCounter Then unr = -1
+        Dim unr As Integer = OwnSelectedUnit()
         If unr > -1 Then
-            If game.Data.UnitObj(unr).Regime <> game.Data.Turn Or Not game.NewAIObj.CanBeStrategiclyTransferred(unr) Then unr = -1
+            If Not game.NewAIObj.CanBeStrategiclyTransferred(unr) Then unr = -1
         End If
         game.EditObj.OrderTarget = unr
         game.EditObj.OrderUnit = -1

@@ -25,10 +25,7 @@ Public Class TransferWindowClass
 
     Public Sub New(ByRef tGame As GameClass, ByVal screenbitmap As Bitmap, ByVal sx As Integer, ByVal sy As Integer)
         MyBase.New(tGame, 1024, 200, 99, -1, False, 0, True, "", True, screenbitmap, sx, sy, False)
-        game.EditObj.OrderUnit = -1
-        If game.EditObj.UnitSelected > -1 And game.EditObj.UnitSelected <= game.Data.UnitCounter Then
-            If game.Data.UnitObj(game.EditObj.UnitSelected).Regime = game.Data.Turn Then game.EditObj.OrderUnit = game.EditObj.UnitSelected
-        End If
+        game.EditObj.OrderUnit = OwnSelectedUnit()
         game.EditObj.OrderType = 12
         DetailNr = -1
         ResultText = ""

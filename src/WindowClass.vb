@@ -405,6 +405,17 @@ Public MustInherit Class WindowClass
     End Function
 
     ''' <summary>
+    ''' The selected unit when it is one of the regime on turn, else -1: the unit a bottom panel of
+    ''' the play screen works on.
+    ''' </summary>
+    Protected Function OwnSelectedUnit() As Integer
+        Dim unr As Integer = game.EditObj.UnitSelected
+        If unr < 0 Or unr > game.Data.UnitCounter Then Return -1
+        If game.Data.UnitObj(unr).Regime <> game.Data.Turn Then Return -1
+        Return unr
+    End Function
+
+    ''' <summary>
     ''' Redraws the window from the game's state; here every part repaints.
     ''' </summary>
     Public Overridable Sub DoRefresh()
