@@ -224,19 +224,21 @@ Public Class CombatClass
         dist = game.HandyFunctionsObj.Distance(game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, CombatTarget.x, CombatTarget.y, CombatTarget.map)
         If attacker = 1 Then
             UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestAp(unr, False)
-            If Not InTargetHex(unr) And (CombatType = 3 Or CombatType = 4) Then
-                ' Artillery fires from where it stands, by the ranged rule of CanDoArtAttack: 10
-                ' AP of the sub-formations whose range reaches the target (none: it can't fire).
-                If CombatType = 3 Then UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestlandartAp(unr, dist)
-                If CombatType = 4 Then UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestseaartAp(unr, dist)
-                If game.HandyFunctionsObj.GetMaxArtRange(unr, CombatType - 3) < dist Then UList(UCounter).UMaxApToSpend = 0
-                UList(UCounter).UApMoveCost = 10
-            ElseIf Not InTargetHex(unr) And (CombatType = 5 Or CombatType = 6) Then
-                ' Aircraft pay their flight to the target out of their air AP.
-                UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestAirAp(unr)
-                UList(UCounter).UApMoveCost = dist * Math.Max(0, game.NewAIObj.GetSlowestAirSpeed(unr))
-            ElseIf Not InTargetHex(unr) Then
-                UList(UCounter).UApMoveCost = game.HandyFunctionsObj.MoveApCostPreview(unr, game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, CombatTarget.x, CombatTarget.y, CombatTarget.map, True, False, False, False, False, False, False, False, -1, 0, 0).x
+            If Not InTargetHex(unr) Then
+                If CombatType = 3 Or CombatType = 4 Then
+                    ' Artillery fires from where it stands, by the ranged rule of CanDoArtAttack: 10
+                    ' AP of the sub-formations whose range reaches the target (none: it can't fire).
+                    If CombatType = 3 Then UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestlandartAp(unr, dist)
+                    If CombatType = 4 Then UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestseaartAp(unr, dist)
+                    If game.HandyFunctionsObj.GetMaxArtRange(unr, CombatType - 3) < dist Then UList(UCounter).UMaxApToSpend = 0
+                    UList(UCounter).UApMoveCost = 10
+                ElseIf CombatType = 5 Or CombatType = 6 Then
+                    ' Aircraft pay their flight to the target out of their air AP.
+                    UList(UCounter).UMaxApToSpend = game.HandyFunctionsObj.GetLowestAirAp(unr)
+                    UList(UCounter).UApMoveCost = dist * Math.Max(0, game.NewAIObj.GetSlowestAirSpeed(unr))
+                Else
+                    UList(UCounter).UApMoveCost = game.HandyFunctionsObj.MoveApCostPreview(unr, game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, CombatTarget.x, CombatTarget.y, CombatTarget.map, True, False, False, False, False, False, False, False, -1, 0, 0).x
+                End If
             End If
             ' A unit that cannot pay for the attack does not join the fight.
             If UList(UCounter).UApMoveCost > UList(UCounter).UMaxApToSpend Then
