@@ -7,7 +7,8 @@
 ''' RepairLocation and BlowLocation, and for each side of the hex (1 to 6) INFRA calls BuildInfra
 ''' where the builder CanUnitInfra and CanConstructBridge or CanAddRoadToHex allow a bridge or road
 ''' that way, and BLOW calls BlowBridge where CanWeBlowBridge and CanBlowBridge allow it; the hexes
-''' across the bridges are then marked on the map (BlowBridgeHexHighlight). The line at the bottom shows the result.
+''' across the bridges then get TempValue 0 (BlowBridgeHexHighlight), which the map shows only while
+''' a map order runs, so no mark shows under this panel. The line at the bottom shows the result.
 ''' </summary>
 Public Class BuildWindowClass
     Inherits WindowClass
