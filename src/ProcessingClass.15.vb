@@ -63,7 +63,7 @@ Partial Public Class ProcessingClass
     ''' <summary>
     ''' Starts the turn of the regime on turn, before its login (or its AI): vassals' hexes and
     ''' units join it (SetUberOn), AP penalties and moves reset, neutral hexes next to it are taken
-    ''' (RuleVar 79), its recon and ZOC are rebuilt and ZOC conquest done, then production,
+    ''' (RuleVar 79), its recon and ZOC are rebuilt and ZOC conquest done, then anti-supply, production,
     ''' reinforcement, capacity, supply, supply use and AP (ApToSf, before DoTraining clears the
     ''' given-unit flag it reads), entrenchment, morale, training, location repair, cards and auto
     ''' events, and the TimeCheck events (which test CheckTurn and CheckRound themselves). A human
@@ -77,6 +77,7 @@ Partial Public Class ProcessingClass
         If game.Data.RuleVar(79) = 1 Then AutoConquerNeutral(regnr)
         SetInitialReconAndZOC(regnr)
         IntialZOCConquestCheck(regnr)
+        game.HandyFunctionsObj.DoAntiInfraDammage()
         LocationProduction()
         DoAutoReinforce()
         SetCapForUnitS()
