@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Bottom panel of the play screen (code 28): raising a new unit. It works on the selected hex:
-''' NEW UNIT and NEW HQ call NewUnit there for the regime on turn, which pays RuleVar(46) or
-''' RuleVar(47) political points, and the line under them shows the result.
+''' NEW UNIT and NEW HQ, offered while the regime on turn has the RuleVar(46) or RuleVar(47)
+''' political points NewUnit takes, call it there, and the line under them shows the result.
 ''' </summary>
 Public Class NewUnitWindowClass
     Inherits WindowClass
@@ -37,8 +37,8 @@ Public Class NewUnitWindowClass
         If game.SelectX > -1 And game.SelectY > -1 Then
             If game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).Regime = reg Then
                 DrawMod.DrawTextColoured(g, "At hex " & game.SelectX & "," & game.SelectY, game.VicFont3, 10, 60, Color.White)
-                UnitId = AddSubPart(New TextButtonPartClass("NEW UNIT", 160, "Raise a new unit at the selected hex", OwnBitmap, 10, 90), 10, 90, 160, 35, 1)
-                HqId = AddSubPart(New TextButtonPartClass("NEW HQ", 160, "Raise a new HQ at the selected hex", OwnBitmap, 180, 90), 180, 90, 160, 35, 1)
+                If game.Data.RegimeObj(reg).ResPts >= game.Data.RuleVar(46) Then UnitId = AddSubPart(New TextButtonPartClass("NEW UNIT", 160, "Raise a new unit at the selected hex", OwnBitmap, 10, 90), 10, 90, 160, 35, 1)
+                If game.Data.RegimeObj(reg).ResPts >= game.Data.RuleVar(47) Then HqId = AddSubPart(New TextButtonPartClass("NEW HQ", 160, "Raise a new HQ at the selected hex", OwnBitmap, 180, 90), 180, 90, 160, 35, 1)
             Else
                 DrawMod.DrawTextColoured(g, "Select a hex of your own on the map.", game.VicFont3, 10, 60, Color.White)
             End If

@@ -3,7 +3,9 @@
 ''' opens, when it is one of the regime on turn, is the one it works on. The list holds the officers waiting in the pool of the regime on
 ''' turn (historical records with Pool set for that regime). RECRUIT calls RecruitOfficer, which
 ''' pays RuleVar(345) and adds one from the regime's officer list; ASSIGN puts the chosen officer on
-''' the unit with SwapOfficer (a unit that has an officer trades records with the pool). MAKE HQ
+''' the unit with SwapOfficer (a unit that has an officer trades records with the pool), which pays
+''' the chosen officer's PP and the unit's officer's negative PP. Each is offered only when the
+''' regime's political points cover it. MAKE HQ
 ''' calls DoMakeHQ on the unit. The panel sets OrderType 45, so an HQ clicked on the map becomes
 ''' EditObj.OrderUnit, and SET HQ calls SetUnitHq to put the unit under it where CanUnitBecomeHQfor
 ''' allows it. The line at the bottom
@@ -37,7 +39,7 @@ Public Class OfficerPoolWindowClass
 
     Public Sub dostuff()
         Dim g As Graphics
-        Dim i, sel, hq As Integer
+        Dim i, sel, hq, cost As Integer
         Dim reg As Integer = game.Data.Turn
         If ListId > 0 Then RemoveSubPart(ListId) : ListId = 0
         If RecruitId > 0 Then RemoveSubPart(RecruitId) : RecruitId = 0
@@ -61,16 +63,17 @@ Public Class OfficerPoolWindowClass
             End If
         Next
         ListId = AddSubPart(New ATListSubPartClass(ListObj, 8, 400, sel, game, True, "Officer                                  PP", False, True, 0, True, 80, True, OwnBitmap, 10, 24), 10, 24, 400, 176, 0)
-        RecruitId = AddSubPart(New TextButtonPartClass("RECRUIT", 160, "Recruit an officer for " & game.Data.RuleVar(345) & " political points", OwnBitmap, 430, 30), 430, 30, 160, 35, 1)
+        If game.Data.RegimeObj(reg).ResPts >= game.Data.RuleVar(345) Then RecruitId = AddSubPart(New TextButtonPartClass("RECRUIT", 160, "Recruit an officer for " & game.Data.RuleVar(345) & " political points", OwnBitmap, 430, 30), 430, 30, 160, 35, 1)
         If UnitNr > -1 Then
             If game.Data.UnitObj(UnitNr).Historical > -1 Then
                 DrawMod.DrawTextColoured(g, "Unit: " & game.Data.UnitObj(UnitNr).Name & ", officer " & game.Data.HistoricalUnitObj(game.Data.UnitObj(UnitNr).Historical).CommanderName, game.VicFont3, 600, 30, Color.White)
+                cost = Math.Max(-game.Data.HistoricalUnitObj(game.Data.UnitObj(UnitNr).Historical).PP, 0)
             Else
                 DrawMod.DrawTextColoured(g, "Unit: " & game.Data.UnitObj(UnitNr).Name & ", no officer", game.VicFont3, 600, 30, Color.White)
             End If
             hq = game.Data.UnitObj(UnitNr).HQ
             If hq > -1 Then DrawMod.DrawTextColoured(g, "HQ: " & game.Data.UnitObj(hq).Name, game.VicFont3, 600, 50, Color.White)
-            If sel > -1 Then
+            If sel > -1 AndAlso game.Data.RegimeObj(reg).ResPts >= cost + Math.Max(game.Data.HistoricalUnitObj(DetailNr).PP, 0) Then
                 AssignId = AddSubPart(New TextButtonPartClass("ASSIGN", 160, "Put the chosen officer on " & game.Data.UnitObj(UnitNr).Name, OwnBitmap, 430, 75), 430, 75, 160, 35, 1)
             End If
             MakeHqId = AddSubPart(New TextButtonPartClass("MAKE HQ", 160, "Make " & game.Data.UnitObj(UnitNr).Name & " an HQ or a unit again", OwnBitmap, 600, 75), 600, 75, 160, 35, 1)

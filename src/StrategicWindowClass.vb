@@ -3,9 +3,9 @@
 ''' selected when the panel opens, when it is one of the regime on turn that
 ''' CanBeStrategiclyTransferred, is the one moved (EditObj.OrderTarget) and its HQ, or the unit
 ''' itself when it is an HQ, carries it (EditObj.OrderUnit). The panel sets OrderType 18, so the
-''' next hex clicked on the map becomes the target (TargetX, TargetY). BY LAND, BY SEA and BY AIR
-''' call DoStrategicTransfer in that theater, paid from the HQ's capacity shown; the line at the
-''' bottom shows the result.
+''' next hex clicked on the map becomes the target (TargetX, TargetY). BY LAND, BY SEA and BY AIR,
+''' offered where the HQ's capacity shown covers what it takes, call DoStrategicTransfer in that
+''' theater; the line at the bottom shows the result.
 ''' </summary>
 Public Class StrategicWindowClass
     Inherits WindowClass
@@ -40,6 +40,25 @@ Public Class StrategicWindowClass
         dostuff()
     End Sub
 
+    ' The capacity DoStrategicTransfer takes in theater: the theater's predicted path from the HQ to
+    ' the target and the unit (RuleVar(350) = 0), or from the unit to the target, plus RuleVar(351),
+    ' times the unit's weight. RuleVar(802) = 1 makes capacity unlimited; an AI with RuleVar(253) = 1
+    ' pays none.
+    Private Function CanPay(ByVal theater As Integer) As Boolean
+        Dim unrS As Integer = game.EditObj.OrderTarget
+        Dim unrH As Integer = game.EditObj.OrderUnit
+        Dim unrF As Integer = IIf(game.Data.RuleVar(350) = 0, unrH, unrS)
+        Dim trsp As Integer
+        If game.Data.RuleVar(802) = 1 Or (game.Data.RegimeObj(game.Data.Turn).AI And game.Data.RuleVar(253) = 1) Then Return True
+        game.HandyFunctionsObj.MakeMovePrediction2(game.Data.UnitObj(unrH).Regime, game.Data.RuleVar(theater), IIf(theater = 1, 1, 0), game.Data.RuleVar(78), game.Data.UnitObj(unrF).X, game.Data.UnitObj(unrF).Y, game.Data.UnitObj(unrF).Map, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0)
+        trsp = game.EditObj.TempValue(game.EditObj.MapSelected).Value(game.EditObj.TargetX, game.EditObj.TargetY)
+        If game.Data.RuleVar(350) = 0 Then trsp += game.EditObj.TempValue(game.Data.UnitObj(unrS).Map).Value(game.Data.UnitObj(unrS).X, game.Data.UnitObj(unrS).Y)
+        trsp = Int(CInt(trsp + game.Data.RuleVar(351)) * game.HandyFunctionsObj.GetUnitWeight(unrS, True))
+        If theater = 0 Then Return game.Data.UnitObj(unrH).LandCap >= trsp
+        If theater = 1 Then Return game.Data.UnitObj(unrH).NavyCap >= trsp
+        Return game.Data.UnitObj(unrH).AirCap >= trsp
+    End Function
+
     Public Sub dostuff()
         Dim g As Graphics
         Dim unrS, unrH As Integer
@@ -61,9 +80,9 @@ Public Class StrategicWindowClass
         DrawMod.DrawTextColoured(g, "Carried by " & game.Data.UnitObj(unrH).Name & ": land " & game.Data.UnitObj(unrH).LandCap & ", sea " & game.Data.UnitObj(unrH).NavyCap & ", air " & game.Data.UnitObj(unrH).AirCap, game.VicFont3, 10, 55, Color.White)
         If game.EditObj.TargetX > -1 And game.EditObj.TargetY > -1 Then
             DrawMod.DrawTextColoured(g, "Target: " & game.EditObj.TargetX & "," & game.EditObj.TargetY, game.VicFont3, 10, 75, Color.White)
-            LandId = AddSubPart(New TextButtonPartClass("BY LAND", 160, "Transfer the unit to the target by land", OwnBitmap, 10, 100), 10, 100, 160, 35, 1)
-            SeaId = AddSubPart(New TextButtonPartClass("BY SEA", 160, "Transfer the unit to the target by sea", OwnBitmap, 180, 100), 180, 100, 160, 35, 1)
-            AirId = AddSubPart(New TextButtonPartClass("BY AIR", 160, "Transfer the unit to the target by air", OwnBitmap, 350, 100), 350, 100, 160, 35, 1)
+            If CanPay(0) Then LandId = AddSubPart(New TextButtonPartClass("BY LAND", 160, "Transfer the unit to the target by land", OwnBitmap, 10, 100), 10, 100, 160, 35, 1)
+            If CanPay(1) Then SeaId = AddSubPart(New TextButtonPartClass("BY SEA", 160, "Transfer the unit to the target by sea", OwnBitmap, 180, 100), 180, 100, 160, 35, 1)
+            If CanPay(2) Then AirId = AddSubPart(New TextButtonPartClass("BY AIR", 160, "Transfer the unit to the target by air", OwnBitmap, 350, 100), 350, 100, 160, 35, 1)
         Else
             DrawMod.DrawTextColoured(g, "Click the target hex on the map.", game.VicFont3, 10, 75, Color.White)
         End If

@@ -1,0 +1,133 @@
+' Tests of the paid actions of the bottom panels (issue 22), through the play screen: each panel
+' offers its button only where the regime's political points or the HQ's capacity pay for it.
+Public Class PaidActionsTests
+
+    ' Blue (regime 0, on turn in round 1) holds a 25x25 map, every hex 10 AP to enter by land
+    ' transfer (move type RuleVar(0)); Blue Division 1 at 5,5 has ten infantry of weight 10.
+    Private Shared Function SmallGame(ByRef screen As PlayScreenClass) As GameClass
+        Dim game As GameClass = TestGame.NewGame()
+        Dim data As New DataClass(25, 25)
+        game.Data = data
+        data.AddSFType()
+        data.SFTypeObj(0).Weight = 10
+        For i As Integer = 0 To data.LandscapeTypeCounter
+            data.LandscapeTypeObj(i).MoveCost(data.RuleVar(0)) = 10
+        Next
+        data.RuleVar(843) = 0
+        For x As Integer = 0 To data.MapObj(0).MapWidth
+            For y As Integer = 0 To data.MapObj(0).MapHeight
+                data.MapObj(0).HexObj(x, y).Regime = 0
+                data.MapObj(0).HexObj(x, y).SeeNow(0) = 1
+            Next
+        Next
+        Dim u As Integer = data.AddUnit(5, 5, 0)
+        data.UnitObj(u).Name = "Blue Division 1"
+        Dim sf As Integer = data.AddSF(u)
+        data.SFObj(sf).Type = 0
+        data.SFObj(sf).Qty = 10
+        data.Round = 1
+        data.Turn = 0
+        data.InTurn = True
+        ReDim game.EditObj.TempValue(0) : ReDim game.EditObj.TempValue2(0)
+        game.EditObj.TempValue(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
+        game.EditObj.TempValue2(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
+        game.SelectX = -1
+        game.SelectY = -1
+        game.EditObj.UnitSelected = -1
+        game.HandyFunctionsObj.SetInitialXY(0)
+        screen = New PlayScreenClass(game, game.FormRef)
+        Return game
+    End Function
+
+    ' Whether a part of the screen has a tooltip beginning with tip; with click set it is clicked.
+    Private Shared Function Offered(ByVal screen As ScreenClass, ByVal tip As String, Optional ByVal click As Boolean = False) As Boolean
+        For nr As Integer = 0 To screen.WindowCounter
+            Dim w As WindowClass = screen.WindowList(nr)
+            For i As Integer = 0 To w.SubPartCounter
+                If ("" & w.SubPartList(i).Descript).StartsWith(tip) Then
+                    If click Then screen.HandleMouseClick(screen.WindowX(nr) + w.SubPartX(i) + w.SubPartW(i) \ 2, screen.WindowY(nr) + w.SubPartY(i) + w.SubPartH(i) \ 2, 1)
+                    Return True
+                End If
+            Next
+        Next
+        Return False
+    End Function
+
+    Private Shared Sub ClickHex(ByVal screen As ScreenClass, ByVal x As Integer, ByVal y As Integer)
+        Dim p As Point = HexPixel(Of MapWindowClass)(screen, x, y)
+        screen.HandleMouseClick(p.X, p.Y, 1)
+    End Sub
+
+    <Fact>
+    Public Sub NewUnitAndHQAreOfferedOnlyForTheirPoints()
+        Dim screen As PlayScreenClass = Nothing
+        Dim game As GameClass = SmallGame(screen)
+        ClickHex(screen, 5, 5)
+        Offered(screen, "New unit panel.", True)
+        Assert.False(Offered(screen, "Raise a new unit"))
+
+        ' RuleVar(46) = 1 pays a unit, not an HQ (RuleVar(47) = 3).
+        game.Data.RegimeObj(0).ResPts = 1
+        Offered(screen, "New unit panel.", True)
+        Assert.False(Offered(screen, "Raise a new HQ"))
+        Assert.True(Offered(screen, "Raise a new unit", True))
+        Assert.Equal(1, game.Data.UnitCounter)
+        Assert.Equal(0, game.Data.RegimeObj(0).ResPts)
+    End Sub
+
+    <Fact>
+    Public Sub RecruitAndSwapAreOfferedOnlyForTheirPoints()
+        Dim screen As PlayScreenClass = Nothing
+        Dim game As GameClass = SmallGame(screen)
+        Dim data As DataClass = game.Data
+        ' The unit's officer has PP -2 and the pool's PP 3: the swap costs 5, as does recruiting.
+        data.RuleVar(345) = 5
+        data.AddHistoricalUnit() : data.AddHistoricalUnit()
+        data.UnitObj(0).Historical = 0
+        data.HistoricalUnitObj(0).PP = -2
+        data.HistoricalUnitObj(1).PP = 3
+        data.HistoricalUnitObj(1).Pool = True
+        data.HistoricalUnitObj(1).TempRegime = 0
+        data.RegimeObj(0).ResPts = 4
+        ClickHex(screen, 5, 5)
+        Offered(screen, "Officer pool panel.", True)
+        Dim list As Integer = FindWindow(Of OfficerPoolWindowClass)(screen)
+        screen.HandleMouseClick(screen.WindowX(list) + 30, screen.WindowY(list) + 48, 1)
+        Assert.False(Offered(screen, "Recruit an officer"))
+        Assert.False(Offered(screen, "Put the chosen officer"))
+
+        data.RegimeObj(0).ResPts = 5
+        screen.HandleMouseClick(screen.WindowX(list) + 30, screen.WindowY(list) + 48, 1)
+        Assert.True(Offered(screen, "Recruit an officer", True))
+        Assert.Equal(0, data.RegimeObj(0).ResPts)
+        data.RegimeObj(0).ResPts = 5
+        screen.HandleMouseClick(screen.WindowX(list) + 30, screen.WindowY(list) + 48, 1)
+        Assert.True(Offered(screen, "Put the chosen officer", True))
+        Assert.Equal(0, data.RegimeObj(0).ResPts)
+    End Sub
+
+    <Fact>
+    Public Sub AStrategicTransferIsOfferedOnlyWhereTheHQsCapacityPays()
+        Dim screen As PlayScreenClass = Nothing
+        Dim game As GameClass = SmallGame(screen)
+        Dim data As DataClass = game.Data
+        Dim hq As Integer = data.AddUnit(4, 5, 0)
+        data.UnitObj(hq).IsHQ = True
+        data.UnitObj(0).HQ = hq
+        ' The HQ's paths to 3,5 and to the unit (10 AP each) times the unit's weight 100 cost 2000.
+        data.UnitObj(hq).LandCap = 1999
+        ClickHex(screen, 5, 5)
+        Offered(screen, "Strategic transfer panel.", True)
+        ClickHex(screen, 3, 5)
+        Assert.False(Offered(screen, "Transfer the unit to the target by"))
+
+        data.UnitObj(hq).LandCap = 2000
+        ClickHex(screen, 5, 5)
+        Offered(screen, "Strategic transfer panel.", True)
+        ClickHex(screen, 3, 5)
+        Assert.True(Offered(screen, "Transfer the unit to the target by land", True))
+        Assert.Equal(3, data.UnitObj(0).X)
+        Assert.Equal(0, data.UnitObj(hq).LandCap)
+    End Sub
+
+End Class
