@@ -3,9 +3,10 @@
 ''' units (those in the target hex at war with the attacker), and makes one individual per troop
 ''' of each of their sub-formations. DoRound lets every individual still in the fight fire once at
 ''' a random enemy individual; a hit kills, makes retreat or pins the target after the target
-''' type's KillPercent and RetreatPercent. DoBattle fights rounds until BattleEnded is set, and
-''' EndBattle writes the outcome into the game: troops lost, AP spent, retreats, the hex for the
-''' winner, statistics and a history step.
+''' type's KillPercent and RetreatPercent, and the round that ends the battle takes the AP the
+''' attackers spent. DoBattle fights rounds until BattleEnded is set, and EndBattle writes the
+''' rest of the outcome into the game: troops lost, retreats, the hex for the winner, statistics
+''' and a history step.
 ''' BattleEnded: 0 ongoing, 1 attacker won, 2 defender held, 3 standoff.
 ''' CombatType (as CombatResultWindowClass2 reads it): 1 land battle (move or land attack), 2 sea
 ''' attack, 3 land artillery, 4 sea artillery, 5 airstrike, 6 bombing run, 9 paradrop, 10
@@ -486,6 +487,18 @@ Public Class CombatClass
         Next counter
 
         CheckEnd()
+        ' The round that ends the battle takes the AP the attackers spent, so the result window's
+        ' redraw after it shows the AP left.
+        If BattleEnded > 0 Then
+            For counter = 0 To UCounter
+                If UList(counter).Uattacker = 1 Then
+                    For counter2 = 0 To game.Data.UnitObj(UList(counter).UNr).SFCount
+                        n = game.Data.UnitObj(UList(counter).UNr).SFList(counter2)
+                        game.Data.SFObj(n).Ap = Math.Max(0, game.Data.SFObj(n).Ap - UList(counter).UApSpend)
+                    Next counter2
+                End If
+            Next counter
+        End If
     End Sub
 
     Private Sub KillIndividual(ByVal nr As Integer)
@@ -598,7 +611,7 @@ Public Class CombatClass
 
     ''' <summary>
     ''' Writes the battle into the game: the dead come off their sub-formations (and the kill and
-    ''' loss statistics), attackers pay the AP spent, units with nobody left in the fight fall back
+    ''' loss statistics), units with nobody left in the fight fall back
     ''' to their retreat hex, units left without troops are removed, and if the attacker won a
     ''' land or sea battle its units move in and take the hex. Then a history step with the losses
     ''' is logged and the outcome is put in EditObj.CombatOneSentence.
@@ -665,15 +678,11 @@ Public Class CombatClass
         Next counter
         GainExperience()
 
-        ' AP spent, readiness for a panicked unit's morale, and the attack is on record.
+        ' Readiness for a panicked unit's morale, and the attack is on record.
         For counter = 0 To UCounter
             unr = UList(counter).UNr
             For counter2 = 0 To game.Data.UnitObj(unr).SFCount
                 sfnr = game.Data.UnitObj(unr).SFList(counter2)
-                If UList(counter).Uattacker = 1 Then
-                    game.Data.SFObj(sfnr).Ap -= UList(counter).UApSpend
-                    If game.Data.SFObj(sfnr).Ap < 0 Then game.Data.SFObj(sfnr).Ap = 0
-                End If
                 If UList(counter).UPanicked Then
                     game.Data.SFObj(sfnr).Mor = Int(game.Data.SFObj(sfnr).Mor * (1 - game.Data.RuleVar(129) / 100))
                 End If

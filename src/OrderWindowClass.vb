@@ -3,10 +3,11 @@
 ''' - the orders MapWindowClass carries out on the next map click by EditObj.OrderType: MOVE (1)
 '''   moves the selected unit, GROUP (48) every unit of its regime that shares its Historical, and
 '''   CANCEL drops the order;
-''' - ATTACK, the land attack (order 2, a land battle for CombatClass): the selected unit becomes
-'''   the attacker (EditObj.TempUnitList); a map click on a neighbouring hex with units at war makes
-'''   it the target (TargetX/Y/Map) and the unit panel shows the combat view; the button, now
-'''   STRIKE, starts the battle countdown that MapWindowClass's timer turns into the battle;
+''' - ATTACK (order 2 while the target is chosen): the selected unit becomes the attacker
+'''   (EditObj.TempUnitList); a map click on a hex with units at war within the reach of its kind
+'''   of attack makes it the target (TargetX/Y/Map) and the unit panel shows the combat view; the
+'''   button, now STRIKE, sets the order type of that kind (TargetOrder) and starts the battle
+'''   countdown that MapWindowClass's timer turns into the battle;
 ''' - the bottom panels PlayScreenClass swaps in by command type 2 (a swap is the remove (1, 5)
 '''   followed by the add (2, code)), and MINIMAP / MAP, which swaps the map slot ((1, 3) with
 '''   (2, 53) or (2, 12)) and takes the side columns away (1, 2) or back (2, 18) with it;
@@ -120,10 +121,10 @@ Public Class OrderWindowClass
         GroupId = AddSubPart(New TextButtonPartClass("GROUP", 48, "Move every unit of the selected unit's group: click a hex.", OwnBitmap, x, 5, Not cangroup, game.EditObj.OrderType = 48, 30, 10), x, 5, 48, 30, 1)
         x += 50
         If game.EditObj.OrderType = 2 Then
-            ' The map's click on a hex with units at war next to the attacker makes it the target,
-            ' which the unit panel's combat view (2) then shows with the attackers.
+            ' The map's click on a hex the attacker may attack makes it the target, which the unit
+            ' panel's combat view (2) then shows with the attackers.
             game.EditObj.TargetX = -1
-            If IsTarget(game.SelectX, game.SelectY, game.EditObj.MapSelected) Then
+            If TargetOrder(game.SelectX, game.SelectY, game.EditObj.MapSelected) > 0 Then
                 game.EditObj.TargetX = game.SelectX
                 game.EditObj.TargetY = game.SelectY
                 game.EditObj.TargetMap = game.EditObj.MapSelected
@@ -132,10 +133,10 @@ Public Class OrderWindowClass
                 game.EditObj.SetViewMode = 0
             End If
         End If
-        If game.EditObj.OrderType = 2 And game.EditObj.TargetX > -1 Then
+        If (game.EditObj.OrderType = 2 And game.EditObj.TargetX > -1) Or game.EditObj.BattleTimerActive Then
             AttackId = AddSubPart(New TextButtonPartClass("STRIKE", 48, "Attack the chosen hex.", OwnBitmap, x, 5, game.EditObj.BattleTimerActive, True, 30, 10), x, 5, 48, 30, 1)
         Else
-            AttackId = AddSubPart(New TextButtonPartClass("ATTACK", 48, "Attack with the selected unit: click a neighbouring enemy hex, then STRIKE.", OwnBitmap, x, 5, Not own And Not game.EditObj.OrderType = 2, game.EditObj.OrderType = 2, 30, 10), x, 5, 48, 30, 1)
+            AttackId = AddSubPart(New TextButtonPartClass("ATTACK", 48, "Attack with the selected unit: click an enemy hex in reach, then STRIKE.", OwnBitmap, x, 5, Not own And Not game.EditObj.OrderType = 2, game.EditObj.OrderType = 2, 30, 10), x, 5, 48, 30, 1)
         End If
         x += 50
         CancelId = AddSubPart(New TextButtonPartClass("CANCEL", 48, "Cancel the current order.", OwnBitmap, x, 5, game.EditObj.OrderType = 0, False, 30, 10), x, 5, 48, 30, 1)
@@ -155,32 +156,35 @@ Public Class OrderWindowClass
     End Sub
 
     ''' <summary>
-    ''' True for a hex next to the first attacker that holds a unit of a regime at war with the
-    ''' regime on turn (RegimeRel 0), as CombatClass takes its defenders, and that the attacker's
-    ''' kind may attack: an air strike for a unit with air troops, a sea or sea artillery attack for
-    ''' one with ships, a land or artillery attack otherwise.
+    ''' The order type of the attack the first attacker may make on a hex that holds a unit of a
+    ''' regime at war with the regime on turn (RegimeRel 0), as CombatClass takes its defenders;
+    ''' 0 for none. The kind and its reach are the rule checks': an air strike (14) for a unit with
+    ''' air troops; for one with ships a sea artillery (13) or else a sea attack (12); otherwise
+    ''' an artillery (11) or else a land attack (2).
     ''' </summary>
-    Private Function IsTarget(ByVal tx As Integer, ByVal ty As Integer, ByVal tmap As Integer) As Boolean
-        Dim unr, reg As Integer
+    Private Function TargetOrder(ByVal tx As Integer, ByVal ty As Integer, ByVal tmap As Integer) As Integer
+        Dim unr, reg, kind As Integer
         Dim c As Coordinate
-        If tx < 0 Or ty < 0 Or game.EditObj.TempUnitList.counter < 0 Then Return False
+        If tx < 0 Or ty < 0 Or game.EditObj.TempUnitList.counter < 0 Then Return 0
         unr = game.EditObj.TempUnitList.unr(0)
-        If game.HandyFunctionsObj.HexFacing(game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, tx, ty, tmap) < 1 Then Return False
         c.x = tx : c.y = ty : c.map = tmap : c.onmap = True
         If game.HandyFunctionsObj.HasUnitAirSF(unr, False, False, False) Then
-            If Not game.HandyFunctionsObj.CanDoAirStrike(unr, c) Then Return False
+            If game.HandyFunctionsObj.CanDoAirStrike(unr, c) Then kind = 14
         ElseIf game.HandyFunctionsObj.HasUnitNavySF(unr) Then
-            If Not game.HandyFunctionsObj.CanDoSeaAttack(unr, c) And Not game.HandyFunctionsObj.CanDoSeaArtAttack(unr, c) Then Return False
-        ElseIf Not game.HandyFunctionsObj.CanDoLandAttack(unr, c) And Not game.HandyFunctionsObj.CanDoArtAttack(unr, c, False) Then
-            Return False
+            If game.HandyFunctionsObj.CanDoSeaAttack(unr, c) Then kind = 12
+            If game.HandyFunctionsObj.CanDoSeaArtAttack(unr, c) Then kind = 13
+        Else
+            If game.HandyFunctionsObj.CanDoLandAttack(unr, c) Then kind = 2
+            If game.HandyFunctionsObj.CanDoArtAttack(unr, c, False) Then kind = 11
         End If
+        If kind = 0 Then Return 0
         For i As Integer = 0 To game.Data.MapObj(tmap).HexObj(tx, ty).UnitCounter
             reg = game.Data.UnitObj(game.Data.MapObj(tmap).HexObj(tx, ty).UnitList(i)).Regime
             If reg > -1 And reg <> game.Data.Turn Then
-                If game.Data.RegimeObj(game.Data.Turn).RegimeRel(reg) = 0 Then Return True
+                If game.Data.RegimeObj(game.Data.Turn).RegimeRel(reg) = 0 Then Return kind
             End If
         Next
-        Return False
+        Return 0
     End Function
 
     Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
@@ -225,13 +229,14 @@ Public Class OrderWindowClass
                         Return ret
                     End If
                     If id = AttackId Then
-                        If game.EditObj.OrderType = 2 Then
+                        If game.EditObj.OrderType = 2 Or game.EditObj.BattleTimerActive Then
                             ' STRIKE: the countdown runs on the map's timer, which then fights the
-                            ' battle at TargetX/Y/Map with TempUnitList under this order type.
+                            ' battle at TargetX/Y/Map with TempUnitList under the order type of its kind.
                             If game.EditObj.TargetX = -1 Or game.EditObj.BattleTimerActive Then Return ret
                             game.EditObj.BattleAnimNr = 0
                             game.EditObj.BattleTimer = Date.Now.AddSeconds(1)
                             game.EditObj.BattleTimerActive = True
+                            game.EditObj.OrderType = TargetOrder(game.EditObj.TargetX, game.EditObj.TargetY, game.EditObj.TargetMap)
                             DoStuff()
                             ret.AddCommand(4, 12)
                             ret.AddCommand(4, 20)
