@@ -3,11 +3,13 @@
 ''' when the panel opens, when it is one of the regime on turn, gives its troops
 ''' (EditObj.OrderUnit); the panel sets OrderType 12, so the next unit chosen on the map is the one
 ''' that receives them. The list holds the giving unit's subformations; TRANSFER 1 and TRANSFER ALL
-''' call DoTransfer with the chosen one, carried in its own theater, where CanUnitReceiveTransfer
-''' lets the receiver take them. LOAD calls LoadUnit on a receiving unit that CanUnitLoadaUnit,
-''' UNLOAD and PARADROP call unLoadUnit or paradropUnit on the selected hex. DISBAND calls DoDisband
-''' on the chosen troops and DISBAND UNIT DoDisbandUnit on the giving unit. The line at the bottom
-''' shows the result.
+''' call DoTransfer with the chosen one, carried in its own theater, from a giver on the map, where
+''' CanUnitReceiveTransfer lets the receiver take them and the HQ charged has the capacity. LOAD
+''' calls LoadUnit for a giver on the map on a receiving unit that CanUnitLoadaUnit and carries at
+''' sea or in the air. UNLOAD calls unLoadUnit on the selected hex when it is the carrier's or next
+''' to it, PARADROP paradropUnit on it with an air unit standing with the giver. DISBAND calls
+''' DoDisband on the chosen troops and DISBAND UNIT DoDisbandUnit on a giving unit without
+''' passengers. The line at the bottom shows the result.
 ''' </summary>
 Public Class TransferWindowClass
     Inherits WindowClass
@@ -47,9 +49,40 @@ Public Class TransferWindowClass
         Return unrT
     End Function
 
+    ''' <summary>
+    ''' Whether the HQ DoTransfer charges for qty of the chosen troops (the HQ of the pair, the giver
+    ''' when both are) has that capacity in their theater: DoTransfer's move cost to the receiver
+    ''' times qty times the type's weight, nothing for a naval type into a land hex.
+    ''' </summary>
+    Private Function CapacityCovers(ByVal unr As Integer, ByVal unrT As Integer, ByVal qty As Integer) As Boolean
+        Dim h As Integer = -1
+        Dim t As Integer = game.Data.SFObj(DetailNr).Type
+        Dim th As Integer = game.Data.SFTypeObj(t).Theater
+        If game.Data.UnitObj(unrT).IsHQ Then h = unrT
+        If game.Data.UnitObj(unr).IsHQ Then h = unr
+        If h = -1 Then Return True
+        game.HandyFunctionsObj.MakeMovePrediction2(game.Data.UnitObj(unr).Regime, game.Data.RuleVar(th), IIf(th = 1, 1, 0), game.Data.RuleVar(78), game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, th <> 1, True, False, True)
+        Dim c As Integer = game.EditObj.TempValue(game.Data.UnitObj(unrT).Map).Value(game.Data.UnitObj(unrT).X, game.Data.UnitObj(unrT).Y) * qty * game.Data.SFTypeObj(t).Weight
+        If th = 1 And Not game.Data.LandscapeTypeObj(game.Data.MapObj(game.Data.UnitObj(unrT).Map).HexObj(game.Data.UnitObj(unrT).X, game.Data.UnitObj(unrT).Y).LandscapeType).IsSea Then c = 0
+        Return c <= Choose(th + 1, game.Data.UnitObj(h).LandCap, game.Data.UnitObj(h).NavyCap, game.Data.UnitObj(h).AirCap)
+    End Function
+
+    ''' <summary>
+    ''' The air unit of the giver's regime in the giver's hex that flies it in a paradrop, else -1.
+    ''' </summary>
+    Private Function AirCarrier(ByVal unr As Integer) As Integer
+        If game.Data.UnitObj(unr).X < 0 Then Return -1
+        With game.Data.MapObj(game.Data.UnitObj(unr).Map).HexObj(game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y)
+            For i As Integer = 0 To .UnitCounter
+                If .UnitList(i) <> unr And game.Data.UnitObj(.UnitList(i)).Regime = game.Data.UnitObj(unr).Regime And game.HandyFunctionsObj.HasUnitAirSF(.UnitList(i)) Then Return .UnitList(i)
+            Next
+        End With
+        Return -1
+    End Function
+
     Public Sub dostuff()
         Dim g As Graphics
-        Dim i, sel, unr, unrT, sf As Integer
+        Dim i, sel, unr, unrT, sf, onUnr As Integer
         If ListId > 0 Then RemoveSubPart(ListId) : ListId = 0
         If OneId > 0 Then RemoveSubPart(OneId) : OneId = 0
         If AllId > 0 Then RemoveSubPart(AllId) : AllId = 0
@@ -81,29 +114,32 @@ Public Class TransferWindowClass
         ListId = AddSubPart(New ATListSubPartClass(ListObj, 8, 400, sel, game, True, "Troops                                  Qty", False, True, 0, True, 80, True, OwnBitmap, 10, 24), 10, 24, 400, 176, 0)
         If unrT > -1 Then
             DrawMod.DrawTextColoured(g, "To " & game.Data.UnitObj(unrT).Name, game.VicFont3, 430, 30, Color.White)
-            If sel > -1 Then
-                If game.HandyFunctionsObj.CanUnitReceiveTransfer(unrT, game.Data.SFObj(DetailNr).Type, 1, game.Data.SFObj(DetailNr).People) Then
+            If sel > -1 And game.Data.UnitObj(unr).X > -1 Then
+                If game.HandyFunctionsObj.CanUnitReceiveTransfer(unrT, game.Data.SFObj(DetailNr).Type, 1, game.Data.SFObj(DetailNr).People) AndAlso CapacityCovers(unr, unrT, 1) Then
                     OneId = AddSubPart(New TextButtonPartClass("TRANSFER 1", 160, "Transfer 1 " & game.Data.SFTypeObj(game.Data.SFObj(DetailNr).Type).Name & " to " & game.Data.UnitObj(unrT).Name, OwnBitmap, 430, 55), 430, 55, 160, 35, 1)
                 End If
-                If game.HandyFunctionsObj.CanUnitReceiveTransfer(unrT, game.Data.SFObj(DetailNr).Type, game.Data.SFObj(DetailNr).Qty, game.Data.SFObj(DetailNr).People) Then
+                If game.HandyFunctionsObj.CanUnitReceiveTransfer(unrT, game.Data.SFObj(DetailNr).Type, game.Data.SFObj(DetailNr).Qty, game.Data.SFObj(DetailNr).People) AndAlso CapacityCovers(unr, unrT, game.Data.SFObj(DetailNr).Qty) Then
                     AllId = AddSubPart(New TextButtonPartClass("TRANSFER ALL", 160, "Transfer all " & game.Data.SFTypeObj(game.Data.SFObj(DetailNr).Type).Name & " to " & game.Data.UnitObj(unrT).Name, OwnBitmap, 600, 55), 600, 55, 160, 35, 1)
                 End If
                 If OneId = 0 Then DrawMod.DrawTextColoured(g, game.Data.UnitObj(unrT).Name & " can't receive these troops.", game.VicFont3, 430, 65, Color.White)
             End If
-            If game.HandyFunctionsObj.CanUnitLoadaUnit(unrT) Then
+            If game.Data.UnitObj(unr).X > -1 And game.HandyFunctionsObj.CanUnitLoadaUnit(unrT) And game.HandyFunctionsObj.GetUnitCarryCap(unrT, 1) + game.HandyFunctionsObj.GetUnitCarryCap(unrT, 2) > 0 Then
                 LoadId = AddSubPart(New TextButtonPartClass("LOAD", 160, "Load " & game.Data.UnitObj(unr).Name & " on " & game.Data.UnitObj(unrT).Name, OwnBitmap, 770, 55), 770, 55, 160, 35, 1)
             End If
         Else
             DrawMod.DrawTextColoured(g, "Choose the unit that receives the troops on the map.", game.VicFont3, 430, 30, Color.White)
         End If
-        If game.Data.UnitObj(unr).OnBoard > -1 And game.SelectX > -1 And game.SelectY > -1 Then
+        onUnr = game.Data.UnitObj(unr).OnBoard
+        If onUnr > -1 AndAlso game.SelectX > -1 And game.SelectY > -1 AndAlso game.HandyFunctionsObj.Distance(game.Data.UnitObj(onUnr).X, game.Data.UnitObj(onUnr).Y, game.Data.UnitObj(onUnr).Map, game.SelectX, game.SelectY, game.EditObj.MapSelected) <= 1 Then
             UnloadId = AddSubPart(New TextButtonPartClass("UNLOAD", 160, "Unload " & game.Data.UnitObj(unr).Name & " on the selected hex", OwnBitmap, 430, 95), 430, 95, 160, 35, 1)
+        End If
+        If AirCarrier(unr) > -1 And game.SelectX > -1 And game.SelectY > -1 Then
             DropId = AddSubPart(New TextButtonPartClass("PARADROP", 160, "Paradrop " & game.Data.UnitObj(unr).Name & " on the selected hex", OwnBitmap, 600, 95), 600, 95, 160, 35, 1)
         End If
         If sel > -1 Then
             DisbandId = AddSubPart(New TextButtonPartClass("DISBAND", 160, "Disband the " & game.Data.SFTypeObj(game.Data.SFObj(DetailNr).Type).Name & " of " & game.Data.UnitObj(unr).Name, OwnBitmap, 770, 95), 770, 95, 160, 35, 1)
         End If
-        DisbandUnitId = AddSubPart(New TextButtonPartClass("DISBAND UNIT", 160, "Disband " & game.Data.UnitObj(unr).Name, OwnBitmap, 770, 135), 770, 135, 160, 35, 1)
+        If game.Data.UnitObj(unr).PassengerCounter = -1 Then DisbandUnitId = AddSubPart(New TextButtonPartClass("DISBAND UNIT", 160, "Disband " & game.Data.UnitObj(unr).Name, OwnBitmap, 770, 135), 770, 135, 160, 35, 1)
         DrawMod.DrawTextColoured(g, ResultText, game.VicFont3, 430, 140, Color.White)
         g.Dispose()
     End Sub
@@ -140,7 +176,7 @@ Public Class TransferWindowClass
                     res = game.ProcessingObj.unLoadUnit(unr, game.Data.UnitObj(unr).OnBoard, game.SelectX, game.SelectY, game.EditObj.MapSelected)
                     If res.OK Then ResultText = game.Data.UnitObj(unr).Name & " unloaded."
                 ElseIf id = DropId Then
-                    res = game.ProcessingObj.paradropUnit(unr, game.Data.UnitObj(unr).OnBoard, game.SelectX, game.SelectY, game.EditObj.MapSelected)
+                    res = game.ProcessingObj.paradropUnit(unr, AirCarrier(unr), game.SelectX, game.SelectY, game.EditObj.MapSelected)
                     If res.OK Then ResultText = game.Data.UnitObj(unr).Name & " dropped."
                 ElseIf id = DisbandId Then
                     res = game.ProcessingObj.DoDisband(unr, DetailNr)

@@ -118,9 +118,10 @@ Public Class OrderChecksTests
     Public Sub AnHQIsOfferedNoLoad()
         Dim own, enemy As Integer
         Dim game As GameClass = SmallGame(own, enemy)
-        ' CanUnitLoadaUnit: an HQ never loads a unit.
+        ' CanUnitLoadaUnit: an HQ never loads a unit. Its land capacity pays for the transfer.
         Dim hq As Integer = AddUnit(game, 4, 5, 0, "1st HQ")
         game.Data.UnitObj(hq).IsHQ = True
+        game.Data.UnitObj(hq).LandCap = 100000
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 5, 5)
         Click(screen, "Transfer panel.")

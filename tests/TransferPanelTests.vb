@@ -1,0 +1,175 @@
+' Tests of the transfer panel's buttons (issue 25) through the play screen: each is offered only in
+' the state its routine (LoadUnit, unLoadUnit, paradropUnit, DoTransfer, DoDisbandUnit) is written for.
+Public Class TransferPanelTests
+
+    ' Blue (regime 0, on turn) owns a 25x25 map, every hex 10 AP to enter: Division 1 at 5,5 and
+    ' Division 6 at 4,5 (ten infantry of 25 AP each) under the HQ Division 2 at 6,7, which has no
+    ' land capacity, and Blue Air Transport at 5,6, one transport plane (Theater 2, CarryCap 50).
+    Private Shared Function SmallGame() As GameClass
+        Dim game As GameClass = TestGame.NewGame()
+        Dim data As New DataClass(25, 25)
+        game.Data = data
+        data.AddSFType()
+        data.AddSFType()
+        data.SFTypeObj(1).Theater = 2
+        data.SFTypeObj(1).CarryCap = 50
+        For i As Integer = 0 To data.LandscapeTypeCounter
+            data.LandscapeTypeObj(i).MoveCost(0) = 10
+            data.LandscapeTypeObj(i).MoveCost(data.RuleVar(0)) = 10
+        Next
+        data.RuleVar(843) = 0
+        For x As Integer = 0 To data.MapObj(0).MapWidth
+            For y As Integer = 0 To data.MapObj(0).MapHeight
+                data.MapObj(0).HexObj(x, y).Regime = 0
+                data.MapObj(0).HexObj(x, y).SeeNow(0) = 1
+            Next
+        Next
+        AddUnit(game, 5, 5, "Division 1", 0, 10, 25)
+        AddUnit(game, 6, 7, "Division 2", 0, 0, 0)
+        data.UnitObj(1).IsHQ = True
+        data.UnitObj(1).Supply = 1000
+        AddUnit(game, 5, 6, "Blue Air Transport", 1, 1, 100)
+        AddUnit(game, 4, 5, "Division 6", 0, 10, 25)
+        data.UnitObj(0).HQ = 1
+        data.UnitObj(3).HQ = 1
+        data.Round = 1
+        data.Turn = 0
+        data.InTurn = True
+        ReDim game.EditObj.TempValue(0) : ReDim game.EditObj.TempValue2(0)
+        game.EditObj.TempValue(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
+        game.EditObj.TempValue2(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
+        game.SelectX = -1
+        game.SelectY = -1
+        game.EditObj.UnitSelected = -1
+        game.HandyFunctionsObj.SetInitialXY(0)
+        Return game
+    End Function
+
+    Private Shared Function AddUnit(ByVal game As GameClass, ByVal x As Integer, ByVal y As Integer, ByVal name As String, ByVal sftype As Integer, ByVal qty As Integer, ByVal ap As Integer) As Integer
+        Dim u As Integer = game.Data.AddUnit(x, y, 0)
+        game.Data.UnitObj(u).Regime = 0
+        game.Data.UnitObj(u).Name = name
+        If qty = 0 Then Return u
+        Dim sf As Integer = game.Data.AddSF(u)
+        game.Data.SFObj(sf).Type = sftype
+        game.Data.SFObj(sf).Qty = qty
+        game.Data.SFObj(sf).Ap = ap
+        Return u
+    End Function
+
+    ' True when a part of any window of the screen has a tooltip beginning with tip; clicks it when click is set.
+    Private Shared Function Part(ByVal screen As ScreenClass, ByVal tip As String, Optional ByVal click As Boolean = False) As Boolean
+        For nr As Integer = 0 To screen.WindowCounter
+            Dim w As WindowClass = screen.WindowList(nr)
+            For i As Integer = 0 To w.SubPartCounter
+                If Not IsNothing(w.SubPartList(i).Descript) AndAlso w.SubPartList(i).Descript.StartsWith(tip) Then
+                    If click Then screen.HandleMouseClick(screen.WindowX(nr) + w.SubPartX(i) + w.SubPartW(i) \ 2, screen.WindowY(nr) + w.SubPartY(i) + w.SubPartH(i) \ 2, 1)
+                    Return True
+                End If
+            Next
+        Next
+        Return False
+    End Function
+
+    Private Shared Sub Click(ByVal screen As ScreenClass, ByVal tip As String)
+        Assert.True(Part(screen, tip, True), tip)
+    End Sub
+
+    Private Shared Sub ClickHex(ByVal screen As ScreenClass, ByVal x As Integer, ByVal y As Integer)
+        Dim p As Point = HexPixel(Of MapWindowClass)(screen, x, y)
+        screen.HandleMouseClick(p.X, p.Y, 1)
+    End Sub
+
+    ' Clicks the first troop row of the transfer panel.
+    Private Shared Sub ClickFirstRow(ByVal screen As ScreenClass)
+        Dim nr As Integer = FindWindow(Of TransferWindowClass)(screen)
+        screen.HandleMouseClick(screen.WindowX(nr) + 30, screen.WindowY(nr) + 48, 1)
+    End Sub
+
+    <Fact>
+    Public Sub ALoadedUnitGetsNoTransferAndIsUnloadedOnlyNextToItsCarrier()
+        Dim game As GameClass = SmallGame()
+        Dim data As DataClass = game.Data
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        ClickHex(screen, 5, 5)
+        Click(screen, "Transfer panel.")
+        ClickHex(screen, 5, 6)
+        Click(screen, "Load Division 1 on Blue Air Transport")
+        Assert.Equal(2, data.UnitObj(0).OnBoard)
+        Assert.False(Part(screen, "Load Division 1"))
+
+        ' DoTransfer needs the giver on the map, paradropUnit a unit standing on it.
+        ClickHex(screen, 4, 5)
+        ClickFirstRow(screen)
+        Assert.False(Part(screen, "Transfer 1"))
+        Assert.False(Part(screen, "Paradrop "))
+        ClickHex(screen, 9, 6)
+        Assert.False(Part(screen, "Unload "))
+        ClickHex(screen, 5, 7)
+        Click(screen, "Unload Division 1")
+        Assert.Equal(5, data.UnitObj(0).X)
+        Assert.Equal(7, data.UnitObj(0).Y)
+        Assert.Equal(-1, data.UnitObj(2).PassengerCounter)
+    End Sub
+
+    <Fact>
+    Public Sub ACarrierWithPassengersIsNotDisbanded()
+        Dim game As GameClass = SmallGame()
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        ClickHex(screen, 5, 5)
+        Click(screen, "Transfer panel.")
+        ClickHex(screen, 5, 6)
+        Click(screen, "Load Division 1")
+        Click(screen, "Transfer panel.")
+        Assert.Equal(2, game.EditObj.OrderUnit)
+        Assert.False(Part(screen, "Disband Blue Air Transport"))
+    End Sub
+
+    <Fact>
+    Public Sub AUnitIsLoadedOnlyOntoAUnitThatCarries()
+        Dim game As GameClass = SmallGame()
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        ClickHex(screen, 4, 5)
+        Click(screen, "Transfer panel.")
+        ClickHex(screen, 5, 5)
+        Assert.False(Part(screen, "Load Division 6"))
+    End Sub
+
+    <Fact>
+    Public Sub AUnitStandingWithAnAirTransportIsParadropped()
+        Dim game As GameClass = SmallGame()
+        Dim data As DataClass = game.Data
+        Dim paras As Integer = AddUnit(game, 5, 6, "Paras", 0, 10, 25)
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        ' The second click on a hex selects its next unit.
+        ClickHex(screen, 5, 6)
+        ClickHex(screen, 5, 6)
+        Click(screen, "Transfer panel.")
+        Assert.Equal(paras, game.EditObj.OrderUnit)
+        ClickHex(screen, 8, 4)
+        Click(screen, "Paradrop Paras")
+        Assert.Equal(8, data.UnitObj(paras).X)
+        Assert.Equal(4, data.UnitObj(paras).Y)
+        Assert.Equal(0, data.MapObj(0).HexObj(5, 6).UnitCounter)
+        Assert.True(data.SFObj(data.UnitObj(2).SFList(0)).Ap < 100)
+    End Sub
+
+    <Fact>
+    Public Sub TroopsAreTransferredOnlyWhereTheHQsCapacityCoversTheCharge()
+        Dim game As GameClass = SmallGame()
+        Dim data As DataClass = game.Data
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        ClickHex(screen, 5, 5)
+        Click(screen, "Transfer panel.")
+        ClickHex(screen, 6, 7)
+        ClickFirstRow(screen)
+        Assert.False(Part(screen, "Transfer 1"))
+        ' DoTransfer charges the HQ's LandCap the move cost (20) times qty times weight (1).
+        data.UnitObj(1).LandCap = 20
+        ClickFirstRow(screen)
+        Assert.False(Part(screen, "Transfer all"))
+        Click(screen, "Transfer 1")
+        Assert.Equal(0, data.UnitObj(1).LandCap)
+    End Sub
+
+End Class
