@@ -59,6 +59,10 @@ Partial Public Class CustomBitmapClass
                 End If
             End If
         End If
+        ' The history replay (order 26) shows the replayed owner and force (HisOwner, HisForce),
+        ' once it has built them (its screen paints the map once before).
+        Dim replay As Boolean = game.EditObj.OrderType = 26 AndAlso Not IsNothing(game.EditObj.HisOwner)
+        If replay Then owner = game.EditObj.HisOwner(map).Value(x, y)
 
         ' Landscape.
         id = 0
@@ -117,8 +121,10 @@ Partial Public Class CustomBitmapClass
             End If
         End If
 
-        ' The top unit's counter.
-        If showUnits And (seenow Or game.Data.Round = 0) And hex.UnitCounter > -1 Then
+        ' The top unit's counter, in the replay the replayed force (-1 = none).
+        If replay Then
+            If showUnits And game.EditObj.HisForce(map).Value(x, y) <> -1 Then DrawMod.DrawScaled(g, DrawHistoryForce(owner, game.EditObj.HisForce(map).Value(x, y), game.EditObj.HisSFType(map).Value(x, y)), (w - h * 38 \ 48) \ 2, (h - h * 38 \ 48) \ 2, h * 38 \ 48, h * 38 \ 48)
+        ElseIf showUnits And (seenow Or game.Data.Round = 0) And hex.UnitCounter > -1 Then
             Dim skip As Boolean = False
             If game.Data.RuleVar(327) = 1 And hex.Location > -1 Then
                 If game.Data.LocTypeObj(game.Data.LocObj(hex.Location).Type).MaxProd > 0 Then skip = True
