@@ -13,9 +13,10 @@ Partial Public Class CustomBitmapClass
     ''' black, one it saw before shows what it last saw, and one it does not see now is darkened
     ''' when EditObj.PrefShowFOW is on. With showOverlays: the hexes an order cannot target
     ''' (TempValue 9999 while EditObj.OrderType is set) are darkened, a hex with highlight (and in the
-    ''' history replay, OrderType 26, the hexes in TempCoordList) gets the highlight colour of
-    ''' RuleVar(302) and RuleVar(306), the selected hex an outline in it, and HexRasterOn draws the
-    ''' hex outline. RuleVar(330) = 1 draws the map border on the edge hexes.
+    ''' history replay, OrderType 26, the hexes in TempCoordList, with EditObj.LayerSupplyOn those in
+    ''' SupplyPath) gets the highlight colour of RuleVar(302) and RuleVar(306), the selected hex an
+    ''' outline in it, and HexRasterOn draws the hex outline. RuleVar(330) = 1 draws the map border
+    ''' on the edge hexes.
     ''' </summary>
     Public Function DrawHex(ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal showUnits As Boolean, ByVal showShroud As Boolean, ByVal showOverlays As Boolean, ByVal toG As Graphics, ByVal posx As Integer, ByVal posy As Integer, ByVal alpha As Integer, ByVal forRegime As Integer, ByVal highlight As Boolean) As Bitmap
         Dim zoom As Integer = -1
@@ -165,10 +166,14 @@ Partial Public Class CustomBitmapClass
             Dim marked As Boolean = highlight
             ' Only the history replay (order 26) fills TempCoordList to mark the hexes its steps
             ' changed. Elsewhere the list holds the hexes a click or an order changed (after a move
-            ' the path, the hexes near it and those that were in reach), to be repainted unmarked.
-            If game.EditObj.OrderType = 26 And Not IsNothing(game.EditObj.TempCoordList) Then
-                For c As Integer = 0 To game.EditObj.TempCoordList.counter
-                    If game.EditObj.TempCoordList.coord(c).onmap And game.EditObj.TempCoordList.coord(c).x = x And game.EditObj.TempCoordList.coord(c).y = y And game.EditObj.TempCoordList.coord(c).map = map Then marked = True
+            ' the path, the hexes near it and those that were in reach), to be repainted unmarked;
+            ' the supply layer marks its traced SupplyPath.
+            Dim marks As CoordList = Nothing
+            If game.EditObj.LayerSupplyOn Then marks = game.EditObj.SupplyPath
+            If game.EditObj.OrderType = 26 Then marks = game.EditObj.TempCoordList
+            If Not IsNothing(marks) Then
+                For c As Integer = 0 To marks.counter
+                    If marks.coord(c).onmap And marks.coord(c).x = x And marks.coord(c).y = y And marks.coord(c).map = map Then marked = True
                 Next c
             End If
             If marked Then g.FillPolygon(New SolidBrush(Color.FromArgb(hlalpha, hl, hl, hl)), pts)

@@ -10,6 +10,7 @@
 ''' - the bottom panels PlayScreenClass swaps in by command type 2 (a swap is the remove (1, 5)
 '''   followed by the add (2, code)), and MINIMAP / MAP, which swaps the map slot ((1, 3) with
 '''   (2, 53) or (2, 12)) and takes the side columns away (1, 2) or back (2, 18) with it;
+''' - SUPPLY, which switches the map's supply layer on for the selected unit and off again;
 ''' - RESRCH, which opens the research screen (screen 8 under order 23);
 ''' - END TURN, which hands the turn to the game loop (screen 4).
 ''' </summary>
@@ -33,6 +34,7 @@ Public Class OrderWindowClass
     ''' </summary>
     Dim CurrentPanel As Integer
     Dim MapSlot As Integer
+    Dim SupplyId As Integer
 
     Public Sub New(ByRef tGame As GameClass)
         MyBase.New(tGame, tGame.ScreenWidth, 40, -1, tGame.MARCBOTBAR, False, 0, True, "", True, Nothing, -1, -1, False)
@@ -92,6 +94,7 @@ Public Class OrderWindowClass
         If AttackId > 0 Then RemoveSubPart(AttackId)
         If CancelId > 0 Then RemoveSubPart(CancelId)
         If MapSlotId > 0 Then RemoveSubPart(MapSlotId)
+        If SupplyId > 0 Then RemoveSubPart(SupplyId)
         If EndTurnId > 0 Then RemoveSubPart(EndTurnId)
         For i As Integer = 0 To PanelCounter
             If PanelId(i) > 0 Then RemoveSubPart(PanelId(i))
@@ -141,17 +144,19 @@ Public Class OrderWindowClass
         CancelId = AddSubPart(New TextButtonPartClass("CANCEL", 48, "Cancel the current order.", OwnBitmap, x, 5, game.EditObj.OrderType = 0, False, 30, 10), x, 5, 48, 30, 1)
         x += 53
         For i As Integer = 0 To PanelCounter
-            PanelId(i) = AddSubPart(New TextButtonPartClass(PanelName(i), 46, PanelText(i), OwnBitmap, x, 5, False, CurrentPanel = PanelCode(i), 30, 10), x, 5, 46, 30, 1)
-            x += 48
+            PanelId(i) = AddSubPart(New TextButtonPartClass(PanelName(i), 45, PanelText(i), OwnBitmap, x, 5, False, CurrentPanel = PanelCode(i), 30, 10), x, 5, 45, 30, 1)
+            x += 46
         Next
         If MapSlot = 53 Then
             s = "MAP"
         Else
             s = "MINIMAP"
         End If
-        MapSlotId = AddSubPart(New TextButtonPartClass(s, 60, "Switch between the map and the big minimap. A click on the minimap centres the map there.", OwnBitmap, x, 5, False, MapSlot = 53, 30, 10), x, 5, 60, 30, 1)
-        x = w - 80
-        EndTurnId = AddSubPart(New TextButtonPartClass("END TURN", 77, "End your turn and hand it to the next regime.", OwnBitmap, x, 5, False, False, 30, 11), x, 5, 77, 30, 1)
+        MapSlotId = AddSubPart(New TextButtonPartClass(s, 56, "Switch between the map and the big minimap. A click on the minimap centres the map there.", OwnBitmap, x, 5, False, MapSlot = 53, 30, 10), x, 5, 56, 30, 1)
+        x += 58
+        SupplyId = AddSubPart(New TextButtonPartClass("SUPPLY", 44, "Switch the supply layer of the selected unit: a hex's AP distance to its supply, a right click traces the path.", OwnBitmap, x, 5, Not own And Not game.EditObj.LayerSupplyOn, game.EditObj.LayerSupplyOn, 30, 10), x, 5, 44, 30, 1)
+        x = w - 70
+        EndTurnId = AddSubPart(New TextButtonPartClass("END TURN", 67, "End your turn and hand it to the next regime.", OwnBitmap, x, 5, False, False, 30, 11), x, 5, 67, 30, 1)
     End Sub
 
     ''' <summary>
@@ -316,7 +321,27 @@ Public Class OrderWindowClass
                         ret.SetFlag(True)
                         Return ret
                     End If
+                    If id = SupplyId Then
+                        ' The layer of a unit of the regime on turn: MakeSupplyLayer fills TempSup and
+                        ' TempSupCameFrom, and the counters of the units under LayerSupplyHQ (the
+                        ' unit if it is an HQ, else its HQ) are lit. Not under a map order, whose
+                        ' reach in TempValue MakeSupplyLayer overwrites (the map shows the layer
+                        ' under orders 0 and 6).
+                        If Not game.EditObj.LayerSupplyOn Then
+                            If unr = -1 Or game.Data.Round = 0 Or (game.EditObj.OrderType <> 0 And game.EditObj.OrderType <> 6) Then Return ret
+                            If Not game.Data.UnitObj(unr).Regime = game.Data.Turn Or game.Data.UnitObj(unr).X = -1 Then Return ret
+                            game.EditObj.LayerSupplyHQ = game.Data.UnitObj(unr).HQ
+                            If game.Data.UnitObj(unr).IsHQ Then game.EditObj.LayerSupplyHQ = unr
+                            game.HandyFunctionsObj.MakeSupplyLayer(unr)
+                        End If
+                        game.EditObj.LayerSupplyOn = Not game.EditObj.LayerSupplyOn
+                        DoStuff()
+                        ret.AddCommand(4, 12)
+                        ret.SetFlag(True)
+                        Return ret
+                    End If
                     If id = EndTurnId Then
+                        game.EditObj.LayerSupplyOn = False
                         game.EditObj.OrderType = 0
                         game.EditObj.ProdFlap = False
                         game.EditObj.TempCoordList = New CoordList

@@ -31,9 +31,7 @@ Public Class ReplayAndSupplyLayerTests
         game.EditObj.AutoSave = False
         ' As loading a game does: one move matrix per map.
         ReDim game.EditObj.TempValue(0)
-        ReDim game.EditObj.TempValue2(0)
         game.EditObj.TempValue(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.EditObj.TempValue2(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
         game.EditObj.UnitSelected = -1
         Return game
     End Function
@@ -54,11 +52,11 @@ Public Class ReplayAndSupplyLayerTests
         Return ClickTip(screen, 0, "Click to start the turn.")
     End Function
 
-    ' The pointer goes to hex x, y of the map and clicks it with button b.
-    Private Shared Sub ClickHex(ByVal screen As ScreenClass, ByVal hx As Integer, ByVal hy As Integer, Optional ByVal b As Integer = 1)
+    ' The pointer goes to hex x, y of the map and clicks it.
+    Private Shared Sub ClickHex(ByVal screen As ScreenClass, ByVal hx As Integer, ByVal hy As Integer)
         Dim p As Point = HexPixel(Of MapWindowClass)(screen, hx, hy)
         screen.HandleMouseMove(p.X, p.Y)
-        screen.HandleMouseClick(p.X, p.Y, b)
+        screen.HandleMouseClick(p.X, p.Y, 1)
     End Sub
 
     ' True when the painted screen shows a counter on hex x, y: the middle of the hex holds more
@@ -102,6 +100,33 @@ Public Class ReplayAndSupplyLayerTests
         Next
         Assert.False(ShowsCounter(screen, 7, 7))
         Assert.True(ShowsCounter(screen, 8, 7))
+    End Sub
+
+    <Fact>
+    Public Sub TheSupplyLayerGivesAHexsSupplyDistanceAndARightClickTracesItsPath()
+        Dim game As GameClass = TwoRegimes()
+        ' Supply moves as movement type RuleVar(99), at 10 AP a hex; penalties begin above 10 and 20 AP.
+        game.Data.LandscapeTypeObj(0).MoveCost(game.Data.RuleVar(99)) = 10
+        game.Data.RuleVar(51) = 10
+        game.Data.RuleVar(52) = 20
+        LoginAndStart(game)
+        Dim play As New PlayScreenClass(game, game.FormRef)
+        ClickHex(play, 2, 2)
+        ClickTip(play, FindWindow(Of OrderWindowClass)(play), "Switch the supply layer")
+
+        ' 2,5 lies three hexes of 10 AP south of Blue's division.
+        Dim p As Point = HexPixel(Of MapWindowClass)(play, 2, 5)
+        play.HandleMouseMove(p.X, p.Y)
+        Assert.StartsWith("30ap/250, 50% supply penalty,", game.EditObj.CurrentDescript)
+        Dim q As Point = HexPixel(Of MapWindowClass)(play, 2, 4)
+        Dim before As Color = play.Paint().GetPixel(q.X, q.Y)
+        play.HandleMouseClick(p.X, p.Y, 2)
+        Dim path As String = ""
+        For i As Integer = 0 To game.EditObj.SupplyPath.counter
+            path &= game.EditObj.SupplyPath.coord(i).x & "," & game.EditObj.SupplyPath.coord(i).y & " "
+        Next
+        Assert.Equal("2,5 2,4 2,3 ", path)
+        Assert.NotEqual(before, play.Paint().GetPixel(q.X, q.Y))
     End Sub
 
 End Class
