@@ -113,7 +113,8 @@ Partial Public Class ProcessingClass
     ''' <summary>
     ''' The AI thread: InitAI plans (it ends with AIRunning off, and stops early when another
     ''' regime of the same overlord has already moved, leaving LastRegime unset), then the HQs,
-    ''' location building and free roads are set on its areas and groups, and ExecuteAI moves.
+    ''' location building and free roads are set on its areas and groups, and ExecuteAI moves; the
+    ''' regime then keeps its groups, which MakeGroups takes back on its next turn.
     ''' </summary>
     Private Sub AITurn()
         game.NewAIObj.InitAI()
@@ -123,6 +124,15 @@ Partial Public Class ProcessingClass
             game.NewAIObj.InitDecisions()
             game.NewAIObj.InitFreeRoads()
             game.NewAIObj.ExecuteAI()
+            Dim r As RegimeClass = game.Data.RegimeObj(game.Data.Turn)
+            r.AIGroupCounter = game.NewAIObj.GroupCounter
+            r.AIGroupType = game.NewAIObj.GroupType.Clone()
+            r.AIGroupName = game.NewAIObj.GroupName.Clone()
+            r.AIGroupHis = game.NewAIObj.GroupHis.Clone()
+            r.AIGroupLastAttack = game.NewAIObj.GroupAttack.Clone()
+            r.AIGroupLastDefend = game.NewAIObj.GroupDefend.Clone()
+            r.AIGroupLastFollowUp = game.NewAIObj.GroupFollowUp.Clone()
+            r.AIGroupLastFallBack = game.NewAIObj.GroupFallBack.Clone()
         End If
         game.AIRunning = False
     End Sub

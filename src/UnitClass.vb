@@ -149,6 +149,7 @@ Imports System.Runtime.Serialization.Formatters.Binary
         TempCapHQ = -1
         TempGroup = -1
         TempOldNr = -1
+        TempCombatImprovePercent = 1
         SODefendPercent = 50
         SOInterceptRdnStop = 100
         SOReplacementPercent = 100
