@@ -152,7 +152,8 @@
 
     ''' <summary>
     ''' Takes unit number unr off the hex; the later entries move down one. The array keeps its
-    ''' size and the freed slot keeps its old value (the AI reads UnitList(0) of emptied hexes).
+    ''' size and the freed slot holds 0, as in a hex that never held a unit: the AI reads
+    ''' UnitList(0) of emptied hexes, and an old number there is not renumbered when units die.
     ''' </summary>
     Public Sub RemoveUnitFromList(ByVal unr As Integer)
         Dim a As Integer
@@ -162,6 +163,7 @@
                 For b = a To UnitCounter - 1
                     UnitList(b) = UnitList(b + 1)
                 Next b
+                UnitList(UnitCounter) = 0
                 UnitCounter -= 1
                 Exit Sub
             End If
