@@ -994,8 +994,9 @@ Public Class CombatClass
     End Sub
 
     ''' <summary>
-    ''' After DataClass.RemoveUnit(unr): the unit's entry and troops leave UList and IList, and
-    ''' references to units numbered above it move down one, as RemoveUnit moved those units.
+    ''' After DataClass.RemoveUnit(unr): the unit's entry and troops leave UList and IList (and the
+    ''' attackers in EditObj.TempUnitList, which the AI reads after the battle), and references to
+    ''' units numbered above it move down one, as RemoveUnit moved those units.
     ''' </summary>
     Private Sub DropUnitFromLists(ByVal unr As Integer)
         Dim counter, ulistnr, newi As Integer
@@ -1021,6 +1022,10 @@ Public Class CombatClass
         Next counter
         For counter = 0 To ICounter
             If IList(counter).IUnr > unr Then IList(counter).IUnr -= 1
+        Next counter
+        game.EditObj.TempUnitList.remove(unr)
+        For counter = 0 To game.EditObj.TempUnitList.counter
+            If game.EditObj.TempUnitList.unr(counter) > unr Then game.EditObj.TempUnitList.unr(counter) -= 1
         Next counter
     End Sub
 End Class

@@ -13,7 +13,8 @@ Public Class AiUnitLossTests
     Public Sub TheAITurnEndsAfterTheAIDestroysAUnit()
         ' Blue (human) holds columns 0 to 7 of a 25x25 plain, Red (the AI) the rest; every hex
         ' costs 20 AP. Roads along rows 5 and 7 link the AI's areas (hexes of value, RuleVar 357).
-        ' An infantry hit kills half the time (RuleVar 319 keeps KillPercent as set).
+        ' An infantry hit kills half the time (RuleVar 319 keeps KillPercent as set); troops have
+        ' no morale, so the AI plans on after the battle that renumbered its attackers.
         Dim game As GameClass = TestGame.NewGame()
         Dim data As New DataClass(25, 25)
         game.Data = data
@@ -121,7 +122,7 @@ Public Class AiUnitLossTests
         data.SFObj(sf).Type = 0
         data.SFObj(sf).Qty = qty
         data.SFObj(sf).Rdn = 100
-        data.SFObj(sf).Mor = 100
+        data.SFObj(sf).Mor = 0
         data.SFObj(sf).Ap = ap
     End Sub
 
