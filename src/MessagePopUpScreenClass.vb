@@ -1,8 +1,9 @@
 ''' <summary>
 ''' Screen code 10: a pop-up over the stored screen. EditObj.PopupValue selects its content: 0 the
-''' new messages, 1 and 3 choosing an area or a unit for a card, 2 and 4 card views, 6 troop
-''' detail, 7 combat, 8 combat detail and 9 the credits. The window closes the pop-up with command
-''' (6, 0) and may open another with (5, code) or switch screens with (3, code).
+''' new messages, 1 and 3 choosing an area or a unit for a card, 2 a card view, 4 the selected
+''' unit's officer, 6 troop detail, 7 combat, 8 combat detail and 9 the credits. The window closes
+''' the pop-up with command (6, 0) and may open another with (5, code) or switch screens with
+''' (3, code).
 ''' </summary>
 Public Class MessagePopUpScreenClass
     Inherits ScreenClass
@@ -69,10 +70,12 @@ Public Class MessagePopUpScreenClass
                         s = .Data.ActionCardObj(.EditObj.HandCard).Title & vbCrLf & .Data.ActionCardObj(.EditObj.HandCard).Text
                     End If
                 Case 4
-                    title = "CARDS IN HAND"
-                    For i = 0 To .Data.RegimeObj(.Data.Turn).ActionCardCounter
-                        s &= .Data.ActionCardObj(.Data.RegimeObj(.Data.Turn).ActionCard(i)).Title & vbCrLf
-                    Next i
+                    ' The officer of the selected unit, whose portrait the UNIT panel offers for his
+                    ' full stats and biography.
+                    With .Data.HistoricalUnitObj(.Data.UnitObj(.EditObj.UnitSelected).Historical)
+                        title = .CommanderName
+                        s = "Political value: " & Trim(Str(.PP)) & " PP" & vbCrLf & "Staff size: " & Trim(Str(.StaffSize)) & vbCrLf & "Combat bonus: " & Trim(Str(.CombatMod)) & "%" & vbCrLf & "Morale bonus: " & Trim(Str(.MoraleMod)) & vbCrLf & "Experience: " & Trim(Str(.Xp)) & vbCrLf & .Descript
+                    End With
                 Case 6
                     title = "TROOPS"
                     If .EditObj.SFSelected > -1 Then
