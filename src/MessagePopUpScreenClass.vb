@@ -32,9 +32,10 @@ Public Class MessagePopUpScreenClass
     ''' PopUpInfoWindowClass naming from the game data what the value is about otherwise.
     ''' </summary>
     Friend Shared Function MakePopUpWindow(ByVal game As GameClass) As WindowClass
-        Dim i As Integer
+        Dim i, x, y As Integer
         Dim title As String = ""
         Dim s As String = ""
+        Dim choices As ATListClass = Nothing
         With game
             Select Case .EditObj.PopupValue
                 Case 9
@@ -63,6 +64,20 @@ Public Class MessagePopUpScreenClass
                     End If
                     If .EditObj.DoCardSlot > -1 Then
                         s = "Card: " & .Data.ActionCardObj(.EditObj.DoCardSlot).Title & vbCrLf & .Data.ActionCardObj(.EditObj.DoCardSlot).Text
+                    End If
+                    ' The choices, a click on one of which plays the card: the hexes of the card's
+                    ' area on the map shown (x * 10000 + y), or the units its pre-event marked.
+                    choices = New ATListClass
+                    If .EditObj.PopupValue = 1 Then
+                        For x = 0 To .Data.MapObj(.EditObj.MapSelected).MapWidth
+                            For y = 0 To .Data.MapObj(.EditObj.MapSelected).MapHeight
+                                If .Data.MapObj(.EditObj.MapSelected).HexObj(x, y).AreaCode(.EditObj.AreaSlot) = .EditObj.AreaValue Then choices.add("Hex " & Trim(Str(x)) & "," & Trim(Str(y)), x * 10000 + y, "", "", "", "", 0, Nothing, -1, -1, -1)
+                            Next y
+                        Next x
+                    Else
+                        For i = 0 To .Data.UnitCounter
+                            If .Data.UnitObj(i).TempUnitSelectable Then choices.add(.Data.UnitObj(i).Name, i, "", "", "", "", 0, Nothing, -1, -1, -1)
+                        Next i
                     End If
                 Case 2
                     title = "CARD"
@@ -93,18 +108,20 @@ Public Class MessagePopUpScreenClass
                     Next i
             End Select
         End With
-        Return New PopUpInfoWindowClass(game, title, s)
+        Return New PopUpInfoWindowClass(game, title, s, choices)
     End Function
 
     ''' <summary>
     ''' The plainest pop-up window: a title, the text the pop-up value names from the game data,
-    ''' and OK, which closes the pop-up with command (6, 0), as do Esc and Space.
+    ''' the card's choices for pop-ups 1 and 3, and OK, which closes the pop-up with command (6, 0),
+    ''' as do Esc and Space.
     ''' </summary>
     Friend Class PopUpInfoWindowClass
         Inherits WindowClass
         Dim OkId As Integer
+        Dim ListId As Integer
 
-        Public Sub New(ByRef tGame As GameClass, ByVal title As String, ByVal text As String)
+        Public Sub New(ByRef tGame As GameClass, ByVal title As String, ByVal text As String, Optional ByVal choices As ATListClass = Nothing)
             MyBase.New(tGame, 600, 400, 8)
             Dim i As Integer
             NewBackGroundAndClearAll(600, 400)
@@ -119,6 +136,7 @@ Public Class MessagePopUpScreenClass
                 DrawMod.DrawTextColouredBradatro(g, lines(i), game.BradatroFont4, 30, 70 + i * 20, Color.White)
             Next i
             OkId = AddSubPart(New TextButtonPartClass("OK", 100, "Close. [ESC]", OwnBitmap, 250, 345, False, False, 35), 250, 345, 100, 36, 1)
+            If Not IsNothing(choices) Then ListId = AddSubPart(New ATListSubPartClass(choices, 6, 540, -1, game, True, "Click one to play the card", False, True, 0, False, 50, True, OwnBitmap, 30, 170), 30, 170, 540, 144, 0)
             g.Dispose()
         End Sub
 
@@ -133,13 +151,21 @@ Public Class MessagePopUpScreenClass
 
         Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Integer, ByVal b As Integer) As WindowReturnClass
             Dim wrc As New WindowReturnClass
-            Dim i As Integer
+            Dim i, nr As Integer
             For i = 0 To SubPartCounter
                 If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) Then
                     If y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
                         If SubPartID(i) = OkId Then
                             wrc.AddCommand(6, 0)
                             wrc.SetFlag(True)
+                        ElseIf SubPartID(i) = ListId Then
+                            nr = SubPartList(i).Click(x - SubPartX(i), y - SubPartY(i))
+                            SubPartFlag(i) = True
+                            wrc.SetFlag(True)
+                            If nr > -1 Then
+                                PlayCard(nr)
+                                wrc.AddCommand(6, 0)
+                            End If
                         End If
                         Return wrc
                     End If
@@ -147,5 +173,32 @@ Public Class MessagePopUpScreenClass
             Next i
             Return wrc
         End Function
+
+        ''' <summary>
+        ''' Plays the card of pop-up 1 or 3 with the choice nr, a hex into AreaX/AreaY/AreaMap or a
+        ''' unit into UnitSelected, as the first commit plays it: an officer's hand card (HandCard)
+        ''' by the selected unit that holds it, a hex card (DoCardSlot) by PlayCard. The choice and
+        ''' the card are cleared afterwards.
+        ''' </summary>
+        Private Sub PlayCard(ByVal nr As Integer)
+            Dim holder As Integer = game.EditObj.UnitSelected
+            If game.EditObj.PopupValue = 1 Then
+                game.EditObj.AreaX = nr \ 10000
+                game.EditObj.AreaY = nr Mod 10000
+                game.EditObj.AreaMap = game.EditObj.MapSelected
+            Else
+                game.EditObj.UnitSelected = nr
+            End If
+            If game.EditObj.HandCard > -1 Then
+                game.ProcessingObj.PlayCardByUnit(holder, game.EditObj.HandCard)
+            Else
+                game.ProcessingObj.PlayCard(game.EditObj.DoCardSlot)
+            End If
+            game.EditObj.UnitSelected = holder
+            game.EditObj.AreaX = -1
+            game.EditObj.AreaY = -1
+            game.EditObj.AreaMap = -1
+            game.EditObj.DoCardSlot = -1
+        End Sub
     End Class
 End Class

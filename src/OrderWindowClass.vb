@@ -232,6 +232,8 @@ Public Class OrderWindowClass
                             game.EditObj.BattleAnimNr = 0
                             game.EditObj.BattleTimer = Date.Now.AddSeconds(1)
                             game.EditObj.BattleTimerActive = True
+                            ' Cleared as before a move, so a card the battle's end finds comes from it.
+                            game.EditObj.DoCardSlot = -1 : game.EditObj.AreaX = -1 : game.EditObj.AreaY = -1 : game.EditObj.AreaMap = -1
                             DoStuff()
                             ret.AddCommand(4, 12)
                             ret.AddCommand(4, 20)

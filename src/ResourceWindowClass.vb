@@ -8,6 +8,10 @@ Public Class ResourceWindowClass
     Inherits WindowClass
     Dim w As Integer
     Dim h As Integer
+    ''' <summary>
+    ''' The PP the bar shows; the timer redraws the bar when the regime's PP differ, as after a card.
+    ''' </summary>
+    Dim ShownPP As Integer
 
     Public Sub New(ByRef tGame As GameClass, ByVal textrawidth As Integer)
         MyBase.New(tGame, tGame.ScreenWidth - 220 + textrawidth, 35, -1, tGame.MARCBOTBAR, False, 0, True, "", True, Nothing, -1, -1, False)
@@ -48,7 +52,17 @@ Public Class ResourceWindowClass
             AddMouse(New Rectangle(300, 0, 250, h), "ROUND", "The current round (and date).")
             DrawMod.DrawTextColouredBradatro(g, "PP: " & Trim(Str(game.Data.RegimeObj(game.Data.Turn).ResPts)), game.BradatroFont4, 580, 10, Color.White, False)
             AddMouse(New Rectangle(580, 0, 150, h), "RESOURCE POINTS", "The political points of the regime on turn.")
+            ShownPP = game.Data.RegimeObj(game.Data.Turn).ResPts
         End If
         g.Dispose()
     End Sub
+
+    Public Overrides Function handleTimer() As WindowReturnClass
+        Dim wrc As New WindowReturnClass
+        If game.Data.Turn < 0 Or game.Data.Turn > game.Data.RegimeCounter Then Return wrc
+        If game.Data.RegimeObj(game.Data.Turn).ResPts = ShownPP Then Return wrc
+        DoStuff()
+        wrc.SetFlag(True)
+        Return wrc
+    End Function
 End Class
