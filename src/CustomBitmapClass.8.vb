@@ -61,8 +61,9 @@ Partial Public Class CustomBitmapClass
             End If
         End If
         ' The history replay (order 26) shows the replayed owner and force (HisOwner, HisForce),
-        ' once it has built them (its screen paints the map once before).
-        Dim replay As Boolean = game.EditObj.OrderType = 26 AndAlso Not IsNothing(game.EditObj.HisOwner)
+        ' once it has built them (its screen paints the map once before); the AI thread's own
+        ' screenshots, taken while the replay watches its turn, show the live game.
+        Dim replay As Boolean = game.EditObj.OrderType = 26 AndAlso Not IsNothing(game.EditObj.HisOwner) AndAlso Not System.Threading.Thread.CurrentThread Is game.AIThread
         If replay Then owner = game.EditObj.HisOwner(map).Value(x, y)
 
         ' Landscape.
