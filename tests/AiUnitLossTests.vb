@@ -1,5 +1,3 @@
-Imports System.IO
-
 ' Tests of an AI turn in which the AI destroys a unit (issue 21), played as a user plays it: a
 ' saved game loaded through the first screen, Blue's turn, then the AI's. The game begins behind
 ' the licence check (TestGame.NewGame); the loop is driven with GameLoopTests' helpers.
@@ -92,7 +90,7 @@ Public Class AiUnitLossTests
         Dim ret As ScreenReturnClass = Nothing
         LoopHelper("RunAnsweringDialogs", New Action(Sub() ret = first.HandleMouseClick(first.WindowX(0) + first.WindowList(0).OwnBitmap.Width \ 2 + game.ModButX(entry) + 5, first.WindowY(0) + game.ModButY(entry) + 5, 1)), path)
         Assert.Equal(13, ret.NewScreen)
-        File.Delete(path)
+        System.IO.File.Delete(path)
         game.EditObj.AutoSave = False
 
         ' Blue logs in, starts and ends its turn; Red's AI turn runs on the AI thread until the
