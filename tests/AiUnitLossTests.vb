@@ -3,10 +3,6 @@
 ' the licence check (TestGame.NewGame); the loop is driven with GameLoopTests' helpers.
 Public Class AiUnitLossTests
 
-    Private Shared Function LoopHelper(ByVal name As String, ByVal ParamArray args() As Object) As Object
-        Return GetType(GameLoopTests).GetMethod(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, args)
-    End Function
-
     <Fact>
     Public Sub TheAITurnEndsAfterTheAIDestroysAUnit()
         ' Blue (human) holds columns 0 to 7 of a 25x25 plain, Red (the AI) the rest; every hex
@@ -88,17 +84,17 @@ Public Class AiUnitLossTests
             If game.ModButType(i) = 4 Then entry = i
         Next
         Dim ret As ScreenReturnClass = Nothing
-        LoopHelper("RunAnsweringDialogs", New Action(Sub() ret = first.HandleMouseClick(first.WindowX(0) + first.WindowList(0).OwnBitmap.Width \ 2 + game.ModButX(entry) + 5, first.WindowY(0) + game.ModButY(entry) + 5, 1)), path)
+        GameLoopTests.RunAnsweringDialogs(New Action(Sub() ret = first.HandleMouseClick(first.WindowX(0) + first.WindowList(0).OwnBitmap.Width \ 2 + game.ModButX(entry) + 5, first.WindowY(0) + game.ModButY(entry) + 5, 1)), path)
         Assert.Equal(13, ret.NewScreen)
         System.IO.File.Delete(path)
         game.EditObj.AutoSave = False
 
         ' Blue logs in, starts and ends its turn; Red's AI turn runs on the AI thread until the
         ' screen closes it, and the next loop begins round 2 with Blue.
-        LoopHelper("LoginAndStart", New GameLoopScreenClass2(game, game.FormRef, True))
+        GameLoopTests.LoginAndStart(New GameLoopScreenClass2(game, game.FormRef, True))
         screen = New GameLoopScreenClass(game, game.FormRef)
         Assert.True(game.AIThreadRunning)
-        Assert.Equal(4, CType(LoopHelper("TickUntilNewScreen", screen), ScreenReturnClass).NewScreen)
+        Assert.Equal(4, GameLoopTests.TickUntilNewScreen(screen).NewScreen)
         screen = New GameLoopScreenClass(game, game.FormRef)
 
         Assert.Equal(2, game.Data.Round)

@@ -81,7 +81,7 @@ Public Class GameLoopTests
     ' dialog gets tFile as its choice (set on the dialog that Mono's dialog form belongs to), and a
     ' message box is read (Mono's message box form keeps its text in msgbox_text) and closed.
     ' Returns the texts of the message boxes shown.
-    Private Shared Function RunAnsweringDialogs(ByVal action As Action, Optional ByVal tFile As String = "") As String
+    Friend Shared Function RunAnsweringDialogs(ByVal action As Action, Optional ByVal tFile As String = "") As String
         Dim seen As String = ""
         Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
         Dim t As New System.Windows.Forms.Timer()
@@ -108,13 +108,13 @@ Public Class GameLoopTests
     End Function
 
     ' LOGIN then START TURN in the loop window, as the human on turn does.
-    Private Shared Function LoginAndStart(ByVal screen As ScreenClass) As ScreenReturnClass
+    Friend Shared Function LoginAndStart(ByVal screen As ScreenClass) As ScreenReturnClass
         ClickPart(screen, LOGINTIP)
         Return ClickPart(screen, STARTTIP)
     End Function
 
     ' Form1's timer ticks the screen until it asks for another screen (at most a few minutes).
-    Private Shared Function TickUntilNewScreen(ByVal screen As ScreenClass) As ScreenReturnClass
+    Friend Shared Function TickUntilNewScreen(ByVal screen As ScreenClass) As ScreenReturnClass
         Dim ret As ScreenReturnClass = screen.HandleTimer()
         Dim started As Date = Now
         Do While ret.NewScreen = 0 And Now.Subtract(started).TotalSeconds < 300
