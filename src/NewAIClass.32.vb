@@ -280,6 +280,9 @@ Partial Public Class NewAIClass
             End If
         Next n
 
+        ' Each move is scored from an empty TempUnitList: a list left by an earlier score can name
+        ' units removed since (the virtual enemies go at the end of each MoveAndAttackCorps round).
+        game.EditObj.TempUnitList = New UnitList
         score = GetScoreForHexOccupationAndHQ2(tmove, makelog)
         score += GetScoreForAttacks(True, makelog)
         score -= GetCounterAttackScore(tmove, makelog)
