@@ -115,9 +115,24 @@ Partial Public Class ProcessingClass
     ''' The AI thread: InitAI plans (it ends with AIRunning off, and stops early when another
     ''' regime of the same overlord has already moved, leaving LastRegime unset), then the HQs,
     ''' location building and free roads are set on its areas and groups, and ExecuteAI moves; the
-    ''' regime then keeps its groups, which MakeGroups takes back on its next turn.
+    ''' regime then keeps its groups, which MakeGroups takes back on its next turn. MakeGroups takes
+    ''' back only more than one group (AIGroupCounter > 0), so a regime's single group is put back
+    ''' here, with CorpsLoc cleared as MakeGroups clears it, instead of the groups and area numbers
+    ''' the previous AI regime left in the shared NewAIObj.
     ''' </summary>
     Private Sub AITurn()
+        Dim r As RegimeClass = game.Data.RegimeObj(game.Data.Turn)
+        If r.AIGroupCounter = 0 Then
+            game.NewAIObj.GroupCounter = 0
+            game.NewAIObj.GroupType = r.AIGroupType.Clone()
+            game.NewAIObj.GroupName = r.AIGroupName.Clone()
+            game.NewAIObj.GroupHis = r.AIGroupHis.Clone()
+            game.NewAIObj.GroupAttack = r.AIGroupLastAttack.Clone()
+            game.NewAIObj.GroupDefend = r.AIGroupLastDefend.Clone()
+            game.NewAIObj.GroupFollowUp = r.AIGroupLastFollowUp.Clone()
+            game.NewAIObj.GroupFallBack = r.AIGroupLastFallBack.Clone()
+            ReDim game.NewAIObj.CorpsLoc(0)
+        End If
         game.NewAIObj.InitAI()
         If game.NewAIObj.LastRegime = game.Data.Turn Then
             game.AIRunning = True
@@ -125,7 +140,6 @@ Partial Public Class ProcessingClass
             game.NewAIObj.InitDecisions()
             game.NewAIObj.InitFreeRoads()
             game.NewAIObj.ExecuteAI()
-            Dim r As RegimeClass = game.Data.RegimeObj(game.Data.Turn)
             r.AIGroupCounter = game.NewAIObj.GroupCounter
             r.AIGroupType = game.NewAIObj.GroupType.Clone()
             r.AIGroupName = game.NewAIObj.GroupName.Clone()
