@@ -6,9 +6,9 @@ Public Class AiRoundsTests
     ' joined at columns 4, 8, 12 and 16. Red's divisions (10 infantry) at 9,5 and 9,7, its
     ' artillery at 10,6 and its bombers on the airfield at 12,6 serve its HQ at 11,7, which also
     ' runs the depot at 10,7 (supply and infantry). Blue's division (8 infantry) holds the prize at
-    ' 6,7; an AI Blue has an HQ at 3,7 with artillery at 4,0 and a depot at 2,5. A far Blue unit
-    ' comes last.
-    Private Shared Function RichGame(ByVal blueAI As Boolean) As GameClass
+    ' 6,7; an AI Blue has an HQ at 3,7 with artillery at artX,artY and a depot at 2,5. A far Blue
+    ' unit comes last.
+    Private Shared Function RichGame(ByVal blueAI As Boolean, Optional ByVal artX As Integer = 4, Optional ByVal artY As Integer = 0) As GameClass
         Dim game As GameClass = TestGame.NewGame()
         Dim data As New DataClass(19, 11)
         game.Data = data
@@ -73,7 +73,7 @@ Public Class AiRoundsTests
         If blueAI Then
             hq = AddUnit(data, 1, 3, 7, "Blue HQ", 0, 1, -1)
             data.UnitObj(hq).IsHQ = True
-            AddUnit(data, 1, 4, 0, "Blue Artillery", 1, 4, hq)
+            AddUnit(data, 1, artX, artY, "Blue Artillery", 1, 4, hq)
             AddLoc(data, 2, 5, 0, hq)
         End If
         AddUnit(data, 1, 6, 7, "Blue Division 1", 0, 8, hq)
@@ -145,14 +145,17 @@ Public Class AiRoundsTests
         Assert.True(game.Data.UnitObj(1).DidAttack Or game.Data.UnitObj(2).DidAttack, "Red Division 3 at " & game.Data.UnitObj(1).X & "," & game.Data.UnitObj(1).Y)
     End Sub
 
-    <Fact>
-    Public Sub AGameWithTwoAIRegimesPlaysThreeRounds()
-        ' Red's AI makes two groups (its depot's and its airfield's), Blue's one. From round 2 the
-        ' bombers (group 1) are short of supply, so Red's AI looks at their group while it sets
-        ' HQs: it has to have taken back its own groups, not Blue's. Blue's AI, defending, adds
-        ' virtual Red units in round 2 and deletes them; Red's next turn must not score a list
-        ' naming them.
-        Dim game As GameClass = RichGame(True)
+    <Theory>
+    <InlineData(4, 0)>
+    <InlineData(0, 10)>
+    Public Sub AGameWithTwoAIRegimesPlaysThreeRounds(ByVal artX As Integer, ByVal artY As Integer)
+        ' Red's AI makes two groups (its depot's and its airfield's). From round 2 the bombers
+        ' (group 1) are short of supply, so Red's AI looks at their group while it sets HQs: it has
+        ' to have taken back its own groups, not Blue's. With the artillery at 4,0 Blue's AI,
+        ' defending, adds virtual Red units in round 2 and deletes them; Red's next turn must not
+        ' score a list naming them. At 0,10 Blue ends round 2 with one group, which its round-3
+        ' turn must take back instead of Red's groups and their area numbers.
+        Dim game As GameClass = RichGame(True, artX, artY)
         For turn As Integer = 1 To 6
             PlayAITurn(game)
         Next
