@@ -50,21 +50,24 @@ Public Class TransferWindowClass
     End Function
 
     ''' <summary>
-    ''' Whether the HQ DoTransfer charges for qty of the chosen troops (the HQ of the pair, the giver
-    ''' when both are) has that capacity in their theater: DoTransfer's move cost to the receiver
-    ''' times qty times the type's weight, nothing for a naval type into a land hex.
+    ''' How many of the chosen troops the HQ DoTransfer charges (the HQ of the pair, the giver when
+    ''' both are) can pay for from its capacity in their theater: DoTransfer charges its move cost to
+    ''' the receiver times the type's weight a troop, nothing for a naval type into a land hex. All of
+    ''' them when no HQ is charged.
     ''' </summary>
-    Private Function CapacityCovers(ByVal unr As Integer, ByVal unrT As Integer, ByVal qty As Integer) As Boolean
+    Private Function CoveredQty(ByVal unr As Integer, ByVal unrT As Integer) As Integer
         Dim h As Integer = -1
         Dim t As Integer = game.Data.SFObj(DetailNr).Type
         Dim th As Integer = game.Data.SFTypeObj(t).Theater
         If game.Data.UnitObj(unrT).IsHQ Then h = unrT
         If game.Data.UnitObj(unr).IsHQ Then h = unr
-        If h = -1 Then Return True
+        If h = -1 Then Return Integer.MaxValue
         game.HandyFunctionsObj.MakeMovePrediction2(game.Data.UnitObj(unr).Regime, game.Data.RuleVar(th), IIf(th = 1, 1, 0), game.Data.RuleVar(78), game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, game.Data.UnitObj(unr).Map, th <> 1, True, False, True)
-        Dim c As Integer = game.EditObj.TempValue(game.Data.UnitObj(unrT).Map).Value(game.Data.UnitObj(unrT).X, game.Data.UnitObj(unrT).Y) * qty * game.Data.SFTypeObj(t).Weight
+        Dim c As Integer = game.EditObj.TempValue(game.Data.UnitObj(unrT).Map).Value(game.Data.UnitObj(unrT).X, game.Data.UnitObj(unrT).Y) * game.Data.SFTypeObj(t).Weight
         If th = 1 And Not game.Data.LandscapeTypeObj(game.Data.MapObj(game.Data.UnitObj(unrT).Map).HexObj(game.Data.UnitObj(unrT).X, game.Data.UnitObj(unrT).Y).LandscapeType).IsSea Then c = 0
-        Return c <= Choose(th + 1, game.Data.UnitObj(h).LandCap, game.Data.UnitObj(h).NavyCap, game.Data.UnitObj(h).AirCap)
+        Dim cap As Integer = Choose(th + 1, game.Data.UnitObj(h).LandCap, game.Data.UnitObj(h).NavyCap, game.Data.UnitObj(h).AirCap)
+        If c = 0 Then Return IIf(cap >= 0, Integer.MaxValue, 0)
+        Return cap \ c
     End Function
 
     ''' <summary>
@@ -82,7 +85,7 @@ Public Class TransferWindowClass
 
     Public Sub dostuff()
         Dim g As Graphics
-        Dim i, sel, unr, unrT, sf, onUnr As Integer
+        Dim i, sel, unr, unrT, sf, onUnr, covered As Integer
         If ListId > 0 Then RemoveSubPart(ListId) : ListId = 0
         If OneId > 0 Then RemoveSubPart(OneId) : OneId = 0
         If AllId > 0 Then RemoveSubPart(AllId) : AllId = 0
@@ -115,10 +118,11 @@ Public Class TransferWindowClass
         If unrT > -1 Then
             DrawMod.DrawTextColoured(g, "To " & game.Data.UnitObj(unrT).Name, game.VicFont3, 430, 30, Color.White)
             If sel > -1 And game.Data.UnitObj(unr).X > -1 Then
-                If game.HandyFunctionsObj.CanUnitReceiveTransfer(unrT, game.Data.SFObj(DetailNr).Type, 1, game.Data.SFObj(DetailNr).People) AndAlso CapacityCovers(unr, unrT, 1) Then
+                covered = CoveredQty(unr, unrT)
+                If game.HandyFunctionsObj.CanUnitReceiveTransfer(unrT, game.Data.SFObj(DetailNr).Type, 1, game.Data.SFObj(DetailNr).People) And covered >= 1 Then
                     OneId = AddSubPart(New TextButtonPartClass("TRANSFER 1", 160, "Transfer 1 " & game.Data.SFTypeObj(game.Data.SFObj(DetailNr).Type).Name & " to " & game.Data.UnitObj(unrT).Name, OwnBitmap, 430, 55), 430, 55, 160, 35, 1)
                 End If
-                If game.HandyFunctionsObj.CanUnitReceiveTransfer(unrT, game.Data.SFObj(DetailNr).Type, game.Data.SFObj(DetailNr).Qty, game.Data.SFObj(DetailNr).People) AndAlso CapacityCovers(unr, unrT, game.Data.SFObj(DetailNr).Qty) Then
+                If game.HandyFunctionsObj.CanUnitReceiveTransfer(unrT, game.Data.SFObj(DetailNr).Type, game.Data.SFObj(DetailNr).Qty, game.Data.SFObj(DetailNr).People) And covered >= game.Data.SFObj(DetailNr).Qty Then
                     AllId = AddSubPart(New TextButtonPartClass("TRANSFER ALL", 160, "Transfer all " & game.Data.SFTypeObj(game.Data.SFObj(DetailNr).Type).Name & " to " & game.Data.UnitObj(unrT).Name, OwnBitmap, 600, 55), 600, 55, 160, 35, 1)
                 End If
                 If OneId = 0 Then DrawMod.DrawTextColoured(g, game.Data.UnitObj(unrT).Name & " can't receive these troops.", game.VicFont3, 430, 65, Color.White)
