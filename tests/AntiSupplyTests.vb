@@ -1,19 +1,6 @@
 ' The anti-supply phase at the turn start (issue 23), through the game loop's hand-over.
 Public Class AntiSupplyTests
 
-    ' LOGIN then START TURN in the loop window, as the human on turn does.
-    Private Shared Sub LoginAndStart(ByVal screen As ScreenClass)
-        For Each tip As String In {"You have to login", "Click to start the turn."}
-            Dim w As WindowClass = screen.WindowList(0)
-            For i As Integer = 0 To w.SubPartCounter
-                If Not IsNothing(w.SubPartList(i).Descript) AndAlso w.SubPartList(i).Descript.StartsWith(tip) Then
-                    screen.HandleMouseClick(screen.WindowX(0) + w.SubPartX(i) + 5, screen.WindowY(0) + w.SubPartY(i) + 5, 1)
-                    Exit For
-                End If
-            Next
-        Next
-    End Sub
-
     <Fact>
     Public Sub HostileRaidersOnTheSupplyPathTakeSupplyOnlyWithAntiSupplyOnAndTheLossesStartAgainEachTurn()
         ' Blue (west of column 10) supplies its division at 8,5 from its HQ and depot at 3,5; Red's
@@ -72,7 +59,7 @@ Public Class AntiSupplyTests
         Dim blue As RegimeClass = data.RegimeObj(0)
 
         ' Anti-supply off: Blue's first turn starts with no damage and nothing lost.
-        LoginAndStart(New GameLoopScreenClass(game, game.FormRef))
+        GameLoopTests.LoginAndStart(New GameLoopScreenClass(game, game.FormRef))
         Assert.Equal(0, data.MapObj(0).HexObj(7, 5).DammageToInfra)
         Assert.Equal(0, blue.SASSupplyLost)
         Assert.True(data.UnitObj(units(1)).SupplyIn > 0)
@@ -82,7 +69,7 @@ Public Class AntiSupplyTests
         data.ASOn = True
         blue.SASSupplyLost = 999
         blue.SASProdLost(0) = 999
-        LoginAndStart(New GameLoopScreenClass(game, game.FormRef))
+        GameLoopTests.LoginAndStart(New GameLoopScreenClass(game, game.FormRef))
         Dim screen As New GameLoopScreenClass(game, game.FormRef)
         Assert.Equal(0, data.Turn)
         Assert.True(data.MapObj(0).HexObj(7, 5).DammageToInfra > 0)

@@ -78,10 +78,10 @@ Public Class AttackKindTests
     Private Function Attack(ByVal x As Integer, ByVal y As Integer, ByVal tx As Integer, ByVal ty As Integer) As CombatScreenClass
         game.HandyFunctionsObj.SetInitialXY(0)
         Dim screen As New PlayScreenClass(game, game.FormRef)
-        ClickAt(screen, HexPixel(Of MapWindowClass)(screen, x, y))
-        ClickAt(screen, Button(screen, "Attack with the selected unit"))
-        ClickAt(screen, HexPixel(Of MapWindowClass)(screen, tx, ty))
-        ClickAt(screen, Button(screen, "Attack the chosen hex"))
+        ClickHex(screen, x, y)
+        ClickTip(screen, "Attack with the selected unit")
+        ClickHex(screen, tx, ty)
+        ClickTip(screen, "Attack the chosen hex")
         Threading.Thread.Sleep(1100)
         Assert.Equal(5, screen.HandleTimer().NewScreen)
         game.Data.AutoCombat = True
@@ -92,20 +92,6 @@ Public Class AttackKindTests
         Loop
         Return combat
     End Function
-
-    Private Shared Function Button(ByVal screen As ScreenClass, ByVal tip As String) As Point
-        Dim nr As Integer = FindWindow(Of OrderWindowClass)(screen)
-        Dim bar As WindowClass = screen.WindowList(nr)
-        For i As Integer = 0 To bar.SubPartCounter
-            If bar.SubPartList(i).Descript.StartsWith(tip) Then Return New Point(screen.WindowX(nr) + bar.SubPartX(i) + 5, screen.WindowY(nr) + bar.SubPartY(i) + 5)
-        Next
-        Assert.True(False, tip)
-        Return Nothing
-    End Function
-
-    Private Shared Sub ClickAt(ByVal screen As ScreenClass, ByVal p As Point)
-        screen.HandleMouseClick(p.X, p.Y, 1)
-    End Sub
 
     Private Function Troops(ByVal unr As Integer) As Integer
         Return game.Data.SFObj(game.Data.UnitObj(unr).SFList(0)).Qty

@@ -69,29 +69,11 @@ Public Class OfficerAndCardTests
         Return u
     End Function
 
-    Private Shared Sub ClickHex(ByVal screen As ScreenClass, ByVal x As Integer, ByVal y As Integer)
-        Dim p As Point = HexPixel(Of MapWindowClass)(screen, x, y)
-        screen.HandleMouseClick(p.X, p.Y, 1)
-    End Sub
-
     ' A click on the UNIT panel's first mouse area of click code `code`.
     Private Shared Function ClickPanel(ByVal screen As ScreenClass, ByVal code As Integer) As ScreenReturnClass
         Dim nr As Integer = FindWindow(Of PlayExtraWindowClass2)(screen)
         Dim r As Rectangle = screen.WindowList(nr).MouseRect(Array.IndexOf(screen.WindowList(nr).MouseData, code))
         Return screen.HandleMouseClick(screen.WindowX(nr) + r.X + r.Width \ 2, screen.WindowY(nr) + r.Y + r.Height \ 2, 1)
-    End Function
-
-    ' A click on the part, of any window, whose tooltip begins with tip.
-    Private Shared Function Click(ByVal screen As ScreenClass, ByVal tip As String) As ScreenReturnClass
-        For nr As Integer = 0 To screen.WindowCounter
-            Dim w As WindowClass = screen.WindowList(nr)
-            For i As Integer = 0 To w.SubPartCounter
-                If Not IsNothing(w.SubPartList(i).Descript) AndAlso w.SubPartList(i).Descript.StartsWith(tip) Then
-                    Return screen.HandleMouseClick(screen.WindowX(nr) + w.SubPartX(i) + w.SubPartW(i) \ 2, screen.WindowY(nr) + w.SubPartY(i) + w.SubPartH(i) \ 2, 1)
-                End If
-            Next
-        Next
-        Throw New Exception("no part " & tip)
     End Function
 
     ' True when the two pictures differ in the rows y0 to y1 - 1.
@@ -154,7 +136,7 @@ Public Class OfficerAndCardTests
     ' Gen. Ames's hand card `card` clicked in the UNIT panel, then PLAY CARD.
     Private Shared Function PlayCard(ByVal screen As ScreenClass, ByVal game As GameClass, ByVal card As Integer) As ScreenReturnClass
         ClickPanel(screen, 500 + Array.IndexOf(game.Data.HistoricalUnitObj(0).HandCard, card))
-        Return Click(screen, "Click to play this actioncard")
+        Return ClickTip(screen, "Click to play this actioncard")
     End Function
 
     ' The pop-up Form1 opens for ret, with the given pop-up value: its first choice is clicked, which
@@ -222,15 +204,15 @@ Public Class OfficerAndCardTests
         Dim game As GameClass = CardGame(hq, bd1)
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 5, 5)
-        Click(screen, "Move the selected unit")
+        ClickTip(screen, "Move the selected unit")
         ClickHex(screen, 7, 5)
         Assert.Equal(19, game.Data.RegimeObj(0).ResPts)
 
         ' Blue Division 2 attacks Red Guard at 7,7; the map's timer opens the battle, fought to its end.
         ClickHex(screen, 6, 7)
-        Click(screen, "Attack with the selected unit")
+        ClickTip(screen, "Attack with the selected unit")
         ClickHex(screen, 7, 7)
-        Click(screen, "Attack the chosen hex")
+        ClickTip(screen, "Attack the chosen hex")
         Threading.Thread.Sleep(1100)
         Assert.Equal(5, screen.HandleTimer().NewScreen)
         Dim combat As New CombatScreenClass(game)

@@ -47,30 +47,6 @@ Public Class OrderChecksTests
         Return u
     End Function
 
-    ' The screen pixel inside the part, of any window, whose tooltip begins with tip; Nothing when none.
-    Private Shared Function Part(ByVal screen As ScreenClass, ByVal tip As String) As Point?
-        For nr As Integer = 0 To screen.WindowCounter
-            Dim w As WindowClass = screen.WindowList(nr)
-            For i As Integer = 0 To w.SubPartCounter
-                If Not IsNothing(w.SubPartList(i).Descript) AndAlso w.SubPartList(i).Descript.StartsWith(tip) Then
-                    Return New Point(screen.WindowX(nr) + w.SubPartX(i) + w.SubPartW(i) \ 2, screen.WindowY(nr) + w.SubPartY(i) + w.SubPartH(i) \ 2)
-                End If
-            Next
-        Next
-        Return Nothing
-    End Function
-
-    Private Shared Sub Click(ByVal screen As ScreenClass, ByVal tip As String)
-        Dim p As Point? = Part(screen, tip)
-        Assert.True(p.HasValue, tip)
-        screen.HandleMouseClick(p.Value.X, p.Value.Y, 1)
-    End Sub
-
-    Private Shared Sub ClickHex(ByVal screen As ScreenClass, ByVal x As Integer, ByVal y As Integer)
-        Dim p As Point = HexPixel(Of MapWindowClass)(screen, x, y)
-        screen.HandleMouseClick(p.X, p.Y, 1)
-    End Sub
-
     ' Clicks the first row of the list of the bottom panel (the last window added).
     Private Shared Sub ClickFirstRow(ByVal screen As ScreenClass)
         For nr As Integer = screen.WindowCounter To 0 Step -1
@@ -91,11 +67,11 @@ Public Class OrderChecksTests
         Dim game As GameClass = SmallGame(own, enemy)
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 6, 5)
-        Click(screen, "Transfer panel.")
+        ClickTip(screen, "Transfer panel.")
         ClickHex(screen, 5, 5)
 
-        Assert.False(Part(screen, "Transfer all").HasValue)
-        Assert.False(Part(screen, "Disband").HasValue)
+        Assert.False(TipPart(screen, "Transfer all").HasValue)
+        Assert.False(TipPart(screen, "Disband").HasValue)
         Assert.Equal(-1, game.EditObj.OrderUnit)
     End Sub
 
@@ -105,11 +81,11 @@ Public Class OrderChecksTests
         Dim game As GameClass = SmallGame(own, enemy)
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 5, 5)
-        Click(screen, "Transfer panel.")
+        ClickTip(screen, "Transfer panel.")
         ClickHex(screen, 6, 5)
         ClickFirstRow(screen)
 
-        Assert.False(Part(screen, "Transfer all").HasValue)
+        Assert.False(TipPart(screen, "Transfer all").HasValue)
         Assert.Equal(10, game.Data.SFObj(game.Data.UnitObj(own).SFList(0)).Qty)
         Assert.Equal(10, game.Data.SFObj(game.Data.UnitObj(enemy).SFList(0)).Qty)
     End Sub
@@ -124,12 +100,12 @@ Public Class OrderChecksTests
         game.Data.UnitObj(hq).LandCap = 100000
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 5, 5)
-        Click(screen, "Transfer panel.")
+        ClickTip(screen, "Transfer panel.")
         ClickHex(screen, 4, 5)
         ClickFirstRow(screen)
 
-        Assert.True(Part(screen, "Transfer all").HasValue)
-        Assert.False(Part(screen, "Load ").HasValue)
+        Assert.True(TipPart(screen, "Transfer all").HasValue)
+        Assert.False(TipPart(screen, "Load ").HasValue)
     End Sub
 
     <Fact>
@@ -140,8 +116,8 @@ Public Class OrderChecksTests
         Dim pts As Integer = game.Data.RegimeObj(0).ResPts
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 5, 5)
-        Click(screen, "Transfer panel.")
-        Click(screen, "Disband 1st Division")
+        ClickTip(screen, "Transfer panel.")
+        ClickTip(screen, "Disband 1st Division")
 
         Assert.Equal(0, game.Data.UnitCounter)
         Assert.Equal("Red Guard", game.Data.UnitObj(0).Name)
@@ -161,10 +137,10 @@ Public Class OrderChecksTests
         game.Data.UnitObj(enemy).HQ = hq
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 6, 5)
-        Click(screen, "Strategic transfer panel.")
+        ClickTip(screen, "Strategic transfer panel.")
         ClickHex(screen, 2, 2)
 
-        Assert.False(Part(screen, "Transfer the unit to the target").HasValue)
+        Assert.False(TipPart(screen, "Transfer the unit to the target").HasValue)
         Assert.Equal(6, game.Data.UnitObj(enemy).X)
         Assert.Equal(100000, game.Data.UnitObj(hq).LandCap)
     End Sub
@@ -176,7 +152,7 @@ Public Class OrderChecksTests
         game.Data.SFObj(game.Data.UnitObj(own).SFList(0)).Ap = 5
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 5, 5)
-        Click(screen, "Move the selected unit")
+        ClickTip(screen, "Move the selected unit")
 
         Assert.Equal(0, game.EditObj.OrderType)
     End Sub
@@ -193,11 +169,11 @@ Public Class OrderChecksTests
         game.Data.UnitObj(hq2).HQ = hq1
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 3, 3)
-        Click(screen, "Officer pool panel.")
+        ClickTip(screen, "Officer pool panel.")
         ClickHex(screen, 3, 4)
 
         Assert.Equal(hq2, game.EditObj.OrderUnit)
-        Assert.False(Part(screen, "Put 1st HQ under").HasValue)
+        Assert.False(TipPart(screen, "Put 1st HQ under").HasValue)
     End Sub
 
     <Fact>
@@ -209,11 +185,11 @@ Public Class OrderChecksTests
         game.Data.RuleVar(307) = 1000000
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 5, 5)
-        Click(screen, "Attack with the selected unit")
+        ClickTip(screen, "Attack with the selected unit")
         ClickHex(screen, 6, 5)
 
         Assert.Equal(-1, game.EditObj.TargetX)
-        Assert.False(Part(screen, "Attack the chosen hex").HasValue)
+        Assert.False(TipPart(screen, "Attack the chosen hex").HasValue)
     End Sub
 
 End Class

@@ -39,38 +39,19 @@ Public Class PaidActionsTests
         Return game
     End Function
 
-    ' Whether a part of the screen has a tooltip beginning with tip; with click set it is clicked.
-    Private Shared Function Offered(ByVal screen As ScreenClass, ByVal tip As String, Optional ByVal click As Boolean = False) As Boolean
-        For nr As Integer = 0 To screen.WindowCounter
-            Dim w As WindowClass = screen.WindowList(nr)
-            For i As Integer = 0 To w.SubPartCounter
-                If ("" & w.SubPartList(i).Descript).StartsWith(tip) Then
-                    If click Then screen.HandleMouseClick(screen.WindowX(nr) + w.SubPartX(i) + w.SubPartW(i) \ 2, screen.WindowY(nr) + w.SubPartY(i) + w.SubPartH(i) \ 2, 1)
-                    Return True
-                End If
-            Next
-        Next
-        Return False
-    End Function
-
-    Private Shared Sub ClickHex(ByVal screen As ScreenClass, ByVal x As Integer, ByVal y As Integer)
-        Dim p As Point = HexPixel(Of MapWindowClass)(screen, x, y)
-        screen.HandleMouseClick(p.X, p.Y, 1)
-    End Sub
-
     <Fact>
     Public Sub NewUnitAndHQAreOfferedOnlyForTheirPoints()
         Dim screen As PlayScreenClass = Nothing
         Dim game As GameClass = SmallGame(screen)
         ClickHex(screen, 5, 5)
-        Offered(screen, "New unit panel.", True)
-        Assert.False(Offered(screen, "Raise a new unit"))
+        ClickTip(screen, "New unit panel.")
+        Assert.False(TipPart(screen, "Raise a new unit").HasValue)
 
         ' RuleVar(46) = 1 pays a unit, not an HQ (RuleVar(47) = 3).
         game.Data.RegimeObj(0).ResPts = 1
-        Offered(screen, "New unit panel.", True)
-        Assert.False(Offered(screen, "Raise a new HQ"))
-        Assert.True(Offered(screen, "Raise a new unit", True))
+        ClickTip(screen, "New unit panel.")
+        Assert.False(TipPart(screen, "Raise a new HQ").HasValue)
+        ClickTip(screen, "Raise a new unit")
         Assert.Equal(1, game.Data.UnitCounter)
         Assert.Equal(0, game.Data.RegimeObj(0).ResPts)
     End Sub
@@ -90,19 +71,19 @@ Public Class PaidActionsTests
         data.HistoricalUnitObj(1).TempRegime = 0
         data.RegimeObj(0).ResPts = 4
         ClickHex(screen, 5, 5)
-        Offered(screen, "Officer pool panel.", True)
+        ClickTip(screen, "Officer pool panel.")
         Dim list As Integer = FindWindow(Of OfficerPoolWindowClass)(screen)
         screen.HandleMouseClick(screen.WindowX(list) + 30, screen.WindowY(list) + 48, 1)
-        Assert.False(Offered(screen, "Recruit an officer"))
-        Assert.False(Offered(screen, "Put the chosen officer"))
+        Assert.False(TipPart(screen, "Recruit an officer").HasValue)
+        Assert.False(TipPart(screen, "Put the chosen officer").HasValue)
 
         data.RegimeObj(0).ResPts = 5
         screen.HandleMouseClick(screen.WindowX(list) + 30, screen.WindowY(list) + 48, 1)
-        Assert.True(Offered(screen, "Recruit an officer", True))
+        ClickTip(screen, "Recruit an officer")
         Assert.Equal(0, data.RegimeObj(0).ResPts)
         data.RegimeObj(0).ResPts = 5
         screen.HandleMouseClick(screen.WindowX(list) + 30, screen.WindowY(list) + 48, 1)
-        Assert.True(Offered(screen, "Put the chosen officer", True))
+        ClickTip(screen, "Put the chosen officer")
         Assert.Equal(0, data.RegimeObj(0).ResPts)
     End Sub
 
@@ -117,15 +98,15 @@ Public Class PaidActionsTests
         ' The HQ's paths to 3,5 and to the unit (10 AP each) times the unit's weight 100 cost 2000.
         data.UnitObj(hq).LandCap = 1999
         ClickHex(screen, 5, 5)
-        Offered(screen, "Strategic transfer panel.", True)
+        ClickTip(screen, "Strategic transfer panel.")
         ClickHex(screen, 3, 5)
-        Assert.False(Offered(screen, "Transfer the unit to the target by"))
+        Assert.False(TipPart(screen, "Transfer the unit to the target by").HasValue)
 
         data.UnitObj(hq).LandCap = 2000
         ClickHex(screen, 5, 5)
-        Offered(screen, "Strategic transfer panel.", True)
+        ClickTip(screen, "Strategic transfer panel.")
         ClickHex(screen, 3, 5)
-        Assert.True(Offered(screen, "Transfer the unit to the target by land", True))
+        ClickTip(screen, "Transfer the unit to the target by land")
         Assert.Equal(3, data.UnitObj(0).X)
         Assert.Equal(0, data.UnitObj(hq).LandCap)
     End Sub

@@ -36,20 +36,9 @@ Public Class ReplayAndSupplyLayerTests
         Return game
     End Function
 
-    ' Clicks the part of window nr whose tooltip begins with tip.
-    Private Shared Function ClickTip(ByVal screen As ScreenClass, ByVal nr As Integer, ByVal tip As String) As ScreenReturnClass
-        Dim w As WindowClass = screen.WindowList(nr)
-        For i As Integer = 0 To w.SubPartCounter
-            If Not IsNothing(w.SubPartList(i).Descript) AndAlso w.SubPartList(i).Descript.StartsWith(tip) Then Return screen.HandleMouseClick(screen.WindowX(nr) + w.SubPartX(i) + w.SubPartW(i) \ 2, screen.WindowY(nr) + w.SubPartY(i) + w.SubPartH(i) \ 2, 1)
-        Next
-        Throw New Exception("no " & tip)
-    End Function
-
     ' LOGIN then START TURN in the game loop window, as the human on turn does.
     Private Shared Function LoginAndStart(ByVal game As GameClass) As ScreenReturnClass
-        Dim screen As New GameLoopScreenClass(game, game.FormRef)
-        ClickTip(screen, 0, "You have to login")
-        Return ClickTip(screen, 0, "Click to start the turn.")
+        Return GameLoopTests.LoginAndStart(New GameLoopScreenClass(game, game.FormRef))
     End Function
 
     ' The pointer goes to hex x, y of the map and clicks it.
@@ -81,7 +70,7 @@ Public Class ReplayAndSupplyLayerTests
         LoginAndStart(game)
         Dim play As New PlayScreenClass(game, game.FormRef)
         ClickHex(play, 7, 7)
-        ClickTip(play, FindWindow(Of OrderWindowClass)(play), "Move the selected unit")
+        ClickTip(play, "Move the selected unit")
         ClickHex(play, 8, 7)
         Assert.Equal(8, game.Data.UnitObj(1).X)
 
@@ -112,7 +101,7 @@ Public Class ReplayAndSupplyLayerTests
         LoginAndStart(game)
         Dim play As New PlayScreenClass(game, game.FormRef)
         ClickHex(play, 2, 2)
-        ClickTip(play, FindWindow(Of OrderWindowClass)(play), "Switch the supply layer")
+        ClickTip(play, "Switch the supply layer")
 
         ' 2,5 lies three hexes of 10 AP south of Blue's division.
         Dim p As Point = HexPixel(Of MapWindowClass)(play, 2, 5)

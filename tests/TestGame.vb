@@ -42,4 +42,30 @@ Public Module TestGame
         Return New Point(screen.WindowX(nr) + sx \ n, screen.WindowY(nr) + sy \ n)
     End Function
 
+    ' The centre of the part, of any window, whose tooltip begins with tip, or Nothing.
+    Public Function TipPart(ByVal screen As ScreenClass, ByVal tip As String) As Point?
+        For nr As Integer = 0 To screen.WindowCounter
+            Dim w As WindowClass = screen.WindowList(nr)
+            For i As Integer = 0 To w.SubPartCounter
+                If Not IsNothing(w.SubPartList(i).Descript) AndAlso w.SubPartList(i).Descript.StartsWith(tip) Then
+                    Return New Point(screen.WindowX(nr) + w.SubPartX(i) + w.SubPartW(i) \ 2, screen.WindowY(nr) + w.SubPartY(i) + w.SubPartH(i) \ 2)
+                End If
+            Next
+        Next
+        Return Nothing
+    End Function
+
+    ' A click on that part; the test fails when there is none.
+    Public Function ClickTip(ByVal screen As ScreenClass, ByVal tip As String) As ScreenReturnClass
+        Dim p As Point? = TipPart(screen, tip)
+        Assert.True(p.HasValue, tip)
+        Return screen.HandleMouseClick(p.Value.X, p.Value.Y, 1)
+    End Function
+
+    ' A click on the centre of hex x, y of the play screen's map.
+    Public Sub ClickHex(ByVal screen As ScreenClass, ByVal x As Integer, ByVal y As Integer)
+        Dim p As Point = HexPixel(Of MapWindowClass)(screen, x, y)
+        screen.HandleMouseClick(p.X, p.Y, 1)
+    End Sub
+
 End Module

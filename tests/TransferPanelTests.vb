@@ -57,29 +57,6 @@ Public Class TransferPanelTests
         Return u
     End Function
 
-    ' True when a part of any window of the screen has a tooltip beginning with tip; clicks it when click is set.
-    Private Shared Function Part(ByVal screen As ScreenClass, ByVal tip As String, Optional ByVal click As Boolean = False) As Boolean
-        For nr As Integer = 0 To screen.WindowCounter
-            Dim w As WindowClass = screen.WindowList(nr)
-            For i As Integer = 0 To w.SubPartCounter
-                If Not IsNothing(w.SubPartList(i).Descript) AndAlso w.SubPartList(i).Descript.StartsWith(tip) Then
-                    If click Then screen.HandleMouseClick(screen.WindowX(nr) + w.SubPartX(i) + w.SubPartW(i) \ 2, screen.WindowY(nr) + w.SubPartY(i) + w.SubPartH(i) \ 2, 1)
-                    Return True
-                End If
-            Next
-        Next
-        Return False
-    End Function
-
-    Private Shared Sub Click(ByVal screen As ScreenClass, ByVal tip As String)
-        Assert.True(Part(screen, tip, True), tip)
-    End Sub
-
-    Private Shared Sub ClickHex(ByVal screen As ScreenClass, ByVal x As Integer, ByVal y As Integer)
-        Dim p As Point = HexPixel(Of MapWindowClass)(screen, x, y)
-        screen.HandleMouseClick(p.X, p.Y, 1)
-    End Sub
-
     ' Clicks the first troop row of the transfer panel.
     Private Shared Sub ClickFirstRow(ByVal screen As ScreenClass)
         Dim nr As Integer = FindWindow(Of TransferWindowClass)(screen)
@@ -92,21 +69,21 @@ Public Class TransferPanelTests
         Dim data As DataClass = game.Data
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 5, 5)
-        Click(screen, "Transfer panel.")
+        ClickTip(screen, "Transfer panel.")
         ClickHex(screen, 5, 6)
-        Click(screen, "Load Division 1 on Blue Air Transport")
+        ClickTip(screen, "Load Division 1 on Blue Air Transport")
         Assert.Equal(2, data.UnitObj(0).OnBoard)
-        Assert.False(Part(screen, "Load Division 1"))
+        Assert.False(TipPart(screen, "Load Division 1").HasValue)
 
         ' DoTransfer needs the giver on the map, paradropUnit a unit standing on it.
         ClickHex(screen, 4, 5)
         ClickFirstRow(screen)
-        Assert.False(Part(screen, "Transfer 1"))
-        Assert.False(Part(screen, "Paradrop "))
+        Assert.False(TipPart(screen, "Transfer 1").HasValue)
+        Assert.False(TipPart(screen, "Paradrop ").HasValue)
         ClickHex(screen, 9, 6)
-        Assert.False(Part(screen, "Unload "))
+        Assert.False(TipPart(screen, "Unload ").HasValue)
         ClickHex(screen, 5, 7)
-        Click(screen, "Unload Division 1")
+        ClickTip(screen, "Unload Division 1")
         Assert.Equal(5, data.UnitObj(0).X)
         Assert.Equal(7, data.UnitObj(0).Y)
         Assert.Equal(-1, data.UnitObj(2).PassengerCounter)
@@ -117,12 +94,12 @@ Public Class TransferPanelTests
         Dim game As GameClass = SmallGame()
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 5, 5)
-        Click(screen, "Transfer panel.")
+        ClickTip(screen, "Transfer panel.")
         ClickHex(screen, 5, 6)
-        Click(screen, "Load Division 1")
-        Click(screen, "Transfer panel.")
+        ClickTip(screen, "Load Division 1")
+        ClickTip(screen, "Transfer panel.")
         Assert.Equal(2, game.EditObj.OrderUnit)
-        Assert.False(Part(screen, "Disband Blue Air Transport"))
+        Assert.False(TipPart(screen, "Disband Blue Air Transport").HasValue)
     End Sub
 
     <Fact>
@@ -130,9 +107,9 @@ Public Class TransferPanelTests
         Dim game As GameClass = SmallGame()
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 4, 5)
-        Click(screen, "Transfer panel.")
+        ClickTip(screen, "Transfer panel.")
         ClickHex(screen, 5, 5)
-        Assert.False(Part(screen, "Load Division 6"))
+        Assert.False(TipPart(screen, "Load Division 6").HasValue)
     End Sub
 
     <Fact>
@@ -144,10 +121,10 @@ Public Class TransferPanelTests
         ' The second click on a hex selects its next unit.
         ClickHex(screen, 5, 6)
         ClickHex(screen, 5, 6)
-        Click(screen, "Transfer panel.")
+        ClickTip(screen, "Transfer panel.")
         Assert.Equal(paras, game.EditObj.OrderUnit)
         ClickHex(screen, 8, 4)
-        Click(screen, "Paradrop Paras")
+        ClickTip(screen, "Paradrop Paras")
         Assert.Equal(8, data.UnitObj(paras).X)
         Assert.Equal(4, data.UnitObj(paras).Y)
         Assert.Equal(0, data.MapObj(0).HexObj(5, 6).UnitCounter)
@@ -160,15 +137,15 @@ Public Class TransferPanelTests
         Dim data As DataClass = game.Data
         Dim screen As New PlayScreenClass(game, game.FormRef)
         ClickHex(screen, 5, 5)
-        Click(screen, "Transfer panel.")
+        ClickTip(screen, "Transfer panel.")
         ClickHex(screen, 6, 7)
         ClickFirstRow(screen)
-        Assert.False(Part(screen, "Transfer 1"))
+        Assert.False(TipPart(screen, "Transfer 1").HasValue)
         ' DoTransfer charges the HQ's LandCap the move cost (20) times qty times weight (1).
         data.UnitObj(1).LandCap = 20
         ClickFirstRow(screen)
-        Assert.False(Part(screen, "Transfer all"))
-        Click(screen, "Transfer 1")
+        Assert.False(TipPart(screen, "Transfer all").HasValue)
+        ClickTip(screen, "Transfer 1")
         Assert.Equal(0, data.UnitObj(1).LandCap)
     End Sub
 
