@@ -103,6 +103,7 @@ Public Class EditClass
     Public ProdFlap As Boolean
     Public QuestionText As String
     Public randoallied As Integer
+    Public RegimeHandCard As Integer
     Public RemoveReinforce() As Integer
     Public RightClickMap As Integer
     Public RightClickX As Integer

@@ -177,8 +177,9 @@ Public Class MessagePopUpScreenClass
         ''' <summary>
         ''' Plays the card of pop-up 1 or 3 with the choice nr, a hex into AreaX/AreaY/AreaMap or a
         ''' unit into UnitSelected, as the first commit plays it: an officer's hand card (HandCard)
-        ''' by the selected unit that holds it, a hex card (DoCardSlot) by PlayCard. The choice and
-        ''' the card are cleared afterwards.
+        ''' by the selected unit that holds it, a hex card (DoCardSlot) by PlayCard, else the card
+        ''' RegimeHandCard of the hand of the regime on turn. The choice and the card are cleared
+        ''' afterwards.
         ''' </summary>
         Private Sub PlayCard(ByVal nr As Integer)
             Dim holder As Integer = game.EditObj.UnitSelected
@@ -191,8 +192,10 @@ Public Class MessagePopUpScreenClass
             End If
             If game.EditObj.HandCard > -1 Then
                 game.ProcessingObj.PlayCardByUnit(holder, game.EditObj.HandCard)
-            Else
+            ElseIf game.EditObj.DoCardSlot > -1 Then
                 game.ProcessingObj.PlayCard(game.EditObj.DoCardSlot)
+            Else
+                game.ProcessingObj.PlayCard(game.Data.Turn, game.EditObj.RegimeHandCard)
             End If
             game.EditObj.UnitSelected = holder
             game.EditObj.AreaX = -1

@@ -4,6 +4,9 @@
 ''' The list holds the research fields the regime on turn can buy now (not yet had, with their
 ''' prerequisites had) and their price; BUY calls BuyResearch for the chosen one and the line
 ''' under it shows the result. BACK leaves for the play screen.
+''' Below the list the regime's hand of action cards: a click chooses a card, shown in full, and
+''' PLAY CARD plays it (a card asking for a unit after the unit choice pop-up), when the regime
+''' has the PP. A card whose event quits leads to the main menu at the next timer tick.
 ''' </summary>
 Public Class OldResearchWindowClass
     Inherits WindowClass
@@ -16,6 +19,8 @@ Public Class OldResearchWindowClass
     Dim BackId As Integer
     Dim DetailNr As Integer
     Dim ResultText As String
+    Dim CardNr As Integer
+    Dim PlayId As Integer
 
     Public Sub New(ByRef tGame As GameClass, Optional ByVal tCampaignMode As Integer = -1)
         Me.New(tGame, tCampaignMode, tGame.BACKGROUND2, 3)
@@ -30,6 +35,7 @@ Public Class OldResearchWindowClass
         BackSprite = tBackSprite
         BackScreen = tBackScreen
         DetailNr = -1
+        CardNr = -1
         ResultText = ""
         dostuff()
     End Sub
@@ -52,7 +58,9 @@ Public Class OldResearchWindowClass
         If ListId > 0 Then RemoveSubPart(ListId) : ListId = 0
         If BuyId > 0 Then RemoveSubPart(BuyId) : BuyId = 0
         If BackId > 0 Then RemoveSubPart(BackId) : BackId = 0
+        If PlayId > 0 Then RemoveSubPart(PlayId) : PlayId = 0
         NewBackGroundAndClearAll(1024, 768, BackSprite)
+        ClearMouse()
         g = Graphics.FromImage(OwnBitmap)
         DrawMod.DrawBlock(g, 0, 0, 1024, 768, 0, 0, 0, 120)
         BackId = AddSubPart(New TextButtonPartClass("BACK", 150, "Back to the map", OwnBitmap, 860, 720), 860, 720, 150, 35, 1)
@@ -88,6 +96,14 @@ Public Class OldResearchWindowClass
             DrawMod.DrawTextColoured(g, "Choose a field in the list.", game.VicFont3, 500, 70, Color.White)
         End If
         DrawMod.DrawTextColoured(g, ResultText, game.VicFont3, 500, 210, Color.White)
+        For i = 0 To game.Data.RegimeObj(reg).ActionCardCounter
+            DrawMod.DrawSimple(g, game.CustomBitmapObj.DrawActionCard(game.Data.RegimeObj(reg).ActionCard(i), -1, True), 20 + i * 45, 610)
+            AddMouse(New Rectangle(20 + i * 45, 610, 40, 60), "HAND CARD", game.Data.ActionCardObj(game.Data.RegimeObj(reg).ActionCard(i)).Title & vbCrLf & "Click it to select it.", 500 + i)
+        Next
+        If CardNr > -1 Then
+            DrawMod.DrawSimple(g, game.CustomBitmapObj.DrawActionCard(game.Data.RegimeObj(reg).ActionCard(CardNr)), 500, 250)
+            If game.Data.RegimeObj(reg).ResPts >= game.Data.ActionCardObj(game.Data.RegimeObj(reg).ActionCard(CardNr)).PPCost Then PlayId = AddSubPart(New TextButtonPartClass("PLAY CARD", 150, "Click to play the chosen card", OwnBitmap, 820, 250), 820, 250, 150, 35, 1)
+        End If
         g.Dispose()
     End Sub
 
@@ -95,6 +111,14 @@ Public Class OldResearchWindowClass
         Dim tempreturn As New WindowReturnClass
         Dim i, id, nr As Integer
         Dim res As OrderResult
+        For i = 0 To MouseCounter
+            If MouseRect(i).Contains(x, y) Then
+                CardNr = MouseData(i) - 500
+                dostuff()
+                tempreturn.SetFlag(True)
+                Return tempreturn
+            End If
+        Next
         For i = 0 To SubPartCounter
             If x > SubPartX(i) And x < SubPartX(i) + SubPartW(i) And y > SubPartY(i) And y < SubPartY(i) + SubPartH(i) Then
                 id = SubPartID(i)
@@ -118,6 +142,29 @@ Public Class OldResearchWindowClass
                     dostuff()
                     tempreturn.SetFlag(True)
                     Return tempreturn
+                ElseIf id = PlayId Then
+                    ' As the officer's cards: a unit card is played by the pop-up on the unit
+                    ' chosen there, any other at once, its new messages then shown in pop-up 0.
+                    nr = game.Data.RegimeObj(game.Data.Turn).MessCounter
+                    game.EditObj.MyDelegate = AddressOf dostuff
+                    game.ProcessingObj.PlayCardPreEvent(game.Data.Turn, CardNr)
+                    If game.Data.ActionCardObj(game.Data.RegimeObj(game.Data.Turn).ActionCard(CardNr)).UnitSelect Then
+                        game.EditObj.DoCardSlot = -1
+                        game.EditObj.RegimeHandCard = CardNr
+                        game.EditObj.PopupValue = 3
+                        tempreturn.AddCommand(5, 10)
+                    Else
+                        game.ProcessingObj.PlayCard(game.Data.Turn, CardNr)
+                        If game.Data.RegimeObj(game.Data.Turn).MessCounter > nr Then
+                            game.EditObj.PopupValue = 0
+                            game.EditObj.FromMessage = game.Data.RegimeObj(game.Data.Turn).MessCounter
+                            tempreturn.AddCommand(5, 10)
+                        End If
+                    End If
+                    CardNr = -1
+                    dostuff()
+                    tempreturn.SetFlag(True)
+                    Return tempreturn
                 ElseIf id = BackId Then
                     game.EditObj.OrderType = 0
                     tempreturn.AddCommand(3, BackScreen)
@@ -126,6 +173,22 @@ Public Class OldResearchWindowClass
                 End If
             End If
         Next
+        Return tempreturn
+    End Function
+
+    ''' <summary>
+    ''' A card whose event quits (ExecQuit) leads back to the main menu as the hand-over screen's
+    ''' QUIT does.
+    ''' </summary>
+    Public Overrides Function handleTimer() As WindowReturnClass
+        Dim tempreturn As New WindowReturnClass
+        If game.EditObj.DoQuit Then
+            game.Data = New DataClass(25, 25)
+            game.EditObj = New EditClass(game.AppPath & "editobj.txt")
+            game.EditObj.ShowInitialMenu = True
+            tempreturn.AddCommand(3, 1)
+            tempreturn.SetFlag(True)
+        End If
         Return tempreturn
     End Function
 End Class
