@@ -471,7 +471,7 @@ Partial Public Class HandyFunctionsclass
                 End If
             End If
 
-        Loop Until tmpnr = game.EditObj.UnitSelected
+        Loop Until tmpnr = game.EditObj.UnitSelected Or (game.EditObj.UnitSelected = -1 And tmpnr = game.Data.UnitCounter)
 
     End Sub
 
@@ -493,7 +493,7 @@ Partial Public Class HandyFunctionsclass
                     End If
                 End If
             End If
-        Loop Until tmpnr = game.EditObj.UnitSelected
+        Loop Until tmpnr = game.EditObj.UnitSelected Or (game.EditObj.UnitSelected = -1 And tmpnr = 0)
 
     End Sub
 

@@ -13,13 +13,15 @@
 '''   (2, 53) or (2, 12)) and takes the side columns away (1, 2) or back (2, 18) with it;
 ''' - SUPPLY, which switches the map's supply layer on for the selected unit and off again;
 ''' - RESRCH, which opens the research screen (screen 8 under order 23);
+''' - NEXT / PREV, which select the next or previous unit of the regime on turn that has not
+'''   moved (NextUnit, NextUnit2);
 ''' - END TURN, which hands the turn to the game loop (screen 4).
 ''' </summary>
 Public Class OrderWindowClass
     Inherits WindowClass
     Dim w As Integer
     Dim h As Integer
-    Dim MoveId, GroupId, AttackId, CancelId, MapSlotId, EndTurnId As Integer
+    Dim MoveId, GroupId, AttackId, CancelId, MapSlotId, EndTurnId, NextId, PrevId As Integer
     ''' <summary>
     ''' The panel buttons: the command type 2 code each swaps in, its label, its tooltip and its
     ''' sub part id.
@@ -97,6 +99,8 @@ Public Class OrderWindowClass
         If MapSlotId > 0 Then RemoveSubPart(MapSlotId)
         If SupplyId > 0 Then RemoveSubPart(SupplyId)
         If EndTurnId > 0 Then RemoveSubPart(EndTurnId)
+        If NextId > 0 Then RemoveSubPart(NextId)
+        If PrevId > 0 Then RemoveSubPart(PrevId)
         For i As Integer = 0 To PanelCounter
             If PanelId(i) > 0 Then RemoveSubPart(PanelId(i))
         Next
@@ -145,8 +149,8 @@ Public Class OrderWindowClass
         CancelId = AddSubPart(New TextButtonPartClass("CANCEL", 48, "Cancel the current order.", OwnBitmap, x, 5, game.EditObj.OrderType = 0, False, 30, 10), x, 5, 48, 30, 1)
         x += 53
         For i As Integer = 0 To PanelCounter
-            PanelId(i) = AddSubPart(New TextButtonPartClass(PanelName(i), 45, PanelText(i), OwnBitmap, x, 5, False, CurrentPanel = PanelCode(i), 30, 10), x, 5, 45, 30, 1)
-            x += 46
+            PanelId(i) = AddSubPart(New TextButtonPartClass(PanelName(i), 42, PanelText(i), OwnBitmap, x, 5, False, CurrentPanel = PanelCode(i), 30, 9), x, 5, 42, 30, 1)
+            x += 43
         Next
         If MapSlot = 53 Then
             s = "MAP"
@@ -156,6 +160,9 @@ Public Class OrderWindowClass
         MapSlotId = AddSubPart(New TextButtonPartClass(s, 56, "Switch between the map and the big minimap. A click on the minimap centres the map there.", OwnBitmap, x, 5, False, MapSlot = 53, 30, 10), x, 5, 56, 30, 1)
         x += 58
         SupplyId = AddSubPart(New TextButtonPartClass("SUPPLY", 44, "Switch the supply layer of the selected unit: a hex's AP distance to its supply, a right click traces the path.", OwnBitmap, x, 5, Not own And Not game.EditObj.LayerSupplyOn, game.EditObj.LayerSupplyOn, 30, 10), x, 5, 44, 30, 1)
+        x += 46
+        NextId = AddSubPart(New TextButtonPartClass("NEXT", 34, "Select the next unit that has not moved.", OwnBitmap, x, 5, False, False, 14, 10), x, 5, 34, 14, 1)
+        PrevId = AddSubPart(New TextButtonPartClass("PREV", 34, "Select the previous unit that has not moved.", OwnBitmap, x, 21, False, False, 14, 10), x, 21, 34, 14, 1)
         x = w - 70
         EndTurnId = AddSubPart(New TextButtonPartClass("END TURN", 67, "End your turn and hand it to the next regime.", OwnBitmap, x, 5, False, False, 30, 11), x, 5, 67, 30, 1)
     End Sub
@@ -344,6 +351,18 @@ Public Class OrderWindowClass
                         game.EditObj.LayerSupplyOn = Not game.EditObj.LayerSupplyOn
                         DoStuff()
                         ret.AddCommand(4, 12)
+                        ret.SetFlag(True)
+                        Return ret
+                    End If
+                    If id = NextId Or id = PrevId Then
+                        ' As a click on the unit's hex, with the map centred on it.
+                        If id = NextId Then game.HandyFunctionsObj.NextUnit() Else game.HandyFunctionsObj.NextUnit2()
+                        If game.EditObj.UnitSelected = unr Then Return ret
+                        game.HandyFunctionsObj.CenterOnXY(game.Data.UnitObj(game.EditObj.UnitSelected).X, game.Data.UnitObj(game.EditObj.UnitSelected).Y)
+                        ret.AddCommand(4, 12)
+                        ret.AddCommand(4, 18)
+                        ret.AddCommand(4, 20)
+                        ret.AddCommand(4, 44)
                         ret.SetFlag(True)
                         Return ret
                     End If
