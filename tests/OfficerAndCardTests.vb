@@ -42,17 +42,7 @@ Public Class OfficerAndCardTests
         data.HistoricalUnitObj(0).LoadSprites()
         data.UnitObj(hq).Historical = 0
         AddUnit(data, 7, 7, 1, "Red Guard", 1)
-        data.Round = 1
-        data.Turn = 0
-        data.InTurn = True
-        ReDim game.EditObj.TempValue(0)
-        ReDim game.EditObj.TempValue2(0)
-        game.EditObj.TempValue(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.EditObj.TempValue2(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.SelectX = -1
-        game.SelectY = -1
-        game.EditObj.UnitSelected = -1
-        game.HandyFunctionsObj.SetInitialXY(0)
+        StartFirstTurn(game)
         Return game
     End Function
 

@@ -23,16 +23,7 @@ Public Class OrderChecksTests
         Next
         own = AddUnit(game, 5, 5, 0, "1st Division")
         enemy = AddUnit(game, 6, 5, 1, "Red Guard")
-        data.Round = 1
-        data.Turn = 0
-        data.InTurn = True
-        ReDim game.EditObj.TempValue(0) : ReDim game.EditObj.TempValue2(0)
-        game.EditObj.TempValue(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.EditObj.TempValue2(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.SelectX = -1
-        game.SelectY = -1
-        game.EditObj.UnitSelected = -1
-        game.HandyFunctionsObj.SetInitialXY(0)
+        StartFirstTurn(game)
         Return game
     End Function
 

@@ -25,16 +25,7 @@ Public Class PaidActionsTests
         Dim sf As Integer = data.AddSF(u)
         data.SFObj(sf).Type = 0
         data.SFObj(sf).Qty = 10
-        data.Round = 1
-        data.Turn = 0
-        data.InTurn = True
-        ReDim game.EditObj.TempValue(0) : ReDim game.EditObj.TempValue2(0)
-        game.EditObj.TempValue(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.EditObj.TempValue2(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.SelectX = -1
-        game.SelectY = -1
-        game.EditObj.UnitSelected = -1
-        game.HandyFunctionsObj.SetInitialXY(0)
+        StartFirstTurn(game)
         screen = New PlayScreenClass(game, game.FormRef)
         Return game
     End Function

@@ -58,15 +58,7 @@ Public Class RegimeHandCardTests
         For c As Integer = 0 To 2
             data.RegimeObj(0).AddActionCard(c)
         Next
-        data.Round = 1
-        data.Turn = 0
-        data.InTurn = True
-        ReDim game.EditObj.TempValue(0)
-        ReDim game.EditObj.TempValue2(0)
-        game.EditObj.TempValue(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.EditObj.TempValue2(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.EditObj.UnitSelected = -1
-        game.HandyFunctionsObj.SetInitialXY(0)
+        StartFirstTurn(game)
         Dim screen As ScreenClass = New PlayScreenClass(game, game.FormRef)
         Assert.Equal(8, ClickTip(screen, "Research: buy new research fields.").NewScreen)
         screen = New SFScreenClass(game, game.FormRef)

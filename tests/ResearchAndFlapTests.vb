@@ -17,17 +17,7 @@ Public Class ResearchAndFlapTests
                 data.MapObj(0).HexObj(x, y).SeeNow(0) = 1
             Next
         Next
-        data.Round = 1
-        data.Turn = 0
-        data.InTurn = True
-        ReDim game.EditObj.TempValue(data.MapCounter)
-        ReDim game.EditObj.TempValue2(data.MapCounter)
-        game.EditObj.TempValue(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.EditObj.TempValue2(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.EditObj.UnitSelected = -1
-        game.EditObj.OrderType = 0
-        ' As the game loop does when it starts the turn.
-        game.HandyFunctionsObj.SetInitialXY(0)
+        StartFirstTurn(game)
         Return game
     End Function
 

@@ -68,4 +68,17 @@ Public Module TestGame
         screen.HandleMouseClick(p.X, p.Y, 1)
     End Sub
 
+    ' Round 1 with regime 0 on turn and nothing selected, the map centred as the game loop does when it
+    ' starts the turn.
+    Public Sub StartFirstTurn(ByVal game As GameClass)
+        game.Data.Round = 1
+        game.Data.Turn = 0
+        game.Data.InTurn = True
+        ReDim game.EditObj.TempValue(0) : ReDim game.EditObj.TempValue2(0)
+        game.EditObj.TempValue(0) = New MapMatrix2(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight)
+        game.EditObj.TempValue2(0) = New MapMatrix2(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight)
+        game.EditObj.UnitSelected = -1
+        game.HandyFunctionsObj.SetInitialXY(0)
+    End Sub
+
 End Module

@@ -32,16 +32,7 @@ Public Class TransferPanelTests
         AddUnit(game, 4, 5, "Division 6", 0, 10, 25)
         data.UnitObj(0).HQ = 1
         data.UnitObj(3).HQ = 1
-        data.Round = 1
-        data.Turn = 0
-        data.InTurn = True
-        ReDim game.EditObj.TempValue(0) : ReDim game.EditObj.TempValue2(0)
-        game.EditObj.TempValue(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.EditObj.TempValue2(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.SelectX = -1
-        game.SelectY = -1
-        game.EditObj.UnitSelected = -1
-        game.HandyFunctionsObj.SetInitialXY(0)
+        StartFirstTurn(game)
         Return game
     End Function
 
