@@ -84,8 +84,10 @@ Public Class ATCreditsInfoWindowClass
 
             ' The shadow is drawn first, 5 pixels lower, in half-transparent black. The white
             ' title drawn next covers all of it except its lower edge.
-            DrawMod.DrawTextVic2(g, "CREDITS", New Font("Arial", 54, FontStyle.Underline, GraphicsUnit.Pixel), 300, 65, Color.FromArgb(128, 0, 0, 0), Color.FromArgb(128, 0, 0, 0))
-            DrawMod.DrawTextVic2(g, "CREDITS", New Font("Arial", 54, FontStyle.Underline, GraphicsUnit.Pixel), 300, 60, Color.White, Color.FromArgb(128, 0, 0, 0))
+            Dim titlefont As New Font("Arial", 54, FontStyle.Underline, GraphicsUnit.Pixel)
+            DrawMod.DrawTextVic2(g, "CREDITS", titlefont, 300, 65, Color.FromArgb(128, 0, 0, 0), Color.FromArgb(128, 0, 0, 0))
+            DrawMod.DrawTextVic2(g, "CREDITS", titlefont, 300, 60, Color.White, Color.FromArgb(128, 0, 0, 0))
+            titlefont.Dispose()
 
 
             Dim b As Bitmap = BitmapStore.GetBitmap(game.VRSPLASH)
