@@ -62,6 +62,7 @@ Public Class ATFlexMessageWindowClass
             AddMouse(New Rectangle(350, 150, 100, 35), "", game.EditObj.AnswerTextMouseOver(1))
 
         End With
+        g.Dispose()
     End Sub
 
     ''' <summary>
