@@ -106,7 +106,11 @@ Public Class ATHexSubPartClass
             If Game.Data.ShrowdOn = True And Game.Data.MapObj(Game.EditObj.MapSelected).HexObj(x, y).SeeNow(Game.Data.Turn) < 1 Then
                 DrawMod.DrawBlock(ZG, 0, 0, 200, 82, 0, 0, 0, 255)
                 s = s & "Shrouded (" & Str(x) & "," & Str(y) & ")"
-                DrawMod.DrawText(ZG, s, New Font("Times New Roman", 12, FontStyle.Bold, GraphicsUnit.Pixel), 10, 35)
+                Dim shroudFont As New Font("Times New Roman", 12, FontStyle.Bold, GraphicsUnit.Pixel)
+                DrawMod.DrawText(ZG, s, shroudFont, 10, 35)
+                shroudFont.Dispose()
+                ZG.Dispose()
+                mzcount = -1
                 Return OwnBitmap
             End If
         End If
@@ -299,6 +303,7 @@ Public Class ATHexSubPartClass
     Public Overrides Function PaintOverlay() As Bitmap
         Dim G As Graphics = Graphics.FromImage(OwnBitmap)
         DrawMod.Draw(G, BitmapStore.GetBitmap(CInt(OwnBitmapNr)), 0, 0, 0.3, 0.3, 0.3)
+        G.Dispose()
         Return OwnBitmap
     End Function
 
