@@ -70,6 +70,7 @@ Public Class ATListSubPartClass
             g.CompositingMode = Drawing.Drawing2D.CompositingMode.SourceCopy
             g.DrawImage(tbackbitmap, New Rectangle(0, 0, OwnBitmap.Width, OwnBitmap.Height), New Rectangle(bbx, bby, OwnBitmap.Width, OwnBitmap.Height), GraphicsUnit.Pixel)
             g.CompositingMode = Drawing.Drawing2D.CompositingMode.SourceOver
+            g.Dispose()
         End If
         Width = twidth
         Height = (tlistsize + 3) * ItemSize
@@ -339,7 +340,7 @@ Public Class ATListSubPartClass
             End If
             DrawMod.DrawSimplePart2(graph, BitmapStore.GetBitmap(TGame.LISTBLOCK, 0), New Rectangle(0, 2, 20, 6), New Rectangle(t1 + 1, t2, xh, this - 2))
             DrawMod.DrawSimplePart2(graph, BitmapStore.GetBitmap(TGame.LISTBLOCK, 0), New Rectangle(0, 0, 20, 2), New Rectangle(t1 + 1, t2 - 2, xh, 2))
-            DrawMod.DrawSimplePart2(graph, BitmapStore.GetBitmap(TGame.LISTBLOCK, 0), New Rectangle(0, 8, 20, 2), New Rectangle(t1 + 1, t2 + this - 2, 10, 2))
+            DrawMod.DrawSimplePart2(graph, BitmapStore.GetBitmap(TGame.LISTBLOCK, 0), New Rectangle(0, 8, 20, 2), New Rectangle(t1 + 1, t2 + this - 2, xh, 2))
         End If
 
         If DoTopAndBottom = True Then
