@@ -642,6 +642,7 @@ Public Class CombatResultWindowClass2
 
 
         DrawMod.DrawBlock(gr, 335, Hn - 50, 350, 2, game.BradatroCol4.R, game.BradatroCol4.G, game.BradatroCol4.B, game.BradatroCol4.A)
+        gr.Dispose()
 
 
         ' OK and DETAIL exist only after the battle has ended, so okid > 0 also tells the key
@@ -748,9 +749,9 @@ Public Class CombatResultWindowClass2
                     qty1 -= 50
                 ElseIf qty2 >= 50 Then 
                     allslot += 1
-                    aslot(allslot) = 10
+                    aslot(allslot) = 50
                     slot(allslot) = 2
-                    qty2 -= 10
+                    qty2 -= 50
                 ElseIf qty1 >= 10 Then 
                     allslot += 1
                     aslot(allslot) = 10
