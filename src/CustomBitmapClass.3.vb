@@ -27,7 +27,7 @@ Partial Public Class CustomBitmapClass
 
         ' A width or height of -1 would make the +1 below zero and the cell size infinite, so this
         ' check must stay ahead of the divisions.
-        If game.Data.MapObj(game.EditObj.MapSelected).MapWidth = -1 Or game.Data.MapObj(game.EditObj.MapSelected).MapHeight = -1 Then Exit Sub
+        If game.Data.MapObj(game.EditObj.MapSelected).MapWidth = -1 Or game.Data.MapObj(game.EditObj.MapSelected).MapHeight = -1 Then tempgraphicsobj.Dispose() : Exit Sub
         ' MapWidth is the highest column index, so +1 gives the column count. Example: bwidth 200
         ' with MapWidth 99 gives 2.0 px per column.
         mapwidth = (bwidth / (game.Data.MapObj(game.EditObj.MapSelected).MapWidth + 1))
