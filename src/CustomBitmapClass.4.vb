@@ -174,7 +174,7 @@ Partial Public Class CustomBitmapClass
             peopleNr = CInt(game.HandyFunctionsObj.GetUnitPeople(nr))
             regcol = reg
             If game.Data.PeopleObj(peopleNr).RegCol > -1 Then regcol = game.Data.PeopleObj(peopleNr).RegCol
-            If IsNothing(game.Data.RegimeObj(regcol).TempCountersmall) Then game.Data.RegimeObj(regcol).DoTempCounterSmall()
+            If regcol > -1 AndAlso IsNothing(game.Data.RegimeObj(regcol).TempCountersmall) Then game.Data.RegimeObj(regcol).DoTempCounterSmall()
             If OverruleRegime > -1 Then
                 If IsNothing(game.Data.RegimeObj(OverruleRegime).TempCountersmall) Then game.Data.RegimeObj(OverruleRegime).DoTempCounterSmall()
             End If
@@ -210,9 +210,9 @@ Partial Public Class CustomBitmapClass
                         If inlist And ShowAttacker Then DrawMod.DrawRectangle(g2, tx, ty, 17, 17, 255, 255, 255, 255, 1)
                         If inlist And ShowAttacker Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 15, 15, 0, 0, 0, 255, 1)
                     Else
-                        xpos = (0.4 + game.Data.PeopleObj(peopleNr).Red + hisRed) / 256
-                        ypos = (0.4 + game.Data.PeopleObj(peopleNr).Green + hisGreen) / 256
-                        zpos = (0.4 + game.Data.PeopleObj(peopleNr).Blue + hisBlue) / 256
+                        xpos = 0.4 + (game.Data.PeopleObj(peopleNr).Red + hisRed) / 256
+                        ypos = 0.4 + (game.Data.PeopleObj(peopleNr).Green + hisGreen) / 256
+                        zpos = 0.4 + (game.Data.PeopleObj(peopleNr).Blue + hisBlue) / 256
                         If xpos > 1 Then xpos = 1
                         If ypos > 1 Then ypos = 1
                         If zpos > 1 Then zpos = 1
@@ -242,9 +242,9 @@ Partial Public Class CustomBitmapClass
                             If inlist And ShowAttacker Then DrawMod.DrawRectangle(g2, tx, ty, 17, 17, 255, 255, 255, 255, 1)
                             If inlist And ShowAttacker Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 15, 15, 0, 0, 0, 255, 1)
                         Else
-                            xpos = (0.4 + game.Data.RegimeObj(reg).Red + hisRed) / 256
-                            ypos = (0.4 + game.Data.RegimeObj(reg).Green + hisGreen) / 256
-                            zpos = (0.4 + game.Data.RegimeObj(reg).Blue + hisBlue) / 256
+                            xpos = 0.4 + (game.Data.RegimeObj(reg).Red + hisRed) / 256
+                            ypos = 0.4 + (game.Data.RegimeObj(reg).Green + hisGreen) / 256
+                            zpos = 0.4 + (game.Data.RegimeObj(reg).Blue + hisBlue) / 256
                             If xpos > 1 Then xpos = 1
                             If ypos > 1 Then ypos = 1
                             If zpos > 1 Then zpos = 1
@@ -681,7 +681,8 @@ Partial Public Class CustomBitmapClass
 
         ' With toG supplied, the return value is left as Nothing.
         If IsNothing(toG) Then
-            DrawUnitSmall = tmpbmp2
+            DrawUnitSmall = tmpbmp2b
+            g2.Dispose()
         End If
 
     End Function
