@@ -1345,7 +1345,7 @@ Partial Public Class CustomBitmapClass
         ' When drawing onto toG, UnitBitmap is never assigned, so the result is Nothing. The
         ' caller must use its own surface.
         If IsNothing(toG) = True Then
-            UnitBitmap = tmpbmp2
+            UnitBitmap = tmpbmp2b
         End If
         Return UnitBitmap
     End Function
