@@ -845,9 +845,9 @@ Partial Public Class CustomBitmapClass
                             'start counter
                             If CanMove = True Or OverruleHis > -1 Then
                                 If game.Data.Turn = game.Data.UnitObj(nr).Regime And (game.Data.UnitObj(nr).DidMove = True Or game.Data.UnitObj(nr).DidAttack = True) Then
-                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str1), stdFont1, tx + SideWidth, ty + 22, Color.FromArgb(255, (ColR), (ColG), (ColB)), False)
-                                Else
                                     DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str1), stdFont1, tx + SideWidth, ty + 22, Color.FromArgb(255, (ColR / 1.2), (ColG / 1.2), (ColB / 1.2)), False)
+                                Else
+                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str1), stdFont1, tx + SideWidth, ty + 22, Color.FromArgb(255, (ColR), (ColG), (ColB)), False)
                                 End If
                             Else
                                 DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str1), stdFont1, tx + SideWidth, ty + 22, Color.FromArgb(128, (ColR), (ColG), (ColB)), False)
@@ -859,9 +859,9 @@ Partial Public Class CustomBitmapClass
                             'start designation
                             If CanMove = True Or OverruleHis > -1 Then
                                 If game.Data.Turn = game.Data.UnitObj(nr).Regime And (game.Data.UnitObj(nr).DidMove = True Or game.Data.UnitObj(nr).DidAttack = True) Then
-                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str2), stdFont2, tx + SideWidth, ty + 22, Color.FromArgb(255, (ColR), (ColG), (ColB)), False)
-                                Else
                                     DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str2), stdFont2, tx + SideWidth, ty + 22, Color.FromArgb(255, (ColR / 1.2), (ColG / 1.2), (ColB / 1.2)), False)
+                                Else
+                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str2), stdFont2, tx + SideWidth, ty + 22, Color.FromArgb(255, (ColR), (ColG), (ColB)), False)
                                 End If
                             Else
                                 DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str2), stdFont2, tx + SideWidth, ty + 22, Color.FromArgb(128, (ColR), (ColG), (ColB)), False)
@@ -968,6 +968,7 @@ Partial Public Class CustomBitmapClass
                             RearEchelon = game.Data.RuleVar(307)
                             tmpAverage = game.Data.UnitObj(nr).StartPower
                             If tmpAverage = 0 Then tmpAverage = TempPowerPerc
+                            If tmpAverage = 0 Then tmpAverage = 1
                             ' PrintRoF is current power as a percentage of starting power. A
                             ' StartPower of 0 is replaced by the current power, so the unit reads
                             ' as 100 percent.
@@ -1207,6 +1208,7 @@ Partial Public Class CustomBitmapClass
         ' image must copy it before the next unit is drawn.
         If IsNothing(toG) Then
             DrawUnit = tmpbmp2
+            g2.Dispose()
         End If
 
     End Function
