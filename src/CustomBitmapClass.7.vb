@@ -92,9 +92,15 @@ Partial Public Class CustomBitmapClass
                 End If
             End If
             If force > -1 Then
-                tx2 = game.Data.RegimeObj(regnr).Red2
-                ty2 = game.Data.RegimeObj(regnr).Green2
-                ty1 = game.Data.RegimeObj(regnr).Blue2
+                If regnr > -1 Then
+                    tx2 = game.Data.RegimeObj(regnr).Red2
+                    ty2 = game.Data.RegimeObj(regnr).Green2
+                    ty1 = game.Data.RegimeObj(regnr).Blue2
+                Else
+                    tx2 = 255
+                    ty2 = 255
+                    ty1 = 255
+                End If
                 tx3 = 0
                 ty4 = 0
                 ty3 = 0
@@ -110,16 +116,18 @@ Partial Public Class CustomBitmapClass
                 End If
                 forcenr = force
 
-                sizeof = g2.MeasureString(Trim(Str(forcenr)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel))
+                Dim numfont As New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel)
+                sizeof = g2.MeasureString(Trim(Str(forcenr)), numfont)
                 ' Centres the text on x = 18. A width of 20 gives tx1 = 8.
                 tx1 = CInt(18 - sizeof.Width / 2)
                 ' Four copies are shifted one pixel left, right, up and down to form the outline,
                 ' then the side colour is drawn on top.
-                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tx1 - 1, 23, Color.FromArgb(255, tx3, ty3, ty4))
-                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tx1 + 1, 23, Color.FromArgb(255, tx3, ty3, ty4))
-                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tx1, 22, Color.FromArgb(255, tx3, ty3, ty4))
-                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tx1, 24, Color.FromArgb(255, tx3, ty3, ty4))
-                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), New Font("Times New Roman", 11, FontStyle.Bold, GraphicsUnit.Pixel), tx1, 23, Color.FromArgb(255, CInt(tx2), CInt(ty2), CInt(ty1)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1 - 1, 23, Color.FromArgb(255, tx3, ty3, ty4))
+                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1 + 1, 23, Color.FromArgb(255, tx3, ty3, ty4))
+                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1, 22, Color.FromArgb(255, tx3, ty3, ty4))
+                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1, 24, Color.FromArgb(255, tx3, ty3, ty4))
+                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1, 23, Color.FromArgb(255, CInt(tx2), CInt(ty2), CInt(ty1)))
+                numfont.Dispose()
             End If
         Else
 
@@ -143,6 +151,7 @@ Partial Public Class CustomBitmapClass
         End If
 
 
+        g2.Dispose()
         Return tmpbmp2
     End Function
 
