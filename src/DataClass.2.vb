@@ -1656,7 +1656,7 @@ Partial Public Class DataClass
         RuleGroup(861) = 12
 
         RuleString(862) = "Enable prevent inland port building (1=no inland port building, 0=build everywhere)"
-        If namesonly = False Then RuleVar(861) = 9
+        If namesonly = False Then RuleVar(862) = 9
         RuleGroup(862) = 12
 
         RuleString(808) = "OBSOLETE "
