@@ -564,7 +564,7 @@ Partial Public Class DataClass
         If RuleVar(319) = 0 Then RuleVar(319) = 1
         RuleVar(533) = 1
 
-        If TGame.Data.RuleVar(344) = 1 Then TGame.EditObj.HideUnit = 2
+        If RuleVar(344) = 1 Then TGame.EditObj.HideUnit = 2
 
         Version = CONSTVERSION
 
