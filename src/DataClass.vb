@@ -401,11 +401,11 @@ Partial Public Class DataClass
 
         'Execs
 
-        ExecTypeNames(74) = "CheckPreDef"
-        ExecTypeVarCount(74) = 1
-        ExecTypeVarName(74, 1) = "Predef#"
-        ExecDesc(74) = "Returns unit# of this predef#."
-        ExecCategory(74) = 5
+        CheckTypeNames(74) = "CheckPreDef"
+        CheckTypeVarCount(74) = 1
+        CheckTypeVarName(74, 1) = "Predef#"
+        CheckDesc(74) = "Returns unit# of this predef#."
+        CheckCategory(74) = 5
 
         CheckTypeNames(75) = "CheckUnitPower"
         CheckTypeVarCount(75) = 1
@@ -1689,7 +1689,7 @@ Partial Public Class DataClass
 
         'ExecCategory(9) SFTypes & Item types
         ExecTypeNames(139) = "ExecModifyAttackScore"
-        ExecTypeVarCount(139) = 3
+        ExecTypeVarCount(139) = 4
         ExecTypeVarName(139, 1) = "SFType # (-1=all)"
         ExecTypeVarName(139, 2) = "SFTypeGroup # (-1=all)"
         ExecTypeVarName(139, 3) = "Versus SFTypeGroup # (-1=all)"
