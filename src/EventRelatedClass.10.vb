@@ -266,9 +266,10 @@ Partial Public Class EventRelatedClass
     Sub ExecSetBaseMorale(ByVal regnr As Integer, ByVal morale As Integer, ByVal val3 As Integer, ByVal val4 As Integer, ByVal datastring As String)
         Dim i, uc, hnr, j As Integer
         Dim multiplier As Single
-        multiplier = morale / game.Data.RegimeObj(regnr).BaseMorale
+        multiplier = 1
+        If game.Data.RegimeObj(regnr).BaseMorale <> 0 Then multiplier = morale / game.Data.RegimeObj(regnr).BaseMorale
         ' Nothing changes when the new value equals the current base.
-        If multiplier = 1 Then Exit Sub
+        If morale = game.Data.RegimeObj(regnr).BaseMorale Then Exit Sub
         game.Data.RegimeObj(regnr).BaseMorale = morale
         For i = 0 To game.Data.RegimeCounter
             If game.Data.RegimeObj(i).UberRegime = regnr Then game.Data.RegimeObj(i).BaseMorale = morale
