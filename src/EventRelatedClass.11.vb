@@ -2,9 +2,9 @@ Imports System.Math
 Partial Public Class EventRelatedClass
 
     Public Sub ExecMutateRandomSFType(ByVal people As Integer, ByVal randomy As Integer, ByVal from As Integer, ByVal too As Integer, ByVal datastring As String)
-        ' A new time-seeded generator is made for each call. This method does not share the
+        ' No new generator is made for each call. This method shares the
         ' DrawMod.RandyNumber generator used by the removal actions.
-        Dim MyRandy As New Random
+        Dim MyRandy As Random = DrawMod.RandyNumber
         Dim Sandy, MapX, MapY, Slot, Z, Counter, SFCounter, SFSlot, MainCounter, CurrentPplchosen, QtyRemoved As Integer
         Dim Attack, Defence, Entrench As Integer
         Dim defenceMod, FortLevel As Integer
@@ -179,7 +179,10 @@ Partial Public Class EventRelatedClass
                         ' Stops at the first unit, in scan order, that held a matching troop. At
                         ' most one troop is changed per call. The empty-unit check above still
                         ' runs for that unit before the exit.
-                        If QtyRemoved > 0 Then Exit Sub
+                        If QtyRemoved > 0 Then
+                            game.Data.TempVar(999) = QtyRemoved
+                            Exit Sub
+                        End If
                         Counter -= 1
                     Loop
                 End If
@@ -256,7 +259,10 @@ Partial Public Class EventRelatedClass
 
                         ' Stops at the first unit on the hex that held a matching troop, so at
                         ' most one troop is changed per call.
-                        If QtyRemoved > 0 Then Exit Sub
+                        If QtyRemoved > 0 Then
+                            game.Data.TempVar(999) = QtyRemoved
+                            Exit Sub
+                        End If
                         Counter -= 1
                     Loop
                 End If
@@ -423,9 +429,9 @@ Partial Public Class EventRelatedClass
                     If SpecialForce > 0 Then game.HandyFunctionsObj.RemoveTroops(TempCounter, CurrentSFType, CurrentPplchosen, SpecialForce, game.Data.SFObj(index).MoveType)
                 Next
 
-                ' HQ units survive with no troops; other emptied units are taken off their hex and
-                ' deleted.
-                If game.Data.UnitObj(TempCounter).SFCount = -1 And game.Data.UnitObj(TempCounter).IsHQ = False Then
+                ' HQ units survive with no troops; other emptied units on the map are taken off
+                ' their hex and deleted.
+                If game.Data.UnitObj(TempCounter).SFCount = -1 And game.Data.UnitObj(TempCounter).IsHQ = False And TempX > -1 Then
                     'Unit now empty
                     game.Data.MapObj(game.EditObj.EventMap).HexObj(TempX, TempY).RemoveUnitFromList(TempCounter)
                     game.Data.RemoveUnit(TempCounter)
