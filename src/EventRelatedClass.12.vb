@@ -374,7 +374,7 @@ Partial Public Class EventRelatedClass
                     Dim pp As Integer
                     Dim xprf As Integer
                     Dim itm As Integer
-                    id = game.Data.SFTypeCounter
+                    id = ai
                     itm = game.Data.SFTypeObj(ai).ModelItemType
                     pp = 0
                     xprf = 0
