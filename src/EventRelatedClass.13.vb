@@ -114,7 +114,7 @@ Partial Public Class EventRelatedClass
             End If
         End If
 
-        If cop = 1 Then
+        If cop = 1 And uc1 > -1 Then
             ' AddHistoricalUnit must run first so that HistoricalUnitCounter points at the new
             ' last slot, which then receives a clone of the source unit.
             game.Data.AddHistoricalUnit()
@@ -284,8 +284,9 @@ Partial Public Class EventRelatedClass
         Dim uc1, sfr1 As Integer
         If unr < 0 Or unr > game.Data.UnitCounter Then Exit Sub
 
-        ' predef is turned into a unit index here. Only unr is range-checked before the loop.
+        ' predef is turned into a unit index here. A missing predefined unit ends the action.
         predef = game.HandyFunctionsObj.GetPreDef(predef)
+        If predef < 0 Then Exit Sub
         For uc1 = 0 To game.Data.UnitObj(predef).SFCount
             sfr1 = game.Data.UnitObj(predef).SFList(uc1)
             ' A subformation that CanAddTroops rejects is skipped and the rest still transfer.
