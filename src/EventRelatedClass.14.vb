@@ -334,6 +334,7 @@ Partial Public Class EventRelatedClass
                 If game.Data.RegimeObj(t).Name = datastring Then tempregime = t
             Next t
             dat1 = tempregime
+            If dat1 = -1 Then Exit Sub
         End If
         ' dat1 follows the regime one slot up per call. The loop stops once it reaches
         ' RegimeCounter, the last slot.
