@@ -333,6 +333,7 @@ Partial Public Class EventRelatedClass
         If dat4 > -1 Then dat4 = game.HandyFunctionsObj.GetHistoricalUnitByID(dat4)
         For k = 0 To game.Data.UnitCounter
             Match = 0
+            RegimeOnly = False
             ' Only units with PreDef -1 match on their own historical. A unit whose HQ carries
             ' historical dat4 also matches, so the whole command follows its commander.
             If game.Data.UnitObj(k).Historical = his And his > -1 And game.Data.UnitObj(k).PreDef = -1 Then
@@ -341,7 +342,7 @@ Partial Public Class EventRelatedClass
             If game.Data.UnitObj(k).Historical = dat4 And dat4 > -1 And game.Data.UnitObj(k).PreDef = -1 Then
                 Match = 1
             End If
-            If game.Data.UnitObj(k).HQ > -1 Then
+            If game.Data.UnitObj(k).HQ > -1 And dat4 > -1 Then
                 If game.Data.UnitObj(game.Data.UnitObj(k).HQ).Historical = dat4 Then
                     Match = 1
                 End If
@@ -395,8 +396,8 @@ Partial Public Class EventRelatedClass
         Dim BattleCor As Coordinate
         Dim RegimeOnly As Boolean
         RegimeOnly = False
-        TempX = dat2
-        TempY = dat3
+        TempX = game.Data.UnitObj(dat1).X
+        TempY = game.Data.UnitObj(dat1).Y
         g = game.Data.UnitObj(dat1).Regime
         ' The ZOC is removed while g still holds the old regime, so this has to come before the
         ' regime switch.
