@@ -277,6 +277,7 @@ Partial Public Class EventRelatedClass
 
     Public Sub ExecSetHistoricalUnitHQ(ByVal dat1 As Integer, ByVal dat2 As Integer, ByVal dat3 As Integer, ByVal dat4 As Integer, ByVal datastring As String)
         Dim id As Integer = game.HandyFunctionsObj.GetHistoricalUnitByID(dat1)
+        If id = -1 Then Exit Sub
         ' A positive dat3 replaces dat2 with the unit holding historical ID dat3. Otherwise dat2
         ' is used as given.
         If dat3 > 0 Then dat2 = game.HandyFunctionsObj.GetUnitByHistorical(game.HandyFunctionsObj.GetHistoricalUnitByID(dat3)) Else dat2 = dat2
