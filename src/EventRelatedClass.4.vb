@@ -534,7 +534,7 @@ Partial Public Class EventRelatedClass
         Dim counter As Integer = 0
 
         For i2 = 1 To game.Data.Round
-            For i = 0 To game.Data.SFTypeCounter
+            For i = 0 To game.Data.ItemTypeCounter
                 If type = -1 Or type = i Then
                     If round = -1 Or i2 = round Then
                         If report = 0 Then
