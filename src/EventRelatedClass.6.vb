@@ -452,6 +452,9 @@ Partial Public Class EventRelatedClass
                                 End If
                             End If
                             If dn = 0 And dist >= 999 Then
+                                For ds = 0 To game.Data.UnitObj(tp).SFCount
+                                SF = game.Data.UnitObj(tp).SFList(ds)
+                                SFType = game.Data.SFObj(SF).Type
                                 If aigroup < 0 Then
                                     c += game.Data.SFTypeObj(SFType).PowerPts * game.Data.SFObj(SF).Qty
                                     dn = 1
@@ -459,6 +462,7 @@ Partial Public Class EventRelatedClass
                                     c += CInt(game.Data.SFTypeObj(SFType).PowerPts * game.Data.SFObj(SF).Qty * (game.Data.SFTypeObj(SFType).AIRoleScore(aigroup) / 100))
                                     dn = 1
                                 End If
+                                Next ds
                             End If
                         End If
                     Next dc
