@@ -53,7 +53,7 @@ Partial Public Class EventRelatedClass
                                 For viewy = 0 To game.Data.MapObj(game.EditObj.EventMap).MapHeight
                                     If game.Data.MapObj(game.EditObj.EventMap).HexObj(viewx, viewy).AreaCode(areaslot) = unitstoareacode Then
                                         'Valid target 
-                                        If game.Data.MapObj(game.EditObj.EventMap).HexObj(viewx, viewy).Regime = game.Data.MapObj(game.EditObj.EventMap).HexObj(viewx, viewy).Regime Then
+                                        If game.Data.MapObj(game.EditObj.EventMap).HexObj(viewx, viewy).Regime = game.Data.MapObj(game.EditObj.EventMap).HexObj(x, y).Regime Then
                                             ' Target weight is the distance plus 10 for each unit
                                             ' already on the target. Example: a hex 3 away holding
                                             ' 2 units (UnitCounter 1) weighs 3 + 10 * 2 = 23.
