@@ -50,6 +50,7 @@ Public Class FlexMessageWindowClass
         AddMouse(New Rectangle(175, 100, 100, 35), "", game.EditObj.AnswerTextMouseOver(1), )
         Answer(2) = Me.AddSubPart(New TextButtonPartClass(game.EditObj.AnswerText(2), 100, "", OwnBitmap, 325, 100, , , 35, 13, game.BradatroFont3, True, True), 325, 100, 100, 36)
         AddMouse(New Rectangle(325, 100, 100, 35), "", game.EditObj.AnswerTextMouseOver(2), )
+        tGrafx.Dispose()
 
 
     End Sub
