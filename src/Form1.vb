@@ -424,8 +424,12 @@ Partial Public Class Form1
         Dim ScreenRet As ScreenReturnClass = Screeny.HandleKeyup(Val(e.KeyValue))
         If ScreenRet.NewScreen > 0 Then
 
-            ' On key up the current screen is always disposed, and the pop-up store is not used.
-            Screeny.Dispose()
+            ' On key up a pop-up keeps the current screen in the pop-up store; otherwise it is disposed.
+            If ScreenRet.OpenPopUp Then
+                If IsNothing(StoredScreeny) = True Then StoredScreeny = Screeny
+            Else
+                Screeny.Dispose()
+            End If
 
             If ScreenRet.NewScreen = 12 Then Screeny = New FirstScreenClass2(Game, Me, True)
             If ScreenRet.NewScreen = 13 Then Screeny = New GameLoopScreenClass2(Game, Me, True)
@@ -579,9 +583,8 @@ Partial Public Class Form1
         If ScreenRet.NewScreen > 0 Then
 
             If ScreenRet.OpenPopUp Then
-                ' Unlike the input handlers, a pop-up opened from a tick always replaces
-                ' StoredScreeny.
-                StoredScreeny = Screeny
+                ' As in the input handlers, only the first underlying screen is stored.
+                If IsNothing(StoredScreeny) = True Then StoredScreeny = Screeny
             Else
                 Screeny.Dispose()
             End If

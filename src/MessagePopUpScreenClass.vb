@@ -18,7 +18,7 @@ Public Class MessagePopUpScreenClass
 
     ''' <summary>
     ''' The screen that waits below the pop-up (Form1.StoredScreeny) is drawn as the pop-up's
-    ''' background. A pop-up opened on key up has none stored and keeps its own background.
+    ''' background.
     ''' </summary>
     Friend Shared Sub ShowStoredScreen(ByVal popup As ScreenClass, ByVal tformref As Form1)
         If IsNothing(tformref.StoredScreeny) Then Exit Sub
