@@ -685,6 +685,7 @@ Public Class GameLoopMainWindowClass
                             If game.Data.PasswordsOn = True Then
                                 If Len(game.Data.RegimeObj(game.Data.Turn).PassWord) = 0 Then
                                     game.Data.RegimeObj(game.Data.Turn).PassWord = InputBox("First turn for this regime. Please give a password. DON''T FORGET IT!!", "Advanced Tactics : Gold Edition", "", -1, -1)
+                                    Me.loggedin = True
                                 Else
                                     Dim pword As String
                                     pword = InputBox("Please give your password...", "Advanced Tactics : Gold Edition", "", -1, -1)
