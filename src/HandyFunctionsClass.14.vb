@@ -95,7 +95,7 @@ Partial Public Class HandyFunctionsclass
         Dim tempcoord As Coordinate
         ' Directions run 1 to 6, and neighbours off the map are skipped.
         For ci = 1 To 6
-            tempcoord = HexNeighbour(x, y, 0, ci)
+            tempcoord = HexNeighbour(x, y, map, ci)
             If tempcoord.onmap Then
                 If game.Data.LandscapeTypeObj(game.Data.MapObj(map).HexObj(tempcoord.x, tempcoord.y).LandscapeType).IsSea Then
                     Return True
@@ -230,7 +230,7 @@ Partial Public Class HandyFunctionsclass
             If Not tempcoord.onmap Then
                 Return False
             End If
-            If Not game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.MapObj(map).HexObj(x, y).Regime, game.Data.MapObj(0).HexObj(tempcoord.x, tempcoord.y).Regime, False) Then
+            If Not game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.MapObj(map).HexObj(x, y).Regime, game.Data.MapObj(map).HexObj(tempcoord.x, tempcoord.y).Regime, False) Then
                 Return False
             End If
         End If
