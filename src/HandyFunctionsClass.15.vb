@@ -63,8 +63,8 @@ Partial Public Class HandyFunctionsclass
                     Else
                     End If
 
+                    OldStrCounter = .LocTypeCounter
                     If ReadData.LocTypeCounter > .LocTypeCounter Then
-                        OldStrCounter = .LocTypeCounter
                         .LocTypeCounter = ReadData.LocTypeCounter
                         ReDim Preserve .LocTypeObj(ReadData.LocTypeCounter)
                     End If
@@ -89,8 +89,8 @@ Partial Public Class HandyFunctionsclass
                     Else
                     End If
 
+                    OldStrCounter = .SFTypeCounter
                     If ReadData.SFTypeCounter > .SFTypeCounter Then
-                        OldStrCounter = .SFTypeCounter
                         .SFTypeCounter = ReadData.SFTypeCounter
                         ReDim Preserve .SFTypeObj(ReadData.SFTypeCounter)
                     End If
@@ -126,8 +126,8 @@ Partial Public Class HandyFunctionsclass
                             Next i
                         End If
                     End If
+                    OldStrCounter = .ItemTypeCounter
                     If ReadData.ItemTypeCounter > .ItemTypeCounter Then
-                        OldStrCounter = .ItemTypeCounter
                         .ItemTypeCounter = ReadData.ItemTypeCounter
                         ReDim Preserve .ItemTypeObj(ReadData.ItemTypeCounter)
                     End If
@@ -186,8 +186,8 @@ Partial Public Class HandyFunctionsclass
                         Next j
                     Next i
 
+                    OldStrCounter = .ResearchCounter
                     If ReadData.ResearchCounter > .ResearchCounter Then
-                        OldStrCounter = .ResearchCounter
                         .ResearchCounter = ReadData.ResearchCounter
                         ReDim Preserve .ResearchObj(ReadData.ResearchCounter)
                     End If
