@@ -637,7 +637,7 @@ Partial Public Class HandyFunctionsclass
                 For tc = locnr To locnr
                     ' Only locations whose hex belongs to the regime whose turn it is are
                     ' upgraded.
-                    If game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.Data.LocObj(tc).X, game.Data.LocObj(tc).Y).Regime = game.Data.Turn Then
+                    If game.Data.MapObj(game.Data.LocObj(tc).Map).HexObj(game.Data.LocObj(tc).X, game.Data.LocObj(tc).Y).Regime = game.Data.Turn Then
                         For pc = 0 To 3
                             ' Item types are checked in ascending order, so an upgrade chain only
                             ' completes in one pass when each blocker has a higher index. Example:
