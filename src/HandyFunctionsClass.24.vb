@@ -116,7 +116,7 @@ Partial Public Class HandyFunctionsclass
                                         If game.Data.UnitObj(l).PreDef = -1 And game.Data.UnitObj(l).Regime = k And (l = m Or (game.Data.UnitObj(l).HQ = m And game.Data.UnitObj(l).IsHQ = False)) Then
                                             If (w = 0 And (game.HandyFunctionsObj.HasUnitNavySF(l) Or game.HandyFunctionsObj.HasUnitAirSF(l, False, False, False)) Or w = 1 And Not game.HandyFunctionsObj.HasUnitNavySF(l) And Not game.HandyFunctionsObj.HasUnitAirSF(l, False, False, False)) Then
                                                 Dim templist As New SimpleList
-                                                For j = 0 To game.Data.MapCounter
+                                                For j = 0 To TempGame.Data.MapCounter
                                                     For x = 0 To TempGame.Data.MapObj(j).MapWidth
                                                         For y = 0 To TempGame.Data.MapObj(j).MapHeight
 
@@ -236,6 +236,7 @@ Partial Public Class HandyFunctionsclass
 
         Else
             MsgBox("File could not be found or op. is cancelled. Faulty event that tries to load new scenario. Scenario Bug.", , "Advanced Tactics : Gold Edition")
+            Exit Sub
         End If
         game.Data = TempGame.Data
         game.Data.MapLoop = game.Data.MapObj(0).MapLoop
