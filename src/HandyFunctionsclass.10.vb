@@ -225,21 +225,21 @@ Partial Public Class HandyFunctionsclass
             End If
 
             If Direct > -1 Then
-                Dim zocfound As Boolean = False
+                Dim zocfound As Integer = 0
                 For p1 As Integer = 0 To game.Data.RegimeCounter
-                    Dim iszoc As Boolean = False
+                    Dim iszoc As Integer = 0
                     If IsHostileNotSelf(game.Data.UnitObj(unr).Regime, p1) = True Then
                         If game.Data.MapObj(map2).HexObj(x2, y2).ZOCPts(p1) > 0 Then
-                            iszoc = CBool(CInt(iszoc) + game.Data.RuleVar(323))
+                            iszoc = CInt(iszoc + game.Data.RuleVar(323))
 
                             If game.Data.MapObj(map2).HexObj(x2, y2).RiverType(Direct) > -1 Then
-                                iszoc = CBool(CInt(iszoc) + game.Data.RuleVar(323))
+                                iszoc = CInt(iszoc + game.Data.RuleVar(323))
                             End If
                         End If
                     End If
                     If zocfound < iszoc Then zocfound = iszoc
                 Next
-                R10 = R10 + CInt(zocfound)
+                R10 = R10 + zocfound
             End If
 
             If ExtraForEnemyHex > 0 And game.Data.MapObj(map2).HexObj(x2, y2).Regime <> game.Data.UnitObj(unr).Regime Then
