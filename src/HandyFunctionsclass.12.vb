@@ -417,7 +417,7 @@ Partial Public Class HandyFunctionsclass
                 regnr = game.Data.MapObj(game.Data.LocObj(locnr).Map).HexObj(game.Data.LocObj(locnr).X, game.Data.LocObj(locnr).Y).Regime
             End If
         End If
-        If regnr = -1 Then
+        If regnr = -1 AndAlso locnr > -1 Then
             regnr = game.Data.MapObj(game.Data.LocObj(locnr).Map).HexObj(game.Data.LocObj(locnr).X, game.Data.LocObj(locnr).Y).Regime
         End If
         ' Without an owning regime no people group can be derived, so the item is refused.
@@ -477,7 +477,7 @@ Partial Public Class HandyFunctionsclass
             sftp = game.Data.ItemTypeObj(itemtypenr).IsSFType
 
             If locnr > -1 Then
-                If game.Data.SFTypeObj(sftp).PeopleGroup(game.Data.PeopleObj(game.Data.LocObj(locnr).People).PeopleGroup) = False Then
+                If game.Data.LocObj(locnr).People > -1 AndAlso game.Data.SFTypeObj(sftp).PeopleGroup(game.Data.PeopleObj(game.Data.LocObj(locnr).People).PeopleGroup) = False Then
                     r.result = False
                     r.refusal = "Location does not have the people that are needed to make this SFtype"
                     Return r
