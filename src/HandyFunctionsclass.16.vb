@@ -67,7 +67,7 @@ Partial Public Class HandyFunctionsclass
         dam = Int(dam / NrOfFields)
 
         If onlytown Or both Then
-            If game.Data.MapObj(0).HexObj(x, y).Location > -1 Then
+            If game.Data.MapObj(map).HexObj(x, y).Location > -1 Then
                 location = game.Data.MapObj(map).HexObj(x, y).Location
                 loctype = game.Data.LocObj(location).Type
                 If game.Data.LocTypeObj(loctype).Invincible = False Then
