@@ -12,6 +12,7 @@ Partial Public Class HandyFunctionsclass
         Else
             ' An unowned hex falls back to the location's own people for the people-group lookup.
             regpeople = peeps
+            regime = -1
         End If
 
         typeamount = game.Data.LocTypeObj(ltype).MaxProd
@@ -83,6 +84,7 @@ Partial Public Class HandyFunctionsclass
             regime = game.Data.MapObj(game.Data.LocObj(locnr).Map).HexObj(game.Data.LocObj(locnr).X, game.Data.LocObj(locnr).Y).Regime
         Else
             regpeople = peeps
+            regime = -1
         End If
 
         typeamount = game.Data.LocTypeObj(ltype).MaxProd
@@ -145,8 +147,8 @@ Partial Public Class HandyFunctionsclass
         estimatedproduction = System.Math.Round(estimatedproduction, 1)
 
         If dontshowregvar = False Then
-            ' The regime-slot caps apply only once a turn is active.
-            If game.Data.Turn > -1 Then
+            ' The regime-slot caps apply only once a turn is active and the hex has an owning regime.
+            If game.Data.Turn > -1 And regime > -1 Then
                 Dim tmp As Integer = 0
                 'check each slot to determine if any of the slots operate to
                 'reduce the amount to produce
@@ -456,6 +458,7 @@ Partial Public Class HandyFunctionsclass
     ''' </summary>
     Public Sub NextUnit()
         Dim tmpnr As Integer = game.EditObj.UnitSelected
+        If game.Data.UnitCounter = -1 Then Exit Sub
 
         Do
             tmpnr = tmpnr + 1
@@ -480,6 +483,7 @@ Partial Public Class HandyFunctionsclass
     ''' </summary>
     Public Sub NextUnit2()
         Dim tmpnr As Integer = game.EditObj.UnitSelected
+        If game.Data.UnitCounter = -1 Then Exit Sub
         Do
             tmpnr -= 1
             If tmpnr < 0 Then
