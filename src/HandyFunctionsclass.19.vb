@@ -94,6 +94,7 @@ Partial Public Class HandyFunctionsclass
 					End If
 				Next
 			End If
+			If HQ > -1 Then Return HQ
 		End If
 
 		' Fallback: a new unit is created only if the hex owner has at least RuleVar(46) resource
@@ -175,6 +176,7 @@ Partial Public Class HandyFunctionsclass
 					End If
 				Next
 			End If
+			If HQ > -1 Then Return HQ
 		End If
 
 		If game.Data.RegimeObj(game.Data.MapObj(map).HexObj(x, y).Regime).ResPts >= game.Data.RuleVar(46) Then
