@@ -27,7 +27,7 @@ Partial Public Class HandyFunctionsclass
                             ' Capture needs the ZOC points to reach RuleVar(9) and also at least
                             ' RuleVar(40) times the owner's ZOC points. For example, with
                             ' RuleVar(40) = 2 and the owner at 30 points, regnr needs 60 or more.
-                            If .MapObj(map).HexObj(x, y).ZOCPts(regnr) >= .RuleVar(40) * .MapObj(map).HexObj(x, y).ZOCPts(.MapObj(0).HexObj(x, y).Regime) Then  ' and they outweigh the owners zoc pts
+                            If .MapObj(map).HexObj(x, y).ZOCPts(regnr) >= .RuleVar(40) * .MapObj(map).HexObj(x, y).ZOCPts(.MapObj(map).HexObj(x, y).Regime) Then  ' and they outweigh the owners zoc pts
                                 ' UnitCounter below 0 means the hex holds no units. Occupied hexes
                                 ' are never taken by ZOC.
                                 If .MapObj(map).HexObj(x, y).UnitCounter < 0 Then 'no units left in this hex
@@ -172,7 +172,9 @@ Partial Public Class HandyFunctionsclass
                                     ' A hex with no owner, or with a visible force, is logged as
                                     ' belonging to its first unit's regime. Force -1 means no
                                     ' visible units, so the hex owner is kept.
-                                    If game.data.MapObj(map).HexObj(x, y).Regime = -1 Then
+                                    If overruleownership > -1 Then 'for only in hist attack
+                                        .Ownership = overruleownership
+                                    ElseIf game.data.MapObj(map).HexObj(x, y).Regime = -1 Then
                                         .Ownership = game.HandyFunctionsObj.GetRegimeForForceForHex(x, y, map)
                                     Else
                                         If .Force > -1 Then
