@@ -336,7 +336,7 @@ Partial Public Class HandyFunctionsclass
                                                             For z = 1 To 6
                                                                 temppos = HexNeighbour(DestY, destmap, DestX, z)
                                                                 If temppos.onmap = True Then
-                                                                    If game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(DestY, destmap).LandscapeType).IsSea = True Then
+                                                                    If game.Data.LandscapeTypeObj(game.Data.MapObj(DestX).HexObj(DestY, destmap).LandscapeType).IsSea = True Then
                                                                         If game.Data.MapObj(temppos.map).HexObj(temppos.x, temppos.y).Regime = game.Data.Turn Then
                                                                             If game.Data.MapObj(temppos.map).HexObj(temppos.x, temppos.y).Location > -1 Then
                                                                                 If game.Data.LocTypeObj(game.Data.LocObj(game.Data.MapObj(temppos.map).HexObj(temppos.x, temppos.y).Location).Type).IsPort = True Then
