@@ -46,13 +46,15 @@ Partial Public Class HandyFunctionsclass
                     If rct <> game.Data.Turn And game.Data.RegimeObj(game.Data.Turn).RegimeRel(rct) = 0 Then
 
                         amount(rct) += game.Data.MapObj(map).HexObj(x, y).DammagePerRegime(rct)
-                        hexnr(rct) += 1
+                        If game.Data.MapObj(map).HexObj(x, y).DammagePerRegime(rct) > 0 And dummy(map).Value(x, y) = 0 And game.Data.MapObj(map).HexObj(x, y).DammageToInfra > 0 Then
+                            hexnr(rct) += 1
+                        End If
 
                     End If
 
                 Next
 
-                dummy(map).Value(x, y) += game.Data.MapObj(0).HexObj(x, y).DammageToInfra
+                dummy(map).Value(x, y) += game.Data.MapObj(map).HexObj(x, y).DammageToInfra
 
                 Dim TempXY As Coordinate = game.EditObj.TempCameFrom(map).Value(x, y)
                 If TempXY.onmap Then
@@ -718,6 +720,8 @@ Partial Public Class HandyFunctionsclass
         ' A result of 0 does not block the save.
         If discspace > 0 And discspace < 50 Then
             MsgBox("Not enough space left to write to disk.")
+            game.EditObj.Zoom = prevzoom
+            game.EditObj.MapSelected = prevmapselected
             Exit Sub
         End If
 
@@ -742,6 +746,8 @@ Partial Public Class HandyFunctionsclass
         Try
             exportselection = New MapPartClass(imgwidth, imgheight, game, True, -2)
         Catch
+            game.EditObj.Zoom = prevzoom
+            game.EditObj.MapSelected = prevmapselected
             Exit Sub
         End Try
 
@@ -768,6 +774,14 @@ Partial Public Class HandyFunctionsclass
             bm = New Bitmap(imgwidth, imgheight, PixelFormat.Format24bppRgb)
             bm.SetResolution(DPIx, DPIy)
         Catch
+            fl.Close()
+            game.EditObj.Zoom = prevzoom
+            game.EditObj.PrefShowFOW = showfog
+            game.CornerX = workx
+            game.CornerY = worky
+            game.SelectX = prevselx
+            game.SelectY = prevsely
+            game.EditObj.MapSelected = prevmapselected
             Exit Sub
         End Try
 
@@ -777,15 +791,19 @@ Partial Public Class HandyFunctionsclass
 
         DrawSimple(g, exportselection.Paint(), 0, 0)
 
-        bm.Save(fl, System.Drawing.Imaging.ImageFormat.Jpeg)
+        Try
+            bm.Save(fl, System.Drawing.Imaging.ImageFormat.Jpeg)
+        Finally
+            fl.Close()
+        End Try
 
-        fl.Close()
         If IsNothing(g) = False Then
             g.Dispose()
             g = Nothing
         End If
 
         g = Nothing
+        bm.Dispose()
         bm = Nothing
 
         game.EditObj.Zoom = prevzoom
