@@ -10,6 +10,7 @@ Partial Public Class HandyFunctionsclass
         Dim filedata(1) As Byte
 
         Dim zips As New ICSharpCode.SharpZipLib.Zip.ZipOutputStream(System.IO.File.Create(FileName))
+        Try
         zips.SetLevel(6)
         Dim i As Integer
         For i = 0 To slist.GetUpperBound(0)
@@ -18,8 +19,13 @@ Partial Public Class HandyFunctionsclass
                 Dim fs As System.IO.FileStream = System.IO.File.OpenRead(slist(i))
                 ' An empty file gives ReDim(-1), which is an empty array, so a zero-length entry
                 ' is still written.
-                ReDim filedata(fs.Length - 1)
-                fs.Read(filedata, 0, filedata.Length)
+                Try
+                    ReDim filedata(fs.Length - 1)
+                    fs.Read(filedata, 0, filedata.Length)
+                Catch
+                    fs.Close()
+                    Throw
+                End Try
                 Dim entryname As String = CStr(slist(i))
                 entryname = entryname.Replace("\", "/")
                 ' Entry names are made relative by removing the forward-slash form of AppPath.
@@ -39,7 +45,9 @@ Partial Public Class HandyFunctionsclass
             End If
         Next
         zips.Finish()
-        zips.Close()
+        Finally
+            zips.Close()
+        End Try
     End Sub
 
     Public Sub RecursiveDirectoryCopy(ByVal sourceDir As String, ByVal destDir As String, _
@@ -132,6 +140,7 @@ Partial Public Class HandyFunctionsclass
         Dim exportdir As String
         exportdir = game.AppPath
 
+        Try
         Do While zipcontinue = 1
 
             Try
@@ -178,6 +187,7 @@ Partial Public Class HandyFunctionsclass
                 End If
 
                 stream = New System.IO.FileStream(entryname, System.IO.FileMode.Create)
+                Try
                 writer = New System.IO.BinaryWriter(stream, System.Text.Encoding.ASCII)
                 ' Read overwrites size with the byte count, so the loop ends when Read returns 0.
                 ' An entry whose Size is 0 or less is written as an empty file.
@@ -186,7 +196,9 @@ Partial Public Class HandyFunctionsclass
                     writer.Write(buffer, 0, size)
                 Loop
                 writer.Close()
-                stream.Close()
+                Finally
+                    stream.Close()
+                End Try
             ElseIf CurrentEntry.IsDirectory Then
                 entryname = exportdir & CurrentEntry.Name
                 entryname = entryname.Replace("\", "/")
@@ -197,7 +209,9 @@ Partial Public Class HandyFunctionsclass
             End If
 
         Loop
-        ZipStream.Close()
+        Finally
+            ZipStream.Close()
+        End Try
     End Sub
 
     Private Shared Function IsRelativeEntryName(ByVal name As String) As Boolean
@@ -240,18 +254,31 @@ Partial Public Class HandyFunctionsclass
             System.IO.File.Delete(tempzip)
             Exit Sub
         End Try
+        If IsNothing(CurrentEntry) Then
+            ZipStream.Close()
+            System.IO.File.Delete(tempzip)
+            Exit Sub
+        End If
 
 
         size = CInt(CurrentEntry.Size)
         ' The source path is reopened with FileMode.Create here, which empties it, so the archive
         ' must already be copied to temp.txt and read from that copy. Only the first entry is
         ' extracted, and its content replaces the archive file under the same name.
-        stream = New System.IO.FileStream(ZipFile, System.IO.FileMode.Create)
-        writer = New System.IO.BinaryWriter(stream, System.Text.Encoding.ASCII)
-        Do While (size > 0)
-            size = ZipStream.Read(buffer, 0, buffer.Length)
-            writer.Write(buffer, 0, size)
-        Loop
+        Try
+            stream = New System.IO.FileStream(ZipFile, System.IO.FileMode.Create)
+            writer = New System.IO.BinaryWriter(stream, System.Text.Encoding.ASCII)
+            Do While (size > 0)
+                size = ZipStream.Read(buffer, 0, buffer.Length)
+                writer.Write(buffer, 0, size)
+            Loop
+        Catch
+            If stream IsNot Nothing Then stream.Close()
+            ZipStream.Close()
+            System.IO.File.Copy(tempzip, ZipFile, True)
+            System.IO.File.Delete(tempzip)
+            Throw
+        End Try
 
 
         ZipStream.Close()
@@ -378,7 +405,7 @@ Partial Public Class HandyFunctionsclass
                         reqsupp = game.Data.UnitObj(lp).SupplyInReq - game.Data.UnitObj(lp).SupplyIn
                         ' An HQ also counts its own outgoing shortfall. The need is clamped at 0
                         ' below.
-                        If game.Data.UnitObj(lp).IsHQ = True Then reqsupp -= game.Data.UnitObj(lp).SupplyReq - game.Data.UnitObj(lp).SupplyOut
+                        If game.Data.UnitObj(lp).IsHQ = True Then reqsupp += game.Data.UnitObj(lp).SupplyReq - game.Data.UnitObj(lp).SupplyOut
                         If 0 > reqsupp Then reqsupp = 0
 
                         ' The further a unit is from x,y, compared with the limit L =
@@ -445,15 +472,17 @@ Partial Public Class HandyFunctionsclass
     ''' Every failure is swallowed, and no value is ever assigned, so the result is always 0.
     ''' </summary>
     Function DownloadFile(ByVal url As String, ByVal savename As String) As Integer
+        Dim myResponse As System.Net.HttpWebResponse = Nothing
+        Dim strm As System.IO.Stream = Nothing
+        Dim fs As System.IO.FileStream = Nothing
 
         Try
 
             Dim myRequest As System.Net.HttpWebRequest = CType(Net.WebRequest.Create(url), System.Net.HttpWebRequest)
             ' The timeout is in milliseconds.
             myRequest.Timeout = 500
-            Dim myResponse As System.Net.HttpWebResponse = CType(myRequest.GetResponse, System.Net.HttpWebResponse)
+            myResponse = CType(myRequest.GetResponse, System.Net.HttpWebResponse)
 
-            Dim strm As System.IO.Stream
 
             strm = myResponse.GetResponseStream
 
@@ -490,13 +519,16 @@ Partial Public Class HandyFunctionsclass
             End While
 
 
-            Dim fs As New System.IO.FileStream(savename, System.IO.FileMode.Create, System.IO.FileAccess.Write)
+            fs = New System.IO.FileStream(savename, System.IO.FileMode.Create, System.IO.FileAccess.Write)
             fs.Write(bytebuffer, 0, bytesize)
             strm.Close()
             fs.Close()
             myResponse.Close()
             myRequest = Nothing
         Catch Err As Exception
+            If fs IsNot Nothing Then fs.Close()
+            If strm IsNot Nothing Then strm.Close()
+            If myResponse IsNot Nothing Then myResponse.Close()
         End Try
 
     End Function
