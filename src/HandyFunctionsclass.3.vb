@@ -44,6 +44,7 @@ Partial Public Class HandyFunctionsclass
         If game.Data.MapObj(map).HexObj(x, y).UnitCounter < 0 Then Return -1
 
         dominantcount = 0
+        dominantid = -1
 
         For pl = 0 To game.Data.MapObj(map).HexObj(x, y).UnitCounter
             unr = game.Data.MapObj(map).HexObj(x, y).UnitList(pl)
@@ -603,7 +604,8 @@ Partial Public Class HandyFunctionsclass
             End If
         End If
 
-        ' A cost of 0 makes 100 / 0 infinite, and the Integer conversion overflows.
+        ' A cost of 0 is raised to 1 so 100 / movecost stays finite.
+        If movecost = 0 Then movecost = 1
         range = Int(100 / movecost)
 
 
