@@ -319,7 +319,7 @@ Partial Public Class HandyFunctionsclass
                         End If
 
                         If dist <= 1 And game.Data.MapObj(map).HexObj(x, y).Regime = regnr Then
-                            If game.Data.MapObj(map).HexObj(x3, y2).ReconPts(regnr) < game.Data.RuleVar(8) Then game.Data.MapObj(map).HexObj(x3, y2).ReconPts(regnr) = game.Data.RuleVar(8) - game.Data.MapObj(map).HexObj(x3, y2).ReconPts(regnr)
+                            If game.Data.MapObj(map).HexObj(x3, y2).ReconPts(regnr) < game.Data.RuleVar(8) Then game.Data.MapObj(map).HexObj(x3, y2).ReconPts(regnr) = game.Data.RuleVar(8)
                         End If
 
                         If i2 > 0 Then game.Data.MapObj(map).HexObj(x3, y2).ReconPts(regnr) = game.Data.MapObj(map).HexObj(x3, y2).ReconPts(regnr) + i2
