@@ -352,7 +352,7 @@ Partial Public Class HandyFunctionsclass
 
 						If game.Data.MapObj(n.map).HexObj(n.x, n.y).ReconPts(regnr) >= 1 Or game.Data.ShrowdOn = False Then
 
-							game.Data.MapObj(map).CanSee = True
+							game.Data.MapObj(n.map).CanSee = True
 
 							If game.Data.MapObj(n.map).HexObj(n.x, n.y).ReconPts(regnr) >= 1 Then game.Data.MapObj(n.map).HexObj(n.x, n.y).SeeNow(regnr) = 1
 
@@ -528,6 +528,7 @@ Partial Public Class HandyFunctionsclass
 		n.onmap = True
 		n.x = ix
 		n.y = iy
+		n.map = imap
 
 		If found = 1 Then
 			' Usetype above 5 writes one character per slot. An occupied slot ends the whole label
