@@ -596,6 +596,7 @@ rstart:
             Dim sup As Int32 = game.Data.UnitObj(unr).Supply
             ' No supply returns 0 without dividing.
             If sup = 0 Then Return 0
+            If maxstack = 0 Then maxstack = 1
             ' "/" is floating-point division, so 150 supply over 600 SupplyCarry gives 25, not 0.
             Return Int(sup / maxstack * 100)
         Else
