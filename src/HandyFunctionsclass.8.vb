@@ -55,6 +55,8 @@ Partial Public Class HandyFunctionsclass
                                                 regimehasrequirement = (game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(Math.Max(CSng(0), game.Data.RuleVar(822)))) >= (game.Data.RuleVar(825) * game.Data.RiverTypeObj(game.Data.MapObj(map).HexObj(x, y).RiverType(i - 1)).BridgeCostModifier))
                                                 If regimehasrequirement Then regimeslotneeded = 1
                                             End If
+                                        Else
+                                            regimeslotneeded = 1
                                         End If
 
                                         If regimeslotneeded = 1 Then
@@ -87,14 +89,13 @@ Partial Public Class HandyFunctionsclass
                                         'upgrades
                                         regimehasrequirement = ((game.Data.RuleVar(820) > -1) And (game.Data.MapObj(map).HexObj(x, y).RoadType(i - 1) = game.Data.RuleVar(821)))
                                         If regimehasrequirement Then
-                                            regimehasrequirement = (game.Data.RuleVar(32) > -1)
+                                            regimehasrequirement = (game.Data.RuleVar(820) > -1)
                                             If regimehasrequirement Then
                                                 enoughep2 = ((game.Data.RuleVar(822) = -1) Or (game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(Math.Max(CSng(0), game.Data.RuleVar(822)))) >= game.Data.RuleVar(824)))
                                                 If enoughep2 Then
                                                     ' The upgrade is priced with the road type in
-                                                    ' RuleVar(32), the same type a new first-level road
-                                                    ' uses.
-                                                    hasroad = (game.Data.RoadTypeObj(CInt(game.Data.RuleVar(32))).EPCost * game.Data.LandscapeTypeObj(landtype).RoadCostModifier <= game.HandyFunctionsObj.GetUnitEP(unr))
+                                                    ' RuleVar(820), the upgrade road type.
+                                                    hasroad = (game.Data.RoadTypeObj(CInt(game.Data.RuleVar(820))).EPCost * game.Data.LandscapeTypeObj(landtype).RoadCostModifier <= game.HandyFunctionsObj.GetUnitEP(unr))
                                                     If hasroad Then
                                                         game.EditObj.TempValue(kx.map).Value(kx.x, kx.y) = 0
                                                         game.EditObj.TempCoordList.AddCoord(kx.x, kx.y, kx.map) 'for unitmover, to sort all changed hexes
@@ -306,7 +307,8 @@ Partial Public Class HandyFunctionsclass
         ' values.
         For cou2 = 0 To game.Data.UnitCounter
             If game.Data.UnitObj(cou2).PreDef = -1 And game.Data.UnitObj(cou2).Historical = unitform And game.Data.UnitObj(cou2).Regime = game.Data.Turn Then
-                dummylist = MakeMovePrediction(cou2, game.Data.UnitObj(cou2).X, game.Data.UnitObj(cou2).Y, game.Data.UnitObj(cou2).Map, airfieldcheck, OneHexFurther, PredictAirOnly, ClearSea, attack, increaseap, attackoptions, ismove, EngineerTest, NoAPPenalty, IsTransfer, OnlyFrontline, isparadrop, gothroughenemy)
+                MakeMovePrediction(cou2, game.Data.UnitObj(cou2).X, game.Data.UnitObj(cou2).Y, game.Data.UnitObj(cou2).Map, airfieldcheck, OneHexFurther, PredictAirOnly, ClearSea, attack, increaseap, attackoptions, ismove, EngineerTest, NoAPPenalty, IsTransfer, OnlyFrontline, isparadrop, gothroughenemy)
+                dummylist = New CoordList
                 For map2 = 0 To game.Data.MapCounter
                     For x2 = 0 To game.Data.MapObj(map2).MapWidth
                         For y2 = 0 To game.Data.MapObj(map2).MapHeight
