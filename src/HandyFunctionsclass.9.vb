@@ -355,6 +355,7 @@ Partial Public Class HandyFunctionsclass
                     baggage = GetUnitExcessWeight(unr)
                     If baggage > 0 Then
                         sbir(game.Data.UnitObj(unr).SFCount + 1) = game.Data.LandscapeTypeObj(hextype).MoveCost(game.Data.RuleVar(41))
+                        If direction > -1 Then
                         If game.Data.MapObj(map2).HexObj(x2, y2).RoadType(direction) > -1 Then
                             Dim roadtype As Integer = game.Data.MapObj(map2).HexObj(x2, y2).RoadType(direction)
                             sbir(game.Data.UnitObj(unr).SFCount + 1) = game.Data.RoadTypeObj(roadtype).MoveCostOverrule(game.Data.RuleVar(41))
@@ -364,6 +365,7 @@ Partial Public Class HandyFunctionsclass
                             If game.Data.MapObj(map2).HexObj(x2, y2).Bridge(direction) = False Then
                                 sbir(game.Data.UnitObj(unr).SFCount + 1) = sbir(game.Data.UnitObj(unr).SFCount + 1) + game.Data.RiverTypeObj(rivertype).MovePenalty(game.Data.RuleVar(41))
                             End If
+                        End If
                         End If
                         sbir(game.Data.UnitObj(unr).SFCount + 1) = sbir(game.Data.UnitObj(unr).SFCount + 1) + game.Data.MapObj(map2).HexObj(x2, y2).APPenalty(game.Data.UnitObj(unr).Regime)
 
