@@ -297,7 +297,7 @@ Partial Public Class HandyFunctionsclass
                     ' CInt. Example: pts 100 with weights 30 and 10 gives 75 and 25. With three
                     ' equal weights each share is 33, so the shares can add up to a little less or
                     ' more than pts.
-                    ipoints = CInt(pts * (Target.Weight(a) / usedpts))
+                    If usedpts > 0 Then ipoints = CInt(pts * (Target.Weight(a) / usedpts)) Else ipoints = 0
                     Target.Data1(a) = ipoints
                 Next a
             End If
