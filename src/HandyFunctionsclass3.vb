@@ -66,6 +66,7 @@ Partial Public Class HandyFunctionsclass
                     For SelectNr = 0 To LoadData.SFTypeCounter
                         CurrSFType = LoadData.SFTypeObj(SelectNr)
                         i = SelectNr
+                        If ImportData.SFTypeObj(i) Is Nothing Then ImportData.SFTypeObj(i) = CurrSFType.Clone
                         'update some data
                         ImportData.SFTypeObj(i).ExtraCounter = CurrSFType.ExtraCounter
                         ImportData.SFTypeObj(i).BaseColor = CurrSFType.BaseColor
@@ -530,7 +531,7 @@ Partial Public Class HandyFunctionsclass
             ReDim Preserve ImportData.RiverTypeObj(LoadData.RiverTypeCounter)
         End If
         If LoadData.RiverTypeCounter > -1 Then
-            For r6 = 0 To ImportData.RiverTypeCounter
+            For r6 = 0 To LoadData.RiverTypeCounter
                 ImportData.RiverTypeObj(r6) = LoadData.RiverTypeObj(r6)
             Next
         Else
@@ -543,7 +544,7 @@ Partial Public Class HandyFunctionsclass
             ReDim Preserve ImportData.LocTypeObj(ImportData.LocTypeCounter)
         End If
         If LoadData.LocTypeCounter > -1 Then
-            For r2 = 0 To ImportData.LocTypeCounter
+            For r2 = 0 To LoadData.LocTypeCounter
                 ImportData.LocTypeObj(r2) = LoadData.LocTypeObj(r2)
             Next
         Else
@@ -555,8 +556,8 @@ Partial Public Class HandyFunctionsclass
             ImportData.SFTypeCounter = LoadData.SFTypeCounter
             ReDim Preserve ImportData.SFTypeObj(ImportData.SFTypeCounter)
         End If
-        If ImportData.SFTypeCounter > -1 Then
-            For r3 = 0 To ImportData.SFTypeCounter
+        If LoadData.SFTypeCounter > -1 Then
+            For r3 = 0 To LoadData.SFTypeCounter
                 ImportData.SFTypeObj(r3) = LoadData.SFTypeObj(r3)
             Next
         Else
