@@ -796,7 +796,7 @@ Public Class HistoryWindowClass
             ' otherwise.
             If rt2.Ticks > 2500000 And game.AIRunning Then
 
-                EndStep = game.HandyFunctionsObj.GetRegimeHistoryTotSteps(HumanPlayer)
+                EndStep = game.HandyFunctionsObj.GetRegimeHistoryTotSteps(Turny)
                 otx.SetFlag(True)
 
 
