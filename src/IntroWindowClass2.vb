@@ -119,7 +119,9 @@ Public Class IntroWindowClass2
             ' The designer credit is right-aligned to end at x = 950, measured in 19 px Arial
             ' Black. For example, a measured width of 200 gives tx = 750. The name itself starts
             ' 50 px after "by:".
-            myFontsize = g.MeasureString("by: " & designer, New Font("Arial Black", 19, FontStyle.Regular, GraphicsUnit.Pixel))
+            Using measureFont As New Font("Arial Black", 19, FontStyle.Regular, GraphicsUnit.Pixel)
+                myFontsize = g.MeasureString("by: " & designer, measureFont)
+            End Using
             tx = 950 - myFontsize.Width
             DrawMod.DrawTextColouredBradatro(g, "by:", game.BradatroFont1, tx, 27, Color.White, False)
             DrawMod.DrawTextColouredBradatro(g, designer, game.BradatroFont2, tx + 50, 27, Color.White, False)
@@ -228,6 +230,7 @@ Public Class IntroWindowClass2
                 End If
             End If
         Next i
+        g.Dispose()
     End Sub
 
     Public Sub doregimelist()
