@@ -329,6 +329,7 @@
             Next
             PreHexBorder = -1
             BlackedOut = False
+            ExtraExterior = -1
             ExtraExteriorSame = False
             Interior = False
             SheetFileName = "systemgraphics/trans.bmp"
@@ -660,6 +661,8 @@
             Dim loopthingy As Integer
             For loopthingy = 0 To BasicSpriteCounter
                 BitmapStore.RemoveBitmapNr(BasicSpriteID(loopthingy))
+                BitmapStore.RemoveBitmapNr(BasicSpriteID2(loopthingy))
+                BitmapStore.RemoveBitmapNr(BasicSpriteID3(loopthingy))
                 BitmapStore.RemoveBitmapNr(BasicPicID(loopthingy))
                 BitmapStore.RemoveBitmapNr(SidewaysSPriteID1(loopthingy))
                 BitmapStore.RemoveBitmapNr(SidewaysSPriteID2(loopthingy))
@@ -675,6 +678,7 @@
             End If
         End If
         BitmapStore.RemoveBitmapNr(SheetSpriteID)
+        BitmapStore.RemoveBitmapNr(PreHexPicID)
     End Sub
 
     ''' <summary>
