@@ -64,6 +64,7 @@ Public Class ListSubPartClass
             g.CompositingMode = Drawing2D.CompositingMode.SourceCopy
             g.DrawImage(tbackbitmap, New Rectangle(0, 0, ownbitmap.Width, ownbitmap.Height), New Rectangle(bbx, bby, ownbitmap.Width, ownbitmap.Height), GraphicsUnit.Pixel)
             g.CompositingMode = Drawing2D.CompositingMode.SourceOver
+            g.Dispose()
         End If
         Width = twidth
         Height = (tlistsize + 3) * ItemSize
@@ -356,7 +357,7 @@ Public Class ListSubPartClass
 
                 DrawSimplePart2(g, GetBitmap(DrawMod.TGame.LISTBLOCK, 0), New Rectangle(0, 0, 20, 2), New Rectangle(bx, by, bwidth, 2))
 
-                DrawSimplePart2(g, GetBitmap(DrawMod.TGame.LISTBLOCK, 0), New Rectangle(0, 8, 20, 2), New Rectangle(bx, by + bheight - 2, 10, 2))
+                DrawSimplePart2(g, GetBitmap(DrawMod.TGame.LISTBLOCK, 0), New Rectangle(0, 8, 20, 2), New Rectangle(bx, by + bheight - 2, bwidth, 2))
 
             End If
 
@@ -380,6 +381,7 @@ Public Class ListSubPartClass
             End If
         End If
         If BradatroStyle Then DrawFrame(OwnBitmap, backbitmap, g, 0, 0, Width, Height, -1, -1)
+        g.Dispose()
         Return OwnBitmap
     End Function
 
