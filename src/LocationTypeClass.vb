@@ -148,7 +148,6 @@ Imports System.Runtime.Serialization
         Invincible = info.GetBoolean("Invincible")
         UpgradeNr = info.GetInt32("UpgradeNr")
         DowngradeNr = info.GetInt32("DowngradeNr")
-        DowngradeNr = -1
         SupplyCost = info.GetInt32("SupplyCost")
         PPCost = info.GetInt32("PPCost")
         Try
