@@ -1786,7 +1786,7 @@ Public Class MapWindowClass
             Dim temps As String
             ' The people number is asked only for unowned hexes. Owned hexes take their regime's
             ' People value below.
-            temps = Val(InputBox("Give People # for town...", "Advanced Tactics : Gold Edition"))
+            temps = InputBox("Give People # for town...", "Advanced Tactics : Gold Edition")
             If temps = "" Then
                 Return -1
             End If
