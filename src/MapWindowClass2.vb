@@ -685,7 +685,8 @@ Public Class MapWindowClass2
                                                 ' Only order 1 reports "already in this hex" and
                                                 ' returns. For a group, units already standing on
                                                 ' the target are simply not moved again.
-                                                If game.Data.UnitObj(game.EditObj.OrderUnit).X = game.SelectX And game.Data.UnitObj(game.EditObj.OrderUnit).Y = game.SelectY And game.Data.UnitObj(game.EditObj.OrderUnit).Map = game.EditObj.MapSelected And Not game.EditObj.OrderType = 48 Then
+                                                If game.Data.UnitObj(game.EditObj.OrderUnit).X = game.SelectX And game.Data.UnitObj(game.EditObj.OrderUnit).Y = game.SelectY And game.Data.UnitObj(game.EditObj.OrderUnit).Map = game.EditObj.MapSelected Then
+                                                    If game.EditObj.OrderType = 1 Then
                                                     game.EditObj.FeedBackString = "Unit is already in this hex."
                                                     If game.Data.RuleVar(839) = 0 Then
                                                         'Create Feed back process
@@ -702,7 +703,8 @@ Public Class MapWindowClass2
                                                     'Set Select back to what it was
                                                     game.SelectX = tempselx
                                                     game.SelectY = tempsely
-                                                    If game.EditObj.OrderType = 1 Then Return ret
+                                                    Return ret
+                                                    End If
                                                 Else
                                                     ' 9999 in the move-cost grid means the hex cannot be
                                                     ' reached. Any smaller value lets the move go ahead.
