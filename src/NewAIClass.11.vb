@@ -808,10 +808,10 @@ Partial Public Class NewAIClass
 
                                         ' And binds tighter than Or here, so this reads (Attacker
                                         ' = False And counter minus RuleVar(831) reaches half the
-                                        ' border) Or (counter plus RuleVar(831) reaches the full
-                                        ' border). The second half adds RuleVar(831) where the
-                                        ' branches above subtract it.
-                                        If Attacker = False And (StrCounterAttack(i, area) - game.Data.RuleVar(831) >= (AreaBorder(area, i) / 2)) Or (StrCounterAttack(i, area) + game.Data.RuleVar(831) >= AreaBorder(area, i)) Then
+                                        ' border) Or (counter minus RuleVar(831) reaches the full
+                                        ' border). The second half subtracts RuleVar(831) as the
+                                        ' branches above do.
+                                        If Attacker = False And (StrCounterAttack(i, area) - game.Data.RuleVar(831) >= (AreaBorder(area, i) / 2)) Or (StrCounterAttack(i, area) - game.Data.RuleVar(831) >= AreaBorder(area, i)) Then
                                             AreaEnemy(i) = AreaEnemy(i) - temp3
                                             If makelog = True Then AddLog(GetAreaName(i, True) & " LOSES " & Str(temp3))
                                             If AreaEnemy(i) < 0 Then AreaEnemy(i) = 0
