@@ -54,11 +54,12 @@ Partial Public Class NewAIClass
 			
 			' The draw covers every stored entry, but only entries that pass the filters are
 			' counted. With 4 stored entries swap is 1 to 4; if only 2 pass, a draw of 3 or 4
-			' falls through and returns 0.
+			' is drawn again over the 2 passing entries.
 			Dim swap As Integer = Int((RandomAreaNeighbourCount(nr) + 1) * Rnd()) + 1
 			
 			Dim counter As Integer = 0
 			
+			Do
 			For i As Integer = 0 To RandomAreaNeighbourCount(nr)
 				
 				
@@ -101,6 +102,10 @@ Partial Public Class NewAIClass
 					
 				End If
 			Next 
+			If counter = 0 Then Exit Do
+			swap = Int(counter * Rnd()) + 1
+			counter = 0
+			Loop
 			Return 0
 			
 		Else
@@ -120,7 +125,7 @@ Partial Public Class NewAIClass
 				If (AreaBroadBorder(nr, i) > 0 And AreaBroadBorder(nr, i) < 99) Or (nr = i And allowsame = True) Then
 					If (allowsame = False And nr = i) = False Then
 						
-						If (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime) And (False = game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn, game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime))) = False Then
+						If (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime) And (False = game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn, game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime))) = False Then
 							
 							If game.HandyFunctionsObj.IsNeutral(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime), GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime)) = False Then
 								
@@ -200,7 +205,7 @@ Partial Public Class NewAIClass
 					' Drops the area itself whenever allowsame is False.
 					If (allowsame = False And nr = i) = False Then
 						
-						If (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime) And (False = game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn, game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime))) = False Then
+						If (game.HandyFunctionsObj.IsASleep(game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime) And (False = game.HandyFunctionsObj.IsHostileNotSelf2(GetGameDataTurn, game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime))) = False Then
 							
 							If game.HandyFunctionsObj.IsNeutral(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(nr).x, AreaCenter(nr).y).Regime), GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(i).x, AreaCenter(i).y).Regime)) = False Then
 								
@@ -451,6 +456,8 @@ Partial Public Class NewAIClass
 			Next 
 		Next 
 		
+		If g = -1 Then Exit Sub
+		
 		' MakeMovePrediction2 leaves its result in the shared game.EditObj.TempValue(0) and
 		' TempCameFrom(0). Each result must be copied out before the next call overwrites it.
 		game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, game.Data.RuleVar(3), game.Data.UnitObj(g).X, game.Data.UnitObj(g).Y, 0, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0)
@@ -520,7 +527,7 @@ Partial Public Class NewAIClass
 						' base+4r+1 holds y, and base+4r+3 > 0 marks the slot as used.
 						if game.Data.RegimeObj(v2).RegimeSlot(game.Data.RuleVar(335) + 3 + (r * 4)) > 0 then  'leadership
 					
-							game.HandyFunctionsObj.MakeMovePrediction2(v2, game.Data.RuleVar(99), 99, game.Data.RuleVar(3), game.Data.RegimeObj(v).RegimeSlot(game.Data.RuleVar(335) + 0 + (r * 4)), game.Data.RegimeObj(v).RegimeSlot(game.Data.RuleVar(335) + 1 + (r * 4)), 0, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0)
+							game.HandyFunctionsObj.MakeMovePrediction2(v2, game.Data.RuleVar(99), 99, game.Data.RuleVar(3), game.Data.RegimeObj(v2).RegimeSlot(game.Data.RuleVar(335) + 0 + (r * 4)), game.Data.RegimeObj(v2).RegimeSlot(game.Data.RuleVar(335) + 1 + (r * 4)), 0, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0)
 							
 							For i = 0 To game.Data.MapObj(0).MapWidth
 								For j = 0 To game.Data.MapObj(0).MapHeight
@@ -534,7 +541,7 @@ Partial Public Class NewAIClass
 								Next 
 							Next 
 							
-							game.HandyFunctionsObj.MakeMovePrediction2(v2, game.Data.RuleVar(99), 99, game.Data.RuleVar(3), game.Data.RegimeObj(v).RegimeSlot(game.Data.RuleVar(335) + 0 + (r * 4)), game.Data.RegimeObj(v).RegimeSlot(game.Data.RuleVar(335) + 1 + (r * 4)), 0, True, False, False, True, False, False, False, False, False, False, False, 0, True, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0)
+							game.HandyFunctionsObj.MakeMovePrediction2(v2, game.Data.RuleVar(99), 99, game.Data.RuleVar(3), game.Data.RegimeObj(v2).RegimeSlot(game.Data.RuleVar(335) + 0 + (r * 4)), game.Data.RegimeObj(v2).RegimeSlot(game.Data.RuleVar(335) + 1 + (r * 4)), 0, True, False, False, True, False, False, False, False, False, False, False, 0, True, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0)
 							For i = 0 To game.Data.MapObj(0).MapWidth
 								For j = 0 To game.Data.MapObj(0).MapHeight
 									If SupplyMatrixEnemyPrognosis(i, j) > game.EditObj.TempValue(0).Value(i, j) Then
