@@ -318,7 +318,7 @@ Partial Public Class NewAIClass
             ' n counts every attempt, failed ones included. With MoveMatrixCounter = 10 the cap is
             ' 31 attempts, because the loop stops once n > 30. With MoveMatrixCounter = 0 only one
             ' attempt is made. Each unit is placed whole, so power can end below zero.
-            Do Until n >= STRATEGY_MINIMUMEPATURN Or power <= 0 Or n > (MoveMatrixCounter * 3)
+            Do Until power <= 0 Or n > (MoveMatrixCounter * 3)
                 n = n + 1
                 ' Rnd is in [0,1) and CInt rounds, so the index spans 0 to counter, with both ends
                 ' half as likely as the rest. The same hex can be drawn again and end up holding
