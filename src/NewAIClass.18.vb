@@ -553,7 +553,11 @@ Partial Public Class NewAIClass
                                 ' entry not above roll, so a roll of 1 takes the last entry.
                                 For x = HistoryScoreList.Counter To 0 Step -1
                                     bc = HistoryScoreList.Weight(HistoryScoreList.Counter) - HistoryScoreList.Weight(0)
-                                    temp2 = (HistoryScoreList.Weight(x) - HistoryScoreList.Weight(0)) / bc
+                                    If bc <> 0 Then
+                                        temp2 = (HistoryScoreList.Weight(x) - HistoryScoreList.Weight(0)) / bc
+                                    Else
+                                        temp2 = 0
+                                    End If
                                     If temp2 <= roll Then
 
 
@@ -591,6 +595,7 @@ Partial Public Class NewAIClass
                                                             End If
                                                         End If
                                                     Next
+                                                    rr = -1
                                                 Else
                                                     ' Single-unit variant. If the grouped marker fails
                                                     ' the MoveMatrix test, this unit falls back to its
