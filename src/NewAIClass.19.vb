@@ -357,7 +357,7 @@ Partial Public Class NewAIClass
                             Else
 
 
-                                If GetRegime(game.Data.MapObj(0).HexObj(cpoint.x, cpoint.y).Regime) = GetGameDataTurn() Or game.Data.Turn = TempOwner(cpoint.x, cpoint.y) Then
+                                If GetRegime(game.Data.MapObj(0).HexObj(cpoint.x, cpoint.y).Regime) = GetGameDataTurn() Or GetGameDataTurn() = GetRegime(TempOwner(cpoint.x, cpoint.y)) Then
 
                                     If SupplyMatrixOpHQReal(cpoint.x, cpoint.y) <= game.Data.RuleVar(53) Then
                                         cpoint2 = SupplyMatrixOpHQRealCameFrom(cpoint.x, cpoint.y)
@@ -391,7 +391,7 @@ Partial Public Class NewAIClass
                             End If
 
                             If EasyOK = False Then
-                                If game.Data.UnitObj(unr).IsHQ = True Then
+                                If game.Data.UnitObj(unr).IsHQ = True And a > 0 Then
                                     Score = 100 * (game.HandyFunctionsObj.GetPowerPtsAbsolute(unr, False, True) / a) * 0.75
                                 Else
                                     Score = 150
@@ -530,7 +530,7 @@ Partial Public Class NewAIClass
 
 
                             If EasyOK = False Then
-                                If game.Data.UnitObj(unr).IsHQ = True Then
+                                If game.Data.UnitObj(unr).IsHQ = True And a > 0 Then
                                     ' For a hard-route failure an HQ weighs a quarter of its
                                     ' relative power. Others start at STRATEGY_MINIMUMEPATURN
                                     ' (50): 25 when supOK is False, 62 (from 62.5) with low
@@ -893,7 +893,7 @@ Partial Public Class NewAIClass
                                     Next iii
 
 
-                                    If oppower2start = 0 Then TempCounterOwner(cpoint.x, cpoint.y) = game.Data.UnitObj(unr).Regime
+                                    If oppower2start = 0 Then TempCounterOwner(cpoint.x, cpoint.y) = TempCounterOwner(i, ii)
                                 End If
                             End If
                         End If
