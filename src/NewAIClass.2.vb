@@ -323,7 +323,7 @@ Partial Public Class NewAIClass
                         ' written.
                         If AreaBroadBorder(i, kmid) > 0 And AreaBroadBorder(j, kmid) > 0 And (AreaBroadBorder(i, j) = 0 Or AreaBroadBorder(i, j) > (AreaBroadBorder(i, kmid) + AreaBroadBorder(j, kmid))) Then
                             If AreaBroadBorder(i, kmid) + AreaBroadBorder(j, kmid) < ROLESTRATEGICBOMBER Then
-                                AreaBroadBorder(i, j) = AreaBroadBorder(i, kmid) + AreaBroadBorder(j, kmid) * 0.7
+                                AreaBroadBorder(i, j) = AreaBroadBorder(i, kmid) + AreaBroadBorder(j, kmid)
                             End If
                         End If
                     Next kmid
