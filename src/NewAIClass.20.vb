@@ -257,7 +257,6 @@ Partial Public Class NewAIClass
                                                 'get preliminary defending power on this hex
                                                 passdef += GetPrognosedAndRealDefendingPowerPointsOn(tc.x, tc.y, True, True)
                                                 ptempb(occupant) = True
-                                                Exit For
                                             End If
                                         End If
 
@@ -328,6 +327,7 @@ Partial Public Class NewAIClass
 
                     'get best defense
                     fulldef = 0
+                    hitpower = 0
                     For k = 0 To MoveMatrixCounter
                         mu = MoveMatrixUnit(k)
 
@@ -577,7 +577,9 @@ Partial Public Class NewAIClass
                         ' A Counter of -1 means the list is empty.
                         If makelog And game.EditObj.TempUnitList.counter > -1 Then
                             For k = 0 To game.EditObj.TempUnitList.counter
-                                AddLog("-WITH " & game.Data.UnitObj(game.EditObj.TempUnitList.unr(k)).Name)
+                                If game.EditObj.TempUnitList.unr(k) > -1 Then
+                                    AddLog("-WITH " & game.Data.UnitObj(game.EditObj.TempUnitList.unr(k)).Name)
+                                End If
                             Next k
                         End If
 
