@@ -39,11 +39,11 @@ Partial Public Class NewAIClass
                 End If
                 ' Category 3 units take no hexes along their path.
                 If game.Data.UnitObj(u).TempCategory <> 3 Then
+                    LastCoor.onmap = False
                     Do
                         FinCoor = New Coordinate
-                        ' LastCoor is cleared on every pass, so only the hex examined on the final
-                        ' pass of this walk can set it.
-                        LastCoor.onmap = False
+                        ' LastCoor is cleared once before this walk, so it ends on the non-own
+                        ' occupied hex nearest the start.
                         If GetRegime(game.Data.MapObj(0).HexObj(fx, fy).Regime) <> GetGameDataTurn() Then
                             If game.Data.MapObj(0).HexObj(fx, fy).UnitCounter > -1 Then
                                 LastCoor.x = fx
@@ -425,7 +425,7 @@ Partial Public Class NewAIClass
         Dim tty As Integer
         Dim mpp As Integer
         Dim bonus As Integer
-        If HexOccupyMatrix.GetUpperBound(0) < game.Data.MapObj(0).MapWidth Then ReDim HexOccupyMatrix(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight)
+        If HexOccupyMatrix.GetUpperBound(0) < game.Data.MapObj(0).MapWidth Or HexOccupyMatrix.GetUpperBound(1) < game.Data.MapObj(0).MapHeight Then ReDim HexOccupyMatrix(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight)
 
         For w = 0 To game.Data.MapObj(0).MapWidth
             For x = 0 To game.Data.MapObj(0).MapHeight
@@ -444,6 +444,12 @@ Partial Public Class NewAIClass
             ttr = w
             If ttr > -1 Then
                 u = MoveMatrixUnit(ttr)
+                ttx = game.Data.UnitObj(u).TempX
+                tty = game.Data.UnitObj(u).TempY
+                If ttx = -1 Then
+                    ttx = game.Data.UnitObj(u).X
+                    tty = game.Data.UnitObj(u).Y
+                End If
 
                 If game.Data.UnitObj(u).TempCategory = 1 Then
                     tx = game.Data.UnitObj(u).X
@@ -559,7 +565,7 @@ Partial Public Class NewAIClass
                 ' relative to the average own unit.
                 If lead > game.Data.RuleVar(30) Then
                     bonus = CInt(lead - game.Data.RuleVar(30))
-                    bonus = CInt(bonus * (CDbl(game.HandyFunctionsObj.GetPowerPtsAbsolute(u, False, True)) / CDbl(GetAverageUnitPowerPointsAbsolute())))
+                    If GetAverageUnitPowerPointsAbsolute() > 0 Then bonus = CInt(bonus * (CDbl(game.HandyFunctionsObj.GetPowerPtsAbsolute(u, False, True)) / CDbl(GetAverageUnitPowerPointsAbsolute())))
                     If bonus > 0 Then
 
                         ' The stacking penalty applies only when the unit's planned hex equals its
@@ -711,14 +717,14 @@ Partial Public Class NewAIClass
                             End If
                             If weight < 30 Then weight = 30
 
-                            ' Example: an attack score of 200 and weight 310 give 620 + 155 = 775.
-                            ptstemp = CInt(ptstemp * (weight / 100)) + CInt(weight / 2)
-
                             If AreaMatrixNarrow(bCoor.x, bCoor.y) > 0 Then
                                 If AreaIsExtra(AreaMatrixNarrow(bCoor.x, bCoor.y)) = True Then
                                     weight += 75
                                 End If
                             End If
+
+                            ' Example: an attack score of 200 and weight 310 give 620 + 155 = 775.
+                            ptstemp = CInt(ptstemp * (weight / 100)) + CInt(weight / 2)
                             If ptstemp > 0 And MakeLog = True Then
                                 AddLog("After score modifcation norm= " & Str(ptstemp))
                             End If
