@@ -99,7 +99,7 @@ Partial Public Class NewAIClass
 
         ' With more than 20 percent temporary units the score is raised by 1.2. The product is
         ' stored back into an Integer and rounded.
-        If Attacker = True Then If Me.GetPercentTempUnits() > STRATEGY_MOVEDIVIDER Then TotalAttractionZero = TotalAttractionZero * 1.2 Else If GetPercentTempUnits() > 40 Then TotalAttractionZero = TotalAttractionZero * 1.4 Else If GetPercentTempUnits() > 60 Then TotalAttractionZero = TotalAttractionZero * 1.6
+        If Attacker = True Then If Me.GetPercentTempUnits() > 60 Then TotalAttractionZero = TotalAttractionZero * 1.6 Else If GetPercentTempUnits() > 40 Then TotalAttractionZero = TotalAttractionZero * 1.4 Else If GetPercentTempUnits() > STRATEGY_MOVEDIVIDER Then TotalAttractionZero = TotalAttractionZero * 1.2
 
         ' The threshold is divided by the root of the ratio, with the ratio capped at 9, so it
         ' falls to a third at most. A threshold of 30 with ratio 4 becomes 15.
@@ -221,7 +221,7 @@ Partial Public Class NewAIClass
             For counter2 = 0 To UL.counter
                 unitid = 0
                 unitid = AreaMatrixNarrow(game.Data.UnitObj(UL.unr(counter2)).X, game.Data.UnitObj(UL.unr(counter2)).Y)
-                If unitid = 0 Then AreaTargetNarrow = AreaMatrixWide(game.Data.UnitObj(UL.unr(counter2)).X, game.Data.UnitObj(UL.unr(counter2)).Y)
+                If unitid = 0 Then unitid = AreaMatrixWide(game.Data.UnitObj(UL.unr(counter2)).X, game.Data.UnitObj(UL.unr(counter2)).Y)
 
                 ' Units outside both areas count only toward the total. Units inside count toward
                 ' both sums.
