@@ -366,7 +366,7 @@ Partial Public Class NewAIClass
 		
 		For ListA = 0 To MoveMatrixCounter
 			u = MoveMatrixUnit(ListA)
-			If game.Data.UnitObj(u).PreDef = -1 Then
+			If u > -1 AndAlso game.Data.UnitObj(u).PreDef = -1 Then
 				If GetRegime(game.Data.UnitObj(u).Regime) = GetGameDataTurn Then
 					If game.Data.UnitObj(u).TempX = x And game.Data.UnitObj(u).TempY = y Then
 						If CounterAttack And game.Data.UnitObj(u).TempX > -1 Then
