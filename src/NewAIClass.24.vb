@@ -697,6 +697,7 @@ Partial Public Class NewAIClass
 
                                             unitpower = GetUnitPower(a, True, x, y, Scan - 1, -1, False, 10, False, False, False)
 
+                                            u = u + game.HandyFunctionsObj.GetUnitStackPts(a)
 
                                             If adjustedforap Then
                                                 lowestap = game.HandyFunctionsObj.GetLowestAP(a, False)
