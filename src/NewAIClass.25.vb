@@ -244,6 +244,7 @@ Partial Public Class NewAIClass
                             ' MarkerHasCoord report nothing.
                             game.Data.UnitObj(unr).TempSlot = MoveMatrixCounter
                             MoveMatrixUnitMarker(MoveMatrixCounter) = -1
+                            ih.onmap = False
                             If game.Data.UnitObj(unr).TempStrategic = True Then ih = GetCloseFriendlyRoadHex(game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, 4, -1)
                             MoveMatrixCloseRoad(MoveMatrixCounter) = ih
                             game.HandyFunctionsObj.MakeMovePrediction3(unr, game.Data.UnitObj(unr).X, game.Data.UnitObj(unr).Y, 0, True, False, False, False, False, 0, False, True, False, False, False, False, False, -1, 0, Nothing, 9999)
@@ -610,7 +611,12 @@ Partial Public Class NewAIClass
             For c4 = 0 To game.Data.MapObj(0).MapHeight
                 tArea(c3, c4) = 0
                 DistToTArea(c3, c4) = 9999
-                If AreaMatrixNarrow(c3, c4) = game.Data.UnitObj(hqnr).AIAttack Then
+                If hqnr = -1 Then
+                    If SupplyMatrix(c3, c4) = OpGroup Then
+                        tArea(c3, c4) = 3
+                        DistToTArea(c3, c4) = 0
+                    End If
+                ElseIf AreaMatrixNarrow(c3, c4) = game.Data.UnitObj(hqnr).AIAttack Then
                     tArea(c3, c4) = 1
                     DistToTArea(c3, c4) = 0
                 ElseIf AreaMatrixNarrow(c3, c4) = game.Data.UnitObj(hqnr).AIDefend Then
