@@ -402,6 +402,7 @@ Partial Public Class NewAIClass
         If CorpsHQ > -1 Then
             ReDim EnemyInArea(999)
             EnemyCounter = -1
+            PathCounter = -1
             ' PathCounter first holds an area index, with fallback taking precedence over defend
             ' and defend over attack. Areas bordering it are flagged in EnemyInArea, which is
             ' sized for indices up to 999.
@@ -548,9 +549,11 @@ Partial Public Class NewAIClass
                                             j = j + 1
                                             AirMarkerList.Add(j, 1, TempList.Data1(2), TempList.Data2(2), x, y, TempScore, True)
                                         End If
-                                        airmarkerxcount(tempcoord.x, tempcoord.y) = airmarkerxcount(tempcoord.x, tempcoord.y) + 1
+                                        If TempList.Counter > 1 Then airmarkerxcount(TempList.Data1(2), TempList.Data2(2)) = airmarkerxcount(TempList.Data1(2), TempList.Data2(2)) + 1
                                     Else
-                                        If airmarkerxcount(TempList.Data1(2), TempList.Data2(2)) = 0 Then
+                                        If TempList.Counter > 1 AndAlso airmarkerxcount(TempList.Data1(2), TempList.Data2(2)) = 0 Then
+                                            j = j + 1
+                                            TempScore = GetTscore(TempList.Data1(2), TempList.Data2(2))
                                             AirMarkerList.Add(j, 1, TempList.Data1(2), TempList.Data2(2), -1, -1, TempScore, True)
                                             airmarkerxcount(TempList.Data1(2), TempList.Data2(2)) = airmarkerxcount(TempList.Data1(2), TempList.Data2(2)) + 1
                                         End If
@@ -609,7 +612,7 @@ Partial Public Class NewAIClass
                             ' half score. Each is placed only if no marker of that kind is
                             ' recorded for the hex.
                             If game.Data.UnitObj(ClosestUnit).AIGroup = OpGroup Or _
-                                (game.Data.UnitObj(ClosestUnit).HQ = CorpsHQ Or ClosestUnit = CorpsHQ Or (((airmarkerfilter(x, y) > 0 And artymarkerfilter(x, y) > 0) Or armourmarkerfilter(x, y) > 0))) Then
+                                (game.Data.UnitObj(ClosestUnit).HQ = CorpsHQ Or ClosestUnit = CorpsHQ Or (((airmarkerfilter(x, y) > 0 Or artymarkerfilter(x, y) > 0) Or armourmarkerfilter(x, y) > 0))) Then
                                 TempScore = GetTscore(x, y)
                                 If artymarkerfilter(x, y) > 0 And UnitCounterMatrix(x, y) = 0 Then
                                     j = j + 1
@@ -647,7 +650,7 @@ Partial Public Class NewAIClass
                                 For i = 1 To 6
                                     tempcoord = game.HandyFunctionsObj.HexNeighbour(x, y, 0, i)
                                     If tempcoord.onmap = True Then
-                                        If game.Data.MapObj(0).HexObj(tempcoord.x, tempcoord.y).VP > 0 And game.Data.UnitObj(CorpsHQ).AIAttackStyle = 1 Then
+                                        If game.Data.MapObj(0).HexObj(tempcoord.x, tempcoord.y).VP > 0 AndAlso CorpsHQ > -1 AndAlso game.Data.UnitObj(CorpsHQ).AIAttackStyle = 1 Then
                                             Proceed = 0
                                             Exit For
                                         Else
@@ -707,7 +710,7 @@ Partial Public Class NewAIClass
                                     ' under style 3.
                                     If game.HandyFunctionsObj.IsHostileNotSelf2(game.Data.Turn, game.Data.MapObj(0).HexObj(x, y).Regime) = False Then
                                         If UnitCounterMatrix(x, y) = 0 Then
-                                            If TempScore2 = 1 Or game.Data.UnitObj(CorpsHQ).AIAttackStyle = 1 Then
+                                            If TempScore2 = 1 OrElse (CorpsHQ > -1 AndAlso game.Data.UnitObj(CorpsHQ).AIAttackStyle = 1) Then
                                                 MarkerList.Add(j, 3, x, y, -1, -1, TempScore, True)
                                                 UnitCounterMatrix(x, y) = UnitCounterMatrix(x, y) + 1
                                                 ArtMarkerList.Add(j, 3, x, y, -1, -1, TempScore, True)
@@ -718,7 +721,7 @@ Partial Public Class NewAIClass
                                         If ArtyCounterMatrix(x, y) = 0 Then
                                             MarkerList.Add(j, 2, x, y, -1, -1, TempScore, True)
                                             UnitCounterMatrix(x, y) = UnitCounterMatrix(x, y) + 1
-                                            If game.Data.UnitObj(CorpsHQ).AIAttackStyle = 3 Then
+                                            If CorpsHQ > -1 AndAlso game.Data.UnitObj(CorpsHQ).AIAttackStyle = 3 Then
                                                 ArtMarkerList.Add(j, 2, x, y, -1, -1, TempScore, True)
                                                 ArtyCounterMatrix(x, y) = ArtyCounterMatrix(x, y) + 1
                                             End If
