@@ -169,6 +169,7 @@ Sub Screenshot(ByVal typ As Integer, ByVal fileextension As String, ByRef tObj(,
     MyBitmap.Save(myFile, System.Drawing.Imaging.ImageFormat.Jpeg)
 
     myFile.Close()
+    MyBitmap.Dispose()
 
 End Sub
 
@@ -193,6 +194,7 @@ End Sub
 Sub Screenshot1(ByRef g As System.Drawing.Graphics, ByRef tObj(,) As Integer)
     Dim px, py As Integer
     Dim tint(,) As Integer
+    Dim tFont As New System.Drawing.Font("Times New Roman", 13, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Pixel)
     tint = New Integer(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight) {}
 
     For px = 0 To game.Data.MapObj(0).MapWidth
@@ -200,19 +202,16 @@ Sub Screenshot1(ByRef g As System.Drawing.Graphics, ByRef tObj(,) As Integer)
             ' Values below zero are treated as empty and print nothing.
             If tObj(px, py) > -1 Then
                 If px = 0 Or px Mod 2 = 0 Then
-                    DrawMod.DrawTextOutline(g, Str(tObj(px, py)), New  _
-                        System.Drawing.Font("Times New Roman", 13, System.Drawing.FontStyle.Bold, _
-                        System.Drawing.GraphicsUnit.Pixel), px * 40 + 2, py * 32 + 2)
+                    DrawMod.DrawTextOutline(g, Str(tObj(px, py)), tFont, px * 40 + 2, py * 32 + 2)
                 Else
-                    DrawMod.DrawTextOutline(g, Str(tObj(px, py)), New  _
-                        System.Drawing.Font("Times New Roman", 13, System.Drawing.FontStyle.Bold, _
-                        System.Drawing.GraphicsUnit.Pixel), px * 40 + 2, py * 32 + 2 + 16)
+                    DrawMod.DrawTextOutline(g, Str(tObj(px, py)), tFont, px * 40 + 2, py * 32 + 2 + 16)
                 End If
 
             End If
 
         Next py
     Next px
+    tFont.Dispose()
 
 End Sub
 
