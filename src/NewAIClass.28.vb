@@ -538,7 +538,7 @@ Partial Public Class NewAIClass
                                 ' draws, and usually picks the same history record. From here on
                                 ' this generator also replaces the per-area-group one for the rest
                                 ' of the area group.
-                                rndgen = New Random(moveno + game.Data.Round * 6540 * (game.Data.Turn * 500))
+                                rndgen = New Random(CInt((CLng(moveno) + CLng(game.Data.Round) * 6540 * (CLng(game.Data.Turn) * 500)) Mod Integer.MaxValue))
                                 ' The fourth root of a uniform draw leans toward 1, so better
                                 ' records are favoured: a draw of 0.0625 gives 0.5 and a draw of
                                 ' 0.5 gives about 0.84. This value survives only in the
@@ -1071,11 +1071,14 @@ Partial Public Class NewAIClass
 
                         testgroup += 1
                         If testgroup <= GroupCounter Then
+                            ex = testmove2.FindNr(testgroup, -1, -1, -1, -1, -1)
                             If AreaLevel = 1 Then testarea = 1 + AreaSupplyBorderCount(CorpsStartLoc(testgroup))
-                            If AreaLevel = 2 Then testarea = 1 + AreaSupplyBorderCount(testmove2.Data1(ex))
-                            If AreaLevel = 3 Then testarea = 1 + AreaSupplyBorderCount(testmove2.Data2(ex))
-                            If AreaLevel = 4 Then testarea = 1 + AreaSupplyBorderCount(testmove2.Data3(ex))
-                            If AreaLevel = 5 Then testarea = 1 + AreaSupplyBorderCount(testmove2.Data4(ex))
+                            If ex > -1 Then
+                                If AreaLevel = 2 Then testarea = 1 + AreaSupplyBorderCount(testmove2.Data1(ex))
+                                If AreaLevel = 3 Then testarea = 1 + AreaSupplyBorderCount(testmove2.Data2(ex))
+                                If AreaLevel = 4 Then testarea = 1 + AreaSupplyBorderCount(testmove2.Data3(ex))
+                                If AreaLevel = 5 Then testarea = 1 + AreaSupplyBorderCount(testmove2.Data4(ex))
+                            End If
                         End If
                         testgroupmoved = -1
 
