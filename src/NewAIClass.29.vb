@@ -465,12 +465,12 @@ Partial Public Class NewAIClass
                 End If
 
             Next
-            If tlog = True Then
-                For i As Integer = 1 To AreaCount
-                    If AreaExtraVP(i) > OldExtraVP(i) Then OldExtraVP(i) = AreaExtraVP(i)
+            For i As Integer = 1 To AreaCount
+                If AreaExtraVP(i) > OldExtraVP(i) Then OldExtraVP(i) = AreaExtraVP(i)
+                If tlog = True Then
                     AddLog(GetAreaName(i, True) & " => ExtraVP= " & AreaExtraVP(i).ToString() & ", OldExtraVP = " & OldExtraVP(i).ToString())
-                Next
-            End If
+                End If
+            Next
         End If
 
     End Sub
