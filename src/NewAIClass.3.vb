@@ -121,10 +121,12 @@ Partial Public Class NewAIClass
 
                     For g = 0 To game.Data.UnitCounter
                         If game.Data.UnitObj(g).PreDef = -1 Then
-                            ' Units in any group at or above the removed index are renumbered down
+                            ' Units in any group above the removed index are renumbered down
                             ' by one, so their group numbers keep matching the shifted arrays. A
-                            ' unit in the removed group itself also drops by one.
-                            If game.Data.UnitObj(g).AIGroup >= f And GetRegime(game.Data.UnitObj(g).Regime) = GetGameDataTurn() Then
+                            ' unit in the removed group itself becomes unassigned.
+                            If game.Data.UnitObj(g).AIGroup = f And GetRegime(game.Data.UnitObj(g).Regime) = GetGameDataTurn() Then
+                                game.Data.UnitObj(g).AIGroup = -1
+                            ElseIf game.Data.UnitObj(g).AIGroup > f And GetRegime(game.Data.UnitObj(g).Regime) = GetGameDataTurn() Then
                                 game.Data.UnitObj(g).AIGroup = game.Data.UnitObj(g).AIGroup - 1
                             End If
                         End If
@@ -185,6 +187,13 @@ Partial Public Class NewAIClass
                         If game.Data.UnitObj(i).IsHQ = True Then
                             Dim q As Integer = game.Data.UnitObj(i).Historical
                             GroupCounter += 1
+                            ReDim Preserve GroupType(GroupCounter)
+                            ReDim Preserve GroupHis(GroupCounter)
+                            ReDim Preserve GroupName(GroupCounter)
+                            ReDim Preserve GroupAttack(GroupCounter)
+                            ReDim Preserve GroupDefend(GroupCounter)
+                            ReDim Preserve GroupFallBack(GroupCounter)
+                            ReDim Preserve GroupFollowUp(GroupCounter)
                             GroupType(GroupCounter) = game.Data.HistoricalUnitObj(q).Type
                             GroupHis(GroupCounter) = q
                             GroupName(GroupCounter) = game.Data.UnitObj(i).Name
