@@ -101,8 +101,11 @@ Partial Public Class NewAIClass
 
                         'if no friendlly hex found, then just use current area as area target
                         If Area = -1 Then
-                            ' TempC now holds the coordinate where the backward walk stopped, not
-                            ' the HQ hex.
+                            ' TempC is set back to the HQ hex, since the backward walk stops off
+                            ' the map.
+                            TempC.onmap = True
+                            TempC.x = game.Data.UnitObj(HQu).X
+                            TempC.y = game.Data.UnitObj(HQu).Y
                             Fr = AreaMatrixWide(TempC.x, TempC.y)
                             If Fr > 0 Then
                                 Area = Fr
@@ -115,7 +118,7 @@ Partial Public Class NewAIClass
                             CorpsMustY = TempC.y
 
                             For b = 0 To game.Data.UnitCounter
-                                If game.Data.UnitObj(b).X > -1 And game.Data.UnitObj(b).AIGroup = g And GetRegime(game.Data.UnitObj(b).Regime) = GetGameDataTurn() Then
+                                If game.Data.UnitObj(b).PreDef = -1 And game.Data.UnitObj(b).X > -1 And game.Data.UnitObj(b).AIGroup = g And GetRegime(game.Data.UnitObj(b).Regime) = GetGameDataTurn() Then
                                     game.Data.UnitObj(b).AIDefend = Area
                                 End If
                             Next b
@@ -141,7 +144,8 @@ Partial Public Class NewAIClass
                     ' three areas.
                     If game.Data.UnitObj(FirstTo).AIAttackStyle = 1 Then AttackSteps = 3
 
-                    For z = 1 To AttackSteps
+                    For z = 1 To 6
+                        If z > AttackSteps Then Exit For
                         If tlog = True Then AddLog("For-Next Step " & CStr(z) & "/" & CStr(AttackSteps))
                         Fr = -1
                         [To] = -1
@@ -200,7 +204,7 @@ Partial Public Class NewAIClass
 
                         ' The same area as current and next target, and friendly, means the path
                         ' stalls there, so the group defends it.
-                        If Fr = [To] And game.HandyFunctionsObj.IsAlliedOrSelf(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(Fr).x, AreaCenter(Fr).y).Regime), GetGameDataTurn, False) = True Then
+                        If Fr > -1 AndAlso Fr = [To] AndAlso game.HandyFunctionsObj.IsAlliedOrSelf(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(Fr).x, AreaCenter(Fr).y).Regime), GetGameDataTurn, False) = True Then
 
                             For b = 0 To game.Data.UnitCounter
                                 If game.Data.UnitObj(b).PreDef = -1 Then
@@ -231,7 +235,7 @@ Partial Public Class NewAIClass
                                             ' At step 5 [To] is -1, so the last path area never
                                             ' gets a followup.
                                             If [To] > -1 Then
-                                                If game.HandyFunctionsObj.IsAlliedOrSelf(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter(Fr).x, AreaCenter(Fr).y).Regime), GetGameDataTurn, False) = False Then
+                                                If game.HandyFunctionsObj.IsAlliedOrSelf(GetRegime(game.Data.MapObj(0).HexObj(AreaCenter([To]).x, AreaCenter([To]).y).Regime), GetGameDataTurn, False) = False Then
                                                     game.Data.UnitObj(b).AIFollowup = [To]
                                                     If tlog = True Then AddLog("Set follow up to next target = " & GetAreaName([To], True))
                                                 End If
@@ -494,7 +498,7 @@ Partial Public Class NewAIClass
                         End If
                     End If
 
-                    If GroupType(b) <= 5 And game.Data.UnitObj(g).AIAttack = game.Data.UnitObj(b).AIAttack Then
+                    If GroupType(b) <= 5 And CorpsTarget(g) = CorpsTarget(b) Then
                         If CorpsStrength(b) > CorpsStrength(g) Then
                             CorpsCanRetake(g) = False
                         End If
