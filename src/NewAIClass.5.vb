@@ -341,7 +341,7 @@ Partial Public Class NewAIClass
                     TempValue = TempValue + 1
                     Exit For
                 ElseIf game.Data.UnitObj(j).Regime = game.Data.Turn Then
-                    game.Data.UnitObj(i).SOInterceptRdnStop = STRATEGY_MINIMUMEPATURN
+                    game.Data.UnitObj(j).SOInterceptRdnStop = STRATEGY_MINIMUMEPATURN
                 End If
             Next j
             If TempValue > 0 Then
@@ -535,13 +535,12 @@ Partial Public Class NewAIClass
         Dim j As Integer
         Dim Flag As Integer
 
-        If game.Data.UnitObj(i).AIDefend > AreaCount Then
-            Return 1
-        End If
-
         For j = 0 To GroupCounter
             i = GetGroupHQ(j)
             If i > -1 Then
+                If game.Data.UnitObj(i).AIDefend > AreaCount Then
+                    Return 1
+                End If
                 ' Flag makes each group count at most once, checking defend first, then attack,
                 ' then fallback.
                 Flag = 0
@@ -551,13 +550,13 @@ Partial Public Class NewAIClass
                         Flag = 1
                     End If
                 End If
-                If game.Data.UnitObj(i).AIAttack > -1 And Flag = 0 Then
+                If game.Data.UnitObj(i).AIAttack > -1 And game.Data.UnitObj(i).AIAttack <= AreaCount And Flag = 0 Then
                     If AreaNarrowBorder(game.Data.UnitObj(i).AIAttack, area) > 0 And AreaNarrowBorder(game.Data.UnitObj(i).AIAttack, area) < 99 Then
                         TempValue = TempValue + CorpsStrength(j)
                         Flag = 1
                     End If
                 End If
-                If game.Data.UnitObj(i).AIFallback > -1 And Flag = 0 Then
+                If game.Data.UnitObj(i).AIFallback > -1 And game.Data.UnitObj(i).AIFallback <= AreaCount And Flag = 0 Then
                     If AreaNarrowBorder(game.Data.UnitObj(i).AIFallback, area) > 0 And AreaNarrowBorder(game.Data.UnitObj(i).AIFallback, area) < 99 Then
                         TempValue = TempValue + CorpsStrength(j)
 
@@ -637,7 +636,7 @@ Partial Public Class NewAIClass
                     ' nearer ones are left alone.
                     If game.EditObj.TempValue(0).Value(locx, locy) > game.Data.RuleVar(51) Then
 
-                        If game.EditObj.TempValue(0).Value(bx, by) < 999 Then
+                        If game.EditObj.TempValue(0).Value(locx, locy) < 999 Then
                             Flag = 1
                             Do While Flag = 1
                                 Flag = 0
