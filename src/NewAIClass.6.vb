@@ -28,11 +28,11 @@ Partial Public Class NewAIClass
         If game.Data.RuleVar(335) > 0 Then 'areamatrix
 
 
+            tempcount = 0
             For i = 0 To 3
 
                 If game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 3 + i * 4) > 0 Then
                     tempa = AreaMatrixWide(game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 0 + i * 4), game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 1 + i * 4))
-                    tempcount = 0
                     If tempa > 0 Then
                         If tempa > 0 And GetRegime(AreaOwner(tempa)) = GetGameDataTurn() Then
                             tempcount = 1
@@ -256,6 +256,9 @@ Partial Public Class NewAIClass
                                     CorpsStance(C) = CorpsStance(C + 1)
                                     CorpsStartLoc(C) = CorpsStartLoc(C + 1)
                                     CorpsLandStrength(C) = CorpsLandStrength(C + 1)
+                                    GroupCorps(C) = GroupCorps(C + 1)
+                                    GroupAttack(C) = GroupAttack(C + 1)
+                                    GroupDefend(C) = GroupDefend(C + 1)
                                 Next
 
                                 GroupCounter -= 1
@@ -270,6 +273,9 @@ Partial Public Class NewAIClass
                                     If game.Data.UnitObj(C).PreDef = -1 Then
                                         If game.Data.UnitObj(C).AIGroup >= RemoveGroup And GetRegime(game.Data.UnitObj(C).Regime) = GetGameDataTurn() Then
                                             game.Data.UnitObj(C).AIGroup = game.Data.UnitObj(C).AIGroup - 1
+                                        End If
+                                        If game.Data.UnitObj(C).TempGroup > RemoveGroup And GetRegime(game.Data.UnitObj(C).Regime) = GetGameDataTurn() Then
+                                            game.Data.UnitObj(C).TempGroup = game.Data.UnitObj(C).TempGroup - 1
                                         End If
 
                                         If game.Data.UnitObj(C).AILeftFlank >= RemoveGroup And GetRegime(game.Data.UnitObj(C).Regime) = GetGameDataTurn() Then
@@ -845,7 +851,7 @@ BreakSpot:
                                 If GetRegime(game.Data.UnitObj(C).Regime) = GetGameDataTurn() And game.Data.UnitObj(C).AIGroup = B And game.Data.UnitObj(C).IsHQ = False Then
                                     'Add all but the hq to be reassigned...
 
-                                    TempD = game.HandyFunctionsObj.Distance(game.Data.UnitObj(C).X, game.Data.UnitObj(C).Y, 0, AreaCenter(A).X, AreaCenter(A).Y, 0, 9999)
+                                    TempD = game.HandyFunctionsObj.Distance(game.Data.UnitObj(C).X, game.Data.UnitObj(C).Y, 0, AreaCenter(CorpsSource(A)).X, AreaCenter(CorpsSource(A)).Y, 0, 9999)
 
 
 
