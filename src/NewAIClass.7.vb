@@ -89,7 +89,7 @@ Partial Public Class NewAIClass
                 grp = game.Data.UnitObj(i).AIGroup
                 ' Groups above GroupCounter are ignored, because CheckedGroup only covers 0 to
                 ' GroupCounter.
-                If grp <= GroupCounter Then
+                If grp > -1 And grp <= GroupCounter Then
                     If CheckedGroup(grp) = False Then
                         CheckedGroup(grp) = True
                         For x = 0 To game.Data.UnitCounter
@@ -308,7 +308,7 @@ Partial Public Class NewAIClass
                                     game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, game.Data.RuleVar(3), game.Data.UnitObj(i).X, game.Data.UnitObj(i).Y, game.Data.UnitObj(i).Map, True, True, True, True, False, True, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0)
                                     Candidate = -1
                                     For j = 0 To game.Data.UnitCounter
-                                        If game.Data.UnitObj(j).PreDef = -1 Then
+                                        If game.Data.UnitObj(j).PreDef = -1 And game.Data.UnitObj(j).X > -1 Then
                                             ' Group 0 never qualifies here, so its units keep an
                                             ' HQ from another group.
                                             If game.Data.UnitObj(j).AIGroup > 0 And game.Data.UnitObj(j).AIGroup = game.Data.UnitObj(i).AIGroup And game.Data.UnitObj(j).Regime = game.Data.Turn Then
