@@ -210,11 +210,14 @@ f00:
         Dim akt As Integer = 1
         Dim cost As Integer
         ' Each pass expands only the areas whose distance equals the pass number. The loop ends
-        ' after two passes in a row change nothing.
+        ' once no reached area waits at a greater distance and two passes in a row change nothing.
         Do While akt >= 0
             dis = dis + 1
             akt = akt - 1
             For i As Integer = 1 To Me.AreaCount
+                If dist(i) > dis Then
+                    akt = 1
+                End If
                 If dist(i) = dis Then
                     For j As Integer = 1 To Me.AreaCount
                         If Me.AreaNarrowBorder(i, j) > 0 Then
