@@ -110,6 +110,7 @@ Partial Public Class NewAIClass
                 n = n + 1
             End If
         Next
+        If n = 0 Then Return -1
         ' Rnd lies in [0,1), so k falls in 1..n. The clamp guards the top end.
         k = CInt(Int(Rnd() * n))
         k = k + 1
@@ -391,6 +392,7 @@ Partial Public Class NewAIClass
                 OpGroup = -1
                 a = GetRegime(j)
                 If game.Data.RuleVar(335) > 0 Then
+                    a2 = 0
                     For n = 0 To 3
                         ' With RuleVar(335) set, sources come from four blocks of regime slots
                         ' starting at that index. Offsets +0 and +1 give the hex. +3 must be
@@ -401,7 +403,6 @@ Partial Public Class NewAIClass
                             ' AreaMatrixWide maps a hex to its area. 0 is taken as no area, so
                             ' that source is dropped.
                             k = AreaMatrixWide(s, s2)
-                            a2 = 0
                             If k > 0 Then
                                 If GetRegime(AreaOwner(k)) = a Then
                                     a2 = 1
@@ -424,6 +425,7 @@ Partial Public Class NewAIClass
                         End If
                     Next
                 End If
+                p2 = 0
                 Do Until a2 = 0
                     a2 = 0
                     ' atemp2 holds the hop count from a source: 1 for sources, 0 for areas not
@@ -468,7 +470,7 @@ Partial Public Class NewAIClass
         Next
 
         For j = 0 To game.Data.RegimeCounter
-            If game.Data.Turn <> j Then
+            If GetRegime(j) <> GetGameDataTurn() Then
                 OpGroup = -1
                 a = GetRegime(j)
                 If game.Data.RuleVar(335) > 0 Then
@@ -563,6 +565,7 @@ Partial Public Class NewAIClass
         Next
 
         If game.Data.RuleVar(335) > 0 Then
+            a = 0
             For n = 0 To 3
                 ' Uses the same slot layout as the enemy floods, read for the regime whose turn it
                 ' is.
@@ -571,7 +574,6 @@ Partial Public Class NewAIClass
                         s = game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 0 + (n * 4))
                         s2 = game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 1 + (n * 4))
                         i = AreaMatrixWide(s, s2)
-                        a = 0
                         If i > 0 Then
                             If i > 0 And GetRegime(AreaOwner(i)) = GetGameDataTurn() Then
                                 a = 1
