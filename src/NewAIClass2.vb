@@ -614,6 +614,7 @@ Partial Public Class NewAIClass
                                                     realtargetx = HistoryMove(sk).Data3(mm2)
                                                     realtargety = HistoryMove(sk).Data4(mm2)
                                                     CurrentMove.Add(movecount, 1, j, chosenmarker, realtargetx, realtargety)
+                                                    MoveMatrixUnitMarker(j) = chosenmarker
                                                 Else
                                                     chosenmarker = Int(Rnd() * (MarkerList2.Counter + 1))
                                                     realtargetx = MarkerList2.Data1(chosenmarker)
@@ -784,9 +785,9 @@ Partial Public Class NewAIClass
             AddLog(Str(strategycount) & ") CurrentScore = " & Str(CurrentScore) & ", BestScore=" & Str(BestScore))
 
 
-            ' A plan scoring exactly BestScore is neither stored nor made best. If every plan
-            ' scores -9999, BestMove stays Nothing.
-            If CurrentScore <> BestScore Then
+            ' A plan scoring exactly BestScore is neither stored nor made best, unless no best
+            ' plan exists yet, so BestMove is always set once a plan has been scored.
+            If CurrentScore <> BestScore Or IsNothing(BestMove) = True Then
                 ' HistoryMoveCounter only grows, so HistoryMove must hold one entry per stored
                 ' plan, up to maxmove. HistoryScoreList keeps Id as the HistoryMove index and
                 ' Weight as the score.
@@ -1041,7 +1042,7 @@ Partial Public Class NewAIClass
                         BestScore = CurrentScore
                     End If
 
-                    game.EditObj.AIProgressMax = MarkerList2.Counter
+                    game.EditObj.AIProgressMax = MarkerList.Counter
                     game.EditObj.AIProgressNow = j
                     game.EditObj.TempAIString = "Systematical attack permutations."
 
