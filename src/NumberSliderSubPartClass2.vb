@@ -36,6 +36,7 @@ Public Class NumberSliderSubPartClass2
             g.CompositingMode = Drawing2D.CompositingMode.SourceCopy
             g.DrawImage(tbackbitmap, New Rectangle(0, 0, OwnBitmap.Width, OwnBitmap.Height), New Rectangle(bbx, bby, OwnBitmap.Width, OwnBitmap.Height), GraphicsUnit.Pixel)
             g.CompositingMode = Drawing2D.CompositingMode.SourceOver
+            g.Dispose()
         End If
         bx = bbx
         by = bby
