@@ -54,6 +54,7 @@ Public Class PlayExtraWindowClass2
         ' was at this redraw.
         tSelectX = game.SelectX
         tSelectY = game.SelectY
+        tSelectMap = game.EditObj.MapSelected
         tCornerX = game.CornerX
         tCornerY = game.CornerY
         ' Sub-parts from the previous draw are removed and their ids zeroed. Stale ids would
@@ -79,6 +80,7 @@ Public Class PlayExtraWindowClass2
             fakeid = 0
         End If
         CurrentView = game.EditObj.SetViewMode
+        If lastunit <> game.EditObj.UnitSelected Then cardsel = -1
         lastunit = game.EditObj.UnitSelected
         ' The background and all mouse regions are cleared, since every AddMouse call below
         ' re-registers its region.
@@ -144,6 +146,7 @@ Public Class PlayExtraWindowClass2
         If CurrentView = 3 Then
             If game.EditObj.UnitSelected > -1 Then Call OfficerTab(realbitmap)
         End If
+        realbitmap.Dispose()
     End Sub
     Public Sub OfficerTab(ByVal g As System.Drawing.Graphics)
         Dim b As Integer
