@@ -88,7 +88,7 @@ Partial Public Class ProcessingClass
 
                 tloss1 = game.HandyFunctionsObj.GetAntiSupply(game.Data.UnitObj(unrH).X, game.Data.UnitObj(unrH).Y, game.Data.UnitObj(unrH).Map, game.Data.UnitObj(unrS).X, game.Data.UnitObj(unrS).Y, game.Data.UnitObj(unrS).Map)
                 rloss = tloss1
-                If tloss1 > 0 Then game.EditObj.TransferLostQty = game.HandyFunctionsObj.DoDestroyRandom(unrS, -1, tloss1, game.Data.UnitObj(unrH).X, game.Data.UnitObj(unrH).Y, game.Data.UnitObj(unrH).Map, game.Data.UnitObj(unrS).X, game.Data.UnitObj(unrS).Y, game.Data.UnitObj(unrS).Map)
+                If tloss1 > 0 Then game.EditObj.TransferLostQty = game.EditObj.TransferLostQty + game.HandyFunctionsObj.DoDestroyRandom(unrS, -1, tloss1, game.Data.UnitObj(unrH).X, game.Data.UnitObj(unrH).Y, game.Data.UnitObj(unrH).Map, game.Data.UnitObj(unrS).X, game.Data.UnitObj(unrS).Y, game.Data.UnitObj(unrS).Map)
             End If
 
             If theater = 0 Then
