@@ -85,7 +85,7 @@ Partial Public Class ProcessingClass
         If unr > -1 Then
             If regnr = -1 Then regnr = game.Data.UnitObj(unr).Regime
         Else
-            regnr = game.Data.Turn
+            If regnr = -1 Then regnr = game.Data.Turn
         End If
 
         BaseSlot = -1
@@ -98,7 +98,7 @@ Partial Public Class ProcessingClass
         End If
 
         '**Check existing constructions and remove it if so:
-        locnr = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Location
+        locnr = game.Data.MapObj(map).HexObj(x, y).Location
         pIs = -1
         If locnr > -1 Then
             ' The people of the replaced location are restored at the end of setup, overriding
@@ -416,7 +416,7 @@ Partial Public Class ProcessingClass
         Next
 
         '* Calculate effect of the set of points:
-        fr = cost / EP
+        If EP = 0 Then fr = 0 Else fr = cost / EP
 
         If fr > 1 Then fr = 1
 
