@@ -231,10 +231,17 @@ Partial Public Class ProcessingClass
                 .UnitNumber += 1
             End With
             s = Trim(Str(game.Data.RegimeObj(regnr).UnitNumber))
-            ' Only 1 and 2 get their own suffix. Every higher number gets "th".
-            If game.Data.RegimeObj(regnr).UnitNumber = 1 Then s &= "st"
-            If game.Data.RegimeObj(regnr).UnitNumber = 2 Then s &= "nd"
-            If game.Data.RegimeObj(regnr).UnitNumber > 2 Then s &= "th"
+            ' Numbers ending in 1, 2 or 3 get "st", "nd" or "rd", except 11 to 13. Every other number gets "th".
+            Dim un As Integer = game.Data.RegimeObj(regnr).UnitNumber
+            If un Mod 10 = 1 AndAlso un Mod 100 <> 11 Then
+                s &= "st"
+            ElseIf un Mod 10 = 2 AndAlso un Mod 100 <> 12 Then
+                s &= "nd"
+            ElseIf un Mod 10 = 3 AndAlso un Mod 100 <> 13 Then
+                s &= "rd"
+            Else
+                s &= "th"
+            End If
             s = s & " " & game.Data.RegimeObj(regnr).UnitName
             game.Data.UnitObj(unr).Name = s
             ' Units that pointed to this former HQ are left with no HQ.
