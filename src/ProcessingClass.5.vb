@@ -203,9 +203,9 @@ Partial Public Class ProcessingClass
                                     ' And binds tighter than Or here. A unit needs both Historical
                                     ' and HistoricalSubPart set, or must be an HQ.
                                     If game.Data.UnitObj(j).Historical > -1 And game.Data.UnitObj(j).HistoricalSubPart > -1 Or game.Data.UnitObj(j).IsHQ Then
-                                        ' Range is read from layer 0 of TempValue. A target
+                                        ' Range is read from the unit's own map layer of TempValue. A target
                                         ' qualifies if its cost is at most RuleVar(339).
-                                        If game.EditObj.TempValue(0).Value(game.Data.UnitObj(j).X, game.Data.UnitObj(j).Y) <= game.Data.RuleVar(339) Then
+                                        If game.EditObj.TempValue(game.Data.UnitObj(j).Map).Value(game.Data.UnitObj(j).X, game.Data.UnitObj(j).Y) <= game.Data.RuleVar(339) Then
                                             k = 1
                                         End If
 
@@ -219,7 +219,7 @@ Partial Public Class ProcessingClass
                                                 ' Weight holds the move cost from the HQ. Data1
                                                 ' holds the unit's SOReplacementPercent, read back
                                                 ' below as soper.
-                                                targetlist.Add(j, game.EditObj.TempValue(0).Value(game.Data.UnitObj(j).X, game.Data.UnitObj(j).Y), game.Data.UnitObj(j).SOReplacementPercent, 0, 0, 0, 0, False)
+                                                targetlist.Add(j, game.EditObj.TempValue(game.Data.UnitObj(j).Map).Value(game.Data.UnitObj(j).X, game.Data.UnitObj(j).Y), game.Data.UnitObj(j).SOReplacementPercent, 0, 0, 0, 0, False)
                                             End If
                                         End If
                                     End If
@@ -610,9 +610,8 @@ Partial Public Class ProcessingClass
                                 soper = targetlist.Data1(j)
                                 uh = game.Data.UnitObj(tnr).Historical
                                 If uh > -1 Then
-                                    ' Unlike the send loop, a template is found here only through
-                                    ' ModelMaster. Without one, raw1 stays empty and every
-                                    ' returnable SF of the target counts as surplus.
+                                    ' As in the send loop, a template is found through
+                                    ' ModelMaster, or else through the unit's own SubParts.
                                     If game.Data.HistoricalUnitObj(uh).ModelMaster > -1 Then
                                         uk = game.Data.UnitObj(tnr).HistoricalSubPart
                                         If uk > -1 Then
@@ -621,7 +620,12 @@ Partial Public Class ProcessingClass
                                             nn = -1
                                         End If
                                     Else
-                                        nn = -1
+                                        uk = game.Data.UnitObj(tnr).HistoricalSubPart
+                                        If uk > -1 Then
+                                            nn = game.Data.HistoricalUnitObj(uh).SubParts(uk)
+                                        Else
+                                            nn = game.Data.HistoricalUnitObj(uh).SubParts(0)
+                                        End If
                                     End If
                                 Else
                                     nn = -1
