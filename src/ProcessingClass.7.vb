@@ -325,6 +325,7 @@ CheckNextHQ:
                                 If Game.Data.RuleVar(332) = 0 Then
                                     LastTotal = Game.HandyFunctionsObj.GetPowerPtsAbsolute(HQUnitNum, True, True)
                                     If Game.Data.SFTypeObj(Game.Data.ItemTypeObj(TempProd).IsSFType).Theater = 0 Then
+                                        SFTypeWithHQ = Game.Data.ItemTypeObj(TempProd).IsSFType
                                         If Game.Data.SFTypeObj(SFTypeWithHQ).StaffPts < 1 And Game.Data.RegimeObj(Game.Data.Turn).AI = False Then
                                             SFTypeWithHQ = Game.Data.ItemTypeObj(TempProd).IsSFType
                                             StaffPts = Game.HandyFunctionsObj.GetStaffPoints(HQUnitNum)
