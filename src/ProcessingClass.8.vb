@@ -78,8 +78,8 @@ Partial Public Class ProcessingClass
         ReDim RegSlotIncreaseTemp(499)
         ReDim SavedRegimeSlot(499)
         ' Snapshot the current regime's slots, because the production pass subtracts slot costs
-        ' from the live array. The restore at the end also runs only when Round > 0 and Turn > -1.
-        If game.Data.Round > 0 And game.Data.Turn > -1 Then
+        ' from the live array. The restore at the end runs whenever Turn > -1.
+        If game.Data.Turn > -1 Then
             For s = 0 To 499
                 SavedRegimeSlot(s) = game.Data.RegimeObj(game.Data.Turn).RegimeSlot(s)
             Next
@@ -133,13 +133,13 @@ Partial Public Class ProcessingClass
                     If Number > 0 Then
                         game.Data.LocObj(LocPro).TempProdPredict(s) = Number
                         If game.Data.ItemTypeObj(ProdItem).IsRegimeSlot > -1 Then
-                            ' Both totals add Multiplier times the already multiplied Number.
-                            ' ProdQty 3 with Multiplier 2 predicts 6 for the location and adds 12
+                            ' Both totals add the already multiplied Number.
+                            ' ProdQty 3 with Multiplier 2 predicts 6 for the location and adds 6
                             ' here. IsRegimeSlot must lie in 0 to 499 to fit the array.
-                            RegSlotIncreaseTemp(game.Data.ItemTypeObj(ProdItem).IsRegimeSlot) = RegSlotIncreaseTemp(game.Data.ItemTypeObj(ProdItem).IsRegimeSlot) + game.Data.ItemTypeObj(ProdItem).Multiplier * Number
+                            RegSlotIncreaseTemp(game.Data.ItemTypeObj(ProdItem).IsRegimeSlot) = RegSlotIncreaseTemp(game.Data.ItemTypeObj(ProdItem).IsRegimeSlot) + Number
                         End If
                         If game.Data.ItemTypeObj(ProdItem).IsResPt = True Then
-                            game.Data.RegimeObj(regime).TempPPIncrease += game.Data.ItemTypeObj(ProdItem).Multiplier * Number
+                            game.Data.RegimeObj(regime).TempPPIncrease += Number
                         End If
                     End If
 
@@ -171,6 +171,10 @@ Partial Public Class ProcessingClass
                 ' prediction equals the unchanged balance.
                 game.Data.RegimeObj(game.Data.Turn).RegimeSlot(s) = SavedRegimeSlot(s)
                 game.Data.RegimeObj(game.Data.Turn).LastTempRegimeSlotPredict(s) = game.Data.RegimeObj(game.Data.Turn).TempRegimeSlotPredict(s)
+            Next
+        ElseIf game.Data.Turn > -1 Then
+            For s = 0 To 499
+                game.Data.RegimeObj(game.Data.Turn).RegimeSlot(s) = SavedRegimeSlot(s)
             Next
         End If
     End Sub
