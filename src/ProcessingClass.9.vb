@@ -96,7 +96,7 @@ Partial Public Class ProcessingClass
     Public Function EditorMovement(ByVal unr As Int32, ByVal x1 As Int32, ByVal y1 As Int32, ByVal map1 As Int32, ByVal x2 As Int32, ByVal y2 As Int32, ByVal map2 As Int32) As Integer
         'EDITOR FUNCTIONS
         'Removed all turn/ap stuff
-        If x1 = x2 And y1 = y2 Then Exit Function
+        If x1 = x2 And y1 = y2 And map1 = map2 Then Exit Function
 
         ' x1, y1 and map1 must be the hex that holds the unit, because the unit's own fields are
         ' not read here.
@@ -536,7 +536,7 @@ Partial Public Class ProcessingClass
                                         xpint = CInt(Math.Ceiling(xpint * (1 - rs)))
                                         xphelp = (xphelp * (1 - rs)) Mod 1
                                         If xphelp > 0 Then
-                                            If DrawMod.RandyNumber.Next / 100.0 > xphelp Then
+                                            If DrawMod.RandyNumber.Next(100) / 100.0 > xphelp Then
                                                 xpint -= 1
                                             End If
                                         End If
