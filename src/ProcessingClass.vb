@@ -489,10 +489,10 @@ Partial Public Class ProcessingClass
         If optcount < 1 Then
             Return -1
         Else
-            ' resnr runs from 0 to the total inclusive, and the first row whose running sum
-            ' reaches it wins. Example: weights 2 and 3 give a total of 5; draws 0 to 2 pick row 0
+            ' resnr runs from 1 to the total inclusive, and the first row whose running sum
+            ' reaches it wins. Example: weights 2 and 3 give a total of 5; draws 1 to 2 pick row 0
             ' and 3 to 5 pick row 1.
-            resnr = Int(Rnd() * (optcount + 1))
+            resnr = Int(Rnd() * optcount) + 1
             optcount = 0
             i = -1
             For i = 0 To game.Data.StringListObj(nr).Length
