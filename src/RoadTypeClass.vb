@@ -213,6 +213,7 @@ Imports System.Runtime.Serialization
         For i = 0 To 5
             BitmapStore.RemoveBitmapNr(BasicSpriteID(i))
         Next i
+        BitmapStore.RemoveBitmapNr(SheetSpriteID)
 
         If SpecialLayer Then
             If UseSheet = False Then
