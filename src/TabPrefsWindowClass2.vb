@@ -144,6 +144,7 @@ Public Class TabPrefsWindowClass2
             B5Id = AddSubPart(New BradatroRadioPartClass(0, True, "", OwnBitmap, 40, 220), 40, 220, 35, 35, 1)
         End If
         DrawTextColouredBradatro(g, "COMBAT NUMBERS", game.BradatroFont4, 90, 228, Color.White, False)
+        g.Dispose()
 
     End Sub
 
