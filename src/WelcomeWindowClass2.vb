@@ -120,6 +120,7 @@ Sub DoStuff2()
     DrawMod.DrawSimple(g, BitmapStore.GetBitmap(game.MARCINTRO2, 0), (1024 - BitmapStore.GetWidth(game.MARCINTRO2, 0)) / 2, 50)
     s = "v " & Trim(Str(205)) & Trim("") & " Advanced Tactics : Gold Edition. "
     DrawMod.DrawTextColouredBradatro(g, s, game.BradatroFont4, 5, 5, System.Drawing.Color.White)
+    g.Dispose()
     dobuttons(0)
 End Sub
 
@@ -175,6 +176,7 @@ Sub dobuttons(ByVal top As Integer)
                         DrawMod.DrawTextColouredOutline(g, game.ModButText(i), tempfont, Me.OwnBitmap.Width / 2 + game.ModButX(i), top + game.ModButY(i), System.Drawing.Color.White)
                         DrawMod.DrawBlock(g, Me.OwnBitmap.Width / 2 + game.ModButX(i) + 1, top + game.ModButY(i) + 21, 200, 2, 255, 255, 255, 200)
                         DrawMod.DrawBlock(g, Me.OwnBitmap.Width / 2 + game.ModButX(i), top + game.ModButY(i) + 20, 200, 2, 255, 255, 255, 200)
+                        tempfont.Dispose()
 
                     End If
 
@@ -257,6 +259,7 @@ Sub dobuttons(ByVal top As Integer)
             End If
         End If
     Next
+    g.Dispose()
 
 End Sub
 
@@ -360,7 +363,14 @@ Public Overrides Function HandleMouseClick(ByVal x As Integer, ByVal y As Intege
                                     game.SelectX = -1
                                     game.SelectY = -1
                                     game.HandyFunctionsObj.Unzip(scenariorespond)
-                                    game.Data = DataClass.deserialize(scenariorespond)
+                                    Try
+                                        game.Data = DataClass.deserialize(scenariorespond)
+                                    Catch ex As Exception
+                                        game.HandyFunctionsObj.ZipFile(scenariorespond)
+                                        game.FormRef.Cursor = Cursors.Default
+                                        MsgBox("File could not be loaded.")
+                                        Return returnObj
+                                    End Try
                                     game.HandyFunctionsObj.ZipFile(scenariorespond)
                                     If Len(game.Data.MasterFile) > 0 And game.Data.Round = 0 Then
                                         newtitle = game.Data.MasterFile
@@ -463,12 +473,13 @@ Overloads Sub Import()
     If IsNothing(testtitle) = True Then
         Exit Sub
     End If
-    If InStr(testtitle, ".zip") > 0 Then
+    If InStr(LCase(testtitle), ".zip") > 0 Then
         MsgBox("Hold on... this can take some time", , "Advanced Tactics : Gold Edition")
         game.FormRef.Cursor = Cursors.WaitCursor
         Try
             game.HandyFunctionsObj.UnzipImport(testtitle)
         Catch e As Exception
+            game.FormRef.Cursor = Cursors.Default
             MsgBox("Error in unpacking. ", , "Advanced Tactics : Gold Edition") : Exit Sub
         End Try
         game.FormRef.Cursor = Cursors.Default
@@ -483,8 +494,12 @@ Overloads Sub Import()
             End If
             Dim tempfilename As String = dnsDirectory + System.IO.Path.GetFileName(testtitle)
 
-            System.IO.File.Copy(testtitle, tempfilename)
-            MsgBox("Succesfully placed the file in the downloaded scenarios directory.", , "Advanced Tactics : Gold Edition")
+            Try
+                System.IO.File.Copy(testtitle, tempfilename)
+                MsgBox("Succesfully placed the file in the downloaded scenarios directory.", , "Advanced Tactics : Gold Edition")
+            Catch ex As Exception
+                MsgBox("The file could not be placed in the downloaded scenarios directory.", , "Advanced Tactics : Gold Edition")
+            End Try
         End If
     End If
 
