@@ -92,7 +92,7 @@ Public Class CombatAnalysis
             If game.TempCombat.UList(counter).Uattacker = 1 And Not attlog Then skip = 1
             If game.TempCombat.BattleEnded <= 0 Then skip = 1
             If skip = 0 Then
-                defsurv = "Lost " & Str(ustats(defnr, 40, 4) + ustats(defnr, 40, 2)) & " troops in combat at " & Str(game.TempCombat.CombatTarget.x) & "," & Str(game.TempCombat.CombatTarget.y)
+                defsurv = "Lost " & Str(ustats(counter, 40, 4) + ustats(counter, 40, 2)) & " troops in combat at " & Str(game.TempCombat.CombatTarget.x) & "," & Str(game.TempCombat.CombatTarget.y)
             End If
         Next
 
