@@ -29,8 +29,11 @@ Partial Public Class DataClass
         System.Windows.Forms.Application.DoEvents()
         Dim bin As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter
         SaveCount += 1
-        bin.Serialize(stream, Me)
-        stream.Close()
+        Try
+            bin.Serialize(stream, Me)
+        Finally
+            stream.Close()
+        End Try
     End Sub
 
     Public Shared Function deserialize(ByVal fileloc As String) As DataClass
@@ -38,9 +41,12 @@ Partial Public Class DataClass
         Dim bin As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
         GC.Collect()
         System.Windows.Forms.Application.DoEvents()
-        deserialize = CType(bin.Deserialize(stream), DataClass)
-        stream.Flush()
-        stream.Close()
+        Try
+            deserialize = CType(bin.Deserialize(stream), DataClass)
+            stream.Flush()
+        Finally
+            stream.Close()
+        End Try
         stream = Nothing
         bin = Nothing
         'correct rulevars here
