@@ -87,8 +87,11 @@ Public Class PeopleClass
 
         Try
             ProdMod2 = DirectCast(info.GetValue("ProdMod2", ProdMod2.GetType), Single())
+            ReDim Preserve ProdMod2(99)
             ProdMod3 = DirectCast(info.GetValue("ProdMod3", ProdMod3.GetType), Single())
+            ReDim Preserve ProdMod3(99)
             ProdMod4 = DirectCast(info.GetValue("ProdMod4", ProdMod4.GetType), Single())
+            ReDim Preserve ProdMod4(99)
         Catch
             For A = 0 To 99
                 ProdMod2(A) = 1
