@@ -253,9 +253,16 @@ Partial Public Class ProcessingClass
                 .HQNumber += 1
             End With
             s = Trim(Str(game.Data.RegimeObj(regnr).HQNumber))
-            If game.Data.RegimeObj(regnr).HQNumber = 1 Then s &= "st"
-            If game.Data.RegimeObj(regnr).HQNumber = 2 Then s &= "nd"
-            If game.Data.RegimeObj(regnr).HQNumber > 2 Then s &= "th"
+            Dim hn As Integer = game.Data.RegimeObj(regnr).HQNumber
+            If hn Mod 10 = 1 AndAlso hn Mod 100 <> 11 Then
+                s &= "st"
+            ElseIf hn Mod 10 = 2 AndAlso hn Mod 100 <> 12 Then
+                s &= "nd"
+            ElseIf hn Mod 10 = 3 AndAlso hn Mod 100 <> 13 Then
+                s &= "rd"
+            Else
+                s &= "th"
+            End If
             s = s & " " & game.Data.RegimeObj(regnr).HQName
             game.Data.UnitObj(unr).Name = s
 
