@@ -157,6 +157,40 @@ Public Class OrderPanelTests
         Assert.Equal(before + predicted, data.RegimeObj(0).ResPts)
     End Sub
 
+    <Fact>
+    Public Sub ARoadThatCostsNoEngineerPointsIsBuiltByAUnitWithoutAny()
+        Dim game As GameClass = SmallGame()
+        ReDim game.EditObj.TempValue(0) : ReDim game.EditObj.TempValue2(0) : ReDim game.EditObj.TempValueSpecial(0) : ReDim game.EditObj.TempCameFrom(0)
+        Dim data As DataClass = game.Data
+        data.Round = 0
+        data.AddSFType()
+        data.Round = 1
+        For x As Integer = 0 To 25
+            For y As Integer = 0 To 25
+                data.MapObj(0).HexObj(x, y).Regime = 0
+                data.MapObj(0).HexObj(x, y).SeeNow(0) = 1
+            Next
+        Next
+        For i As Integer = 0 To data.LandscapeTypeCounter
+            data.LandscapeTypeObj(i).CanBuildRoad = True
+            For mt As Integer = 0 To 19
+                data.LandscapeTypeObj(i).MoveCost(mt) = 10
+                data.RoadTypeObj(0).MoveCostOverrule(mt) = 5
+            Next
+        Next
+        data.RoadTypeObj(data.RuleVar(32)).EPCost = 0
+        data.RuleVar(822) = -1
+        ' Its troops have no engineer points, and the road costs none.
+        Dim u As Integer = AddUnitWithTroops(game, 7, 7, 0, 1)
+        game.EditObj.UnitSelected = u
+        game.SelectX = 7
+        game.SelectY = 7
+        Dim w As New BuildWindowClass(game, New Bitmap(1024, 768), 0, 568)
+        ClickButton(w, "Build a road or bridge on side 1 of the selected hex")
+        Assert.Equal(CInt(data.RuleVar(32)), data.MapObj(0).HexObj(7, 7).RoadType(0))
+        Assert.Equal(0, data.SFObj(data.UnitObj(u).SFList(0)).EP)
+    End Sub
+
     ' A unit of regime 0 at x, y with qty troops of type sftype.
     Private Shared Function AddUnitWithTroops(ByVal game As GameClass, ByVal x As Integer, ByVal y As Integer, ByVal sftype As Integer, ByVal qty As Integer) As Integer
         Dim data As DataClass = game.Data
