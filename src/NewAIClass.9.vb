@@ -474,12 +474,12 @@ Partial Public Class NewAIClass
                 OpGroup = -1
                 a = GetRegime(j)
                 If game.Data.RuleVar(335) > 0 Then
+                    a2 = 0
                     For n = 0 To 3
                         If game.Data.RegimeObj(a).RegimeSlot(game.Data.RuleVar(335) + 3 + (n * 4)) > 0 And game.Data.RegimeObj(a).RegimeSlot(game.Data.RuleVar(335) + 0 + (n * 4)) > -1 Then
                             s = game.Data.RegimeObj(a).RegimeSlot(game.Data.RuleVar(335) + 0 + (n * 4))
                             s2 = game.Data.RegimeObj(a).RegimeSlot(game.Data.RuleVar(335) + 1 + (n * 4))
                             k = AreaMatrixWide(s, s2)
-                            a2 = 0
                             If k > 0 Then
                                 If GetRegime(AreaOwner(k)) = a Then
                                     a2 = 1
