@@ -259,6 +259,8 @@ Partial Public Class NewAIClass
                                     GroupCorps(C) = GroupCorps(C + 1)
                                     GroupAttack(C) = GroupAttack(C + 1)
                                     GroupDefend(C) = GroupDefend(C + 1)
+                                    GroupFallBack(C) = GroupFallBack(C + 1)
+                                    GroupFollowUp(C) = GroupFollowUp(C + 1)
                                 Next
 
                                 GroupCounter -= 1
