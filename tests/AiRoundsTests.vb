@@ -165,4 +165,22 @@ Public Class AiRoundsTests
         Assert.Equal(1, game.Data.RegimeObj(0).AIGroupCounter)
     End Sub
 
+    <Fact>
+    Public Sub AnHQThatArrivesAfterRoundOneFoundsAGroupOfItsOwn()
+        ' Red's AI keeps its two groups after round 1. A new Red HQ of a historical unit then stands
+        ' at 14,7; on its round-2 turn Red's AI takes back its two groups and founds a third on it.
+        Dim game As GameClass = RichGame(True)
+        PlayAITurn(game)
+        Dim data As DataClass = game.Data
+        Assert.Equal(1, data.RegimeObj(0).AIGroupCounter)
+        data.AddHistoricalUnit()
+        Dim hq As Integer = AddUnit(data, 0, 14, 7, "Red HQ 2", 0, 1, -1)
+        data.UnitObj(hq).IsHQ = True
+        data.UnitObj(hq).Historical = data.HistoricalUnitCounter
+        PlayAITurn(game)
+        PlayAITurn(game)
+        Assert.Equal(2, data.Round)
+        Assert.True(data.UnitObj(hq).AIGroup > -1)
+    End Sub
+
 End Class
