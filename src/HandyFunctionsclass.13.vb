@@ -223,9 +223,9 @@ Partial Public Class HandyFunctionsclass
                                 End If
 
                             ElseIf game.Data.RuleVar(820) > -1 And game.Data.MapObj(z).HexObj(x, y).RoadType(f - 1) = game.Data.RuleVar(821) Then
-                                If game.Data.RuleVar(32) > -1 Then
+                                If game.Data.RuleVar(820) > -1 Then
                                     If (game.Data.RuleVar(822) = -1 Or (game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(Math.Max(0, game.Data.RuleVar(822)))) >= game.Data.RuleVar(824))) Then
-                                        If (((game.Data.RoadTypeObj(CInt(game.Data.RuleVar(32))).EPCost) * game.Data.LandscapeTypeObj(termtyp).RoadCostModifier) <= game.HandyFunctionsObj.GetUnitEP(unr)) Then Return True
+                                        If (((game.Data.RoadTypeObj(CInt(game.Data.RuleVar(820))).EPCost) * game.Data.LandscapeTypeObj(termtyp).RoadCostModifier) <= game.HandyFunctionsObj.GetUnitEP(unr)) Then Return True
                                     End If
                                 End If
                             End If
