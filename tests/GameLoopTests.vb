@@ -383,4 +383,17 @@ Public Class GameLoopTests
         Assert.True(FindPart(screen, LOGINTIP) > -1)
     End Sub
 
+    <Fact>
+    Public Sub StartingATurnWhoseScenarioToLoadIsMissingKeepsTheGame()
+        ' A scenario event asked for another scenario, and the game was saved and opened where that
+        ' file is not: START TURN says so and the game goes on.
+        Dim game As GameClass = SmallGame()
+        game.Data.LoadGame = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "nosuchscenario.at2")
+        Dim ret As ScreenReturnClass = Nothing
+        Dim shown As String = RunAnsweringDialogs(Sub() ret = LoginAndStart(New GameLoopScreenClass(game, game.FormRef)))
+        Assert.Contains("File could not be found", shown)
+        Assert.Equal(4, ret.NewScreen)
+        Assert.Equal("Blue", game.Data.RegimeObj(0).Name)
+    End Sub
+
 End Class
