@@ -49,4 +49,41 @@ Public Class MovementTests
         Assert.Equal(19, reached.counter + 1)
     End Sub
 
+    <Fact>
+    Public Sub AnHqWithSupplyToHaulIsPricedAcrossAConnection()
+        Dim game As GameClass = TestGame.NewGame()
+        Dim data As DataClass = game.Data
+        data.AddSFType()
+        data.Round = 1
+        data.Turn = 0
+        For x As Integer = 0 To 25
+            For y As Integer = 0 To 25
+                data.MapObj(0).HexObj(x, y).Regime = 0
+                data.MapObj(0).HexObj(x, y).SeeNow(0) = 1
+            Next
+        Next
+        For lt As Integer = 0 To data.LandscapeTypeCounter
+            data.LandscapeTypeObj(lt).MoveCost(data.SFTypeObj(0).MoveType) = 10
+        Next
+        ' Hex 10,10 connects to 20,20, which is no side of it; the HQ there holds more supply than
+        ' its troops carry.
+        data.MapObj(0).HexObj(10, 10).ConnectionCount = 0
+        data.MapObj(0).HexObj(10, 10).ConnectionX(0) = 20
+        data.MapObj(0).HexObj(10, 10).ConnectionY(0) = 20
+        data.MapObj(0).HexObj(10, 10).ConnectionMap(0) = 0
+        Dim u As Integer = data.AddUnit(10, 10, 0)
+        data.UnitObj(u).Regime = 0
+        data.UnitObj(u).IsHQ = True
+        data.UnitObj(u).Supply = 1000
+        Dim sf As Integer = data.AddSF(u)
+        data.SFObj(sf).Type = 0
+        data.SFObj(sf).Qty = 1
+        data.SFObj(sf).Ap = 25
+        data.MapObj(0).HexObj(10, 10).AddUnitToList(u)
+
+        game.HandyFunctionsObj.MakeMovePrediction(u, 10, 10, 0, True, False, False, False, False, 0, True, True, False, False, False, False, False, -1)
+
+        Assert.Equal(10, game.EditObj.TempValue(0).Value(20, 20))
+    End Sub
+
 End Class
