@@ -240,4 +240,42 @@ Public Class EventTests
         Assert.Equal(1944, game.EventRelatedObj.CheckYear(0, 0, 0, 0))
     End Sub
 
+    ' A unit of regime 0 at 5,5 with one sub formation of 10 troops of type 0 at morale 40.
+    Private Function UnitAt55(ByVal game As GameClass) As Integer
+        game.Data.AddSFType()
+        Dim unr As Integer = game.Data.AddUnit(5, 5, 0)
+        game.Data.UnitObj(unr).Regime = 0
+        Dim sf As Integer = game.Data.AddSF(unr)
+        game.Data.SFObj(sf).Type = 0
+        game.Data.SFObj(sf).Qty = 10
+        game.Data.SFObj(sf).Mor = 40
+        Return unr
+    End Function
+
+    <Fact>
+    Public Sub SetBaseMoraleGivesARegimeWithoutOneABaseMoraleAndLeavesItsTroops()
+        Dim game As GameClass = TwoRegimeGame()
+        Dim unr As Integer = UnitAt55(game)
+        Assert.Equal(0, game.Data.RegimeObj(0).BaseMorale)
+
+        ' As exec 42 runs it (a handler that throws would stop at the event's error message box).
+        game.EventRelatedObj.ExecSetBaseMorale(0, 50, 0, 0, "")
+
+        Assert.Equal(50, game.Data.RegimeObj(0).BaseMorale)
+        Assert.Equal(40, game.Data.SFObj(game.Data.UnitObj(unr).SFList(0)).Mor)
+    End Sub
+
+    <Fact>
+    Public Sub ChangeUnitRegimeTakesTheHexTheUnitStandsOn()
+        Dim game As GameClass = TwoRegimeGame()
+        Dim unr As Integer = UnitAt55(game)
+        Dim enr As Integer = AddEventLine(game, 133, "", unr, 1)
+
+        game.EventRelatedObj.ExecuteExec(enr, 0)
+
+        Assert.Equal(1, game.Data.UnitObj(unr).Regime)
+        Assert.Equal(1, game.Data.MapObj(0).HexObj(5, 5).Regime)
+        Assert.Equal(-1, game.Data.MapObj(0).HexObj(1, 0).Regime)
+    End Sub
+
 End Class
