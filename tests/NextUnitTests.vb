@@ -56,4 +56,24 @@ Public Class NextUnitTests
         Assert.Equal(-1, game.EditObj.UnitSelected)
     End Sub
 
+    <Fact>
+    Public Sub NextAndPrevEndWhenTheLastUnitIsGone()
+        ' Blue's one division is destroyed before the turn; NEXT and PREV then select nothing.
+        Dim game As GameClass = TestGame.NewGame()
+        Dim data As New DataClass(40, 30)
+        game.Data = data
+        data.AddUnit(3, 3, 0)
+        data.RemoveUnit(0, game)
+        game.HandyFunctionsObj.RedimStats()
+        game.EditObj.AutoSave = False
+        ReDim game.EditObj.TempValue(0)
+        game.EditObj.TempValue(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
+        game.EditObj.UnitSelected = -1
+        GameLoopTests.LoginAndStart(New GameLoopScreenClass(game, game.FormRef))
+        Dim play As New PlayScreenClass(game, game.FormRef)
+        Assert.True(System.Threading.Tasks.Task.Run(Sub() ClickTip(play, NEXTTIP)).Wait(10000))
+        Assert.True(System.Threading.Tasks.Task.Run(Sub() ClickTip(play, PREVTIP)).Wait(10000))
+        Assert.Equal(-1, game.EditObj.UnitSelected)
+    End Sub
+
 End Class
