@@ -570,7 +570,7 @@ Partial Public Class HandyFunctionsclass
             ReDim Preserve ImportData.PeopleObj(ImportData.PeopleCounter)
         End If
         If ImportData.PeopleCounter > -1 Then
-            For r4 = 0 To ImportData.PeopleCounter
+            For r4 = 0 To LoadData.PeopleCounter
                 ImportData.PeopleObj(r4) = LoadData.PeopleObj(r4)
             Next
         Else
@@ -581,7 +581,7 @@ Partial Public Class HandyFunctionsclass
             ReDim Preserve ImportData.ItemTypeObj(ImportData.ItemTypeCounter)
         End If
         If ImportData.ItemTypeCounter > -1 Then
-            For r4 = 0 To ImportData.ItemTypeCounter
+            For r4 = 0 To LoadData.ItemTypeCounter
                 ImportData.ItemTypeObj(r4) = LoadData.ItemTypeObj(r4)
             Next
         Else
@@ -594,7 +594,7 @@ Partial Public Class HandyFunctionsclass
             ReDim Preserve ImportData.LandscapeTypeObj(ImportData.LandscapeTypeCounter)
         End If
         If ImportData.LandscapeTypeCounter > -1 Then
-            For r = 0 To ImportData.LandscapeTypeCounter
+            For r = 0 To LoadData.LandscapeTypeCounter
                 ImportData.LandscapeTypeObj(r) = LoadData.LandscapeTypeObj(r)
             Next
         Else
@@ -607,7 +607,7 @@ Partial Public Class HandyFunctionsclass
             ReDim Preserve ImportData.ResearchObj(ImportData.ResearchCounter)
         End If
         If ImportData.ResearchCounter > -1 Then
-            For r7 = 0 To ImportData.ResearchCounter
+            For r7 = 0 To LoadData.ResearchCounter
                 ImportData.ResearchObj(r7) = LoadData.ResearchObj(r7)
             Next
         Else
