@@ -361,4 +361,24 @@ Public Class OrderPanelTests
         Assert.Equal(20, data.RegimeObj(0).ResPts)
     End Sub
 
+    <Fact>
+    Public Sub AirSupplyDroppedOnAnHQCoversItsOutgoingNeed()
+        ' An HQ that lacks 100 of the supply it passes on, on the hex where 100 are dropped.
+        Dim game As GameClass = SmallGame()
+        Dim data As DataClass = game.Data
+        TestGame.StartFirstTurn(game)
+        Dim giver As Integer = data.AddUnit(2, 2, 0)
+        data.UnitObj(giver).Supply = 500
+        Dim hq As Integer = data.AddUnit(5, 5, 0)
+        data.UnitObj(hq).IsHQ = True
+        data.UnitObj(hq).SupplyReq = 100
+        game.EditObj.UnitSelected = giver
+        game.SelectX = 5
+        game.SelectY = 5
+        Dim w As New AirSupplyWindowClass(game, New Bitmap(1024, 768), 0, 568)
+        ClickButton(w, "Drop 100 supply at the selected hex")
+        Assert.Equal(100, data.UnitObj(hq).Supply)
+        Assert.Equal(400, data.UnitObj(giver).Supply)
+    End Sub
+
 End Class
