@@ -683,7 +683,7 @@ Partial Public Class NewAIClass
 			If c.onmap Then
 				For ListB = 1 To MoveMatrixCounter
 					u = MoveMatrixUnit(ListB)
-					If game.Data.UnitObj(u).TempX = c.x And game.Data.UnitObj(u).TempY = c.y Then
+					If u > -1 AndAlso game.Data.UnitObj(u).TempX = c.x And game.Data.UnitObj(u).TempY = c.y Then
 						If IsUnitPartOfMarker(u, x, y) And (game.Data.UnitObj(u).TempSlot > -1 And game.Data.UnitObj(u).TempCategory = 1) Then
 							With game.Data.UnitObj(u)
 								If game.Data.UnitObj(u).AIGroup = OpGroup And Not game.Data.UnitObj(u).IsHQ Then
