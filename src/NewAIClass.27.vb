@@ -154,7 +154,9 @@ Sub Screenshot(ByVal typ As Integer, ByVal fileextension As String, ByRef tObj(,
 
     ' Only type 1 draws anything; any other type saves an unpainted bitmap.
     If typ = 1 Then
-        DrawMod.DrawText(grphx, "Matrix", New System.Drawing.Font("Times New Roman", 11, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Pixel), 10, MyBitmap.Height - 15)
+        Dim tFont As New System.Drawing.Font("Times New Roman", 11, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Pixel)
+        DrawMod.DrawText(grphx, "Matrix", tFont, 10, MyBitmap.Height - 15)
+        tFont.Dispose()
         Screenshotgrid(grphx)
         Screenshot1(grphx, tObj)
     End If
