@@ -183,4 +183,18 @@ Public Class AiRoundsTests
         Assert.True(data.UnitObj(hq).AIGroup > -1)
     End Sub
 
+    <Fact>
+    Public Sub TheSecondAIRegimePlaysItsTurnInRound700()
+        ' A long game: after Red's first turn it stands in round 700 (stats sized for it). Blue's
+        ' AI (regime 1) seeds its draws from the history with the round and its turn, and 700 *
+        ' 6540 * 1 * 500 is beyond an Integer.
+        Dim game As GameClass = RichGame(True)
+        PlayAITurn(game)
+        game.Data.Round = 700
+        game.HandyFunctionsObj.RedimStats()
+        PlayAITurn(game)
+        Assert.Equal(700, game.Data.Round)
+        Assert.Equal(1, game.Data.Turn)
+    End Sub
+
 End Class
