@@ -699,6 +699,8 @@ Public Class MapWindowClass
                                                     ' unit. Units earlier in the list have already
                                                     ' moved.
                                                     Return ReturnValue
+                                                ElseIf game.Data.UnitObj(game.EditObj.OrderUnit).X = game.SelectX And game.Data.UnitObj(game.EditObj.OrderUnit).Y = game.SelectY And game.Data.UnitObj(game.EditObj.OrderUnit).Map = game.EditObj.MapSelected And game.EditObj.OrderType = 48 Then
+                                                    ' A group unit already on the target is not moved again.
                                                 ElseIf game.Data.UnitObj(game.EditObj.OrderUnit).X = game.SelectX And _
                                                 game.Data.UnitObj(game.EditObj.OrderUnit).Y = game.SelectY And _
                                                     game.Data.UnitObj(game.EditObj.OrderUnit).Map = game.EditObj.MapSelected And Not game.EditObj.OrderType = 48 Then
