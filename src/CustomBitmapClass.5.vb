@@ -1346,6 +1346,7 @@ Partial Public Class CustomBitmapClass
         ' caller must use its own surface.
         If IsNothing(toG) = True Then
             UnitBitmap = tmpbmp2b
+            g2.Dispose()
         End If
         Return UnitBitmap
     End Function
