@@ -104,6 +104,24 @@ Public Class PlayScreenTests
     End Sub
 
     <Fact>
+    Public Sub AHistoricalCounterWithoutPowerIsDrawnWithItsPowerBar()
+        Dim unr As Integer
+        Dim game As GameClass = SmallGame(unr)
+        ' Historical counters (rule 344, hidden mode 2) with the power bar of rule 847, for a unit
+        ' whose troops have no power points: its power and its starting power are both 0.
+        game.Data.RuleVar(344) = 1
+        game.Data.RuleVar(847) = 1
+        game.EditObj.HideUnit = 2
+        game.Data.AddHistoricalUnit()
+        game.Data.UnitObj(unr).Historical = 0
+        game.Data.SFTypeObj(0).PowerPts = 0
+
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+
+        Assert.Equal(game.ScreenWidth, screen.Paint().Width)
+    End Sub
+
+    <Fact>
     Public Sub ClickOnAHexSelectsItAndItsUnitAndTheSideColumnShowsTheUnit()
         Dim unr As Integer
         Dim game As GameClass = SmallGame(unr)
