@@ -255,10 +255,10 @@ Partial Public Class CustomBitmapClass
                         End If
 
                     Else
-                        ' The highlighted version adds 0.4 to each channel before scaling.
-                        red = (0.4 + game.Data.PeopleObj(PeopleNr).Red + mred) / 256
-                        green = (0.4 + game.Data.PeopleObj(PeopleNr).Green + mgreen) / 256
-                        blue = (0.4 + game.Data.PeopleObj(PeopleNr).Blue + mblue) / 256
+                        ' The highlighted version adds 0.4 to each channel after scaling.
+                        red = 0.4 + (game.Data.PeopleObj(PeopleNr).Red + mred) / 256
+                        green = 0.4 + (game.Data.PeopleObj(PeopleNr).Green + mgreen) / 256
+                        blue = 0.4 + (game.Data.PeopleObj(PeopleNr).Blue + mblue) / 256
 
                         If red > 1 Then red = 1
                         If green > 1 Then green = 1
@@ -301,9 +301,9 @@ Partial Public Class CustomBitmapClass
                             DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 72, 72, 0, 0, 0, 255, 1)
                         End If
                     Else
-                        red = (0.4 + game.Data.RegimeObj(CurrentRegime).Red + mred) / 256
-                        green = (0.4 + game.Data.RegimeObj(CurrentRegime).Green + mgreen) / 256
-                        blue = (0.4 + game.Data.RegimeObj(CurrentRegime).Blue + mblue) / 256
+                        red = 0.4 + (game.Data.RegimeObj(CurrentRegime).Red + mred) / 256
+                        green = 0.4 + (game.Data.RegimeObj(CurrentRegime).Green + mgreen) / 256
+                        blue = 0.4 + (game.Data.RegimeObj(CurrentRegime).Blue + mblue) / 256
 
                         If red > 1 Then red = 1
                         If green > 1 Then green = 1

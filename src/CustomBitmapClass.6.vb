@@ -248,9 +248,9 @@ Partial Public Class CustomBitmapClass
                         If UnitIsInList = True And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx, ty, 37, 37, 255, 255, 255, 255, 1)
                         If UnitIsInList = True And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 35, 35, 0, 0, 0, 255, 1)
                     Else
-                        ColR = (0.4 + game.Data.PeopleObj(PeopleUsed).Red + RedRemember) / 256
-                        ColG = (0.4 + game.Data.PeopleObj(PeopleUsed).Green + GreenRemember) / 256
-                        ColB = (0.4 + game.Data.PeopleObj(PeopleUsed).Blue + BlueRemember) / 256
+                        ColR = 0.4 + (game.Data.PeopleObj(PeopleUsed).Red + RedRemember) / 256
+                        ColG = 0.4 + (game.Data.PeopleObj(PeopleUsed).Green + GreenRemember) / 256
+                        ColB = 0.4 + (game.Data.PeopleObj(PeopleUsed).Blue + BlueRemember) / 256
                         If ColR > 1 Then ColR = 1
                         If ColG > 1 Then ColG = 1
                         If ColB > 1 Then ColB = 1
@@ -283,9 +283,9 @@ Partial Public Class CustomBitmapClass
                             If UnitIsInList = True And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx, ty, 37, 37, 255, 255, 255, 255, 1)
                             If UnitIsInList = True And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 35, 35, 0, 0, 0, 255, 1)
                         Else
-                            ColR = (0.4 + game.Data.RegimeObj(RegimeCounter).Red + RedRemember) / 256
-                            ColG = (0.4 + game.Data.RegimeObj(RegimeCounter).Green + GreenRemember) / 256
-                            ColB = (0.4 + game.Data.RegimeObj(RegimeCounter).Blue + BlueRemember) / 256
+                            ColR = 0.4 + (game.Data.RegimeObj(RegimeCounter).Red + RedRemember) / 256
+                            ColG = 0.4 + (game.Data.RegimeObj(RegimeCounter).Green + GreenRemember) / 256
+                            ColB = 0.4 + (game.Data.RegimeObj(RegimeCounter).Blue + BlueRemember) / 256
                             If ColR > 1 Then ColR = 1
                             If ColG > 1 Then ColG = 1
                             If ColB > 1 Then ColB = 1

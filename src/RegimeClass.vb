@@ -257,9 +257,9 @@ Imports System.Runtime.Serialization.Formatters.Binary
         Dim src As Bitmap = BitmapStore.GetBitmap(spriteid, 0)
         Dim bmp As New Bitmap(src.Width, src.Height)
         Dim g As Graphics = Graphics.FromImage(bmp)
-        Dim colr As Single = Math.Max(0, Math.Min(1, (extra + Red) / 256))
-        Dim colg As Single = Math.Max(0, Math.Min(1, (extra + Green) / 256))
-        Dim colb As Single = Math.Max(0, Math.Min(1, (extra + Blue) / 256))
+        Dim colr As Single = Math.Max(0, Math.Min(1, extra + Red / 256))
+        Dim colg As Single = Math.Max(0, Math.Min(1, extra + Green / 256))
+        Dim colb As Single = Math.Max(0, Math.Min(1, extra + Blue / 256))
         DrawMod.Draw(g, src, 0, 0, colr - 1, colg - 1, colb - 1, 1)
         g.Dispose()
         Return bmp
