@@ -248,9 +248,9 @@ Partial Public Class CustomBitmapClass
                         If UnitIsInList = True And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx, ty, 37, 37, 255, 255, 255, 255, 1)
                         If UnitIsInList = True And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 35, 35, 0, 0, 0, 255, 1)
                     Else
-                        ColR = (0.4 + game.Data.PeopleObj(PeopleUsed).Red + RedRemember) / 256
-                        ColG = (0.4 + game.Data.PeopleObj(PeopleUsed).Green + GreenRemember) / 256
-                        ColB = (0.4 + game.Data.PeopleObj(PeopleUsed).Blue + BlueRemember) / 256
+                        ColR = 0.4 + (game.Data.PeopleObj(PeopleUsed).Red + RedRemember) / 256
+                        ColG = 0.4 + (game.Data.PeopleObj(PeopleUsed).Green + GreenRemember) / 256
+                        ColB = 0.4 + (game.Data.PeopleObj(PeopleUsed).Blue + BlueRemember) / 256
                         If ColR > 1 Then ColR = 1
                         If ColG > 1 Then ColG = 1
                         If ColB > 1 Then ColB = 1
@@ -283,9 +283,9 @@ Partial Public Class CustomBitmapClass
                             If UnitIsInList = True And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx, ty, 37, 37, 255, 255, 255, 255, 1)
                             If UnitIsInList = True And ShowAttacker = True Then DrawMod.DrawRectangle(g2, tx + 1, ty + 1, 35, 35, 0, 0, 0, 255, 1)
                         Else
-                            ColR = (0.4 + game.Data.RegimeObj(RegimeCounter).Red + RedRemember) / 256
-                            ColG = (0.4 + game.Data.RegimeObj(RegimeCounter).Green + GreenRemember) / 256
-                            ColB = (0.4 + game.Data.RegimeObj(RegimeCounter).Blue + BlueRemember) / 256
+                            ColR = 0.4 + (game.Data.RegimeObj(RegimeCounter).Red + RedRemember) / 256
+                            ColG = 0.4 + (game.Data.RegimeObj(RegimeCounter).Green + GreenRemember) / 256
+                            ColB = 0.4 + (game.Data.RegimeObj(RegimeCounter).Blue + BlueRemember) / 256
                             If ColR > 1 Then ColR = 1
                             If ColG > 1 Then ColG = 1
                             If ColB > 1 Then ColB = 1
@@ -845,9 +845,9 @@ Partial Public Class CustomBitmapClass
                             'start counter
                             If CanMove = True Or OverruleHis > -1 Then
                                 If game.Data.Turn = game.Data.UnitObj(nr).Regime And (game.Data.UnitObj(nr).DidMove = True Or game.Data.UnitObj(nr).DidAttack = True) Then
-                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str1), stdFont1, tx + SideWidth, ty + 22, Color.FromArgb(255, (ColR), (ColG), (ColB)), False)
-                                Else
                                     DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str1), stdFont1, tx + SideWidth, ty + 22, Color.FromArgb(255, (ColR / 1.2), (ColG / 1.2), (ColB / 1.2)), False)
+                                Else
+                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str1), stdFont1, tx + SideWidth, ty + 22, Color.FromArgb(255, (ColR), (ColG), (ColB)), False)
                                 End If
                             Else
                                 DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str1), stdFont1, tx + SideWidth, ty + 22, Color.FromArgb(128, (ColR), (ColG), (ColB)), False)
@@ -859,9 +859,9 @@ Partial Public Class CustomBitmapClass
                             'start designation
                             If CanMove = True Or OverruleHis > -1 Then
                                 If game.Data.Turn = game.Data.UnitObj(nr).Regime And (game.Data.UnitObj(nr).DidMove = True Or game.Data.UnitObj(nr).DidAttack = True) Then
-                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str2), stdFont2, tx + SideWidth, ty + 22, Color.FromArgb(255, (ColR), (ColG), (ColB)), False)
-                                Else
                                     DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str2), stdFont2, tx + SideWidth, ty + 22, Color.FromArgb(255, (ColR / 1.2), (ColG / 1.2), (ColB / 1.2)), False)
+                                Else
+                                    DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str2), stdFont2, tx + SideWidth, ty + 22, Color.FromArgb(255, (ColR), (ColG), (ColB)), False)
                                 End If
                             Else
                                 DrawMod.DrawTextColouredBradatroCounter(g2, Trim(Str2), stdFont2, tx + SideWidth, ty + 22, Color.FromArgb(128, (ColR), (ColG), (ColB)), False)
@@ -968,6 +968,7 @@ Partial Public Class CustomBitmapClass
                             RearEchelon = game.Data.RuleVar(307)
                             tmpAverage = game.Data.UnitObj(nr).StartPower
                             If tmpAverage = 0 Then tmpAverage = TempPowerPerc
+                            If tmpAverage = 0 Then tmpAverage = 1
                             ' PrintRoF is current power as a percentage of starting power. A
                             ' StartPower of 0 is replaced by the current power, so the unit reads
                             ' as 100 percent.
@@ -1207,6 +1208,7 @@ Partial Public Class CustomBitmapClass
         ' image must copy it before the next unit is drawn.
         If IsNothing(toG) Then
             DrawUnit = tmpbmp2
+            g2.Dispose()
         End If
 
     End Function

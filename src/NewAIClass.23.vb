@@ -366,7 +366,7 @@ Partial Public Class NewAIClass
 		
 		For ListA = 0 To MoveMatrixCounter
 			u = MoveMatrixUnit(ListA)
-			If game.Data.UnitObj(u).PreDef = -1 Then
+			If u > -1 AndAlso game.Data.UnitObj(u).PreDef = -1 Then
 				If GetRegime(game.Data.UnitObj(u).Regime) = GetGameDataTurn Then
 					If game.Data.UnitObj(u).TempX = x And game.Data.UnitObj(u).TempY = y Then
 						If CounterAttack And game.Data.UnitObj(u).TempX > -1 Then
@@ -683,7 +683,7 @@ Partial Public Class NewAIClass
 			If c.onmap Then
 				For ListB = 1 To MoveMatrixCounter
 					u = MoveMatrixUnit(ListB)
-					If game.Data.UnitObj(u).TempX = c.x And game.Data.UnitObj(u).TempY = c.y Then
+					If u > -1 AndAlso game.Data.UnitObj(u).TempX = c.x And game.Data.UnitObj(u).TempY = c.y Then
 						If IsUnitPartOfMarker(u, x, y) And (game.Data.UnitObj(u).TempSlot > -1 And game.Data.UnitObj(u).TempCategory = 1) Then
 							With game.Data.UnitObj(u)
 								If game.Data.UnitObj(u).AIGroup = OpGroup And Not game.Data.UnitObj(u).IsHQ Then
