@@ -182,11 +182,11 @@ Public Class OrderPanelTests
         data.RuleVar(822) = -1
         ' Its troops have no engineer points, and the road costs none.
         Dim u As Integer = AddUnitWithTroops(game, 7, 7, 0, 1)
-        game.EditObj.UnitSelected = u
-        game.SelectX = 7
-        game.SelectY = 7
-        Dim w As New BuildWindowClass(game, New Bitmap(1024, 768), 0, 568)
-        ClickButton(w, "Build a road or bridge on side 1 of the selected hex")
+        TestGame.StartFirstTurn(game)
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        ClickHex(screen, 7, 7)
+        ClickTip(screen, "Build panel.")
+        ClickTip(screen, "Build a road or bridge on side 1 of the selected hex")
         Assert.Equal(CInt(data.RuleVar(32)), data.MapObj(0).HexObj(7, 7).RoadType(0))
         Assert.Equal(0, data.SFObj(data.UnitObj(u).SFList(0)).EP)
     End Sub
@@ -372,11 +372,11 @@ Public Class OrderPanelTests
         Dim hq As Integer = data.AddUnit(5, 5, 0)
         data.UnitObj(hq).IsHQ = True
         data.UnitObj(hq).SupplyReq = 100
-        game.EditObj.UnitSelected = giver
-        game.SelectX = 5
-        game.SelectY = 5
-        Dim w As New AirSupplyWindowClass(game, New Bitmap(1024, 768), 0, 568)
-        ClickButton(w, "Drop 100 supply at the selected hex")
+        Dim screen As New PlayScreenClass(game, game.FormRef)
+        ClickHex(screen, 2, 2)
+        ClickTip(screen, "Air supply panel.")
+        ClickHex(screen, 5, 5)
+        ClickTip(screen, "Drop 100 supply at the selected hex")
         Assert.Equal(100, data.UnitObj(hq).Supply)
         Assert.Equal(400, data.UnitObj(giver).Supply)
     End Sub
