@@ -1,4 +1,4 @@
-' Tests of issue 29: the AI of a game with HQs, artillery, air and production, turn after turn, as
+' Tests of the AI of a game with HQs, artillery, air and production, turn after turn, as
 ' the game loop runs it behind the licence check (TestGame.NewGame).
 Public Class AiRoundsTests
 

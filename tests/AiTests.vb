@@ -1,4 +1,4 @@
-' Tests of the AI (issue 5): an AI regime's turn as the game loop runs it. Each begins behind the
+' Tests of the AI: an AI regime's turn as the game loop runs it. Each begins behind the
 ' licence check, with the game as Form1.FinishUp builds it after the check (TestGame.NewGame).
 Public Class AiTests
 

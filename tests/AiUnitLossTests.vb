@@ -1,4 +1,4 @@
-' Tests of an AI turn in which the AI destroys a unit (issue 21), played as a user plays it: a
+' Tests of an AI turn in which the AI destroys a unit, played as a user plays it: a
 ' saved game loaded through the first screen, Blue's turn, then the AI's. The game begins behind
 ' the licence check (TestGame.NewGame); the loop is driven with GameLoopTests' helpers.
 Public Class AiUnitLossTests

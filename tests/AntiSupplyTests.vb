@@ -1,4 +1,4 @@
-' The anti-supply phase at the turn start (issue 23), through the game loop's hand-over.
+' The anti-supply phase at the turn start, through the game loop's hand-over.
 Public Class AntiSupplyTests
 
     <Fact>

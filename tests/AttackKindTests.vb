@@ -1,4 +1,4 @@
-' Tests of issue 24: the order bar's ATTACK fights each kind of attack under its own order type, as
+' Tests of the order bar's ATTACK: it fights each kind of attack under its own order type, as
 ' the player gives it on the play screen (select the unit, ATTACK, click the target hex, STRIKE);
 ' the map's countdown asks for the combat screen (5), whose timer fights the rounds.
 Public Class AttackKindTests

@@ -1,4 +1,4 @@
-' Tests of issue 15: ranged attacks on AI turns, the item choice and combat's own rules (experience,
+' Tests of ranged attacks on AI turns, the item choice and combat's own rules (experience,
 ' anti-air fire). Battles start as the AI and the map window start them: Init, DoBattle, EndBattle.
 Public Class CombatRulesTests
 

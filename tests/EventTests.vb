@@ -1,4 +1,4 @@
-' Tests of a scenario's events (issue 9), built as the event editor stores them: an event added by
+' Tests of a scenario's events, built as the event editor stores them: an event added by
 ' DataClass.AddEvent holding command lines (1 check, 2 end of check, 3 exec) whose items name their
 ' source (4 = a literal number), run by EventRelatedClass as the game runs it.
 Public Class EventTests
