@@ -1,6 +1,6 @@
 Imports System.IO
 
-' Tests of the first screen (issue 4): the menu of GameClass's table, its credits pop-up, loading
+' Tests of the first screen: the menu of GameClass's table, its credits pop-up, loading
 ' a scenario and its set-up, the set-up's START, and loading a saved game through the menu. Each
 ' begins behind the licence check, with the game as Form1.FinishUp builds it after the check.
 Public Class FirstScreenTests

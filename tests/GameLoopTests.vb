@@ -1,6 +1,6 @@
 Imports System.IO
 
-' Tests of the game loop (issue 5): the login and hand-over between turns, the end of a turn and
+' Tests of the game loop: the login and hand-over between turns, the end of a turn and
 ' of a round, an AI turn, SAVE + QUIT and the history replay. Each begins behind the licence
 ' check, with the game as Form1.FinishUp builds it after the check (TestGame.NewGame).
 Public Class GameLoopTests

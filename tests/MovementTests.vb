@@ -1,4 +1,4 @@
-' Tests of the move prediction (issue 6): the hexes a unit can reach and what they cost it.
+' Tests of the move prediction: the hexes a unit can reach and what they cost it.
 Public Class MovementTests
 
     <Fact>

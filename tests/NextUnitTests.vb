@@ -1,4 +1,4 @@
-' Tests of the order bar's NEXT and PREV (issue 34): they step through the units of the regime on
+' Tests of the order bar's NEXT and PREV: they step through the units of the regime on
 ' turn that have not moved, selecting each one's hex with the map centred on it.
 Public Class NextUnitTests
 

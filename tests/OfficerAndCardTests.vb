@@ -1,4 +1,4 @@
-' Tests of the UNIT panel's officer pop-up (issue 27) and of the action cards (issue 28), through
+' Tests of the UNIT panel's officer pop-up and of the action cards, through
 ' the play screen (code 3) and the pop-ups and combat screen Form1 opens for its windows' commands.
 Public Class OfficerAndCardTests
 

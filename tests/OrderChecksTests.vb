@@ -1,4 +1,4 @@
-' Tests of the rule checks the order bar and the bottom panels ask (issue 18), each through the
+' Tests of the rule checks the order bar and the bottom panels ask, each through the
 ' play screen as the player reaches it: a hex clicked on the map, a button of the order bar or panel.
 Public Class OrderChecksTests
 

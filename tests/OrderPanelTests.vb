@@ -1,4 +1,4 @@
-' Tests of the order panels of the play screen and of the research and design windows (issue 8):
+' Tests of the order panels of the play screen and of the research and design windows:
 ' each job through its window as the program uses it, by clicking its list rows and buttons.
 Public Class OrderPanelTests
 
