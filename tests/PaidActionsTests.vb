@@ -1,4 +1,4 @@
-' Tests of the paid actions of the bottom panels (issue 22), through the play screen: each panel
+' Tests of the paid actions of the bottom panels, through the play screen: each panel
 ' offers its button only where the regime's political points or the HQ's capacity pay for it.
 Public Class PaidActionsTests
 

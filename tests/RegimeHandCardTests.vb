@@ -1,4 +1,4 @@
-' Test of the regime's hand of action cards on the research screen (issue 33), reached from the
+' Test of the regime's hand of action cards on the research screen, reached from the
 ' play screen's order bar (code 8) as a user reaches it.
 Public Class RegimeHandCardTests
 

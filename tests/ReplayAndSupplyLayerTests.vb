@@ -1,5 +1,5 @@
-' Tests of the map's layers: the history replay's picture (issue 26) and the play screen's supply
-' layer (issue 30).
+' Tests of the map's layers: the history replay's picture and the play screen's supply
+' layer.
 Public Class ReplayAndSupplyLayerTests
 
     ' Two human regimes on a 16x10 map as the set-up's START leaves it (round 0): Blue (0) owns the

@@ -1,5 +1,5 @@
 ' Tests of research, the troop types, the model designer and the production flap as the play
-' screen reaches them (issue 14): each screen made as Form1's table makes it for the code asked for.
+' screen reaches them: each screen made as Form1's table makes it for the code asked for.
 Public Class ResearchAndFlapTests
 
     ' Regime 0 ("Blue", on turn in round 1) owns the west of the map, regime 1 ("Red") the east.

@@ -1,4 +1,4 @@
-' Tests of the second play screen (issue 10): PlayScreenClass2 (code 11) with MapWindowClass2,
+' Tests of the second play screen: PlayScreenClass2 (code 11) with MapWindowClass2,
 ' PlayExtraWindowClass2, the bars, the tab strip and TabPrefsWindowClass2. Form1 ends the program
 ' on a timer tick that sees RuleVar(839) = 1, so the screen is created directly, behind the check.
 Public Class SecondScreenTests

@@ -1,4 +1,4 @@
-' Tests of the play screen's selection (issue 16): a map click under an open bottom panel, and the
+' Tests of the play screen's selection: a map click under an open bottom panel, and the
 ' map's marks after a move.
 Public Class SelectionTests
 

@@ -1,4 +1,4 @@
-' Tests of the transfer panel's buttons (issue 25) through the play screen: each is offered only in
+' Tests of the transfer panel's buttons through the play screen: each is offered only in
 ' the state its routine (LoadUnit, unLoadUnit, paradropUnit, DoTransfer, DoDisbandUnit) is written for.
 Public Class TransferPanelTests
 
