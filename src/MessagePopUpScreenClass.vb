@@ -142,7 +142,7 @@ Public Class MessagePopUpScreenClass
 
         Public Overrides Function HandleKeyPress(ByVal nr As Integer) As WindowReturnClass
             Dim wrc As New WindowReturnClass
-            If nr = 27 Or nr = 32 Then
+            If nr = Keys.Escape Or nr = Keys.Space Then
                 wrc.AddCommand(6, 0)
                 wrc.SetFlag(True)
             End If
