@@ -121,7 +121,7 @@ Public Class EventTests
         Assert.Equal(-1, game.Data.RegimeObj(0).MessCounter)
 
         ' Enter presses LOGIN (no passwords, no PBEM).
-        w.HandleKeyPress(13)
+        w.HandleKeyPress(Keys.Enter)
 
         Assert.Equal(0, game.Data.RegimeObj(0).MessCounter)
         Assert.Equal("Orders for today.", game.Data.RegimeObj(0).MessString(0))
@@ -183,7 +183,7 @@ Public Class EventTests
             w.ViewMessage()
 
             ' Enter presses Acknowledge on the last message.
-            Dim ret As WindowReturnClass = w.HandleKeyPress(13)
+            Dim ret As WindowReturnClass = w.HandleKeyPress(Keys.Enter)
 
             Assert.Equal("The second battle.", game.Data.Description)
             Assert.Equal(12, game.Data.MapObj(0).MapWidth)
