@@ -28,7 +28,7 @@ Public Class MessagePopUpScreenClass
     End Sub
 
     ''' <summary>
-    ''' The window for EditObj.PopupValue: the windows in the files where one serves the value, and
+    ''' The window for EditObj.PopupValue: the game's own window where one serves the value, and
     ''' PopUpInfoWindowClass naming from the game data what the value is about otherwise.
     ''' </summary>
     Friend Shared Function MakePopUpWindow(ByVal game As GameClass) As WindowClass
@@ -176,7 +176,7 @@ Public Class MessagePopUpScreenClass
 
         ''' <summary>
         ''' Plays the card of pop-up 1 or 3 with the choice nr, a hex into AreaX/AreaY/AreaMap or a
-        ''' unit into UnitSelected, as the first commit plays it: an officer's hand card (HandCard)
+        ''' unit into UnitSelected: an officer's hand card (HandCard)
         ''' by the selected unit that holds it, a hex card (DoCardSlot) by PlayCard, else the card
         ''' RegimeHandCard of the hand of the regime on turn. The choice and the card are cleared
         ''' afterwards.
