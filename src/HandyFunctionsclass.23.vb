@@ -26,7 +26,7 @@ Partial Public Class HandyFunctionsclass
                     fs.Close()
                     Throw
                 End Try
-                Dim entryname As String = CStr(slist(i))
+                Dim entryname As String = slist(i)
                 entryname = entryname.Replace("\", "/")
                 ' Entry names are made relative by removing the forward-slash form of AppPath.
                 ' UnzipImport puts them back under AppPath.

@@ -48,11 +48,11 @@ Partial Public Class HandyFunctionsclass
                                         If game.Data.RuleVar(822) > -1 Then
                                             If game.Data.MapObj(map).HexObj(x, y).RoadType(i - 1) = -1 Then
                                                 'checks if there is no road or bridge yet
-                                                enoughep2 = (game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(Math.Max(CSng(0), game.Data.RuleVar(822)))) >= (game.Data.RuleVar(825) * game.Data.RiverTypeObj(game.Data.MapObj(map).HexObj(x, y).RiverType(i - 1)).BridgeCostModifier) + game.Data.RuleVar(823))
+                                                enoughep2 = (game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(Math.Max(0, game.Data.RuleVar(822)))) >= (game.Data.RuleVar(825) * game.Data.RiverTypeObj(game.Data.MapObj(map).HexObj(x, y).RiverType(i - 1)).BridgeCostModifier) + game.Data.RuleVar(823))
                                                 If enoughep2 Then regimeslotneeded = 1
                                             Else
                                                 ' works only if there is a road but no bridge yet
-                                                regimehasrequirement = (game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(Math.Max(CSng(0), game.Data.RuleVar(822)))) >= (game.Data.RuleVar(825) * game.Data.RiverTypeObj(game.Data.MapObj(map).HexObj(x, y).RiverType(i - 1)).BridgeCostModifier))
+                                                regimehasrequirement = (game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(Math.Max(0, game.Data.RuleVar(822)))) >= (game.Data.RuleVar(825) * game.Data.RiverTypeObj(game.Data.MapObj(map).HexObj(x, y).RiverType(i - 1)).BridgeCostModifier))
                                                 If regimehasrequirement Then regimeslotneeded = 1
                                             End If
                                         Else
@@ -75,7 +75,7 @@ Partial Public Class HandyFunctionsclass
                                         If regimehasrequirement Then
                                             ' RuleVar(822) = -1 turns off the slot requirement for
                                             ' first-level roads.
-                                            enoughep2 = ((game.Data.RuleVar(822) = -1) Or (game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(Math.Max(CSng(0), game.Data.RuleVar(822)))) >= game.Data.RuleVar(823))) ' does the acting government have prereq for the slot, if necessary
+                                            enoughep2 = ((game.Data.RuleVar(822) = -1) Or (game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(Math.Max(0, game.Data.RuleVar(822)))) >= game.Data.RuleVar(823))) ' does the acting government have prereq for the slot, if necessary
                                             If enoughep2 Then
                                                 hasroad = (game.Data.LandscapeTypeObj(landtype).RoadCostModifier * game.Data.RoadTypeObj(CInt(game.Data.RuleVar(32))).EPCost <= game.HandyFunctionsObj.GetUnitEP(unr))
                                                 If hasroad Then
@@ -91,7 +91,7 @@ Partial Public Class HandyFunctionsclass
                                         If regimehasrequirement Then
                                             regimehasrequirement = (game.Data.RuleVar(820) > -1)
                                             If regimehasrequirement Then
-                                                enoughep2 = ((game.Data.RuleVar(822) = -1) Or (game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(Math.Max(CSng(0), game.Data.RuleVar(822)))) >= game.Data.RuleVar(824)))
+                                                enoughep2 = ((game.Data.RuleVar(822) = -1) Or (game.Data.RegimeObj(game.Data.Turn).RegimeSlot(CInt(Math.Max(0, game.Data.RuleVar(822)))) >= game.Data.RuleVar(824)))
                                                 If enoughep2 Then
                                                     ' The upgrade is priced with the road type in
                                                     ' RuleVar(820), the upgrade road type.

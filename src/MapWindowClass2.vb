@@ -248,7 +248,7 @@ Public Class MapWindowClass2
                             tempsely = game.SelectY
                             tempmap = game.EditObj.MapSelected
 
-                            tcoord = SubPartList(i).ClickMap(CInt(x - SubPartX(i)), CInt(y - SubPartY(i)))
+                            tcoord = SubPartList(i).ClickMap(x - SubPartX(i), y - SubPartY(i))
 
                             If tcoord.onmap = True Then
 
@@ -1384,7 +1384,7 @@ NextSubPart:
                         If temp = MapId Then
 
                             Dim tempselx As Coordinate
-                            tempselx = SubPartList(i).ClickMap(CInt(x - SubPartX(i)), CInt(y - SubPartY(i)))
+                            tempselx = SubPartList(i).ClickMap(x - SubPartX(i), y - SubPartY(i))
                             If tempselx.onmap = True Then
                                 ' The hovered hex is stored for the move-cost readout and other
                                 ' users of MouseOverX and MouseOverY.
