@@ -184,8 +184,6 @@ Partial Public Class HandyFunctionsclass
     ''' </summary>
     Public Function GetEstimatedProduction(ByVal locnr As Integer, ByVal itemtype As Integer) As Double
 
-        Dim estimatedproduction As Double = 0
-
         Dim typeamount, itemweight, estimatedqty, slotamount, regimeslot2, regimeslot3, regimeslot4, regimeslot5 As Integer
         Dim ltype As Integer = game.Data.LocObj(locnr).Type
 
@@ -200,9 +198,7 @@ Partial Public Class HandyFunctionsclass
         End If
 
         itemweight = game.Data.ItemTypeObj(itemtype).ProdWeight
-        estimatedproduction = typeamount / itemweight
-
-        Return estimatedproduction
+        Return typeamount / itemweight
 
     End Function
 
@@ -656,8 +652,6 @@ Partial Public Class HandyFunctionsclass
         Dim cost As Integer = game.Data.SFTypeObj(game.Data.SFObj(sfnr).Type).UpgradeCost
         Dim xpcost As Integer = game.Data.SFTypeObj(game.Data.SFObj(sfnr).Type).UpgradeXP
 
-        Dim result As Integer = 0
-
         ' Returns -1 on failure, so a real cost of 0 stays distinguishable. Unlike CanUpgrade,
         ' this does not check UpgradeToo for -1.
         If xpcost > game.Data.SFObj(sfnr).Xp Then Return -1
@@ -673,9 +667,7 @@ Partial Public Class HandyFunctionsclass
         If hq = -1 Then Return -1
 
         ' Cost per troop is scaled by RuleVar(77): cost 30, qty 10 and RuleVar(77) 100 give 3.
-        result = cost * qty / game.Data.RuleVar(77)
-
-        Return result
+        Return cost * qty / game.Data.RuleVar(77)
 
     End Function
 

@@ -475,7 +475,6 @@ Partial Public Class HandyFunctionsclass
 		Dim combatmod As Integer, staff As Integer, totalstaffneeded As Integer, staffsize As Integer
 
 		Dim improvepercent As Integer
-		Dim percent As Single
 
 		Dim count As Integer, matrix As Integer
 
@@ -521,9 +520,7 @@ Partial Public Class HandyFunctionsclass
 		improvepercentmatrix += 100 * game.Data.RuleVar(140) * Min(1, staff / totalstaffneeded)
 		' The return is 1 + matrix% / 100 + RuleVar(140) × staff ratio. Example: matrix 20 with
 		' RuleVar(140) = 0 gives 1.2.
-		percent = (improvepercentmatrix + 100) / 100
-
-		Return percent
+		Return (improvepercentmatrix + 100) / 100
 
 	End Function
 

@@ -493,8 +493,7 @@ Partial Public Class HandyFunctionsclass
         With game.data
             If .MapObj(map).HexObj(x, y).UnitCounter < 0 Then Return -1 'not on that hex
             Dim strongestunit_ As Integer = .MapObj(map).HexObj(x, y).UnitList(0)
-            Dim helpreg As Integer = .UnitObj(strongestunit_).Regime
-            Return helpreg
+            Return .UnitObj(strongestunit_).Regime
         End With
     End Function
 

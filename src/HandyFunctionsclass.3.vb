@@ -583,7 +583,6 @@ Partial Public Class HandyFunctionsclass
         Dim penalty As Integer
         Dim movetype As Integer
         Dim movecost As Integer
-        Dim range As Integer
 
 
         movetype = game.Data.SFTypeObj(sftyp).MoveType
@@ -606,10 +605,7 @@ Partial Public Class HandyFunctionsclass
 
         ' A cost of 0 is raised to 1 so 100 / movecost stays finite.
         If movecost = 0 Then movecost = 1
-        range = Int(100 / movecost)
-
-
-        Return range
+        Return Int(100 / movecost)
 
     End Function
 

@@ -313,7 +313,6 @@ Partial Public Class HandyFunctionsclass
     ''' unr's historical unit also counts as affected.
     ''' </summary>
     Public Function ExtraHQSwitchPPCost(ByVal unr As Integer, ByVal wholehistoricalunit As Boolean) As Integer
-        Dim dummy1 As Integer
         Dim cumPPCostAffected As Integer
         Dim cumTotalPP As Integer
         Dim hq, c, d As Integer
@@ -338,8 +337,7 @@ Partial Public Class HandyFunctionsclass
             ' The affected share of the HQ's power points is multiplied by the size of the
             ' negative historical PP, then rounded up by adding 0.99999 before Int. Example: 30 of
             ' 120 points with PP -10 gives 2.5 + 0.99999, which becomes 3.
-            dummy1 = Int(cumPPCostAffected / cumTotalPP * Math.Abs(game.Data.HistoricalUnitObj(game.Data.UnitObj(hq).Historical).PP) + 0.99999)
-            Return dummy1
+            Return Int(cumPPCostAffected / cumTotalPP * Math.Abs(game.Data.HistoricalUnitObj(game.Data.UnitObj(hq).Historical).PP) + 0.99999)
         Else
             Return 0
         End If
@@ -841,13 +839,7 @@ Partial Public Class HandyFunctionsclass
     ''' Prices the given qty with the SF type's Frontage, not the SF's stored Qty.
     ''' </summary>
     Public Function GetSFObjStackPts(ByVal sfnr As Integer, ByVal qty As Integer) As Integer
-        Dim sum1 As Integer
-
-
-        sum1 = qty * game.Data.SFTypeObj(game.Data.SFObj(sfnr).Type).Frontage
-
-
-        Return sum1
+        Return qty * game.Data.SFTypeObj(game.Data.SFObj(sfnr).Type).Frontage
 
     End Function
 

@@ -1521,7 +1521,6 @@ NextSubPart:
                                     If tempfacing > 0 Then
                                         tempfacing -= 1
                                         thisname = "No river."
-                                        Dim tstr3 As String
                                         If game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing) > -1 Then
                                             If game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).Bridge(tempfacing) = True Then
                                                 i = Int(game.HandyFunctionsObj.GetBlowBridgePts(game.EditObj.OrderUnit))
@@ -1529,8 +1528,7 @@ NextSubPart:
                                                 ' bridge's resistance. Example: RuleVar(7) = 100 and
                                                 ' a river BridgeCostModifier of 1.5 give 150.
                                                 i2 = CInt(Int(game.Data.RuleVar(7) * game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier))
-                                                tstr3 = "Unit has a chance of " & Str(i) & " : " & Str(i2) & " to demolish this bridge. "
-                                                thisname = tstr3
+                                                thisname = "Unit has a chance of " & Str(i) & " : " & Str(i2) & " to demolish this bridge. "
                                             Else
                                                 thisname = "No bridge."
                                             End If
