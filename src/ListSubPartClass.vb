@@ -426,7 +426,7 @@ Public Class ListSubPartClass
         btempy = y
         ' VB's / is floating division and Int floors it, which turns the pixel y into a row
         ' number.
-        y = Int(y / 16)
+        y = Int(y / ItemSize)
         Scroller = True
         Dim itoplistclick As Integer = 0
         Dim toplist2 As Integer = 2
@@ -506,7 +506,7 @@ Public Class ListSubPartClass
 
         Dim bclick As Integer
         btempy = y
-        y = Int(y / 16)
+        y = Int(y / ItemSize)
         Dim itoplistclick As Integer = 0
         Dim toplist2 As Integer = 2
         Dim toplist As Integer = 1
