@@ -1363,7 +1363,7 @@ Public Class MapWindowClass
                                 If game.EditObj.OrderType = 0 Or game.EditObj.OrderType = 6 Then
                                     If game.EditObj.LayerSupplyOn = False Then
 
-                                        Dim x1, x2, x3 As Integer
+                                        Dim hexx, hexy, amount As Integer
                                         Dim staring As String
                                         ' Str puts a leading space before positive numbers; Trim
                                         ' removes it, giving e.g. "(12,7)".
@@ -1378,39 +1378,39 @@ Public Class MapWindowClass
                                         ' Per-turn battle and supply figures are shown only in
                                         ' play and when HideAS is False. Zero values are left out.
                                         If game.EditObj.HideAS = False And game.Data.Round > 0 Then
-                                            x1 = temspr.x
-                                            x2 = temspr.y
-                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).SupplyLost(game.Data.Turn) > 0 Then
-                                                x3 = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).SupplyLost(game.Data.Turn)
-                                                staring = staring & ", SupplyLost = " & Trim(Str(x3))
+                                            hexx = temspr.x
+                                            hexy = temspr.y
+                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).SupplyLost(game.Data.Turn) > 0 Then
+                                                amount = game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).SupplyLost(game.Data.Turn)
+                                                staring = staring & ", SupplyLost = " & Trim(Str(amount))
                                             End If
-                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).PowerPointsLost(game.Data.Turn) > 0 Then
-                                                x3 = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).PowerPointsLost(game.Data.Turn)
-                                                staring = staring & ", PowerPtsLost = " & Trim(Str(x3))
+                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).PowerPointsLost(game.Data.Turn) > 0 Then
+                                                amount = game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).PowerPointsLost(game.Data.Turn)
+                                                staring = staring & ", PowerPtsLost = " & Trim(Str(amount))
                                             End If
-                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).SupplyKilled(game.Data.Turn) > 0 Then
-                                                x3 = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).SupplyKilled(game.Data.Turn)
-                                                staring = staring & ", SupplyKilled = " & Trim(Str(x3))
+                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).SupplyKilled(game.Data.Turn) > 0 Then
+                                                amount = game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).SupplyKilled(game.Data.Turn)
+                                                staring = staring & ", SupplyKilled = " & Trim(Str(amount))
                                             End If
-                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).PowerPointsKilled(game.Data.Turn) > 0 Then
-                                                x3 = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).PowerPointsKilled(game.Data.Turn)
-                                                staring = staring & ", PowerPtsKilled = " & Trim(Str(x3))
+                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).PowerPointsKilled(game.Data.Turn) > 0 Then
+                                                amount = game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).PowerPointsKilled(game.Data.Turn)
+                                                staring = staring & ", PowerPtsKilled = " & Trim(Str(amount))
                                             End If
-                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).BattleStack(game.Data.Turn) > 0 Then
-                                                x3 = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).BattleStack(game.Data.Turn)
-                                                staring = staring & ", BattleStack = " & Trim(Str(x3))
+                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).BattleStack(game.Data.Turn) > 0 Then
+                                                amount = game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).BattleStack(game.Data.Turn)
+                                                staring = staring & ", BattleStack = " & Trim(Str(amount))
                                             End If
-                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).BattleStackArt(game.Data.Turn) > 0 Then
-                                                x3 = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).BattleStackArt(game.Data.Turn)
-                                                staring = staring & ", BattleStackArt = " & Trim(Str(x3))
+                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).BattleStackArt(game.Data.Turn) > 0 Then
+                                                amount = game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).BattleStackArt(game.Data.Turn)
+                                                staring = staring & ", BattleStackArt = " & Trim(Str(amount))
                                             End If
-                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).BattleStackAir(game.Data.Turn) > 0 Then
-                                                x3 = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).BattleStackAir(game.Data.Turn)
-                                                staring = staring & ", BattleStackAir = " & Trim(Str(x3))
+                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).BattleStackAir(game.Data.Turn) > 0 Then
+                                                amount = game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).BattleStackAir(game.Data.Turn)
+                                                staring = staring & ", BattleStackAir = " & Trim(Str(amount))
                                             End If
-                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).BattlePenalty(game.Data.Turn) > 0 Then
-                                                x3 = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).BattlePenalty(game.Data.Turn)
-                                                staring = staring & ", Battle AP Penalty = " & Trim(Str(x3))
+                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).BattlePenalty(game.Data.Turn) > 0 Then
+                                                amount = game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).BattlePenalty(game.Data.Turn)
+                                                staring = staring & ", Battle AP Penalty = " & Trim(Str(amount))
                                             End If
                                         End If
 
@@ -1451,25 +1451,25 @@ Public Class MapWindowClass
 
                                         game.EditObj.CurrentDescript = ts1 & ts2
 
-                                        Dim x1, x2, x3 As Integer
-                                        x1 = temspr.x
-                                        x2 = temspr.y
+                                        Dim hexx, hexy, amount As Integer
+                                        hexx = temspr.x
+                                        hexy = temspr.y
                                         If game.Data.Round > 0 Then
-                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).SupplyLost(game.Data.Turn) > 0 Then
-                                                x3 = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).SupplyLost(game.Data.Turn)
-                                                game.EditObj.CurrentDescript = game.EditObj.CurrentDescript & ", SupplyLost = " & Trim(Str(x3))
+                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).SupplyLost(game.Data.Turn) > 0 Then
+                                                amount = game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).SupplyLost(game.Data.Turn)
+                                                game.EditObj.CurrentDescript = game.EditObj.CurrentDescript & ", SupplyLost = " & Trim(Str(amount))
                                             End If
-                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).PowerPointsLost(game.Data.Turn) > 0 Then
-                                                x3 = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).PowerPointsLost(game.Data.Turn)
-                                                game.EditObj.CurrentDescript = game.EditObj.CurrentDescript & ", PowerPtsLost = " & Trim(Str(x3))
+                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).PowerPointsLost(game.Data.Turn) > 0 Then
+                                                amount = game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).PowerPointsLost(game.Data.Turn)
+                                                game.EditObj.CurrentDescript = game.EditObj.CurrentDescript & ", PowerPtsLost = " & Trim(Str(amount))
                                             End If
-                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).SupplyKilled(game.Data.Turn) > 0 Then
-                                                x3 = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).SupplyKilled(game.Data.Turn)
-                                                game.EditObj.CurrentDescript = game.EditObj.CurrentDescript & ", SupplyKilled = " & Trim(Str(x3))
+                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).SupplyKilled(game.Data.Turn) > 0 Then
+                                                amount = game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).SupplyKilled(game.Data.Turn)
+                                                game.EditObj.CurrentDescript = game.EditObj.CurrentDescript & ", SupplyKilled = " & Trim(Str(amount))
                                             End If
-                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).PowerPointsKilled(game.Data.Turn) > 0 Then
-                                                x3 = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x1, x2).PowerPointsKilled(game.Data.Turn)
-                                                game.EditObj.CurrentDescript = game.EditObj.CurrentDescript & ", PowerPtsKilled = " & Trim(Str(x3))
+                                            If game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).PowerPointsKilled(game.Data.Turn) > 0 Then
+                                                amount = game.Data.MapObj(game.EditObj.MapSelected).HexObj(hexx, hexy).PowerPointsKilled(game.Data.Turn)
+                                                game.EditObj.CurrentDescript = game.EditObj.CurrentDescript & ", PowerPtsKilled = " & Trim(Str(amount))
                                             End If
 
                                             ' The supply-path hint is added only in play, where
