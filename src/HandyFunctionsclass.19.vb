@@ -437,7 +437,7 @@ Partial Public Class HandyFunctionsclass
 	Function GetStaffCombatMod(ByVal unr As Integer) As Single
 		Dim c As Integer, TotalStaff As Integer, PtsAdded As Integer
 		Dim Ratio As Single
-		Dim sftype As Integer
+		Dim histnr As Integer
 
 		' Nothing returns 0 for a Single.
 		If unr = -1 Then Return Nothing
@@ -451,17 +451,17 @@ Partial Public Class HandyFunctionsclass
 		' it is rounded after each troop's addition.
 		If TotalStaff > 0 Then Ratio = PtsAdded / TotalStaff Else Ratio = 0
 
-		sftype = game.Data.UnitObj(unr).Historical
-		If sftype > -1 Then
-			If game.Data.HistoricalUnitObj(sftype).StaffSize > 0 Then
+		histnr = game.Data.UnitObj(unr).Historical
+		If histnr > -1 Then
+			If game.Data.HistoricalUnitObj(histnr).StaffSize > 0 Then
 
-				If GetGroupPowerPoints(unr) > game.Data.HistoricalUnitObj(sftype).StaffSize Then
+				If GetGroupPowerPoints(unr) > game.Data.HistoricalUnitObj(histnr).StaffSize Then
 					' The historical CombatMod is diluted when the group's power exceeds
 					' StaffSize. Example: mod 20, StaffSize 100, power 200 gives a factor of (100
 					' + 10) / 100 = 1.10.
-					Ratio *= (100 + (game.Data.HistoricalUnitObj(sftype).CombatMod * (game.Data.HistoricalUnitObj(sftype).StaffSize / GetGroupPowerPoints(unr)))) / 100
+					Ratio *= (100 + (game.Data.HistoricalUnitObj(histnr).CombatMod * (game.Data.HistoricalUnitObj(histnr).StaffSize / GetGroupPowerPoints(unr)))) / 100
 				Else
-					Ratio *= (100 + game.Data.HistoricalUnitObj(sftype).CombatMod) / 100
+					Ratio *= (100 + game.Data.HistoricalUnitObj(histnr).CombatMod) / 100
 				End If
 			End If
 		End If
@@ -471,7 +471,7 @@ Partial Public Class HandyFunctionsclass
 
 	Function GetCombatImprovePercent(ByVal unr As Integer) As Single
 		Dim c As Integer
-		Dim sftype As Integer
+		Dim histnr As Integer
 		Dim combatmod As Integer, staff As Integer, totalstaffneeded As Integer, staffsize As Integer
 
 		Dim improvepercent As Integer
@@ -487,22 +487,22 @@ Partial Public Class HandyFunctionsclass
 
 		If unr = -1 Then Return 1
 
-		sftype = game.Data.UnitObj(unr).Historical
-		If sftype = -1 Then Return 1
+		histnr = game.Data.UnitObj(unr).Historical
+		If histnr = -1 Then Return 1
 
 		staff = game.HandyFunctionsObj.GetStaffPoints(unr)
 		totalstaffneeded = game.HandyFunctionsObj.GetStaffNeeded(unr)
 		' Staff needed of 0 is treated as 1 so the staff ratios below cannot divide by zero. Each
 		' ratio is capped at 1.
 		If totalstaffneeded = 0 Then totalstaffneeded = 1
-		staffsize = game.Data.HistoricalUnitObj(sftype).StaffSize
+		staffsize = game.Data.HistoricalUnitObj(histnr).StaffSize
 
 		If game.Data.UnitObj(unr).Historical > -1 Then
-			If game.Data.HistoricalUnitObj(sftype).StaffSize > 0 Then
-				If totalstaffneeded > game.Data.HistoricalUnitObj(sftype).StaffSize Then
-					combatmod = game.Data.HistoricalUnitObj(sftype).CombatMod * Min(1, game.Data.HistoricalUnitObj(sftype).StaffSize / totalstaffneeded)
+			If game.Data.HistoricalUnitObj(histnr).StaffSize > 0 Then
+				If totalstaffneeded > game.Data.HistoricalUnitObj(histnr).StaffSize Then
+					combatmod = game.Data.HistoricalUnitObj(histnr).CombatMod * Min(1, game.Data.HistoricalUnitObj(histnr).StaffSize / totalstaffneeded)
 				Else
-					combatmod = game.Data.HistoricalUnitObj(sftype).CombatMod
+					combatmod = game.Data.HistoricalUnitObj(histnr).CombatMod
 				End If
 			End If
 		End If
@@ -527,7 +527,7 @@ Partial Public Class HandyFunctionsclass
 	Function GetStaffMoraleMod(ByVal unr As Integer) As Single
 		Dim c As Integer, TotalStaff As Integer, PtsAdded As Integer
 		Dim Ratio As Single
-		Dim sftype As Integer
+		Dim histnr As Integer
 
 		If unr = -1 Then Return Nothing
 		If game.Data.UnitObj(unr).SFCount > -1 Then
@@ -538,15 +538,15 @@ Partial Public Class HandyFunctionsclass
 		End If
 		If TotalStaff > 0 Then Ratio = PtsAdded / TotalStaff Else Ratio = 0
 
-		sftype = game.Data.UnitObj(unr).Historical
-		If sftype > -1 Then
-			If game.Data.HistoricalUnitObj(sftype).StaffSize > 0 Then
+		histnr = game.Data.UnitObj(unr).Historical
+		If histnr > -1 Then
+			If game.Data.HistoricalUnitObj(histnr).StaffSize > 0 Then
 
-				If GetGroupPowerPoints(unr) > game.Data.HistoricalUnitObj(sftype).StaffSize Then
+				If GetGroupPowerPoints(unr) > game.Data.HistoricalUnitObj(histnr).StaffSize Then
 					' Same dilution as GetStaffCombatMod, applied to MoraleMod.
-					Ratio *= (100 + (game.Data.HistoricalUnitObj(sftype).MoraleMod * (game.Data.HistoricalUnitObj(sftype).StaffSize / GetGroupPowerPoints(unr)))) / 100
+					Ratio *= (100 + (game.Data.HistoricalUnitObj(histnr).MoraleMod * (game.Data.HistoricalUnitObj(histnr).StaffSize / GetGroupPowerPoints(unr)))) / 100
 				Else
-					Ratio *= (100 + game.Data.HistoricalUnitObj(sftype).MoraleMod) / 100
+					Ratio *= (100 + game.Data.HistoricalUnitObj(histnr).MoraleMod) / 100
 				End If
 			End If
 		End If
