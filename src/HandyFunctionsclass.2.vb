@@ -492,8 +492,8 @@ Partial Public Class HandyFunctionsclass
         'get the regime of the first unit in the hex
         With game.data
             If .MapObj(map).HexObj(x, y).UnitCounter < 0 Then Return -1 'not on that hex
-            Dim strongestunit_ As Integer = .MapObj(map).HexObj(x, y).UnitList(0)
-            Return .UnitObj(strongestunit_).Regime
+            Dim firstunit As Integer = .MapObj(map).HexObj(x, y).UnitList(0)
+            Return .UnitObj(firstunit).Regime
         End With
     End Function
 
