@@ -1383,28 +1383,28 @@ NextSubPart:
 
                         If temp = MapId Then
 
-                            Dim tempselx As Coordinate
-                            tempselx = SubPartList(i).ClickMap(x - SubPartX(i), y - SubPartY(i))
-                            If tempselx.onmap = True Then
+                            Dim overhex As Coordinate
+                            overhex = SubPartList(i).ClickMap(x - SubPartX(i), y - SubPartY(i))
+                            If overhex.onmap = True Then
                                 ' The hovered hex is stored for the move-cost readout and other
                                 ' users of MouseOverX and MouseOverY.
-                                game.EditObj.MouseOverX = tempselx.x
-                                game.EditObj.MouseOverY = tempselx.y
+                                game.EditObj.MouseOverX = overhex.x
+                                game.EditObj.MouseOverY = overhex.y
 
                                 If game.EditObj.OrderType = 0 Then
                                     If Not game.EditObj.LayerSupplyOn Then
-                                        Dim thisname As String = game.HandyFunctionsObj.GetHexName(tempselx.x, tempselx.y, tempselx.map)
-                                        thisname = thisname & "(" & Trim(Str(tempselx.x)) & "," & Trim(Str(tempselx.y)) & ")"
-                                        If game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).Regime = -1 Then
+                                        Dim thisname As String = game.HandyFunctionsObj.GetHexName(overhex.x, overhex.y, overhex.map)
+                                        thisname = thisname & "(" & Trim(Str(overhex.x)) & "," & Trim(Str(overhex.y)) & ")"
+                                        If game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).Regime = -1 Then
                                             thisname = thisname & " - Unoccupied Territory"
                                         Else
-                                            thisname = thisname & " - " & game.Data.RegimeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).Regime).Name
+                                            thisname = thisname & " - " & game.Data.RegimeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).Regime).Name
                                         End If
 
                                         'AREA of effect
                                         If game.EditObj.HideAS = False And game.Data.Round > 0 Then
-                                            tx = tempselx.x
-                                            ty = tempselx.y
+                                            tx = overhex.x
+                                            ty = overhex.y
                                             If game.Data.MapObj(game.EditObj.MapSelected).HexObj(tx, ty).SupplyLost(game.Data.Turn) > 0 Then
                                                 bx = game.Data.MapObj(game.EditObj.MapSelected).HexObj(tx, ty).SupplyLost(game.Data.Turn)
                                                 thisname = thisname & ", SupplyLost = " & Trim(Str(bx))
@@ -1437,7 +1437,7 @@ NextSubPart:
                                         End If
                                         game.EditObj.CurrentDescript = thisname
                                     Else
-                                        Dim thisname As String = Trim(Str(game.EditObj.TempSup(tempselx.map).Value(tempselx.x, tempselx.y))) & "ap/"
+                                        Dim thisname As String = Trim(Str(game.EditObj.TempSup(overhex.map).Value(overhex.x, overhex.y))) & "ap/"
                                         thisname += Trim(Str(game.Data.RuleVar(3)))
                                         Dim myname As String = ""
                                         ' The thresholds are tested in ascending order and the
@@ -1445,11 +1445,11 @@ NextSubPart:
                                         ' RuleVar(51) <= RuleVar(52) <= RuleVar(53) <= RuleVar(3).
                                         ' Example: with 10, 20, 30 and 40, a cost of 25 shows "50%
                                         ' supply penalty".
-                                        If game.EditObj.TempSup(tempselx.map).Value(tempselx.x, tempselx.y) > game.Data.RuleVar(51) Then myname = ", 25% supply penalty"
-                                        If game.EditObj.TempSup(tempselx.map).Value(tempselx.x, tempselx.y) > game.Data.RuleVar(52) Then myname = ", 50% supply penalty"
-                                        If game.EditObj.TempSup(tempselx.map).Value(tempselx.x, tempselx.y) > game.Data.RuleVar(53) Then myname = ", 75% supply penalty"
-                                        If game.EditObj.TempSup(tempselx.map).Value(tempselx.x, tempselx.y) > game.Data.RuleVar(3) Then myname = ", No supply"
-                                        If game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).IsSea = True Then
+                                        If game.EditObj.TempSup(overhex.map).Value(overhex.x, overhex.y) > game.Data.RuleVar(51) Then myname = ", 25% supply penalty"
+                                        If game.EditObj.TempSup(overhex.map).Value(overhex.x, overhex.y) > game.Data.RuleVar(52) Then myname = ", 50% supply penalty"
+                                        If game.EditObj.TempSup(overhex.map).Value(overhex.x, overhex.y) > game.Data.RuleVar(53) Then myname = ", 75% supply penalty"
+                                        If game.EditObj.TempSup(overhex.map).Value(overhex.x, overhex.y) > game.Data.RuleVar(3) Then myname = ", No supply"
+                                        If game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).IsSea = True Then
                                             thisname = "Sea."
                                             myname = ""
                                         End If
@@ -1457,8 +1457,8 @@ NextSubPart:
                                         game.EditObj.CurrentDescript = thisname & myname
 
                                         'AREA of effect
-                                        tx = tempselx.x
-                                        ty = tempselx.y
+                                        tx = overhex.x
+                                        ty = overhex.y
                                         If game.Data.Round > 0 Then
                                             If game.Data.MapObj(game.EditObj.MapSelected).HexObj(tx, ty).SupplyLost(game.Data.Turn) > 0 Then
                                                 bx = game.Data.MapObj(game.EditObj.MapSelected).HexObj(tx, ty).SupplyLost(game.Data.Turn)
@@ -1485,7 +1485,7 @@ NextSubPart:
                                         ' The shroud test runs after the description is built and
                                         ' replaces all of it, so unseen hexes show no name, owner
                                         ' or supply data.
-                                        If game.Data.ShrowdOn And game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).SeeNow(game.Data.Turn) < 1 Then
+                                        If game.Data.ShrowdOn And game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).SeeNow(game.Data.Turn) < 1 Then
                                             game.EditObj.CurrentDescript = "Shrouded..."
                                         End If
                                     End If
@@ -1514,7 +1514,7 @@ NextSubPart:
                                     ' ordering hex.
                                     Dim thisname As String = "To far away."
 
-                                    tempfacing = game.HandyFunctionsObj.HexFacing(game.EditObj.OrderX, game.EditObj.OrderY, game.EditObj.OrderMap, tempselx.x, tempselx.y, tempselx.map)
+                                    tempfacing = game.HandyFunctionsObj.HexFacing(game.EditObj.OrderX, game.EditObj.OrderY, game.EditObj.OrderMap, overhex.x, overhex.y, overhex.map)
                                     ' Unlike the other facing checks, this one tests > 0.
                                     ' tempfacing is then made 0-based to index the river and
                                     ' bridge arrays.
@@ -1558,14 +1558,14 @@ NextSubPart:
                                     ' ordering hex.
                                     Dim thisname As String = "To far away."
 
-                                    tempfacing = game.HandyFunctionsObj.HexFacing(game.EditObj.OrderX, game.EditObj.OrderY, game.EditObj.OrderMap, tempselx.x, tempselx.y, tempselx.map)
+                                    tempfacing = game.HandyFunctionsObj.HexFacing(game.EditObj.OrderX, game.EditObj.OrderY, game.EditObj.OrderMap, overhex.x, overhex.y, overhex.map)
                                     If tempfacing > -1 Then
 
                                         Dim tcoord As Coordinate
                                         ' For this preview the AP cost comes back in tcoord.x. The
                                         ' bridge or road is offered only if that cost fits in the
                                         ' unit's lowest AP.
-                                        tcoord = game.HandyFunctionsObj.MoveApCostPreview(game.EditObj.OrderUnit, game.EditObj.OrderX, game.EditObj.OrderY, game.EditObj.OrderMap, tempselx.x, tempselx.y, tempselx.map, False, False, False, False, False, False, False, False, -1, 0, 0)
+                                        tcoord = game.HandyFunctionsObj.MoveApCostPreview(game.EditObj.OrderUnit, game.EditObj.OrderX, game.EditObj.OrderY, game.EditObj.OrderMap, overhex.x, overhex.y, overhex.map, False, False, False, False, False, False, False, False, -1, 0, 0)
                                         If tcoord.x <= game.HandyFunctionsObj.GetLowestAp(game.EditObj.OrderUnit, False) Then
                                             tempfacing = tempfacing - 1
                                             ' With RuleVar(32) = -1 only bridges are considered.
@@ -1581,10 +1581,10 @@ NextSubPart:
                                                         ' BridgeObj(0).EPCost x target landscape
                                                         ' RoadCostModifier. Example: 1.5 x 10 x 2 = 30 EP,
                                                         ' and the unit needs at least 30 EP.
-                                                        If (game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier * game.Data.BridgeObj(0).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).RoadCostModifier) <= game.HandyFunctionsObj.GetUnitEP(game.EditObj.OrderUnit) Then
-                                                            thisname = "Bridge Cost: " & Str(game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier * game.Data.BridgeObj(0).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).RoadCostModifier) & " EP"
+                                                        If (game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier * game.Data.BridgeObj(0).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).RoadCostModifier) <= game.HandyFunctionsObj.GetUnitEP(game.EditObj.OrderUnit) Then
+                                                            thisname = "Bridge Cost: " & Str(game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier * game.Data.BridgeObj(0).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).RoadCostModifier) & " EP"
                                                         Else
-                                                            thisname = "Not enough EP. Bridge Cost: " & Str(game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier * game.Data.BridgeObj(0).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).RoadCostModifier) & " EP"
+                                                            thisname = "Not enough EP. Bridge Cost: " & Str(game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier * game.Data.BridgeObj(0).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).RoadCostModifier) & " EP"
                                                         End If
                                                     Else
                                                         thisname = "Not enough resources to build bridge."
@@ -1596,18 +1596,18 @@ NextSubPart:
                                             Else
                                                 If game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing) > -1 And Not game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).Bridge(tempfacing) Then
                                                     If game.Data.RuleVar(822) = -1 Or game.Data.RegimeObj(game.Data.Turn).RegimeSlot(Math.Max(0, game.Data.RuleVar(822))) >= game.Data.RuleVar(825) Then
-                                                        If (game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier * game.Data.BridgeObj(0).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).RoadCostModifier) <= game.HandyFunctionsObj.GetUnitEP(game.EditObj.OrderUnit) Then
-                                                            thisname = "Bridge Cost: " & Str(game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier * game.Data.BridgeObj(0).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).RoadCostModifier) & " EP"
+                                                        If (game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier * game.Data.BridgeObj(0).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).RoadCostModifier) <= game.HandyFunctionsObj.GetUnitEP(game.EditObj.OrderUnit) Then
+                                                            thisname = "Bridge Cost: " & Str(game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier * game.Data.BridgeObj(0).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).RoadCostModifier) & " EP"
                                                             If game.Data.RuleVar(822) > -1 Then thisname &= ". " & Str(game.Data.RuleVar(823) + game.Data.RuleVar(825)) & "x " & game.Data.RegimeSlotName(game.Data.RuleVar(822))
                                                         Else
-                                                            thisname = "Not enough EP. Bridge Cost: " & Str(game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier * game.Data.BridgeObj(0).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).RoadCostModifier) & " EP"
+                                                            thisname = "Not enough EP. Bridge Cost: " & Str(game.Data.RiverTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RiverType(tempfacing)).BridgeCostModifier * game.Data.BridgeObj(0).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).RoadCostModifier) & " EP"
                                                         End If
                                                     Else
                                                         thisname = "Not enough resources to build bridge."
                                                         If game.Data.RuleVar(822) > -1 Then thisname &= ". " & Str(game.Data.RuleVar(823) + game.Data.RuleVar(825)) & "x " & game.Data.RegimeSlotName(game.Data.RuleVar(822))
                                                     End If
                                                 Else
-                                                    If Not game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).CanBuildRoad Then
+                                                    If Not game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).CanBuildRoad Then
                                                         thisname = "You are not allowed to build roads on this landscape type"
                                                     Else
                                                         ' An edge without a road is priced with road type
@@ -1619,11 +1619,11 @@ NextSubPart:
                                                             If game.Data.RuleVar(822) = -1 Or game.Data.RegimeObj(game.Data.Turn).RegimeSlot(Math.Max(0, game.Data.RuleVar(822))) >= game.Data.RuleVar(823) Then
                                                                 ' Road EP cost = road type EPCost x target landscape
                                                                 ' RoadCostModifier. Example: 5 x 2 = 10 EP.
-                                                                If (game.Data.RoadTypeObj(game.Data.RuleVar(32)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).RoadCostModifier) <= game.HandyFunctionsObj.GetUnitEP(game.EditObj.OrderUnit) Then
-                                                                    thisname = "Road Cost: " & Str(game.Data.RoadTypeObj(game.Data.RuleVar(32)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).RoadCostModifier) & " EP"
+                                                                If (game.Data.RoadTypeObj(game.Data.RuleVar(32)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).RoadCostModifier) <= game.HandyFunctionsObj.GetUnitEP(game.EditObj.OrderUnit) Then
+                                                                    thisname = "Road Cost: " & Str(game.Data.RoadTypeObj(game.Data.RuleVar(32)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).RoadCostModifier) & " EP"
                                                                     If game.Data.RuleVar(822) > -1 Then thisname &= ". " & Str(game.Data.RuleVar(823)) & "x " & game.Data.RegimeSlotName(game.Data.RuleVar(822))
                                                                 Else
-                                                                    thisname = "Not enough EP. Road Cost: " & Str(game.Data.RoadTypeObj(game.Data.RuleVar(32)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).RoadCostModifier) & " EP"
+                                                                    thisname = "Not enough EP. Road Cost: " & Str(game.Data.RoadTypeObj(game.Data.RuleVar(32)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).RoadCostModifier) & " EP"
                                                                 End If
                                                             Else
                                                                 thisname = "Not enough resources to construct road."
@@ -1632,11 +1632,11 @@ NextSubPart:
                                                         Else
                                                             If game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.OrderX, game.EditObj.OrderY).RoadType(tempfacing) = game.Data.RuleVar(821) Then
                                                                 If game.Data.RuleVar(822) = -1 Or game.Data.RegimeObj(game.Data.Turn).RegimeSlot(Math.Max(0, game.Data.RuleVar(822))) >= game.Data.RuleVar(824) Then
-                                                                    If (game.Data.RoadTypeObj(game.Data.RuleVar(821)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).RoadCostModifier) <= game.HandyFunctionsObj.GetUnitEP(game.EditObj.OrderUnit) Then
-                                                                        thisname = "Road Cost: " & Str(game.Data.RoadTypeObj(game.Data.RuleVar(821)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).RoadCostModifier) & " EP"
+                                                                    If (game.Data.RoadTypeObj(game.Data.RuleVar(821)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).RoadCostModifier) <= game.HandyFunctionsObj.GetUnitEP(game.EditObj.OrderUnit) Then
+                                                                        thisname = "Road Cost: " & Str(game.Data.RoadTypeObj(game.Data.RuleVar(821)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).RoadCostModifier) & " EP"
                                                                         If game.Data.RuleVar(822) > -1 Then thisname &= ". " & Str(game.Data.RuleVar(823)) & "x " & game.Data.RegimeSlotName(game.Data.RuleVar(822))
                                                                     Else
-                                                                        thisname = "Not enough EP. Road Cost: " & Str(game.Data.RoadTypeObj(game.Data.RuleVar(821)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(tempselx.x, tempselx.y).LandscapeType).RoadCostModifier) & " EP"
+                                                                        thisname = "Not enough EP. Road Cost: " & Str(game.Data.RoadTypeObj(game.Data.RuleVar(821)).EPCost * game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(overhex.x, overhex.y).LandscapeType).RoadCostModifier) & " EP"
                                                                     End If
                                                                 Else
                                                                     thisname = "Not enough resources to construct road."
