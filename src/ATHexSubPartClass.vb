@@ -199,10 +199,10 @@ Public Class ATHexSubPartClass
                         If midline < 4 Then midline = 4
                         If c < midline Then
                             yadd = 2
-                            xadd = CInt(2 + nocounter * ustride)
+                            xadd = 2 + nocounter * ustride
                         Else
-                            yadd = CInt(2 + 39)
-                            xadd = CInt(2 + (nocounter - midline) * ustride)
+                            yadd = 2 + 39
+                            xadd = 2 + (nocounter - midline) * ustride
                         End If
 
 
@@ -237,7 +237,7 @@ Public Class ATHexSubPartClass
                         ' x is 2, 41, 80.
                         ustride = CInt(170 / (Game.Data.MapObj(Game.EditObj.MapSelected).HexObj(x, y).UnitCounter + 1))
                         If ustride > 39 Then ustride = 39 'thin out unit symbolds so they dont stack too tightly
-                        xadd = CInt(2 + c * ustride)
+                        xadd = 2 + c * ustride
 
                         Game.CustomBitmapObj.DrawUnit(tu, True, ZG, xadd, yadd)
 
@@ -261,7 +261,7 @@ Public Class ATHexSubPartClass
                         yadd = 2 + 39
                         ustride = CInt(170 / (Game.EditObj.TempUnitList.counter + 1))
                         If ustride > 37 Then ustride = 37 'thin out unit symbolds so they dont stack too tightly
-                        xadd = CInt(2 + c * ustride)
+                        xadd = 2 + c * ustride
 
                         Game.CustomBitmapObj.DrawUnit(tu, True, ZG, xadd, yadd)
 
