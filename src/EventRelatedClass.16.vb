@@ -26,7 +26,7 @@ Partial Public Class EventRelatedClass
                 If dat2 = -1 Or game.data.SFTypeObj(i).UnitGroup = dat2 Then
                     For j = 0 To 99
                         If j = dat3 Or dat3 = -1 Then
-                            game.data.SFTypeObj(i).AttackArt(j) = CInt(game.data.SFTypeObj(i).AttackArt(j)) * (dat4 / 100)
+                            game.data.SFTypeObj(i).AttackArt(j) = game.data.SFTypeObj(i).AttackArt(j) * (dat4 / 100)
                             game.data.SFTypeObj(i).AttackPower(j) = game.data.SFTypeObj(i).AttackPower(j) * (dat4 / 100)
                             game.data.SFTypeObj(i).AttackPowerDef(j) = game.data.SFTypeObj(i).AttackPowerDef(j) * (dat4 / 100)
                         End If
