@@ -114,7 +114,7 @@ Partial Public Class EventRelatedClass
                 ' unit whose running total plus one reaches it wins. Example: weights 10 and 30
                 ' give a total of 40; a roll of 25 fails at 10 + 1 and picks the second unit at 40
                 ' + 1.
-                sum = CInt(CSng(Rnd() * sum))
+                sum = CInt(Rnd() * sum)
                 it = -1
                 su = 0
                 For k = 0 To locgroup.Counter
@@ -176,7 +176,7 @@ Partial Public Class EventRelatedClass
                             End If
                         Next k
                         If sum > 0 Then
-                            sum = CInt(CSng(Rnd() * sum))
+                            sum = CInt(Rnd() * sum)
                             it = -1
                             su = 0
                             For k = 0 To locgroup.Counter
