@@ -869,8 +869,7 @@ Partial Public Class EventRelatedClass
         If y = 0 Then y = 1
         ' CInt rounds halves to the even integer: 1 of 3 gives 33, and 1 of 8 gives 12.5 and so
         ' 12.
-        Dim perc As Integer = CInt((x * 100) / y)
-        Return (perc)
+        Return (CInt((x * 100) / y))
 
     End Function
     Function CheckLocCounter(ByVal x As Integer, ByVal y As Integer, ByVal dat As Integer, ByVal y2 As Integer) As Integer
