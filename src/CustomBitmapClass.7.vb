@@ -11,10 +11,10 @@ Partial Public Class CustomBitmapClass
     Function DrawHistoryForce(ByVal regnr As Integer, ByVal force As Integer, ByVal sftype As Integer) As System.Drawing.Bitmap
 
 
-        Dim tx1, tx3 As Integer
-        Dim tx2, ty2, ty1 As Single
+        Dim tx1, outlineRed As Integer
+        Dim sideRed, sideGreen, sideBlue As Single
         Dim sizeof As New SizeF
-        Dim ty3, ty4 As Integer
+        Dim outlineGreen, outlineBlue As Integer
         Dim c As Integer
         Dim forcenr As Integer
         Dim csymbols(0) As Integer
@@ -73,18 +73,18 @@ Partial Public Class CustomBitmapClass
                         g2.Transform = m
                     End If
                     If game.Data.SFTypeObj(sftype).SymbolOverrule = True Then
-                        tx2 = 1
-                        ty2 = 1
-                        ty1 = 1
+                        sideRed = 1
+                        sideGreen = 1
+                        sideBlue = 1
                     Else
 
                         ' Each colour is scaled to 0 up to just under 1 and passed as an offset
                         ' from -1. For example, Red2 = 128 gives -0.5.
-                        tx2 = game.Data.RegimeObj(regnr).Red2 / 256
-                        ty2 = game.Data.RegimeObj(regnr).Green2 / 256
-                        ty1 = game.Data.RegimeObj(regnr).Blue2 / 256
+                        sideRed = game.Data.RegimeObj(regnr).Red2 / 256
+                        sideGreen = game.Data.RegimeObj(regnr).Green2 / 256
+                        sideBlue = game.Data.RegimeObj(regnr).Blue2 / 256
                     End If
-                    DrawMod.Draw(g2, BitmapStore.GetBitmap(c, 0), -3, 0, -1 + tx2, -1 + ty2, -1 + ty1, 1)
+                    DrawMod.Draw(g2, BitmapStore.GetBitmap(c, 0), -3, 0, -1 + sideRed, -1 + sideGreen, -1 + sideBlue, 1)
                     ' Resets the transform so the number below is not mirrored.
                     g2.ResetTransform()
                 Else
@@ -93,23 +93,23 @@ Partial Public Class CustomBitmapClass
             End If
             If force > -1 Then
                 If regnr > -1 Then
-                    tx2 = game.Data.RegimeObj(regnr).Red2
-                    ty2 = game.Data.RegimeObj(regnr).Green2
-                    ty1 = game.Data.RegimeObj(regnr).Blue2
+                    sideRed = game.Data.RegimeObj(regnr).Red2
+                    sideGreen = game.Data.RegimeObj(regnr).Green2
+                    sideBlue = game.Data.RegimeObj(regnr).Blue2
                 Else
-                    tx2 = 255
-                    ty2 = 255
-                    ty1 = 255
+                    sideRed = 255
+                    sideGreen = 255
+                    sideBlue = 255
                 End If
-                tx3 = 0
-                ty4 = 0
-                ty3 = 0
+                outlineRed = 0
+                outlineBlue = 0
+                outlineGreen = 0
                 ' The outline is white when all three side colours are below 128, and black
                 ' otherwise.
-                If tx2 < 128 And ty2 < 128 And ty1 < 128 Then
-                    tx3 = 255
-                    ty4 = 255
-                    ty3 = 255
+                If sideRed < 128 And sideGreen < 128 And sideBlue < 128 Then
+                    outlineRed = 255
+                    outlineBlue = 255
+                    outlineGreen = 255
                 End If
                 If force > 9999 Then
                     force = 9999
@@ -122,31 +122,31 @@ Partial Public Class CustomBitmapClass
                 tx1 = CInt(18 - sizeof.Width / 2)
                 ' Four copies are shifted one pixel left, right, up and down to form the outline,
                 ' then the side colour is drawn on top.
-                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1 - 1, 23, Color.FromArgb(255, tx3, ty3, ty4))
-                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1 + 1, 23, Color.FromArgb(255, tx3, ty3, ty4))
-                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1, 22, Color.FromArgb(255, tx3, ty3, ty4))
-                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1, 24, Color.FromArgb(255, tx3, ty3, ty4))
-                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1, 23, Color.FromArgb(255, CInt(tx2), CInt(ty2), CInt(ty1)))
+                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1 - 1, 23, Color.FromArgb(255, outlineRed, outlineGreen, outlineBlue))
+                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1 + 1, 23, Color.FromArgb(255, outlineRed, outlineGreen, outlineBlue))
+                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1, 22, Color.FromArgb(255, outlineRed, outlineGreen, outlineBlue))
+                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1, 24, Color.FromArgb(255, outlineRed, outlineGreen, outlineBlue))
+                DrawMod.DrawTextColoured(g2, Trim(Str(forcenr)), numfont, tx1, 23, Color.FromArgb(255, CInt(sideRed), CInt(sideGreen), CInt(sideBlue)))
                 numfont.Dispose()
             End If
         Else
 
             If regnr > -1 Then
-                tx2 = game.Data.RegimeObj(regnr).Red2
-                ty2 = game.Data.RegimeObj(regnr).Green2
-                ty1 = game.Data.RegimeObj(regnr).Blue2
-                tx3 = 0
-                ty4 = 0
-                ty3 = 0
-                If tx2 < 128 And ty2 < 128 And ty1 < 128 Then
-                    tx3 = 255
-                    ty4 = 255
-                    ty3 = 255
+                sideRed = game.Data.RegimeObj(regnr).Red2
+                sideGreen = game.Data.RegimeObj(regnr).Green2
+                sideBlue = game.Data.RegimeObj(regnr).Blue2
+                outlineRed = 0
+                outlineBlue = 0
+                outlineGreen = 0
+                If sideRed < 128 And sideGreen < 128 And sideBlue < 128 Then
+                    outlineRed = 255
+                    outlineBlue = 255
+                    outlineGreen = 255
                 End If
             Else
-                tx2 = 255
-                ty2 = 255
-                ty1 = 255
+                sideRed = 255
+                sideGreen = 255
+                sideBlue = 255
             End If
         End If
 
