@@ -23,21 +23,21 @@ Partial Public Class CustomBitmapClass
         pic.SetResolution(DPIx, DPIy)
         Dim g As Graphics = Graphics.FromImage(pic)
 
-        Dim cp5bGold As Color
+        Dim titleColor As Color
         ' Every scheme currently yields white. The branches are kept so each scheme can get its
         ' own title colour.
         If game.Data.ActionCardObj(nr).ColorScheme <= 0 Then 'blue
-            cp5bGold = Color.White
+            titleColor = Color.White
         ElseIf game.Data.ActionCardObj(nr).ColorScheme = 1 Then
-            cp5bGold = Color.White
+            titleColor = Color.White
         ElseIf game.Data.ActionCardObj(nr).ColorScheme = 2 Then
-            cp5bGold = Color.White
+            titleColor = Color.White
         ElseIf game.Data.ActionCardObj(nr).ColorScheme = 3 Then
-            cp5bGold = Color.White
+            titleColor = Color.White
         ElseIf game.Data.ActionCardObj(nr).ColorScheme = 4 Then
-            cp5bGold = Color.White
+            titleColor = Color.White
         Else
-            cp5bGold = Color.White
+            titleColor = Color.White
         End If
 
         If size = 1 Then
@@ -277,7 +277,7 @@ Partial Public Class CustomBitmapClass
             TextSize = g.MeasureString(txtH, game.BradatroFont16)
             ' This centres the title on x=92, e.g. a width of 60 gives 4+88-30 = 62.
             Dim PlusX As Integer = CInt(4 + (88 - (TextSize.Width / 2)))
-            DrawTextColouredBradatro(g, txtH, game.BradatroFont16, PlusX, 13, cp5bGold, False)
+            DrawTextColouredBradatro(g, txtH, game.BradatroFont16, PlusX, 13, titleColor, False)
 
             'pp cost
             txtH = Trim(Str(game.Data.ActionCardObj(nr).PPCost))
@@ -319,7 +319,7 @@ Partial Public Class CustomBitmapClass
             TextSize = g.MeasureString(txtH, game.BradatroFont5)
             ' This centres the title on x=49.
             Dim PlusX As Integer = CInt(3 + (46 - (TextSize.Width / 2)))
-            DrawTextColouredBradatro(g, txtH, game.BradatroFont5, PlusX, 6, cp5bGold, False)
+            DrawTextColouredBradatro(g, txtH, game.BradatroFont5, PlusX, 6, titleColor, False)
 
             'pp cost
             txtH = Trim(Str(game.Data.ActionCardObj(nr).PPCost))
@@ -354,7 +354,7 @@ Partial Public Class CustomBitmapClass
             ' These dark bars sit behind the percentage text drawn below.
             DrawBlock(g, 3, 25, 25, 1, 0, 0, 0, 195)
             DrawBlock(g, 3, 29, 18, 1, 0, 0, 0, 185)
-            DrawBlock(g, 3, 3, 16, 1, cp5bGold.R, cp5bGold.G, cp5bGold.B, 200)
+            DrawBlock(g, 3, 3, 16, 1, titleColor.R, titleColor.G, titleColor.B, 200)
             If Percent > 0 Then DrawTextColoured(g, Trim(Str(Percent)) & "%", game.BradatroFont9, 3, 31, Color.Black)
 
             If Shaded = True Then
