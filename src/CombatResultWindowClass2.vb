@@ -666,9 +666,9 @@ Public Class CombatResultWindowClass2
 
         Dim tempstring As String
         Dim counter As Integer
-        Dim business As Integer
+        Dim secondOffset As Integer
         Dim widthsum As Integer
-        Dim lah As Integer
+        Dim centreOffset As Integer
 
         ' Two styles: plain boxed numbers when CombatNumbers is set, otherwise pips whose sizes
         ' encode the counts.
@@ -679,7 +679,7 @@ Public Class CombatResultWindowClass2
             SizeF = New SizeF
 
             'numbers
-            business = 0
+            secondOffset = 0
 
             If qty1 > 0 Then
                 tempstring = Trim(Str(qty1))
@@ -697,9 +697,9 @@ Public Class CombatResultWindowClass2
 
             ' Centres the numbers in a 20-pixel slot: a combined width of 12 gives an offset of 4.
             ' Wider text is not shifted.
-            If widthsum < 20 Then lah = (20 - widthsum) / 2
+            If widthsum < 20 Then centreOffset = (20 - widthsum) / 2
 
-            x += lah
+            x += centreOffset
 
 
             If qty1 > 0 Then
@@ -709,15 +709,15 @@ Public Class CombatResultWindowClass2
                 DrawMod.DrawRectangle(g, x - 1, y - 1, SizeF.Width + 1, SizeF.Height + 0, col1.R, col1.G, col1.B, col1.A)
                 ' The second number starts 2 pixels past the first one's width, leaving room for
                 ' both boxes.
-                business += 2 + SizeF.Width
+                secondOffset += 2 + SizeF.Width
             End If
 
 
             If qty2 > 0 Then
                 tempstring = Trim(Str(qty2))
                 SizeF = g.MeasureString(tempstring, game.BradatroFont11)
-                DrawMod.DrawTextColouredBradatro(g, tempstring, game.BradatroFont11, x + business, y, col2)
-                DrawMod.DrawRectangle(g, x + business - 1, y - 1, SizeF.Width + 1, SizeF.Height + 0, col2.R, col2.G, col2.B, col2.A)
+                DrawMod.DrawTextColouredBradatro(g, tempstring, game.BradatroFont11, x + secondOffset, y, col2)
+                DrawMod.DrawRectangle(g, x + secondOffset - 1, y - 1, SizeF.Width + 1, SizeF.Height + 0, col2.R, col2.G, col2.B, col2.A)
             End If
         Else
 
