@@ -65,7 +65,7 @@ Partial Public Class CustomBitmapClass
         Dim tfont As Font
         Dim done As Boolean
         Dim ttext3 As String
-        Dim hilfe As String
+        Dim tagText As String
         Dim startpos As Integer
         Dim length2 As Integer
         Dim tz As String
@@ -153,13 +153,13 @@ Partial Public Class CustomBitmapClass
         ' Tries fonts from largest to smallest until the title is under 200 pixels wide.
         ' PridaniaFont3 is used unmeasured, so a very long title can still exceed that width.
         If small = False Then
-            Dim zhilf As New SizeF
-            zhilf = g.MeasureString(game.Data.ActionCardObj(nr).Title, game.PridaniaFont1)
-            If zhilf.Width < 200 Then
+            Dim titleSize As New SizeF
+            titleSize = g.MeasureString(game.Data.ActionCardObj(nr).Title, game.PridaniaFont1)
+            If titleSize.Width < 200 Then
                 DrawTextPridania2(g, game.Data.ActionCardObj(nr).Title, game.PridaniaFont1, 21, 30, game.PridaniaColor2, game.PridaniaColor2Shade)
             Else
-                zhilf = g.MeasureString(game.Data.ActionCardObj(nr).Title, game.PridaniaFont2)
-                If zhilf.Width < 200 Then
+                titleSize = g.MeasureString(game.Data.ActionCardObj(nr).Title, game.PridaniaFont2)
+                If titleSize.Width < 200 Then
                     DrawTextPridania2(g, game.Data.ActionCardObj(nr).Title, game.PridaniaFont2, 21, 30, game.PridaniaColor2, game.PridaniaColor2Shade)
                 Else
                     DrawTextPridania2(g, game.Data.ActionCardObj(nr).Title, game.PridaniaFont3, 21, 30, game.PridaniaColor2, game.PridaniaColor2Shade)
@@ -183,8 +183,8 @@ Partial Public Class CustomBitmapClass
                 If pos1 > 0 Then
                     pos2 = InStr(ttext3, "[/gamevar]")
                     If pos2 > pos1 And pos2 > 0 Then
-                        hilfe = Mid(ttext3, pos1 + Len("[gamevar]"), pos2 - (pos1 + Len("[gamevar]")))
-                        startpos = Val(hilfe)
+                        tagText = Mid(ttext3, pos1 + Len("[gamevar]"), pos2 - (pos1 + Len("[gamevar]")))
+                        startpos = Val(tagText)
                         tstring = Trim(Str(game.Data.GameSlot(startpos)))
                         ttext = Left(ttext3, pos1 - 1) & tstring & Mid(ttext3, pos2 + Len("[/gamevar]"))
                         ttext3 = ttext
@@ -195,8 +195,8 @@ Partial Public Class CustomBitmapClass
                 If pos1 > 0 Then
                     pos2 = InStr(ttext3, "[/tempvar]")
                     If pos2 > pos1 And pos2 > 0 Then
-                        hilfe = Mid(ttext3, pos1 + Len("[tempvar]"), pos2 - (pos1 + Len("[tempvar]")))
-                        startpos = Val(hilfe)
+                        tagText = Mid(ttext3, pos1 + Len("[tempvar]"), pos2 - (pos1 + Len("[tempvar]")))
+                        startpos = Val(tagText)
                         tstring = Trim(Str(game.Data.TempVar(startpos)))
                         ttext = Left(ttext3, pos1 - 1) & tstring & Mid(ttext3, pos2 + Len("[/tempvar]"))
                         ttext3 = ttext
@@ -211,12 +211,12 @@ Partial Public Class CustomBitmapClass
                 If pos1 > 0 Then
                     pos2 = InStr(ttext3, "[/regimevar]")
                     If pos2 > pos1 And pos2 > 0 Then
-                        hilfe = Mid(ttext3, pos1 + Len("[regimevar]"), pos2 - (pos1 + Len("[regimevar]")))
-                        i = InStr(hilfe, ",")
+                        tagText = Mid(ttext3, pos1 + Len("[regimevar]"), pos2 - (pos1 + Len("[regimevar]")))
+                        i = InStr(tagText, ",")
                         If i > 0 Then
-                            tstring = Left(hilfe, i - 1)
+                            tstring = Left(tagText, i - 1)
                             startpos = Val(tstring)
-                            tstring = Mid(hilfe, i + 1)
+                            tstring = Mid(tagText, i + 1)
                             length2 = Val(tstring)
                             tstring = Trim(Str(game.Data.RegimeObj(startpos).RegimeSlot(length2)))
                             ttext = Left(ttext3, pos1 - 1) & tstring & Mid(ttext3, pos2 + Len("[/regimevar]"))
@@ -235,8 +235,8 @@ Partial Public Class CustomBitmapClass
                 If pos1 > 0 Then
                     pos2 = InStr(ttext3, "[/regimename]")
                     If pos2 > pos1 And pos2 > 0 Then
-                        hilfe = Mid(ttext3, pos1 + Len("[regimename]"), pos2 - (pos1 + Len("[regimename]")))
-                        startpos = Val(hilfe)
+                        tagText = Mid(ttext3, pos1 + Len("[regimename]"), pos2 - (pos1 + Len("[regimename]")))
+                        startpos = Val(tagText)
                         tstring = game.Data.RegimeObj(startpos).Name
                         ttext = Left(ttext3, pos1 - 1) & tstring & Mid(ttext3, pos2 + Len("[/regimename]"))
                         ttext3 = ttext
@@ -247,8 +247,8 @@ Partial Public Class CustomBitmapClass
                 If pos1 > 0 Then
                     pos2 = InStr(ttext3, "[/unitname]")
                     If pos2 > pos1 And pos2 > 0 Then
-                        hilfe = Mid(ttext3, pos1 + Len("[unitname]"), pos2 - (pos1 + Len("[unitname]")))
-                        startpos = Val(hilfe)
+                        tagText = Mid(ttext3, pos1 + Len("[unitname]"), pos2 - (pos1 + Len("[unitname]")))
+                        startpos = Val(tagText)
                         tstring = game.Data.UnitObj(startpos).Name
                         ttext = Left(ttext3, pos1 - 1) & tstring & Mid(ttext3, pos2 + Len("[/unitname]"))
                         ttext3 = ttext
@@ -261,12 +261,12 @@ Partial Public Class CustomBitmapClass
                 If pos1 > 0 Then
                     pos2 = InStr(ttext3, "[/hexname]")
                     If pos2 > pos1 And pos2 > 0 Then
-                        hilfe = Mid(ttext3, pos1 + Len("[hexname]"), pos2 - (pos1 + Len("[hexname]")))
-                        i = InStr(hilfe, ",")
+                        tagText = Mid(ttext3, pos1 + Len("[hexname]"), pos2 - (pos1 + Len("[hexname]")))
+                        i = InStr(tagText, ",")
                         If i > 0 Then
-                            tstring = Left(hilfe, i - 1)
+                            tstring = Left(tagText, i - 1)
                             startpos = Val(tstring)
-                            tstring = Mid(hilfe, i + 1)
+                            tstring = Mid(tagText, i + 1)
                             length2 = Val(tstring)
                             tstring = game.HandyFunctionsObj.GetHexName(startpos, length2, 0)
                             ttext = Left(ttext3, pos1 - 1) & tstring & Mid(ttext3, pos2 + Len("[/hexname]"))
