@@ -10,7 +10,7 @@ Partial Public Class CustomBitmapClass
         Dim testcolor As Color
         Dim offsetx As Integer
         Dim offsety As Integer
-        Dim regimename As Integer
+        Dim regimenr As Integer
         Dim shrowdedhex As Boolean
         Dim mapwidth As Single
         Dim mapheight As Single
@@ -75,11 +75,11 @@ Partial Public Class CustomBitmapClass
                             If game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LandscapeType).IsSea = True Then
                                 testcolor = Color.FromArgb(255, 0, 0, 150)
                             Else
-                                regimename = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Regime
-                                If regimename = -1 Then
+                                regimenr = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Regime
+                                If regimenr = -1 Then
                                     testcolor = Color.FromArgb(255, 40, 200, 60)
                                 Else
-                                    testcolor = Color.FromArgb(255, game.Data.RegimeObj(regimename).Red, game.Data.RegimeObj(regimename).Green, game.Data.RegimeObj(regimename).Blue)
+                                    testcolor = Color.FromArgb(255, game.Data.RegimeObj(regimenr).Red, game.Data.RegimeObj(regimenr).Green, game.Data.RegimeObj(regimenr).Blue)
                                 End If
                                 ' Producing locations and VP hexes are painted black only when
                                 ' cells are at least 4 px.
@@ -92,12 +92,12 @@ Partial Public Class CustomBitmapClass
                             End If
                         Else
                             testcolor = Color.FromArgb(255, game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LandscapeType).Red, game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LandscapeType).Green, game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LandscapeType).Blue)
-                            regimename = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Regime
-                            If regimename > -1 And predrawn = False Then
+                            regimenr = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Regime
+                            If regimenr > -1 And predrawn = False Then
                                 ' Terrain and owner colours are averaged. Example: terrain
                                 ' 100,100,100 with owner 200,0,0 gives 150,50,50. A predrawn
                                 ' bitmap keeps the plain terrain colour.
-                                testcolor = Color.FromArgb(255, (testcolor.R * 0.5 + 0.5 * game.Data.RegimeObj(regimename).Red), (testcolor.G * 0.5 + 0.5 * game.Data.RegimeObj(regimename).Green), (testcolor.B * 0.5 + 0.5 * game.Data.RegimeObj(regimename).Blue))
+                                testcolor = Color.FromArgb(255, (testcolor.R * 0.5 + 0.5 * game.Data.RegimeObj(regimenr).Red), (testcolor.G * 0.5 + 0.5 * game.Data.RegimeObj(regimenr).Green), (testcolor.B * 0.5 + 0.5 * game.Data.RegimeObj(regimenr).Blue))
                             End If
                         End If
                     End If
@@ -117,8 +117,8 @@ Partial Public Class CustomBitmapClass
                             Else
                                 If game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LandscapeType).IsSea = False Then
                                     If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LastReg(attackingplayer) > -1 Then
-                                        regimename = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LastReg(attackingplayer)
-                                        testcolor = Color.FromArgb(255, game.Data.RegimeObj(regimename).Red, game.Data.RegimeObj(regimename).Green, game.Data.RegimeObj(regimename).Blue)
+                                        regimenr = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LastReg(attackingplayer)
+                                        testcolor = Color.FromArgb(255, game.Data.RegimeObj(regimenr).Red, game.Data.RegimeObj(regimenr).Green, game.Data.RegimeObj(regimenr).Blue)
                                     Else
                                         testcolor = Color.FromArgb(255, 40, 200, 60)
                                     End If
@@ -141,8 +141,8 @@ Partial Public Class CustomBitmapClass
                             If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LastLT(attackingplayer) > -1 Then
                                 If game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LandscapeType).IsSea = False Then
                                     If game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LastReg(attackingplayer) > -1 Then
-                                        regimename = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LastReg(attackingplayer)
-                                        testcolor = Color.FromArgb(200, game.Data.RegimeObj(regimename).Red, game.Data.RegimeObj(regimename).Green, game.Data.RegimeObj(regimename).Blue)
+                                        regimenr = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).LastReg(attackingplayer)
+                                        testcolor = Color.FromArgb(200, game.Data.RegimeObj(regimenr).Red, game.Data.RegimeObj(regimenr).Green, game.Data.RegimeObj(regimenr).Blue)
                                     Else
                                         testcolor = Color.FromArgb(200, 40, 200, 60)
                                     End If
@@ -176,13 +176,13 @@ Partial Public Class CustomBitmapClass
                             If hexshrow = True Then
                                 DrawMod.DrawBlock(tempgraphicsobj, posx, posy, width, height, testcolor.R, testcolor.G, testcolor.B, testcolor.A)
                             Else
-                                regimename = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Regime
-                                If regimename > -1 Then
+                                regimenr = game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).Regime
+                                If regimenr > -1 Then
                                     ' The tile is tinted with a 50/50 blend of the hex colour and
                                     ' the owner colour at half alpha. An owner colour of 0,0,0
                                     ' gets alpha 0, so its tiles stay untinted.
-                                    testcolor = Color.FromArgb(255, (testcolor.R * 0.5 + 0.5 * game.Data.RegimeObj(regimename).Red), (testcolor.G * 0.5 + 0.5 * game.Data.RegimeObj(regimename).Green), (testcolor.B * 0.5 + 0.5 * game.Data.RegimeObj(regimename).Blue))
-                                    If game.Data.RegimeObj(regimename).Red = 0 And game.Data.RegimeObj(regimename).Blue = 0 And game.Data.RegimeObj(regimename).Green = 0 Then
+                                    testcolor = Color.FromArgb(255, (testcolor.R * 0.5 + 0.5 * game.Data.RegimeObj(regimenr).Red), (testcolor.G * 0.5 + 0.5 * game.Data.RegimeObj(regimenr).Green), (testcolor.B * 0.5 + 0.5 * game.Data.RegimeObj(regimenr).Blue))
+                                    If game.Data.RegimeObj(regimenr).Red = 0 And game.Data.RegimeObj(regimenr).Blue = 0 And game.Data.RegimeObj(regimenr).Green = 0 Then
                                         DrawMod.DrawBlock(tempgraphicsobj, posx, posy, width, height, 0, 0, 0, 0)
                                     Else
                                         DrawMod.DrawBlock(tempgraphicsobj, posx, posy, width, height, testcolor.R, testcolor.G, testcolor.B, testcolor.A * 0.5)
@@ -195,7 +195,7 @@ Partial Public Class CustomBitmapClass
                                 ' The regime HQ sprite marks only currently visible, owned VP
                                 ' hexes, and only when showflag is set. VP and owner are read from
                                 ' map 0.
-                                If hexshrow = False And regimename > -1 And showflag = True And game.Data.MapObj(0).HexObj(x, y).VP > 0 And game.Data.MapObj(0).HexObj(x, y).Regime > -1 Then
+                                If hexshrow = False And regimenr > -1 And showflag = True And game.Data.MapObj(0).HexObj(x, y).VP > 0 And game.Data.MapObj(0).HexObj(x, y).Regime > -1 Then
                                     Dim temphex As Bitmap = BitmapStore.GetBitmap(game.Data.RegimeObj(game.Data.MapObj(0).HexObj(x, y).Regime).HQSpriteNr, -1)
                                     Dim tilerectsource As Rectangle = New Rectangle(4, 0, 12, 12)
                                     Dim tilerectdest As Rectangle = New Rectangle(posx, posy, width, height)
@@ -309,12 +309,12 @@ Partial Public Class CustomBitmapClass
                                     If game.HandyFunctionsObj.CanWeSeeUnit(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).UnitList(unitcounter), attackingplayer) > 0 Then drawattacking = 1 : Exit For
                                 Next
                                 If drawattacking = 1 Then
-                                    regimename = game.Data.UnitObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).UnitList(unitcounter)).Regime
+                                    regimenr = game.Data.UnitObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).UnitList(unitcounter)).Regime
                                     ' A people's RegCol, when it is 0 or more, replaces the unit's
                                     ' regime as the colour source.
                                     If (game.HandyFunctionsObj.GetUnitPeople(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).UnitList(unitcounter)) > -1) Then
                                         If game.Data.PeopleObj(game.HandyFunctionsObj.GetUnitPeople(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).UnitList(unitcounter))).RegCol > -1 Then
-                                            regimename = game.Data.PeopleObj(game.HandyFunctionsObj.GetUnitPeople(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).UnitList(unitcounter))).RegCol
+                                            regimenr = game.Data.PeopleObj(game.HandyFunctionsObj.GetUnitPeople(game.Data.MapObj(game.EditObj.MapSelected).HexObj(x, y).UnitList(unitcounter))).RegCol
                                         End If
                                     End If
 
@@ -322,15 +322,15 @@ Partial Public Class CustomBitmapClass
                                     ' The fill is the colour darkened by 50 per channel and
                                     ' clamped at 0. Example: 120,30,200 gives 70,0,150. The
                                     ' outline uses the colour doubled.
-                                    tempred = game.Data.RegimeObj(regimename).Red - 50
-                                    tempgreen = game.Data.RegimeObj(regimename).Green - 50
-                                    tempblue = game.Data.RegimeObj(regimename).Blue - 50
+                                    tempred = game.Data.RegimeObj(regimenr).Red - 50
+                                    tempgreen = game.Data.RegimeObj(regimenr).Green - 50
+                                    tempblue = game.Data.RegimeObj(regimenr).Blue - 50
                                     If tempred < 0 Then tempred = 0
                                     If tempgreen < 0 Then tempgreen = 0
                                     If tempblue < 0 Then tempblue = 0
                                     ' The unit marker covers the middle half of the cell.
                                     DrawMod.DrawBlock(tempgraphicsobj, posx + width * 0.25, posy + height * 0.25, width * 0.5, height * 0.5, tempred, tempgreen, tempblue, 255)
-                                    DrawMod.DrawRectangle(tempgraphicsobj, posx + width * 0.25, posy + height * 0.25, width * 0.5, height * 0.5, game.Data.RegimeObj(regimename).Red * 2, game.Data.RegimeObj(regimename).Green * 2, game.Data.RegimeObj(regimename).Blue * 2, 255, 1)
+                                    DrawMod.DrawRectangle(tempgraphicsobj, posx + width * 0.25, posy + height * 0.25, width * 0.5, height * 0.5, game.Data.RegimeObj(regimenr).Red * 2, game.Data.RegimeObj(regimenr).Green * 2, game.Data.RegimeObj(regimenr).Blue * 2, 255, 1)
                                 End If
                             End If
                         End If
