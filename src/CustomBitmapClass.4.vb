@@ -37,7 +37,7 @@ Partial Public Class CustomBitmapClass
         Dim yOffset As Integer
 
         Dim sf As Integer
-        Dim faction As Integer
+        Dim sftype As Integer
         Dim grp As Integer
         Dim wei As Integer
         Dim hisRed As Integer
@@ -335,18 +335,18 @@ Partial Public Class CustomBitmapClass
                         ' 0.
                         For i = 0 To game.Data.UnitObj(nr).SFCount
                             sf = game.Data.UnitObj(nr).SFList(i)
-                            faction = game.Data.SFObj(sf).Type
+                            sftype = game.Data.SFObj(sf).Type
                             Dim qty As Integer = game.Data.SFObj(sf).Qty
                             If game.Data.UnitObj(nr).X > -1 Then
-                                If faction > -1 Then
-                                    If game.Data.SFTypeObj(faction).Theater <> 1 And game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.Data.UnitObj(nr).X, game.Data.UnitObj(nr).Y).LandscapeType).IsSea = True Then
-                                        faction = -1
+                                If sftype > -1 Then
+                                    If game.Data.SFTypeObj(sftype).Theater <> 1 And game.Data.LandscapeTypeObj(game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.Data.UnitObj(nr).X, game.Data.UnitObj(nr).Y).LandscapeType).IsSea = True Then
+                                        sftype = -1
                                     End If
                                 End If
                             End If
-                            If faction > -1 Then
-                                grp = game.Data.SFTypeObj(faction).SymbolGroup
-                                wei = game.Data.SFTypeObj(faction).SymbolWeight
+                            If sftype > -1 Then
+                                grp = game.Data.SFTypeObj(sftype).SymbolGroup
+                                wei = game.Data.SFTypeObj(sftype).SymbolWeight
                                 If grp > -1 Then
                                     val(grp) = val(grp) + wei * qty
                                     If val(grp) > topval Then
@@ -371,15 +371,15 @@ Partial Public Class CustomBitmapClass
                             Next
                             For i = 0 To game.Data.UnitObj(nr).SFCount
                                 sf = game.Data.UnitObj(nr).SFList(i)
-                                faction = game.Data.SFObj(sf).Type
+                                sftype = game.Data.SFObj(sf).Type
                                 Dim qty As Integer = game.Data.SFObj(sf).Qty
-                                grp = game.Data.SFTypeObj(faction).SymbolGroup
-                                wei = game.Data.SFTypeObj(faction).SymbolWeight
+                                grp = game.Data.SFTypeObj(sftype).SymbolGroup
+                                wei = game.Data.SFTypeObj(sftype).SymbolWeight
                                 If grp = special4 Then
-                                    val(faction) = val(faction) + wei * qty
-                                    If val(faction) > topval Then
-                                        topval = val(faction)
-                                        special = faction
+                                    val(sftype) = val(sftype) + wei * qty
+                                    If val(sftype) > topval Then
+                                        topval = val(sftype)
+                                        special = sftype
                                     End If
                                 End If
                             Next
