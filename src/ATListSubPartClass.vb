@@ -280,7 +280,7 @@ Public Class ATListSubPartClass
             End If
         Next i
 
-        Dim x1 As Integer = (ListSize + 1) * ItemSize
+        Dim trackHeight As Integer = (ListSize + 1) * ItemSize
         Dim d As Single
         If ListObj.ListCount > 0 Then
             d = ListSize / ListObj.ListCount
@@ -291,9 +291,9 @@ Public Class ATListSubPartClass
             d = 1
         End If
         ' Thumb height is the visible share of the track. Example: ListSize 8 and ListCount 32
-        ' give x1 = 144 and a 36 pixel thumb. TopItem 16 puts its top at 72, plus 16 for the
-        ' header row.
-        Dim PixelsForThisListHeight As Integer = Int(x1 * d)
+        ' give trackHeight = 144 and a 36 pixel thumb. TopItem 16 puts its top at 72, plus 16 for
+        ' the header row.
+        Dim PixelsForThisListHeight As Integer = Int(trackHeight * d)
         Dim ypos As Integer
         If ListObj.ListCount > 0 Then
             d = TopItem / ListObj.ListCount
@@ -303,17 +303,17 @@ Public Class ATListSubPartClass
         If d > 1 Then
             d = 1
         End If
-        ypos = Int(x1 * d)
+        ypos = Int(trackHeight * d)
         If DoTopAndBottom = True Then
             ypos += ItemSize
         End If
 
-        If x1 < 5 Then
-            x1 = 5
+        If trackHeight < 5 Then
+            trackHeight = 5
         End If
-        ' Keeps the thumb from running past the end of the track at x1 + ItemSize.
-        If ypos + PixelsForThisListHeight > x1 + ItemSize Then
-            PixelsForThisListHeight = (x1 + ItemSize) - ypos
+        ' Keeps the thumb from running past the end of the track at trackHeight + ItemSize.
+        If ypos + PixelsForThisListHeight > trackHeight + ItemSize Then
+            PixelsForThisListHeight = (trackHeight + ItemSize) - ypos
         End If
 
         If ListSize < ListObj.ListCount Then
@@ -323,8 +323,8 @@ Public Class ATListSubPartClass
             t1 = Width - 19
             t2 = ypos + 3
             xh = ItemSize
-            Dim this As Integer
-            this = PixelsForThisListHeight - 2
+            Dim thumbHeight As Integer
+            thumbHeight = PixelsForThisListHeight - 2
 
             If DoTopAndBottom <> True Then
                 ' The LISTBACK bitmap is drawn in three slices. Its 6 pixel middle band is
@@ -338,9 +338,9 @@ Public Class ATListSubPartClass
                 DrawMod.DrawSimplePart2(graph, BitmapStore.GetBitmap(TGame.LISTBACK, 0), New Rectangle(0, 0, 20, 2), New Rectangle(Width - 19, ItemSize, 20, 2))
                 DrawMod.DrawSimplePart2(graph, BitmapStore.GetBitmap(TGame.LISTBACK, 0), New Rectangle(0, 8, 20, 2), New Rectangle(Width - 19, Height - (ItemSize + 2), 20, 2))
             End If
-            DrawMod.DrawSimplePart2(graph, BitmapStore.GetBitmap(TGame.LISTBLOCK, 0), New Rectangle(0, 2, 20, 6), New Rectangle(t1 + 1, t2, xh, this - 2))
+            DrawMod.DrawSimplePart2(graph, BitmapStore.GetBitmap(TGame.LISTBLOCK, 0), New Rectangle(0, 2, 20, 6), New Rectangle(t1 + 1, t2, xh, thumbHeight - 2))
             DrawMod.DrawSimplePart2(graph, BitmapStore.GetBitmap(TGame.LISTBLOCK, 0), New Rectangle(0, 0, 20, 2), New Rectangle(t1 + 1, t2 - 2, xh, 2))
-            DrawMod.DrawSimplePart2(graph, BitmapStore.GetBitmap(TGame.LISTBLOCK, 0), New Rectangle(0, 8, 20, 2), New Rectangle(t1 + 1, t2 + this - 2, xh, 2))
+            DrawMod.DrawSimplePart2(graph, BitmapStore.GetBitmap(TGame.LISTBLOCK, 0), New Rectangle(0, 8, 20, 2), New Rectangle(t1 + 1, t2 + thumbHeight - 2, xh, 2))
         End If
 
         If DoTopAndBottom = True Then
@@ -410,7 +410,7 @@ Public Class ATListSubPartClass
                 End If
             Else
                 clickscroll = 1
-                Dim x1 As Integer = (ListSize + 1) * ItemSize
+                Dim trackHeight As Integer = (ListSize + 1) * ItemSize
                 Dim d As Single
                 Dim ypos1 As Integer
                 If DoTopAndBottom = True Then
@@ -419,7 +419,7 @@ Public Class ATListSubPartClass
                 If ypos2 < 1 Then
                     ypos2 = 1
                 End If
-                d = ypos2 / x1
+                d = ypos2 / trackHeight
                 ' Maps the click height on the track to an item and centres the view on it.
                 ' Example: ListSize 8, ListCount 32, a 144 pixel track and a click 72 pixels down
                 ' give d = 0.5, item 16, TopItem 16 - 4 = 12. Assigning a Single to an Integer
@@ -492,7 +492,7 @@ Public Class ATListSubPartClass
         ' so the thumb keeps following the pointer when it leaves the bar sideways, as long as it
         ' stays within the item rows.
         If y > yoffset And y < ListSize + rowoffset And clickscroll = 1 Then
-            Dim x1 As Integer = (ListSize + 1) * ItemSize
+            Dim trackHeight As Integer = (ListSize + 1) * ItemSize
             Dim d As Single
             Dim ypos1 As Integer
             If DoTopAndBottom = True Then
@@ -501,7 +501,7 @@ Public Class ATListSubPartClass
             If ypos2 < 1 Then
                 ypos2 = 1
             End If
-            d = ypos2 / x1
+            d = ypos2 / trackHeight
             ypos1 = d * ListObj.ListCount
             ypos1 = ypos1 - (ListSize / 2)
             If 0 > ypos1 Then
