@@ -29,10 +29,10 @@ Public Class ButtonPartClass
         resizex = tResizeX
         resizey = tresizeY
     End Sub
-    Public Sub New(ByVal tbmpnr As Bitmap, Optional ByVal tDescript As String = "")
-        MyBase.New(tbmpnr.Width, tbmpnr.Height)
-        ' Cloned so the piece keeps its own copy, whatever the caller later does with tbmpnr.
-        OwnBitmap = DirectCast(tbmpnr.Clone(), Bitmap)
+    Public Sub New(ByVal tbmp As Bitmap, Optional ByVal tDescript As String = "")
+        MyBase.New(tbmp.Width, tbmp.Height)
+        ' Cloned so the piece keeps its own copy, whatever the caller later does with tbmp.
+        OwnBitmap = DirectCast(tbmp.Clone(), Bitmap)
         ' With overrule set, Paint and PaintOverlay draw nothing and hand back the clone
         ' unchanged.
         overrule = True
