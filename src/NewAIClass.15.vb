@@ -23,7 +23,7 @@ Partial Public Class NewAIClass
                 ' for that group to be used.
                 If game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 3 + n * 4) > 0 Then
 
-                    game.HandyFunctionsObj.MakeMovePrediction2(GetGameDataTurn(), game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 0 + n * 4), game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 1 + n * 4), 0, True, True, False, True, False, False, False, False, False, False, False, 0, True, False, True, False, -1, -1, -1, -1, CInt(0), CInt(9999), -1, 0)
+                    game.HandyFunctionsObj.MakeMovePrediction2(GetGameDataTurn(), game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 0 + n * 4), game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 1 + n * 4), 0, True, True, False, True, False, False, False, False, False, False, False, 0, True, False, True, False, -1, -1, -1, -1, 0, 9999, -1, 0)
 
                     For x As Integer = 0 To game.Data.MapObj(0).MapWidth
                         For y As Integer = 0 To game.Data.MapObj(0).MapHeight
@@ -56,7 +56,7 @@ Partial Public Class NewAIClass
 
                     ' Same search as in MakeSupplyCounterOwnerMatrix except for one flag argument,
                     ' so the two matrices can differ.
-                    game.HandyFunctionsObj.MakeMovePrediction2(GetGameDataTurn(), game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 0 + n * 4), game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 1 + n * 4), 0, True, True, False, True, False, False, False, False, False, False, False, 0, True, False, True, True, -1, -1, -1, -1, CInt(0), CInt(9999), -1, 0)
+                    game.HandyFunctionsObj.MakeMovePrediction2(GetGameDataTurn(), game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 0 + n * 4), game.Data.RegimeObj(GetGameDataTurn()).RegimeSlot(game.Data.RuleVar(335) + 1 + n * 4), 0, True, True, False, True, False, False, False, False, False, False, False, 0, True, False, True, True, -1, -1, -1, -1, 0, 9999, -1, 0)
                     For x As Integer = 0 To game.Data.MapObj(0).MapWidth
                         For y As Integer = 0 To game.Data.MapObj(0).MapHeight
                             If SupplyTempOwnerMatrix(x, y) > game.EditObj.TempValue(0).Value(x, y) Then
@@ -145,7 +145,7 @@ Partial Public Class NewAIClass
                 fwhex = AreaCenter(game.Data.UnitObj(hq).AIDefend)
                 If bwhex.onmap = True And fwhex.onmap = True Then
 
-                    game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), bwhex.x, bwhex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, False, False, False, -1, fwhex.x, fwhex.y, CInt(0), CInt(0), CInt(9999), -1, 0)
+                    game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), bwhex.x, bwhex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, False, False, False, -1, fwhex.x, fwhex.y, 0, 0, 9999, -1, 0)
 
                     keephex = fwhex
                     centerhex = fwhex
@@ -166,7 +166,7 @@ Partial Public Class NewAIClass
                 bwhex = AreaCenter(game.Data.UnitObj(hq).AIDefend)
                 fwhex = AreaCenter(game.Data.UnitObj(hq).AIAttack)
                 If bwhex.onmap = True And fwhex.onmap = True Then
-                    game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), bwhex.x, bwhex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, False, False, False, -1, fwhex.x, fwhex.y, CInt(0), CInt(0), CInt(9999), -1, 0)
+                    game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), bwhex.x, bwhex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, False, False, False, -1, fwhex.x, fwhex.y, 0, 0, 9999, -1, 0)
 
                     keephex = fwhex
 
@@ -187,7 +187,7 @@ Partial Public Class NewAIClass
                     bwhex = AreaCenter(game.Data.UnitObj(hq).AIAttack)
                     fwhex = AreaCenter(game.Data.UnitObj(hq).AIFollowup)
                     If bwhex.onmap = True And fwhex.onmap = True Then
-                        game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), bwhex.x, bwhex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, False, False, False, -1, fwhex.x, fwhex.y, CInt(0), CInt(0), CInt(9999), -1, 0)
+                        game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), bwhex.x, bwhex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, False, False, False, -1, fwhex.x, fwhex.y, 0, 0, 9999, -1, 0)
 
                         keephex = fwhex
                         centerhex = fwhex
@@ -204,7 +204,7 @@ Partial Public Class NewAIClass
             ' Searches in reverse, from the target back to the start. This pass only writes 0 and
             ' counts path hexes into turn, which sizes the descending numbers written later.
             If bwhex.x > -1 And fwhex.x > -1 Then
-                game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), fwhex.x, fwhex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, True, False, False, -1, bwhex.x, bwhex.y, CInt(0), CInt(0), CInt(9999), -1, 0)
+                game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), fwhex.x, fwhex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, True, False, False, -1, bwhex.x, bwhex.y, 0, 0, 9999, -1, 0)
 
                 keephex = bwhex
                 FullAdvanceMatrix(keephex.x, keephex.y) = 0
@@ -229,7 +229,7 @@ Partial Public Class NewAIClass
                             If CorpsLoc(OpGroup) > -1 Then keephex = AreaCenter(CorpsLoc(OpGroup))
                         End If
                         If keephex.x > -1 Then
-                            game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), bwhex.x, bwhex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, True, False, False, -1, keephex.x, keephex.y, CInt(0), CInt(0), CInt(9999), -1, 0)
+                            game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), bwhex.x, bwhex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, True, False, False, -1, keephex.x, keephex.y, 0, 0, 9999, -1, 0)
 
                             FullAdvanceMatrix(keephex.x, keephex.y) = 0
                             turn += 1
@@ -252,7 +252,7 @@ Partial Public Class NewAIClass
                 ' toward bwhex gets one less. For example, a count of 6 gives the target 9, then
                 ' 8, 7 and so on.
                 turn += 3
-                game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), bwhex.x, bwhex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, True, False, False, -1, fwhex.x, fwhex.y, CInt(0), CInt(0), CInt(9999), -1, 0)
+                game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), bwhex.x, bwhex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, True, False, False, -1, fwhex.x, fwhex.y, 0, 0, 9999, -1, 0)
 
                 keephex = fwhex
 
@@ -275,7 +275,7 @@ Partial Public Class NewAIClass
                         If CorpsLoc(OpGroup) > -1 Then keephex = AreaCenter(CorpsLoc(OpGroup))
                     End If
                     If keephex.x > -1 Then
-                        game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), keephex.x, keephex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, True, False, False, -1, bwhex.x, bwhex.y, CInt(0), CInt(0), CInt(9999), -1, 0)
+                        game.HandyFunctionsObj.MakeMovePrediction2(game.Data.Turn, game.Data.RuleVar(99), 99, CInt(game.Data.RuleVar(3)), keephex.x, keephex.y, 0, True, False, False, True, True, True, False, False, False, False, False, 0, False, True, False, False, -1, bwhex.x, bwhex.y, 0, 0, 9999, -1, 0)
 
                         thex = keephex
                         keephex = bwhex
@@ -306,7 +306,7 @@ Partial Public Class NewAIClass
                         If advancematrix(x, y) = 0 Then
                             If FullAdvanceMatrix(x, y) > 0 Then
                                 For n As Integer = 1 To 6
-                                    keephex = game.HandyFunctionsObj.HexNeighbour(x, y, CInt(0), n)
+                                    keephex = game.HandyFunctionsObj.HexNeighbour(x, y, 0, n)
                                     If keephex.onmap = True Then
                                         If advancematrix(keephex.x, keephex.y) = 0 And FullAdvanceMatrix(keephex.x, keephex.y) <= 0 Then
                                             ' CInt rounds halves to even, so 8 gives 6, then 4
