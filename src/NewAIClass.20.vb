@@ -786,7 +786,7 @@ Partial Public Class NewAIClass
                     ' The multiplier is CInt(10 * movptsnow / closecount), a whole number up
                     ' to 10; 1 of 3 gives 3. closecount is above 0 whenever movptsnow is, so
                     ' this never divides by zero.
-                    mpow = mpow * CInt(CDbl(10) * (CDbl(movptsnow) / CDbl(closecount)))
+                    mpow = mpow * CInt(10 * (CDbl(movptsnow) / CDbl(closecount)))
                 End If
 
                 If 0 = startst Then
@@ -830,7 +830,7 @@ Partial Public Class NewAIClass
                         If closecount > 1 Then
                             'if 4x as many, we now apply 1.5x times the marker bonus
                             'if 9x as many we now apply 1.66x the marker bonus
-                            mpow = mpow * (System.Math.Sqrt(Max(1, CDbl(System.Math.Sqrt(closecount)) * CDbl(System.Math.Sqrt(closecount)))))
+                            mpow = mpow * (System.Math.Sqrt(Max(1, System.Math.Sqrt(closecount) * System.Math.Sqrt(closecount))))
 
 
                         End If

@@ -287,7 +287,7 @@ Partial Public Class NewAIClass
                             If game.Data.RuleVar(359) > 0 Then
                                 ' RuleVar(359) and RuleVar(360) act as percentages, so 150 scales
                                 ' a weight of 20 to 30.
-                                weight = CSng(weight * game.Data.RuleVar(359) / 100)
+                                weight = weight * game.Data.RuleVar(359) / 100
                             End If
 
                             pts += weight
@@ -326,7 +326,7 @@ Partial Public Class NewAIClass
                                 If game.Data.UnitObj(tunit).TempX = FinalCoor.x And game.Data.UnitObj(tunit).TempY = FinalCoor.y Then
                                     weight = Math.Sqrt(MarkerList.Data5(x))
                                     If game.Data.RuleVar(360) > 0 Then
-                                        weight = CSng(weight * game.Data.RuleVar(360) / 100)
+                                        weight = weight * game.Data.RuleVar(360) / 100
                                     End If
 
                                     pts += weight

@@ -453,7 +453,7 @@ Partial Public Class NewAIClass
         Dim Ralert As Boolean
 
         ' A zero RuleVar(842) turns off interception readiness setting altogether.
-        If game.Data.RuleVar(842) = CShort(0) Then
+        If game.Data.RuleVar(842) = 0 Then
             Exit Sub
         End If
 
