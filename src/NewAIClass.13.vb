@@ -246,7 +246,7 @@ Partial Public Class NewAIClass
     Public Function GetStrategyScoreForEnemyLeft() As Single
         Dim stat As Integer
         Dim x, y As Integer
-        Dim helpsum, sum1 As Single
+        Dim helpsum As Single
         Dim TotalEnemy, TotalStrength, RemainingEnemy, RemainingStrength As Integer
         TotalEnemy = 0
         RemainingEnemy = 0
@@ -260,9 +260,7 @@ Partial Public Class NewAIClass
         If TotalEnemy = 0 Then Return 1
         If RemainingEnemy > TotalEnemy Then Return 0
 
-        sum1 = 1 - CSng(RemainingEnemy / TotalEnemy)
-
-        Return sum1
+        Return 1 - CSng(RemainingEnemy / TotalEnemy)
 
 
     End Function
