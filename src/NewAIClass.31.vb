@@ -100,7 +100,7 @@ Partial Public Class NewAIClass
 
                 ' The first role above the threshold wins, so order sets priority. A unit at 25
                 ' for role 8 and 40 for AA is ARTILLERY (2), not FLAK.
-                If (GetAIRolePercent(uid, 8) > STRATEGY_MOVEDIVIDER) Then
+                If (GetAIRolePercent(uid, ROLEARTILLERY) > STRATEGY_MOVEDIVIDER) Then
                     game.Data.UnitObj(uid).TempCategory = 2
                     If (tlog = True) Then
                         AddLog(VB.Trim(Str(uid)) & ", " & game.Data.UnitObj(uid).Name & ", category = ARTILLERY")
@@ -115,7 +115,7 @@ Partial Public Class NewAIClass
                     If (tlog = True) Then
                         AddLog(VB.Trim(Str(uid)) & ", " & game.Data.UnitObj(uid).Name & ", category = AIR")
                     End If
-                ElseIf (GetAIRolePercent(uid, 5) > STRATEGY_MOVEDIVIDER) Then
+                ElseIf (GetAIRolePercent(uid, ROLEENGINEER) > STRATEGY_MOVEDIVIDER) Then
                     game.Data.UnitObj(uid).TempCategory = 4
                     If (tlog = True) Then
                         AddLog(VB.Trim(Str(uid)) & ", " & game.Data.UnitObj(uid).Name & ", category = ENGINEER")

@@ -49,7 +49,7 @@ Partial Public Class NewAIClass
                         tempscore2 = tempscore2 + CInt(tempscore2 * (GetAIRolePercent(i2, ROLEARMOUR) / 200))
 
                         'HEAVY GUNS
-                        tempscore2 = tempscore2 + CInt(tempscore2 * (GetAIRolePercent(i2, 8) / 100))
+                        tempscore2 = tempscore2 + CInt(tempscore2 * (GetAIRolePercent(i2, ROLEARTILLERY) / 100))
                         tempscore = tempscore + tempscore2
                         'END UNIT STRENGTH CALCULATIES
 
