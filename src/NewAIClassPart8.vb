@@ -4,10 +4,10 @@ Partial Public Class NewAIClass
         Dim bestcount As Integer = -9999
         Dim d As Integer
         Dim coord As Coordinate
-        Dim butinho, ydot, xdot, bxdot, bydot As Integer
+        Dim passes, ydot, xdot, bxdot, bydot As Integer
         Dim butakt, bybdot, bxbdot As Integer
-        Dim buttotal, loctyp2, groupid, akttrnd_n, bestx, besty As Integer
-        Dim must_be_on_slot As Boolean
+        Dim dist, loctyp2, groupid, buildground, bestx, besty As Integer
+        Dim allowed As Boolean
         bestx = -1
         Dim bestvalue(,) As Integer
         ReDim bestvalue(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight)
@@ -36,10 +36,10 @@ Partial Public Class NewAIClass
             Next bydot
         Next bxdot
         butakt = 1
-        butinho = 0
+        passes = 0
         ' The 999-pass cap bounds the loop even if a pass keeps reporting changes.
-        Do While butakt = 1 And butinho < 999
-            butinho = butinho + 1
+        Do While butakt = 1 And passes < 999
+            passes = passes + 1
             butakt = 0
             For bxbdot = 0 To game.Data.MapObj(0).MapWidth
                 For bybdot = 0 To game.Data.MapObj(0).MapHeight
@@ -66,12 +66,12 @@ Partial Public Class NewAIClass
                 butakt = 0
                 If game.Data.MapObj(0).HexObj(bxbdot, bybdot).Regime = game.Data.Turn Then
                     If game.Data.MapObj(0).HexObj(bxbdot, bybdot).Location = -1 Then
-                        akttrnd_n = game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(bxbdot, bybdot).LandscapeType).BuildGround
-                        If game.Data.LocTypeObj(loctyp).BuildgroundType(akttrnd_n) = True Then
+                        buildground = game.Data.LandscapeTypeObj(game.Data.MapObj(0).HexObj(bxbdot, bybdot).LandscapeType).BuildGround
+                        If game.Data.LocTypeObj(loctyp).BuildgroundType(buildground) = True Then
                             If game.HandyFunctionsObj.IsHexNextToSea(bxbdot, bybdot, 0) = True Or game.Data.LocTypeObj(loctyp).IsPort = False Then
                                 ' This is cleared when any rule fails. A MinDistance of -1 means
                                 ' no spacing limit for that location group.
-                                must_be_on_slot = True
+                                allowed = True
                                 For xdot = 0 To game.Data.MapObj(0).MapWidth
                                     For ydot = 0 To game.Data.MapObj(0).MapHeight
                                         loctyp2 = game.Data.MapObj(0).HexObj(xdot, ydot).Location
@@ -79,10 +79,10 @@ Partial Public Class NewAIClass
                                             groupid = game.Data.LocTypeObj(game.Data.LocObj(loctyp2).Type).LocTypeGroup
                                             ' Every existing location is checked, so the cost for
                                             ' each candidate grows with map size.
-                                            buttotal = game.HandyFunctionsObj.Distance(bxbdot, bybdot, 0, xdot, ydot, 0, 9999)
+                                            dist = game.HandyFunctionsObj.Distance(bxbdot, bybdot, 0, xdot, ydot, 0, 9999)
                                             If game.Data.LocTypeObj(loctyp).MinDistance(groupid) > -1 Then
-                                                If game.Data.LocTypeObj(loctyp).MinDistance(groupid) > buttotal Then
-                                                    must_be_on_slot = False
+                                                If game.Data.LocTypeObj(loctyp).MinDistance(groupid) > dist Then
+                                                    allowed = False
                                                 End If
                                             End If
                                         End If
@@ -91,10 +91,10 @@ Partial Public Class NewAIClass
                                 ' A SlotType of -1 means there is no slot rule.
                                 If game.Data.LocTypeObj(loctyp).SlotType > -1 Then
                                     If game.Data.MapObj(0).HexObj(bxbdot, bybdot).AreaCode(game.Data.LocTypeObj(loctyp).SlotType) <> game.Data.LocTypeObj(loctyp).SlotValue Then
-                                        must_be_on_slot = False
+                                        allowed = False
                                     End If
                                 End If
-                                If must_be_on_slot = True Then
+                                If allowed = True Then
                                     butakt = 1
                                     ' Strict greater-than keeps the first hex found on ties,
                                     ' scanning x and then y.
