@@ -357,7 +357,7 @@ Partial Public Class NewAIClass
 	''' </summary>
 	Function SetEnemyMatrixUnits(ByVal dist As Integer) As Boolean
         Dim j As Integer
-        Dim stru As Integer
+        Dim ring As Integer
         Dim thexnb(,) As Integer
         Dim thexcloseunr() As Integer
         Dim ttempcloseunr As Integer
@@ -404,21 +404,21 @@ Partial Public Class NewAIClass
         End If
         'set all adjacents to these hexes to 1, set all adjacents of 1 to 2.... untill dist
         purple = 1
-        stru = -1
-        Do Until purple < 0 Or stru >= dist
+        ring = -1
+        Do Until purple < 0 Or ring >= dist
             purple = purple - 1
-            stru = stru + 1
+            ring = ring + 1
             For c3 = 0 To game.Data.MapObj(0).MapWidth
                 For c4 = 0 To game.Data.MapObj(0).MapHeight
-                    If thexnb(c3, c4) = stru Then
+                    If thexnb(c3, c4) = ring Then
                         For sfmv = 1 To 6
                             i = game.HandyFunctionsObj.HexNeighbour(c3, c4, 0, sfmv)
                             If i.onmap = True Then
                                 If thexnb(i.x, i.y) = -1 Then
                                     If game.Data.MapObj(0).HexObj(c3, c4).RoadType(sfmv - 1) > -1 Then
-                                        thexnb(i.x, i.y) = stru + 1
+                                        thexnb(i.x, i.y) = ring + 1
                                     Else
-                                        thexnb(i.x, i.y) = stru + 1
+                                        thexnb(i.x, i.y) = ring + 1
                                     End If
                                     purple = 1
                                 End If
@@ -473,9 +473,9 @@ Partial Public Class NewAIClass
         Dim i As Coordinate
         Dim k As Coordinate
         Dim thex(,) As Integer
-        Dim purple As Integer
+        Dim changed As Integer
         Dim i1 As Integer
-        Dim purpledan As Integer
+        Dim wave As Integer
         Dim sfmv As Integer
         Dim c3 As Integer
         Dim c4 As Integer
@@ -494,17 +494,17 @@ Partial Public Class NewAIClass
         ' Wave relaxation: each pass expands only the hexes improved in the previous pass, and
         ' tags improved neighbours with the next wave number. The loop ends when a pass improves
         ' nothing. A hex improved again later simply rejoins a later wave.
-        purple = 1
-        Do Until purple = 0
-            purple = 0
-            purpledan = purpledan + 1
+        changed = 1
+        Do Until changed = 0
+            changed = 0
+            wave = wave + 1
             For c3 = 0 To game.Data.MapObj(0).MapWidth
                 For c4 = 0 To game.Data.MapObj(0).MapHeight
                     i.x = c3
                     i.y = c4
                     i.map = 0
                     i.onmap = True
-                    If thex(c3, c4) = purpledan Then
+                    If thex(c3, c4) = wave Then
                         For sfmv = 1 To 6
                             k = game.HandyFunctionsObj.HexNeighbour(c3, c4, 0, sfmv)
                             If k.onmap = True Then
@@ -577,8 +577,8 @@ Partial Public Class NewAIClass
                                     MoveMatrixCameFrom(Slot, k.x, k.y).x = i.x
                                     MoveMatrixCameFrom(Slot, k.x, k.y).y = i.y
                                     MoveMatrixCameFrom(Slot, k.x, k.y).onmap = i.onmap
-                                    purple = 1
-                                    thex(k.x, k.y) = purpledan + 1
+                                    changed = 1
+                                    thex(k.x, k.y) = wave + 1
                                 End If
                             End If
                         Next sfmv
