@@ -9,13 +9,13 @@ Partial Public Class NewAIClass
     Public Sub InitStrategicTransfers(ByVal makelog As Boolean)
         Dim capos As Coordinate
         Dim actcapcost As Integer
-        Dim impgroben As SimpleList
+        Dim prioritylist As SimpleList
         Dim l As Integer
-        Dim pmigcap As Integer
+        Dim capleft As Integer
         Dim too As Integer
-        Dim toobuf As Integer
-        Dim akt_noammo As Integer
-        Dim akt_nofuel As Integer
+        Dim roadcost As Integer
+        Dim rejected As Integer
+        Dim unitcost As Integer
         Dim akt_sf As Integer
         If makelog = True Then
             AddLog("INIT STRATEGIC TRANSFERS")
@@ -59,7 +59,7 @@ Partial Public Class NewAIClass
                                 SupplyMatrixRealCameFrom(i0, j0) = game.EditObj.TempCameFrom(0).Value(i0, j0)
                             Next j0
                         Next i0
-                        impgroben = New SimpleList
+                        prioritylist = New SimpleList
                         ' A unit already marked by an earlier headquarters or capacity type is
                         ' skipped, so each unit is planned at most once per call.
                         For ugd As Integer = 0 To game.Data.UnitCounter
@@ -90,9 +90,9 @@ Partial Public Class NewAIClass
                                                                 capos = GetCloseFriendlyRoadHex(game.Data.UnitObj(ugd).FinalX, game.Data.UnitObj(ugd).FinalY, 4)
                                                                 If capos.onmap = True Then
                                                                     actcapcost = game.HandyFunctionsObj.Distance(capos.x, capos.y, 0, game.Data.UnitObj(ugd).X, game.Data.UnitObj(ugd).Y, 0, 9999)
-                                                                    toobuf = SupplyMatrixReal(capos.x, capos.y)
+                                                                    roadcost = SupplyMatrixReal(capos.x, capos.y)
                                                                     akt_sf = game.HandyFunctionsObj.Distance(game.Data.UnitObj(highhq).X, game.Data.UnitObj(highhq).Y, 0, game.Data.UnitObj(ugd).X, game.Data.UnitObj(ugd).Y, 0, 9999)
-                                                                    akt_nofuel = SupplyMatrixReal(game.Data.UnitObj(ugd).X, game.Data.UnitObj(ugd).Y)
+                                                                    unitcost = SupplyMatrixReal(game.Data.UnitObj(ugd).X, game.Data.UnitObj(ugd).Y)
                                                                     If game.Data.UnitObj(ugd).AIAttackStyle = 3 Then
                                                                         too = game.Data.UnitObj(ugd).AIAttack
                                                                     Else
@@ -102,14 +102,14 @@ Partial Public Class NewAIClass
                                                                     ' distance to the destination road hex must exceed
                                                                     ' 3.5 times the hex speed; speed 4 needs a distance
                                                                     ' above 14.
-                                                                    If too > -1 And toobuf < 9999 And akt_nofuel < 9999 And GetHexSpeedofUnit(ugd, True) * 3.5 < actcapcost Then
+                                                                    If too > -1 And roadcost < 9999 And unitcost < 9999 And GetHexSpeedofUnit(ugd, True) * 3.5 < actcapcost Then
                                                                         ' Priority is the target's VP sum times 1000,
                                                                         ' divided by half the distance. VP sum 6 at distance
                                                                         ' 20 gives 6000 / 10 = 600.
                                                                         l = AreaFuzzyVP(too) + game.Data.RegimeObj(GetGameDataTurn()).AIVP(0).Value(AreaCenter(too).x, AreaCenter(too).y) + game.Data.MapObj(0).HexObj(AreaCenter(too).x, AreaCenter(too).y).VP
                                                                         l *= 1000
                                                                         l = CInt(l / (actcapcost / 2))
-                                                                        impgroben.Add(ugd, l, 0, 0, 0, 0, 0, True)
+                                                                        prioritylist.Add(ugd, l, 0, 0, 0, 0, 0, True)
                                                                     End If
                                                                 End If
                                                             End If
@@ -122,32 +122,32 @@ Partial Public Class NewAIClass
                                 End If
                             End If
                         Next ugd
-                        If impgroben.Counter > -1 Then
+                        If prioritylist.Counter > -1 Then
                             ' The sort leaves the highest priority last, so the loops run from
                             ' Counter down to 0.
-                            impgroben.Sort()
-                            For i0 As Integer = impgroben.Counter To 0 Step -1
+                            prioritylist.Sort()
+                            For i0 As Integer = prioritylist.Counter To 0 Step -1
                                 If makelog = True Then
-                                    AddLog(game.Data.UnitObj(impgroben.Id(i0)).Name & " , PRIORITY = " & Str(impgroben.Weight(i0)))
+                                    AddLog(game.Data.UnitObj(prioritylist.Id(i0)).Name & " , PRIORITY = " & Str(prioritylist.Weight(i0)))
                                 End If
                             Next i0
                             If captype = 0 Then
-                                pmigcap = game.Data.UnitObj(highhq).LandCap
+                                capleft = game.Data.UnitObj(highhq).LandCap
                             End If
                             If captype = 1 Then
-                                pmigcap = game.Data.UnitObj(highhq).NavyCap
+                                capleft = game.Data.UnitObj(highhq).NavyCap
                             End If
                             If captype = 2 Then
-                                pmigcap = game.Data.UnitObj(highhq).AirCap
+                                capleft = game.Data.UnitObj(highhq).AirCap
                             End If
                             ' With RuleVar(802) set to 1, capacity is treated as unlimited.
                             If game.Data.RuleVar(802) = 1 Then
-                                pmigcap = 9999999
+                                capleft = 9999999
                             End If
-                            ' pmigcap is a local running total here; the headquarters' own
+                            ' capleft is a local running total here; the headquarters' own
                             ' capacity is not changed while planning.
-                            For a As Integer = impgroben.Counter To 0 Step -1
-                                l = impgroben.Id(a)
+                            For a As Integer = prioritylist.Counter To 0 Step -1
+                                l = prioritylist.Id(a)
                                 capos = GetCloseFriendlyRoadHex(game.Data.UnitObj(l).FinalX, game.Data.UnitObj(l).FinalY, 4)
                                 If capos.onmap = True Then
                                     ' Predicts from the unit's own hex, so TempValue(0) at the
@@ -160,23 +160,23 @@ Partial Public Class NewAIClass
                                     actcapcost = game.EditObj.TempValue(0).Value(game.EditObj.TargetX, game.EditObj.TargetY)
                                     actcapcost += CInt(game.Data.RuleVar(351))
                                     actcapcost *= game.HandyFunctionsObj.GetUnitWeight(l, True)
-                                    If actcapcost <= pmigcap Then
+                                    If actcapcost <= capleft Then
                                         If makelog = True Then
                                             AddLog(game.Data.UnitObj(l).Name & " PROGNOSED MOVED FROM " & Str(game.Data.UnitObj(l).X) & "," & Str(game.Data.UnitObj(l).Y) & " TO " & Str(game.EditObj.TargetX) & "," & Str(game.EditObj.TargetY))
                                         End If
                                         If makelog = True Then
-                                            AddLog("PROGNOSED RAIL CAP LEFT AT HIGHHQ = " & Str(pmigcap))
+                                            AddLog("PROGNOSED RAIL CAP LEFT AT HIGHHQ = " & Str(capleft))
                                         End If
                                         game.Data.UnitObj(l).TempStrategic = True
                                         game.Data.UnitObj(l).TempCapHQ = highhq
                                         game.Data.UnitObj(l).TempCapType = captype
-                                        pmigcap -= actcapcost
+                                        capleft -= actcapcost
                                     Else
-                                        ' akt_noammo is declared once per call and never reset, so
+                                        ' rejected is declared once per call and never reset, so
                                         ' it counts rejected candidates across all headquarters
                                         ' and capacity types. Planning stops at the third.
-                                        akt_noammo += 1
-                                        If akt_noammo > 2 Then
+                                        rejected += 1
+                                        If rejected > 2 Then
                                             GoTo f00
                                         End If
                                     End If
@@ -274,13 +274,13 @@ f00:
         Dim l As Integer
         Dim capcenter As Coordinate
         Dim actcapcost As Integer
-        Dim impgroben As SimpleList
+        Dim prioritylist As SimpleList
         Dim k As Integer
-        Dim pmigcap As Integer
+        Dim capleft As Integer
         Dim too As Integer
-        Dim toobuf As Integer
-        Dim akt_noammo As Integer
-        Dim akt_nofuel As Integer
+        Dim roadcost As Integer
+        Dim rejected As Integer
+        Dim unitcost As Integer
         Dim akt_sf As Integer
         If makelog = True Then
             AddLog("EXECUTE STRATEGIC TRANSFERS")
@@ -309,7 +309,7 @@ f00:
                         If makelog = True Then
                             AddLog("==>SHQ: " & game.Data.UnitObj(highhq).Name)
                         End If
-                        impgroben = New SimpleList
+                        prioritylist = New SimpleList
                         ' The prediction is run again because units may have moved since planning,
                         ' so the reachability it gives is current.
                         DrawMod.TGame.HandyFunctionsObj.MakeMovePrediction2(game.Data.UnitObj(highhq).Regime, CInt(game.Data.RuleVar(captype)), navy, CInt(game.Data.RuleVar(78)), game.Data.UnitObj(highhq).X, game.Data.UnitObj(highhq).Y, 0, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0)
@@ -336,9 +336,9 @@ f00:
                                                         If game.HandyFunctionsObj.HasHexRoad(game.Data.UnitObj(u).FinalX, game.Data.UnitObj(u).FinalY, 0) = True Then
                                                             capcenter.x = game.Data.UnitObj(u).FinalX : capcenter.y = game.Data.UnitObj(u).FinalY
                                                             actcapcost = game.HandyFunctionsObj.Distance(capcenter.x, capcenter.y, 0, game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y, 0, 9999)
-                                                            toobuf = SupplyMatrixReal(capcenter.x, capcenter.y)
+                                                            roadcost = SupplyMatrixReal(capcenter.x, capcenter.y)
                                                             akt_sf = game.HandyFunctionsObj.Distance(game.Data.UnitObj(u).FinalX, game.Data.UnitObj(u).FinalY, 0, game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y, 0, 9999)
-                                                            akt_nofuel = SupplyMatrixReal(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y)
+                                                            unitcost = SupplyMatrixReal(game.Data.UnitObj(u).X, game.Data.UnitObj(u).Y)
                                                             If game.Data.UnitObj(u).AIAttackStyle = 3 Then
                                                                 too = game.Data.UnitObj(u).AIAttack
                                                             Else
@@ -348,7 +348,7 @@ f00:
                                                             ' looser than the 3.5 used when planning, so a
                                                             ' planned unit that has since come closer can still
                                                             ' qualify.
-                                                            If too > -1 And toobuf < 9999 And akt_nofuel < 9999 And GetHexSpeedofUnit(u, True) * 2 < actcapcost Then
+                                                            If too > -1 And roadcost < 9999 And unitcost < 9999 And GetHexSpeedofUnit(u, True) * 2 < actcapcost Then
                                                                 If CanBeStrategiclyTransferred(u) = True Then
                                                                     k = AreaFuzzyVP(too) + game.Data.RegimeObj(GetGameDataTurn()).AIVP(0).Value(AreaCenter(too).x, AreaCenter(too).y) + game.Data.MapObj(0).HexObj(AreaCenter(too).x, AreaCenter(too).y).VP
                                                                     If game.Data.UnitObj(u).TempStrategic = True Then
@@ -356,7 +356,7 @@ f00:
                                                                     End If
                                                                     k *= 1000
                                                                     k = CInt(k / (actcapcost / 2))
-                                                                    impgroben.Add(u, k, 0, 0, 0, 0, 0, True)
+                                                                    prioritylist.Add(u, k, 0, 0, 0, 0, 0, True)
                                                                 End If
                                                             End If
                                                         End If
@@ -368,15 +368,15 @@ f00:
                                 End If
                             End If
                         Next u
-                        If impgroben.Counter > -1 Then
-                            impgroben.Sort()
-                            For i0 As Integer = impgroben.Counter To 0 Step -1
+                        If prioritylist.Counter > -1 Then
+                            prioritylist.Sort()
+                            For i0 As Integer = prioritylist.Counter To 0 Step -1
                                 If makelog = True Then
-                                    AddLog(GroupName(game.Data.UnitObj(impgroben.Id(i0)).AIGroup) & " : " & game.Data.UnitObj(impgroben.Id(i0)).Name & " , PRIORITY = " & Str(impgroben.Weight(i0)))
+                                    AddLog(GroupName(game.Data.UnitObj(prioritylist.Id(i0)).AIGroup) & " : " & game.Data.UnitObj(prioritylist.Id(i0)).Name & " , PRIORITY = " & Str(prioritylist.Weight(i0)))
                                 End If
                             Next i0
-                            For a As Integer = impgroben.Counter To 0 Step -1
-                                l = impgroben.Id(a)
+                            For a As Integer = prioritylist.Counter To 0 Step -1
+                                l = prioritylist.Id(a)
                                 capcenter.x = game.Data.UnitObj(l).FinalX : capcenter.y = game.Data.UnitObj(l).FinalY : capcenter.map = 0 : capcenter.onmap = True
                                 If capcenter.onmap = True Then
                                     If game.Data.MapObj(0).HexObj(capcenter.x, capcenter.y).UnitCounter <= ROLETACTICALBOMBER Then
@@ -391,23 +391,23 @@ f00:
                                         ' Capacity is read from the headquarters before each
                                         ' candidate rather than kept in a local total.
                                         If captype = 0 Then
-                                            pmigcap = game.Data.UnitObj(highhq).LandCap
+                                            capleft = game.Data.UnitObj(highhq).LandCap
                                         End If
                                         If captype = 1 Then
-                                            pmigcap = game.Data.UnitObj(highhq).NavyCap
+                                            capleft = game.Data.UnitObj(highhq).NavyCap
                                         End If
                                         If captype = 2 Then
-                                            pmigcap = game.Data.UnitObj(highhq).AirCap
+                                            capleft = game.Data.UnitObj(highhq).AirCap
                                         End If
                                         ' With RuleVar(802) set to 1, all three capacities of the
                                         ' headquarters are overwritten with 9999999.
                                         If game.Data.RuleVar(802) = 1 Then
-                                            pmigcap = 9999999
-                                            game.Data.UnitObj(highhq).LandCap = pmigcap
-                                            game.Data.UnitObj(highhq).NavyCap = pmigcap
-                                            game.Data.UnitObj(highhq).AirCap = pmigcap
+                                            capleft = 9999999
+                                            game.Data.UnitObj(highhq).LandCap = capleft
+                                            game.Data.UnitObj(highhq).NavyCap = capleft
+                                            game.Data.UnitObj(highhq).AirCap = capleft
                                         End If
-                                        If actcapcost <= pmigcap Then
+                                        If actcapcost <= capleft Then
                                             If makelog = True Then
                                                 AddLog(game.Data.UnitObj(l).Name & " MOVED FROM " & Str(game.Data.UnitObj(l).X) & "," & Str(game.Data.UnitObj(l).Y) & " TO " & Str(game.EditObj.TargetX) & "," & Str(game.EditObj.TargetY))
                                             End If
@@ -430,8 +430,8 @@ f00:
                                             ' Shares the counter with earlier headquarters in this
                                             ' call; the third rejection ends this headquarters'
                                             ' list.
-                                            akt_noammo += 1
-                                            If akt_noammo > 2 Then
+                                            rejected += 1
+                                            If rejected > 2 Then
                                                 Exit For
                                             End If
                                         End If
