@@ -15,7 +15,7 @@ Partial Public Class NewAIClass
         Dim distance As Integer
         Dim battlepoints, his, mycode, j, k As Integer
         Dim attackthis As Integer
-        Dim string4, triedarea, attackroutefound, elim, funfunfun As Integer
+        Dim string4, triedarea, attackroutefound, elim, corestrength As Integer
         Dim combatsupport As Integer
         Dim totaloff, totaldeff, possibleoffspread, defensivelossesfirstround, offensivelosses As Integer
         Dim quitthisarea, totaldeffbest, totallosses, planecasualties As Integer
@@ -522,7 +522,7 @@ Partial Public Class NewAIClass
 
                     temp1 = 0
                     reserve = 0 'core group
-                    funfunfun = 0
+                    corestrength = 0
                     combatsupport = 0
                     opphoping = 0
                     tsng = 0
@@ -616,7 +616,7 @@ Partial Public Class NewAIClass
 
                             distance = CorpsTempStrength(i)
 
-                            funfunfun += distance
+                            corestrength += distance
                             distance = distance * ((100 + CorpsEntrench(i)) / 100)
                             If CorpsLoc(i) > -1 And CorpsTarget(i) > -1 Then
                                 ' A corps heading to another area we own is leaving, so it adds
@@ -712,7 +712,7 @@ Partial Public Class NewAIClass
 
                     ' With no defenders, the enemy takes no losses.
                     If reserve = 0 Then totaldeff = 0
-                    If totaldeffbest > 0 And makelog = True Then AddLog("COUNTERATTACK on " & GetAreaName(area, True) & ". powon= " & Str(temp1) & ", powdef=" & Str(reserve) & " (core=" & Str(funfunfun) & ", neighbours=" & Str(combatsupport) & ". CAUSES " & Str(totaldeffbest) & " dammage on defender.  And " & Str(totaldeff) & " dammage on attacker. (ratio is " & Str(tsng) & ")")
+                    If totaldeffbest > 0 And makelog = True Then AddLog("COUNTERATTACK on " & GetAreaName(area, True) & ". powon= " & Str(temp1) & ", powdef=" & Str(reserve) & " (core=" & Str(corestrength) & ", neighbours=" & Str(combatsupport) & ". CAUSES " & Str(totaldeffbest) & " dammage on defender.  And " & Str(totaldeff) & " dammage on attacker. (ratio is " & Str(tsng) & ")")
 
                     If totaldeffbest > 0 Then
 
@@ -727,7 +727,7 @@ Partial Public Class NewAIClass
 
                         For i = 0 To GroupCounter
 
-                            If CorpsLoc(i) = area And funfunfun > 0 Then
+                            If CorpsLoc(i) = area And corestrength > 0 Then
                                 opphoping = 1
                                 If CorpsLoc(i) > -1 And CorpsTarget(i) > -1 Then
                                     If CorpsTarget(i) <> CorpsLoc(i) And GetRegime(AreaOwner(CorpsTarget(i))) = GetGameDataTurn() Then
@@ -739,7 +739,7 @@ Partial Public Class NewAIClass
                                     ' Defender losses are shared in proportion to current
                                     ' strength. planecasualties is reused here as the running
                                     ' total of losses applied, reduced by any overshoot below 0.
-                                    temp3 = totaldeffbest * (CorpsTempStrength(i) / (funfunfun + combatsupport))
+                                    temp3 = totaldeffbest * (CorpsTempStrength(i) / (corestrength + combatsupport))
                                     planecasualties = planecasualties + temp3
 
                                     totallosses = temp3
@@ -760,7 +760,7 @@ Partial Public Class NewAIClass
 
                                 End If
 
-                            ElseIf AreaBorder(area, CorpsLoc(i)) > 0 And funfunfun + combatsupport > 0 Then
+                            ElseIf AreaBorder(area, CorpsLoc(i)) > 0 And corestrength + combatsupport > 0 Then
                             End If
 
                         Next i
@@ -851,7 +851,7 @@ Partial Public Class NewAIClass
                             'move all friendly corps back to friendly areas
 
                             For i = 0 To GroupCounter
-                                If CorpsLoc(i) = area And funfunfun > 0 Then
+                                If CorpsLoc(i) = area And corestrength > 0 Then
                                     opphoping = 1
                                     If CorpsLoc(i) > -1 And CorpsTarget(i) > -1 Then
                                         If CorpsTarget(i) <> CorpsLoc(i) And GetRegime(AreaOwner(CorpsTarget(i))) = GetGameDataTurn() Then
