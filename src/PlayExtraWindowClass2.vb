@@ -635,7 +635,7 @@ Public Class PlayExtraWindowClass2
                             ' value is exact.
                             modz = CSng(unitrecon.y) / CSng(game.Data.RuleVar(56) - game.Data.RuleVar(55))
                             e = (1 - modz) * 2
-                            f = CSng(Rnd()) * e + modz
+                            f = Rnd() * e + modz
                             ' Int truncates toward zero. The displayed quantity is never below 1,
                             ' even when the fuzz rounds it down to 0.
                             hisqty = CInt(Int(f * hisqty))
@@ -1334,7 +1334,7 @@ Public Class PlayExtraWindowClass2
         i = 72
         ' The icon x starts 35 short of the first icon, because each icon advances it by 35 before
         ' drawing.
-        ty = CInt(ux + 72 - 35 + 4)
+        ty = ux + 72 - 35 + 4
         Call DrawMod.DrawBlock(g, ux + i, 50, 247, 2, game.BradatroCol3.R, game.BradatroCol3.G, game.BradatroCol3.B, 255)
         Do Until i >= 300
             Call DrawMod.DrawBlockGradient2(g, ux + i, 51, 2, 51, game.BradatroCol3, game.BradatroCol2)
@@ -1391,7 +1391,7 @@ Public Class PlayExtraWindowClass2
             Call game.HandyFunctionsObj.RandomizeForUnit(unr, delta)
             modz = CSng(unitrecon.y) / CSng(game.Data.RuleVar(56) - game.Data.RuleVar(55))
             e = (1 - modz) * 2
-            f = CSng(Rnd()) * e + modz
+            f = Rnd() * e + modz
             delta = CInt(Int(f * delta))
             If delta < 0 Then delta = 0
             If delta > 100 Then delta = 100
@@ -1412,7 +1412,7 @@ Public Class PlayExtraWindowClass2
             Call game.HandyFunctionsObj.RandomizeForUnit(unr, delta)
             modz = CSng(unitrecon.y) / CSng(game.Data.RuleVar(56) - game.Data.RuleVar(55))
             e = (1 - modz) * 2
-            f = CSng(Rnd()) * e + modz
+            f = Rnd() * e + modz
             delta = CInt(Int(f * delta))
             If delta < 0 Then delta = 0
             If delta > 100 Then delta = 100
@@ -1431,7 +1431,7 @@ Public Class PlayExtraWindowClass2
             Call game.HandyFunctionsObj.RandomizeForUnit(unr, delta)
             modz = CSng(unitrecon.y) / CSng(game.Data.RuleVar(56) - game.Data.RuleVar(55))
             e = (1 - modz) * 2
-            f = CSng(Rnd()) * e + modz
+            f = Rnd() * e + modz
             delta = CInt(Int(f * delta))
             If delta < 0 Then delta = 0
             If delta > 100 Then delta = 100
@@ -1450,7 +1450,7 @@ Public Class PlayExtraWindowClass2
             Call game.HandyFunctionsObj.RandomizeForUnit(unr, delta)
             modz = CSng(unitrecon.y) / CSng(game.Data.RuleVar(56) - game.Data.RuleVar(55))
             e = (1 - modz) * 2
-            f = CSng(Rnd()) * e + modz
+            f = Rnd() * e + modz
             delta = CInt(Int(f * delta))
             If delta < 0 Then delta = 0
             ' Entrenchment is clamped to 0-999 rather than 0-100, as its values run higher than
