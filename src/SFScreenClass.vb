@@ -24,23 +24,23 @@ Public Class SFScreenClass
         MyBase.New(tGame, tGame.BACKGROUND3BRADATRO, tformref)
 
 
-        Dim det, sat As Integer
-        ' Int floors odd margins: a width of 1365 gives det = 170.
-        det = Int((tGame.ScreenWidth - 1024) / 2)
-        sat = Int((tGame.ScreenHeight - 768) / 2)
+        Dim xx, yy As Integer
+        ' Int floors odd margins: a width of 1365 gives xx = 170.
+        xx = Int((tGame.ScreenWidth - 1024) / 2)
+        yy = Int((tGame.ScreenHeight - 768) / 2)
 
         If Game.EditObj.OrderType = 23 Or Game.Data.CampaignRoom > -1 Then
             If Game.Data.CampaignRoom > -1 Then
                 ' RuleVar(839) = 1 picks the Boolean research constructor instead of the one
                 ' taking 0.
                 If Game.Data.RuleVar(839) = 1 Then
-                    wtop = AddWindow(New PlayResearchWindowClass(tGame, True), det, sat, 1024, 768)
+                    wtop = AddWindow(New PlayResearchWindowClass(tGame, True), xx, yy, 1024, 768)
                 Else
-                    wtop = AddWindow(New PlayResearchWindowClass(tGame, 0), det, sat, 1024, 768)
+                    wtop = AddWindow(New PlayResearchWindowClass(tGame, 0), xx, yy, 1024, 768)
                 End If
 
             Else
-                wtop = AddWindow(New PlayResearchWindowClass(tGame), det, sat, 1024, 768)
+                wtop = AddWindow(New PlayResearchWindowClass(tGame), xx, yy, 1024, 768)
             End If
         ElseIf Game.EditObj.OrderType = 47 Then
             wtop = AddWindow(New ModelDesignerWindowClass(tGame), (Game.ScreenWidth - 1024) / 2, (Game.ScreenHeight - 768) / 2, 1024, 768)
