@@ -1116,7 +1116,7 @@ Public Class PlayExtraWindowClass2
         Dim c As Integer
         Dim z As Integer
         Dim legendstring As String
-        Dim uy As Integer = CInt((w - 1024) / 2)
+        Dim ux As Integer = CInt((w - 1024) / 2)
         c = 0
         If game.EditObj.UnitSelected > -1 Then
             ' c = 2 means allied and c = 1 means own; own overrides allied. Only own units get
@@ -1125,49 +1125,49 @@ Public Class PlayExtraWindowClass2
             If game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.UnitObj(game.EditObj.UnitSelected).Regime, game.Data.Turn, False) = True Then c = 2
             If game.Data.UnitObj(game.EditObj.UnitSelected).Regime = game.Data.Turn Then c = 1
             If c > 0 Then
-                Call DrawMod.DrawBlockGradient2(g, uy + 325, 5, 94, 21, game.BradatroCol1, game.BradatroCol2)
-                Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, uy + 325, 5, 95, 22, -1, -1)
+                Call DrawMod.DrawBlockGradient2(g, ux + 325, 5, 94, 21, game.BradatroCol1, game.BradatroCol2)
+                Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ux + 325, 5, 95, 22, -1, -1)
                 ' The stored value is the defend percentage, and RETR shows 100 minus it. Clicks
                 ' cycle the stored value 0, 25, 50, 75, so the display runs 100, 75, 50, 25%.
                 legendstring = "RETR = " & Trim(Str(100 - game.Data.UnitObj(game.EditObj.UnitSelected).SODefendPercent)) & "%"
-                Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, uy + 340, 10, Color.White, False)
+                Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, ux + 340, 10, Color.White, False)
                 If c = 2 Then
                     z = 0
                 Else
                     z = 2
                 End If
-                Call AddMouse(New Rectangle(uy + 325, 5, 95, 22), "RETREAT PERCENTAGE", "If 50% unit is ordered to retreat if its losses reach 50%." & vbCrLf & "If 100% unit is ordered to fight to last man." & vbCrLf & "If 25% then unit retreats if losses reach 25%", z)
+                Call AddMouse(New Rectangle(ux + 325, 5, 95, 22), "RETREAT PERCENTAGE", "If 50% unit is ordered to retreat if its losses reach 50%." & vbCrLf & "If 100% unit is ordered to fight to last man." & vbCrLf & "If 25% then unit retreats if losses reach 25%", z)
 
 
                 'supply request percentage
-                Call DrawMod.DrawBlockGradient2(g, uy + 325, 30, 94, 21, game.BradatroCol1, game.BradatroCol2)
-                Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, uy + 325, 30, 95, 22, -1, -1)
+                Call DrawMod.DrawBlockGradient2(g, ux + 325, 30, 94, 21, game.BradatroCol1, game.BradatroCol2)
+                Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ux + 325, 30, 95, 22, -1, -1)
                 legendstring = "SUPL = " & Trim(Str(game.Data.UnitObj(game.EditObj.UnitSelected).SOSupReqPercent)) & "%"
-                Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, uy + 340, 35, Color.White, False)
+                Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, ux + 340, 35, Color.White, False)
                 If c = 2 Then
                     z = 0
                 Else
                     z = 3
                 End If
-                Call AddMouse(New Rectangle(uy + 325, 30, 95, 22), "SUPPLY REQUEST PERCENTAGE", "If 100% unit will ask all that it optimally needs." & vbCrLf & "If 50% only half of that." & vbCrLf & "At 50% the unit will not recover readiness.", z)
+                Call AddMouse(New Rectangle(ux + 325, 30, 95, 22), "SUPPLY REQUEST PERCENTAGE", "If 100% unit will ask all that it optimally needs." & vbCrLf & "If 50% only half of that." & vbCrLf & "At 50% the unit will not recover readiness.", z)
                 'supply request percentage ended
                 Dim dy As Integer
                 dy = 55
                 'begin code 3.5 intercept readiness stop
                 If game.HandyFunctionsObj.HasUnitAirSF(game.EditObj.UnitSelected, False, False, False) = True Then
-                    Call DrawMod.DrawBlockGradient2(g, uy + 325, dy, 94, 21, game.BradatroCol1, game.BradatroCol2)
-                    Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, uy + 325, dy, 95, 22, -1, -1)
+                    Call DrawMod.DrawBlockGradient2(g, ux + 325, dy, 94, 21, game.BradatroCol1, game.BradatroCol2)
+                    Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ux + 325, dy, 95, 22, -1, -1)
                     legendstring = "INTC = " & Trim(Str(game.Data.UnitObj(game.EditObj.UnitSelected).SOInterceptRdnStop)) & "%"
                     ' A value of 100 means the unit never intercepts. Clicks cycle 75, 50, 25, 100
                     ' and back to 75.
                     If game.Data.UnitObj(game.EditObj.UnitSelected).SOInterceptRdnStop = 100 Then legendstring = "DONT INTC"
-                    Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, uy + 340, dy + 5, Color.White, False)
+                    Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, ux + 340, dy + 5, Color.White, False)
                     If c = 2 Then
                         z = 0
                     Else
                         z = 4
                     End If
-                    Call AddMouse(New Rectangle(uy + 325, dy, 95, 22), "INTERCEPT PERCENTAGE", "If 75% unit will only intercept if at >75 readiness pts." & vbCrLf & "If 50% it will intercept if >50 readiness pts.", z)
+                    Call AddMouse(New Rectangle(ux + 325, dy, 95, 22), "INTERCEPT PERCENTAGE", "If 75% unit will only intercept if at >75 readiness pts." & vbCrLf & "If 50% it will intercept if >50 readiness pts.", z)
                     ' The next box moves down only when the intercept box was drawn, so REPL never
                     ' leaves a gap.
                     dy += 25
@@ -1175,16 +1175,16 @@ Public Class PlayExtraWindowClass2
                 'end code 3.5 intercept readiness stop
                 'begin code 3.1 replacement percentage
                 If game.Data.RuleVar(337) > 0 Then
-                    Call DrawMod.DrawBlockGradient2(g, uy + 325, dy, 94, 21, game.BradatroCol1, game.BradatroCol2)
-                    Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, uy + 325, dy, 95, 22, -1, -1)
+                    Call DrawMod.DrawBlockGradient2(g, ux + 325, dy, 94, 21, game.BradatroCol1, game.BradatroCol2)
+                    Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ux + 325, dy, 95, 22, -1, -1)
                     legendstring = "REPL = " & Trim(Str(game.Data.UnitObj(game.EditObj.UnitSelected).SOReplacementPercent)) & "%"
-                    Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, uy + 340, dy + 5, Color.White, False)
+                    Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, ux + 340, dy + 5, Color.White, False)
                     If c = 2 Then
                         z = 0
                     Else
                         z = 4
                     End If
-                    Call AddMouse(New Rectangle(uy + 325, dy, 95, 22), "REPLACEMENT PERCENTAGE", "If 75% unit will only start requesting replacements if below 75%." & vbCrLf & "If 50% it will only start requesting replacements if below 50%" & vbCrLf & "If 0% it will never request replacements.", z)
+                    Call AddMouse(New Rectangle(ux + 325, dy, 95, 22), "REPLACEMENT PERCENTAGE", "If 75% unit will only start requesting replacements if below 75%." & vbCrLf & "If 50% it will only start requesting replacements if below 50%" & vbCrLf & "If 0% it will never request replacements.", z)
                 End If
                 'end code 3.1 replacement percentage
             End If
@@ -1199,7 +1199,7 @@ Public Class PlayExtraWindowClass2
         Dim ux As Integer, uy As Integer
         Dim bitmaphold As System.Drawing.Bitmap
         Dim usefakeleader As Boolean
-        Dim ty As Integer = CInt((w - 1024) / 2)
+        Dim tx As Integer = CInt((w - 1024) / 2)
         d = 0
         If game.EditObj.UnitSelected > -1 Then
             sectorloc = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).LandscapeType
@@ -1215,9 +1215,9 @@ Public Class PlayExtraWindowClass2
             Next a
             ' The panel is drawn only when at least one unit on the hex is visible.
             If sectorloc > -1 And termp > -1 And d > -1 Then
-                Call DrawMod.DrawLeather(g, ty + 20, 110, 410, 110)
-                Call DrawMod.DrawBlockGradient2(g, ty + 20, 110, 399, 99, game.BradatroCol1, game.BradatroCol2)
-                Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ty + 20, 110, 400, 100, -1, -1)
+                Call DrawMod.DrawLeather(g, tx + 20, 110, 410, 110)
+                Call DrawMod.DrawBlockGradient2(g, tx + 20, 110, 399, 99, game.BradatroCol1, game.BradatroCol2)
+                Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, tx + 20, 110, 400, 100, -1, -1)
                 limit = d
                 d = -1
                 b = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).UnitCounter
@@ -1227,10 +1227,10 @@ Public Class PlayExtraWindowClass2
                     If game.HandyFunctionsObj.CanWeSeeUnit(unr, game.Data.Turn) > 0 Then
                         d += 1
                         If d <= 7 Then
-                            ux = ty + 30 + d * 48
+                            ux = tx + 30 + d * 48
                             uy = 115
                         Else
-                            ux = ty + 30 + (d - 8) * 48
+                            ux = tx + 30 + (d - 8) * 48
                             uy = 160
                         End If
                         usefakeleader = False
@@ -1250,7 +1250,7 @@ Public Class PlayExtraWindowClass2
     End Sub
     Public Sub DrawUnitInfo(ByVal g As System.Drawing.Graphics, ByVal unr As Integer)
         Dim unitrecon As Coordinate
-        Dim i As Integer, ty As Integer
+        Dim i As Integer, tx As Integer
         Dim modz As Single, e As Single, f As Single
         Dim HT As String
         Dim tSize As System.Drawing.SizeF
@@ -1334,7 +1334,7 @@ Public Class PlayExtraWindowClass2
         i = 72
         ' The icon x starts 35 short of the first icon, because each icon advances it by 35 before
         ' drawing.
-        ty = ux + 72 - 35 + 4
+        tx = ux + 72 - 35 + 4
         Call DrawMod.DrawBlock(g, ux + i, 50, 247, 2, game.BradatroCol3.R, game.BradatroCol3.G, game.BradatroCol3.B, 255)
         Do Until i >= 300
             Call DrawMod.DrawBlockGradient2(g, ux + i, 51, 2, 51, game.BradatroCol3, game.BradatroCol2)
@@ -1347,20 +1347,20 @@ Public Class PlayExtraWindowClass2
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 0 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONAP1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "ACTION POINTS", "Neccessary for movement and combat.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "ACTION POINTS", "Neccessary for movement and combat.", 0)
         HT = Trim(Str(game.Data.UnitObj(unr).SupplyConsume))
         If unitrecon.x = 2 Then HT = "?"
         If unitrecon.x < 2 Then HT = "?"
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 35 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONSU1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "SUPPLY CONSUMPTION", "Percentage of supply consumed for optimal functioning.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "SUPPLY CONSUMPTION", "Percentage of supply consumed for optimal functioning.", 0)
         delta = game.HandyFunctionsObj.GetBreakPercent(unr)
         vy = game.HandyFunctionsObj.GetPowerPtsAbsolute(unr, True, True)
         x = CInt(game.Data.RuleVar(307))
@@ -1380,10 +1380,10 @@ Public Class PlayExtraWindowClass2
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 70 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONIN1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "INTEGRITY", "If unit drops below " & Trim(Str(delta)) & "%" & vbCrLf & "it can break.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "INTEGRITY", "If unit drops below " & Trim(Str(delta)) & "%" & vbCrLf & "it can break.", 0)
         delta = game.HandyFunctionsObj.GetAverageRdn(unr)
         ' Readiness, experience and morale get the same recon-2 fuzz as the troop quantities, then
         ' are clamped to 0-100.
@@ -1403,10 +1403,10 @@ Public Class PlayExtraWindowClass2
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 105 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONRD1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "READINESS", "Vital for offensive combat.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "READINESS", "Vital for offensive combat.", 0)
         delta = game.HandyFunctionsObj.GetAverageXp(unr)
         If unitrecon.x = 2 Then
             Call game.HandyFunctionsObj.RandomizeForUnit(unr, delta)
@@ -1422,10 +1422,10 @@ Public Class PlayExtraWindowClass2
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 140 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONEX1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "EXPERIENCE", "Improves combat stats.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "EXPERIENCE", "Improves combat stats.", 0)
         delta = game.HandyFunctionsObj.GetAverageMor(unr)
         If unitrecon.x = 2 Then
             Call game.HandyFunctionsObj.RandomizeForUnit(unr, delta)
@@ -1441,10 +1441,10 @@ Public Class PlayExtraWindowClass2
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 175 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONMO1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "MORALE", "High morale reduces chance on" & vbCrLf & "unit panicking.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "MORALE", "High morale reduces chance on" & vbCrLf & "unit panicking.", 0)
         delta = game.HandyFunctionsObj.GetAverageEntrench(unr)
         If unitrecon.x = 2 Then
             Call game.HandyFunctionsObj.RandomizeForUnit(unr, delta)
@@ -1462,10 +1462,10 @@ Public Class PlayExtraWindowClass2
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 210 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONEN1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "ENTRENCHMENT", "Improves defensive combat stats.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "ENTRENCHMENT", "Improves defensive combat stats.", 0)
     End Sub
     Public Sub PopUpRefresh()
         ' HandCard is cleared on every popup close. A hand selection that now points past the end
