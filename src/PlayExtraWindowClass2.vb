@@ -155,16 +155,16 @@ Public Class PlayExtraWindowClass2
         Dim z As Integer
         Dim tSize As System.Drawing.SizeF
         tSize = New System.Drawing.SizeF
-        Dim ty As Integer, sy As Integer, staffqty As Integer, staffpoints As Integer, dy As Integer, maxstaff As Integer
+        Dim ty As Integer, sy As Integer, staffqty As Integer, staffpoints As Integer, staffsize As Integer, maxstaff As Integer
         ' ux is 440 at a width of 1024 and 568 at 1280.
         Dim ux As Integer = CInt(440 + (w - 1024) / 2)
         Dim unr As Integer = game.EditObj.UnitSelected
         Dim hunr As Integer = game.Data.UnitObj(unr).Historical
         Dim usedpoints As Integer, totalpoints As Integer
         Dim totalpotg As Integer, totalpotd As Integer, totalpotr As Integer
-        Dim commturnsheld As Integer, d As Integer, uy As Integer
+        Dim staffbonus As Integer, d As Integer, uy As Integer
         Dim legendstring As String
-        Dim mx As Integer
+        Dim reconlevel As Integer
         Dim j As Integer, k As Integer
         Dim i As Integer
         Dim textarea As TextAreaClass2
@@ -176,17 +176,17 @@ Public Class PlayExtraWindowClass2
             ' Recon level 3 is full information: own unit, setup round 0, or fog of war off.
             ' Otherwise it is the recon against the unit minus its hide value.
             If game.Data.UnitObj(unr).Regime = game.Data.Turn Or (game.Data.Round = 0 Or game.Data.FOWOn = False) Then
-                mx = 3
+                reconlevel = 3
             Else
                 Dim unitrecon As Coordinate
                 unitrecon = game.HandyFunctionsObj.GetReconMinusHide(unr, game.Data.Turn)
-                mx = unitrecon.x
+                reconlevel = unitrecon.x
             End If
         Else
-            mx = 3
+            reconlevel = 3
         End If
         ' Officer details need recon above 1.
-        If mx > 1 Then
+        If reconlevel > 1 Then
             If hunr > -1 Then
                 ' Without a commander sprite, only the staff-to-troops ratio is shown.
                 If game.Data.HistoricalUnitObj(hunr).CommanderSpriteID < 0 Then
@@ -205,8 +205,8 @@ Public Class PlayExtraWindowClass2
                     If staffqty = 0 Then staffqty = 1
                     maxstaff = CInt(40 * (staffpoints / staffqty))
                     If maxstaff > 80 Then maxstaff = 80
-                    dy = game.Data.HistoricalUnitObj(hunr).StaffSize
-                    maxstaff = CInt(40 * (dy / staffqty))
+                    staffsize = game.Data.HistoricalUnitObj(hunr).StaffSize
+                    maxstaff = CInt(40 * (staffsize / staffqty))
                     If maxstaff > 80 Then maxstaff = 80
                     If game.Data.UnitObj(unr).Historical > -1 Then
                         If game.Data.HistoricalUnitObj(hunr).StaffSize > 0 Then
@@ -260,12 +260,12 @@ Public Class PlayExtraWindowClass2
                     End If
                     ' The base bonus is taken back out so the tooltip can list the unmodified
                     ' staff bonus on its own line; in the example this is 28 - 8 = 20.
-                    commturnsheld = totalpotd - CInt(100 * game.Data.RuleVar(140) * Math.Min(1, staffpoints / staffqty))
+                    staffbonus = totalpotd - CInt(100 * game.Data.RuleVar(140) * Math.Min(1, staffpoints / staffqty))
                     ' This is the staff bonus after officer skill, recomputed for the tooltip
                     ' only. In the example, 1.1 × 20 gives 22. It must stay in step with totalpotr
                     ' above or the tooltip will not add up.
                     uy = CInt((100 + totalpotg) / 100 * (totalpotd - CInt(100 * game.Data.RuleVar(140) * Math.Min(1, staffpoints / staffqty))))
-                    Call AddMouse(New Rectangle(ux + 5, 103, 80, 30), "", "Total combat bonus for units" & vbCrLf & "under direct command of this officer." & vbCrLf & "Base bonus for full staff complement: " & Trim(Str(CInt(100 * game.Data.RuleVar(140) * Math.Min(1, staffpoints / staffqty)))) & "%." & vbCrLf & "Staff bonus (based on staff XP) is: " & Trim(Str(commturnsheld)) & "%. " & vbCrLf & "Staff bonus is increased with " & Trim(Str(totalpotg)) & "% for officer skill." & vbCrLf & "Resulting in a modified staff bonus of " & Trim(Str(uy)) & "%." & vbCrLf & "Base bonus and modified staff bonus are added up. " & vbCrLf & "And results in " & Trim(Str(totalpotr)) & "% total bonus.", -1)
+                    Call AddMouse(New Rectangle(ux + 5, 103, 80, 30), "", "Total combat bonus for units" & vbCrLf & "under direct command of this officer." & vbCrLf & "Base bonus for full staff complement: " & Trim(Str(CInt(100 * game.Data.RuleVar(140) * Math.Min(1, staffpoints / staffqty)))) & "%." & vbCrLf & "Staff bonus (based on staff XP) is: " & Trim(Str(staffbonus)) & "%. " & vbCrLf & "Staff bonus is increased with " & Trim(Str(totalpotg)) & "% for officer skill." & vbCrLf & "Resulting in a modified staff bonus of " & Trim(Str(uy)) & "%." & vbCrLf & "Base bonus and modified staff bonus are added up. " & vbCrLf & "And results in " & Trim(Str(totalpotr)) & "% total bonus.", -1)
                     Call DrawMod.DrawBlockGradient2(g, ux + 5, 140, 79, 20, game.BradatroCol1, game.BradatroCol2)
                     Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ux + 5, 141, 80, 19, -1, -1)
                     legendstring = game.Data.HistoricalUnitObj(hunr).PP.ToString
