@@ -455,7 +455,7 @@ Public Class PlayExtraWindowClass2
         Dim unr As Integer
         Dim ty As Integer, sy As Integer, f As Integer, termp As Integer
         Dim bitmaphold As System.Drawing.Bitmap
-        Dim height As Integer
+        Dim spritenr As Integer
         Dim k As Integer
         Dim usefakeleader As Boolean
         Dim courseloc As Coordinate
@@ -468,7 +468,7 @@ Public Class PlayExtraWindowClass2
         Call DrawMod.DrawTextColouredBradatro(g, "ATTACKING", game.BradatroFont4, ux - 105, 140, Color.White, False)
         Call DrawMod.DrawTextColouredBradatro(g, "UNITS", game.BradatroFont4, ux - 85, 160, Color.White, False)
         a = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.TargetX, game.EditObj.TargetY).LandscapeType
-        height = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.TargetX, game.EditObj.TargetY).SpriteNr
+        spritenr = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.TargetX, game.EditObj.TargetY).SpriteNr
         f = -1
         ty = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.TargetX, game.EditObj.TargetY).UnitCounter
 
@@ -478,8 +478,8 @@ Public Class PlayExtraWindowClass2
             z = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.TargetX, game.EditObj.TargetY).UnitList(b)
             If game.HandyFunctionsObj.CanWeSeeUnit(z, game.Data.Turn) > 0 Then f += 1
         Next b
-        If a > -1 And height > -1 And f > -1 Then
-            k = game.Data.LandscapeTypeObj(a).BasicPicID(height)
+        If a > -1 And spritenr > -1 And f > -1 Then
+            k = game.Data.LandscapeTypeObj(a).BasicPicID(spritenr)
             If True Then
                 Call DrawMod.DrawLeather(g, ux + 20, 5, 410, 110)
                 Call DrawMod.DrawBlockGradient2(g, ux + 20, 5, 399, 99, game.BradatroCol1, game.BradatroCol2)
@@ -519,7 +519,7 @@ Public Class PlayExtraWindowClass2
                 Next b
             End If
         Else
-            k = game.Data.LandscapeTypeObj(a).BasicPicID(height)
+            k = game.Data.LandscapeTypeObj(a).BasicPicID(spritenr)
             If True Then
                 Call DrawMod.DrawLeather(g, ux + 20, 5, 410, 110)
                 Call DrawMod.DrawBlockGradient2(g, ux + 20, 5, 399, 99, game.BradatroCol1, game.BradatroCol2)
@@ -569,7 +569,7 @@ Public Class PlayExtraWindowClass2
     Public Sub TroopTab(ByVal g As System.Drawing.Graphics)
         Dim unr As Integer
         Dim sectorloc As Integer
-        Dim b As Integer, a As Integer, loc As Integer, bz As Integer
+        Dim b As Integer, a As Integer, people As Integer, bz As Integer
         Dim modz As Single, e As Single, f As Single
         Dim HT As String
         Dim hs As String
@@ -607,7 +607,7 @@ Public Class PlayExtraWindowClass2
                 uyz = 15
                 a = game.Data.UnitObj(unr).SFList(b)
                 bz = game.Data.SFObj(a).Type
-                loc = game.Data.SFObj(a).People
+                people = game.Data.SFObj(a).People
                 d = game.Data.SFTypeObj(bz).PicSpriteID
                 ' The sprite comes from the type's default. A regime ExtraGraphicUse takes
                 ' precedence over the people's; when neither is set, the default stays. If several
@@ -617,9 +617,9 @@ Public Class PlayExtraWindowClass2
                         If game.Data.SFTypeObj(bz).ExtraCode(termp) = game.Data.RegimeObj(game.Data.UnitObj(unr).Regime).ExtraGraphicUse Then d = game.Data.SFTypeObj(bz).ExtraPicSpriteID(termp)
                     Next termp
                 Else
-                    If game.Data.PeopleObj(loc).ExtraGraphicUse > -1 Then
+                    If game.Data.PeopleObj(people).ExtraGraphicUse > -1 Then
                         For termp = 0 To game.Data.SFTypeObj(bz).ExtraCounter
-                            If game.Data.SFTypeObj(bz).ExtraCode(termp) = game.Data.PeopleObj(loc).ExtraGraphicUse Then d = game.Data.SFTypeObj(bz).ExtraPicSpriteID(termp)
+                            If game.Data.SFTypeObj(bz).ExtraCode(termp) = game.Data.PeopleObj(people).ExtraGraphicUse Then d = game.Data.SFTypeObj(bz).ExtraPicSpriteID(termp)
                         Next termp
                     End If
                 End If
@@ -703,7 +703,7 @@ Public Class PlayExtraWindowClass2
                             Call DrawMod.DrawSimplePart2(g, tBitmap, rect1, New System.Drawing.Rectangle(ux, uz + 20, 140, 80))
                         End If
                         'big sf mode 2 : than draw people
-                        d = game.Data.PeopleObj(loc).SidewaysSpriteID
+                        d = game.Data.PeopleObj(people).SidewaysSpriteID
                         rect1 = New System.Drawing.Rectangle(0, 0, 140, 80)
                         ' RuleVar(846) trims that many columns from the left of the people sprite.
                         ' The rest is drawn at its own width, so nothing is stretched. For
@@ -743,7 +743,7 @@ Public Class PlayExtraWindowClass2
                             Call DrawMod.DrawSimplePart2(g, tBitmap, rect1, New System.Drawing.Rectangle(ux, uz + 20, 140, 80))
                         End If
                         'small sf medium 3 : draw people over symbol but leave symbol as big as we can
-                        d = game.Data.PeopleObj(loc).SidewaysSpriteID
+                        d = game.Data.PeopleObj(people).SidewaysSpriteID
                         rect1 = New System.Drawing.Rectangle(0, 0, 140, 80)
                         If game.Data.RuleVar(846) > 0 Then
                             rect1.X = CInt(rect1.X + game.Data.RuleVar(846))
