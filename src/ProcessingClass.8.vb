@@ -194,7 +194,7 @@ Partial Public Class ProcessingClass
         Dim i2 As Integer
         Dim j2 As Integer
         Dim m2 As Integer
-        Dim battle As Integer
+        Dim facing As Integer
         Dim m As Integer
         Dim ef As Integer
         Dim regime As Integer
@@ -216,7 +216,7 @@ Partial Public Class ProcessingClass
         Dim sfcount As Integer
         Dim APCost As Coordinate
         Dim u As Integer
-        Dim ComboBox As MapMatrix2()
+        Dim pathdist As MapMatrix2()
         Dim orx As Integer
         Dim ory As Integer
         Dim ord As Integer
@@ -226,12 +226,12 @@ Partial Public Class ProcessingClass
         Dim referredunit As Integer
         Dim e1 As Integer
         Dim goal As Coordinate
-        Dim no As Boolean
+        Dim aironly As Boolean
 
         Dim steps(250) As Coordinate
 
         r = New OrderResult
-        ReDim ComboBox(game.Data.MapCounter)
+        ReDim pathdist(game.Data.MapCounter)
         r.OK = False
         'Initiate movement value
         If x1 = x2 And y1 = y2 Then Return r
@@ -242,13 +242,13 @@ Partial Public Class ProcessingClass
         ' A unit with air and neither land nor navy subformations records history only for leaving
         ' the start and reaching the target.
         If game.HandyFunctionsObj.HasUnitAirSF(unr, False, False, False) = True AndAlso game.HandyFunctionsObj.HasUnitlandSF(unr) = False AndAlso game.HandyFunctionsObj.HasUnitNavySF(unr) = False Then
-            no = True
+            aironly = True
         End If
         For u = 0 To game.Data.MapCounter
-            ComboBox(u) = New MapMatrix2(game.Data.MapObj(u).MapWidth, game.Data.MapObj(u).MapHeight)
+            pathdist(u) = New MapMatrix2(game.Data.MapObj(u).MapWidth, game.Data.MapObj(u).MapHeight)
             For hist = 0 To game.Data.MapObj(u).MapWidth
                 For sfcount = 0 To game.Data.MapObj(u).MapHeight
-                    ComboBox(u).Value(hist, sfcount) = 9999
+                    pathdist(u).Value(hist, sfcount) = 9999
                 Next sfcount
             Next
         Next
@@ -350,7 +350,7 @@ Partial Public Class ProcessingClass
                 game.Data.MapObj(oldmap).HexObj(oldx, oldy).RemoveUnitFromList(unr)
                 game.Data.StepNr += 1
                 s1 = game.Data.UnitObj(unr).Name & " Moves..."
-                If no = False Or (oldx = x1 And oldy = y1 And oldmap = map1) Then
+                If aironly = False Or (oldx = x1 And oldy = y1 And oldmap = map1) Then
                     game.HandyFunctionsObj.HistoryAddHex(oldx, oldy, oldmap, regime, 2, 0, unr, Nothing, -1, s1, -1)
                 End If
                 game.Data.MapObj(steps(i2).map).HexObj(steps(i2).x, steps(i2).y).AddUnitToList(unr)
@@ -358,13 +358,13 @@ Partial Public Class ProcessingClass
                 game.Data.UnitObj(unr).Y = steps(i2).y
                 game.Data.UnitObj(unr).Map = steps(i2).map
                 game.HandyFunctionsObj.SetHexReconAndZOCUnitMoves(oldx, oldy, oldmap, steps(i2).x, steps(i2).y, steps(i2).map, game.Data.UnitObj(unr).Regime, unr, True, True, True, 0)
-                If no = False Or (steps(i2).x = x2 And steps(i2).y = y2 And steps(i2).map = map2) Then
+                If aironly = False Or (steps(i2).x = x2 And steps(i2).y = y2 And steps(i2).map = map2) Then
                     game.HandyFunctionsObj.HistoryAddHex(steps(i2).x, steps(i2).y, steps(i2).map, regime, 2, j2, unr, Nothing, -1, s1, -1)
                 End If
                 oldx = steps(i2).x
                 oldy = steps(i2).y
                 oldmap = steps(i2).map
-                ComboBox(oldmap).Value(oldx, oldy) = 0
+                pathdist(oldmap).Value(oldx, oldy) = 0
                 r.CList.AddCoord(oldx, oldy, oldmap)
 
                 If game.Data.MapObj(oldmap).HexObj(oldx, oldy).CardUponConquest > -1 And (game.HandyFunctionsObj.HasUnitlandSF(unr) = True Or game.HandyFunctionsObj.HasUnitNavySF(unr) = True) Then
@@ -511,12 +511,12 @@ Partial Public Class ProcessingClass
                         ' hex within 4 of the path enters CList. Each pass scans the full grid, so
                         ' the rings stay in order.
                         If ef < 4 Then
-                            If ef = ComboBox(i).Value(i2, j2) Then
-                                For battle = 1 To 6
-                                    ap4 = game.HandyFunctionsObj.HexNeighbour(i2, j2, i, battle)
+                            If ef = pathdist(i).Value(i2, j2) Then
+                                For facing = 1 To 6
+                                    ap4 = game.HandyFunctionsObj.HexNeighbour(i2, j2, i, facing)
                                     If ap4.onmap = True Then
-                                        If ef + 1 < ComboBox(ap4.map).Value(ap4.x, ap4.y) Then
-                                            ComboBox(ap4.map).Value(ap4.x, ap4.y) = ef + 1
+                                        If ef + 1 < pathdist(ap4.map).Value(ap4.x, ap4.y) Then
+                                            pathdist(ap4.map).Value(ap4.x, ap4.y) = ef + 1
                                             r.CList.AddCoord(ap4.x, ap4.y, ap4.map)
                                         End If
                                     End If
@@ -525,7 +525,7 @@ Partial Public Class ProcessingClass
                         Else
                             ' Hexes beyond that range are still listed if they were reachable or
                             ' attackable before the move.
-                            If ComboBox(i).Value(i2, j2) = 9999 Then
+                            If pathdist(i).Value(i2, j2) = 9999 Then
                                 ' Not a possible move!
                                 j = False
                                 If game.EditObj.TempValue(i).Value(i2, j2) < 9999 Then j = True
