@@ -24,7 +24,7 @@ Partial Public Class ProcessingClass
         Dim SupplyUsageOutArr(game.Data.UnitCounter) As Integer
         Dim SupplyUsageOutOld(game.Data.UnitCounter) As Integer
         Dim SupplyUsageIn, HQLocX, HQLocY, SupplyInMulti As Integer
-        Dim LocX, LocY As Integer
+        Dim ParentHQ, LocY As Integer
         Dim SupplyInNew(game.Data.UnitCounter) As Integer
 
         ' With no units (UnitCounter = -1) the arrays above are empty and there is nothing to
@@ -107,10 +107,10 @@ Partial Public Class ProcessingClass
                                 If game.Data.UnitObj(i).UnitIsGiven = False Then
                                     If game.Data.UnitObj(i).HQ > -1 Then
                                         If HQGridLevel(i) = -1 Then
-                                            LocX = game.Data.UnitObj(i).HQ
+                                            ParentHQ = game.Data.UnitObj(i).HQ
                                             ' HQ must be a valid unit index, since it indexes
                                             ' HQGridLevel.
-                                            If HQGridLevel(LocX) = HQLevel - 1 Then
+                                            If HQGridLevel(ParentHQ) = HQLevel - 1 Then
                                                 'Next HQ level encapsulated by one HQ
                                                 temp = 1
                                                 HQGridLevel(i) = HQLevel
