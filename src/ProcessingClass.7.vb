@@ -48,8 +48,8 @@ Partial Public Class ProcessingClass
         Dim StaffCarrierNum As Integer
         Dim Landcarrier3 As Integer
         Dim Regime As Integer
-        Dim LocsInDanger As Integer
-        Dim HQsInDanger As Integer
+        Dim SupplyMoveType As Integer
+        Dim SupplyAPRange As Integer
         Dim SpecLocX As Integer
         Dim SpecLocY As Integer
         Dim SpecLocMap As Integer
@@ -75,8 +75,8 @@ Partial Public Class ProcessingClass
         'tells which place in the production list that the loop is currently at
         Dim SFTypeWithHQ As Integer
 
-        LocsInDanger = Game.Data.RuleVar(99)
-        HQsInDanger = Game.Data.RuleVar(3)
+        SupplyMoveType = Game.Data.RuleVar(99)
+        SupplyAPRange = Game.Data.RuleVar(3)
         ProdByLoc = New SimpleList
         ' LocCounter = -1 means there are no locations.
         If Game.Data.LocCounter = -1 Then Exit Sub
@@ -113,12 +113,12 @@ Partial Public Class ProcessingClass
                     ProdByLoc.Data1(HQCounter) = 1
                     GoTo CheckNextHQ
                 End If
-                LocsInDanger = Game.Data.RuleVar(99)
-                HQsInDanger = Game.Data.RuleVar(3)
-                ' For human players with RuleVar(312) = 1, HQsInDanger is passed as 0 to the
+                SupplyMoveType = Game.Data.RuleVar(99)
+                SupplyAPRange = Game.Data.RuleVar(3)
+                ' For human players with RuleVar(312) = 1, SupplyAPRange is passed as 0 to the
                 ' prediction.
-                If Game.Data.RegimeObj(Game.Data.Turn).AI = False And Game.Data.RuleVar(312) = 1 Then HQsInDanger = 0
-                CoordSet = Game.HandyFunctionsObj.MakeMovePrediction2(Game.Data.Turn, LocsInDanger, 99, HQsInDanger, Game.Data.UnitObj(HQUnitNum).X, Game.Data.UnitObj(HQUnitNum).Y, Game.Data.UnitObj(HQUnitNum).Map, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0)
+                If Game.Data.RegimeObj(Game.Data.Turn).AI = False And Game.Data.RuleVar(312) = 1 Then SupplyAPRange = 0
+                CoordSet = Game.HandyFunctionsObj.MakeMovePrediction2(Game.Data.Turn, SupplyMoveType, 99, SupplyAPRange, Game.Data.UnitObj(HQUnitNum).X, Game.Data.UnitObj(HQUnitNum).Y, Game.Data.UnitObj(HQUnitNum).Map, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0)
                 ' After MakeMovePrediction2, the value at the location's hex is read from
                 ' TempValue. 9999 or more is treated as out of the HQ's reach, which blocks
                 ' production and stores 9999 as the distance.
@@ -145,10 +145,10 @@ CheckNextHQ:
             SpecLocY = Game.Data.LocObj(SpecLocNum).Y
             SpecLocMap = Game.Data.LocObj(SpecLocNum).Map
             HQUnitNum = Game.Data.LocObj(SpecLocNum).HQ
-            If Game.Data.RegimeObj(Game.Data.Turn).AI = False And Game.Data.RuleVar(312) = 1 Then HQsInDanger = 0
+            If Game.Data.RegimeObj(Game.Data.Turn).AI = False And Game.Data.RuleVar(312) = 1 Then SupplyAPRange = 0
             TypeNum = Game.Data.LocObj(SpecLocNum).Type
             If Game.Data.RuleVar(332) = 0 And Game.Data.LocTypeObj(TypeNum).NoHQ = False Then
-                CoordSet = Game.HandyFunctionsObj.MakeMovePrediction2(Game.Data.Turn, LocsInDanger, 99, HQsInDanger, Game.Data.UnitObj(HQUnitNum).X, Game.Data.UnitObj(HQUnitNum).Y, Game.Data.UnitObj(HQUnitNum).Map, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0)
+                CoordSet = Game.HandyFunctionsObj.MakeMovePrediction2(Game.Data.Turn, SupplyMoveType, 99, SupplyAPRange, Game.Data.UnitObj(HQUnitNum).X, Game.Data.UnitObj(HQUnitNum).Y, Game.Data.UnitObj(HQUnitNum).Map, True, True, False, True, False, False, False, False, False, False, False, 0, False, False, False, False, -1, -1, -1, -1, 0, 9999, -1, 0)
             End If
             For FrontSpot = 0 To 3
                 TempProd = Game.Data.LocObj(SpecLocNum).Production(FrontSpot)
