@@ -214,7 +214,7 @@ Partial Public Class ProcessingClass
         Dim RandID As Integer
         Dim SubListID As Integer
         Dim SubListRandID As Integer
-        Dim AutoListID As Integer
+        Dim DrawCount As Integer
         Dim AutoListRandID As Integer
         Dim REntry As Integer
         Dim ForID As Integer
@@ -274,8 +274,8 @@ Partial Public Class ProcessingClass
 
         ' Column 8 gives how many cards to draw from the deck list. Each draw is independent, so
         ' the same card can be drawn more than once.
-        AutoListID = Val(game.Data.StringListObj(ListID).Data(RandID, 8))
-        For REntry = 1 To AutoListID
+        DrawCount = Val(game.Data.StringListObj(ListID).Data(RandID, 8))
+        For REntry = 1 To DrawCount
             SubListID = Val(game.Data.StringListObj(ListID).Data(RandID, 7))
             SubListID = game.HandyFunctionsObj.GetStringListByID(SubListID)
             If SubListID > -1 Then
@@ -298,8 +298,8 @@ Partial Public Class ProcessingClass
         Next REntry
 
         ' Event draws follow the same rules as the deck draws above, using columns 9 and 10.
-        AutoListID = Val(game.Data.StringListObj(ListID).Data(RandID, 10))
-        For REntry = 1 To AutoListID
+        DrawCount = Val(game.Data.StringListObj(ListID).Data(RandID, 10))
+        For REntry = 1 To DrawCount
             SubListID = Val(game.Data.StringListObj(ListID).Data(RandID, 9))
             SubListID = game.HandyFunctionsObj.GetStringListByID(SubListID)
             If SubListID > -1 Then
