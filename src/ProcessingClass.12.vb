@@ -76,7 +76,7 @@ Partial Public Class ProcessingClass
     ''' </summary>
     Public Function Build(ByVal unr As Integer, ByVal x As Integer, ByVal y As Integer, ByVal map As Integer, ByVal loctype As Integer, Optional ByVal regnr As Integer = -1) As OrderResult
         Dim ord As New OrderResult, cost As Integer
-        Dim locnr As Integer, BaseSlot As Integer, anr As Integer, v As Single
+        Dim locnr As Integer, hqnr As Integer, anr As Integer, v As Single
         Dim sfnr As Integer, ep As Integer
         Dim SupplyNeeded As Integer, sh As Integer, pl As Integer
         Dim pIs As Integer
@@ -88,12 +88,12 @@ Partial Public Class ProcessingClass
             If regnr = -1 Then regnr = game.Data.Turn
         End If
 
-        BaseSlot = -1
+        hqnr = -1
         If unr > -1 Then
             If game.Data.UnitObj(unr).IsHQ = True Then
-                BaseSlot = unr
+                hqnr = unr
             Else
-                BaseSlot = game.Data.UnitObj(unr).HQ
+                hqnr = game.Data.UnitObj(unr).HQ
             End If
         End If
 
@@ -131,13 +131,13 @@ Partial Public Class ProcessingClass
         Else
             game.Data.LocObj(locnr).People = game.Data.RegimeObj(regnr).People
         End If
-        game.Data.LocObj(locnr).HQ = BaseSlot
+        game.Data.LocObj(locnr).HQ = hqnr
 
         If game.Data.LocTypeObj(loctype).NoHQ = True Then
             game.Data.LocObj(locnr).HQ = -1
         End If
 
-        ' AI-owned locations never get an HQ, whatever BaseSlot held.
+        ' AI-owned locations never get an HQ, whatever hqnr held.
         If game.Data.RegimeObj(regnr).AI = True Then
             game.Data.LocObj(locnr).HQ = -1
         End If
@@ -151,12 +151,12 @@ Partial Public Class ProcessingClass
                 ' Walks up the HQ chain. The first HQ holding the full amount pays all of it, and
                 ' HQs with less are skipped rather than drawn down partially. If none can pay, the
                 ' chain reaches -1 and nothing is charged.
-                Do While BaseSlot > -1 And SupplyNeeded > 0
-                    If game.Data.UnitObj(BaseSlot).Supply >= SupplyNeeded Then
-                        game.Data.UnitObj(BaseSlot).Supply = game.Data.UnitObj(BaseSlot).Supply - SupplyNeeded
+                Do While hqnr > -1 And SupplyNeeded > 0
+                    If game.Data.UnitObj(hqnr).Supply >= SupplyNeeded Then
+                        game.Data.UnitObj(hqnr).Supply = game.Data.UnitObj(hqnr).Supply - SupplyNeeded
                         SupplyNeeded = 0
                     Else
-                        BaseSlot = game.Data.UnitObj(BaseSlot).HQ
+                        hqnr = game.Data.UnitObj(hqnr).HQ
                     End If
                 Loop
             End If
