@@ -155,16 +155,16 @@ Public Class PlayExtraWindowClass2
         Dim z As Integer
         Dim tSize As System.Drawing.SizeF
         tSize = New System.Drawing.SizeF
-        Dim ty As Integer, sy As Integer, staffqty As Integer, staffpoints As Integer, dy As Integer, maxstaff As Integer
+        Dim ty As Integer, sy As Integer, staffqty As Integer, staffpoints As Integer, staffsize As Integer, maxstaff As Integer
         ' ux is 440 at a width of 1024 and 568 at 1280.
         Dim ux As Integer = CInt(440 + (w - 1024) / 2)
         Dim unr As Integer = game.EditObj.UnitSelected
         Dim hunr As Integer = game.Data.UnitObj(unr).Historical
         Dim usedpoints As Integer, totalpoints As Integer
         Dim totalpotg As Integer, totalpotd As Integer, totalpotr As Integer
-        Dim commturnsheld As Integer, d As Integer, uy As Integer
+        Dim staffbonus As Integer, d As Integer, uy As Integer
         Dim legendstring As String
-        Dim mx As Integer
+        Dim reconlevel As Integer
         Dim j As Integer, k As Integer
         Dim i As Integer
         Dim textarea As TextAreaClass2
@@ -176,17 +176,17 @@ Public Class PlayExtraWindowClass2
             ' Recon level 3 is full information: own unit, setup round 0, or fog of war off.
             ' Otherwise it is the recon against the unit minus its hide value.
             If game.Data.UnitObj(unr).Regime = game.Data.Turn Or (game.Data.Round = 0 Or game.Data.FOWOn = False) Then
-                mx = 3
+                reconlevel = 3
             Else
                 Dim unitrecon As Coordinate
                 unitrecon = game.HandyFunctionsObj.GetReconMinusHide(unr, game.Data.Turn)
-                mx = unitrecon.x
+                reconlevel = unitrecon.x
             End If
         Else
-            mx = 3
+            reconlevel = 3
         End If
         ' Officer details need recon above 1.
-        If mx > 1 Then
+        If reconlevel > 1 Then
             If hunr > -1 Then
                 ' Without a commander sprite, only the staff-to-troops ratio is shown.
                 If game.Data.HistoricalUnitObj(hunr).CommanderSpriteID < 0 Then
@@ -205,8 +205,8 @@ Public Class PlayExtraWindowClass2
                     If staffqty = 0 Then staffqty = 1
                     maxstaff = CInt(40 * (staffpoints / staffqty))
                     If maxstaff > 80 Then maxstaff = 80
-                    dy = game.Data.HistoricalUnitObj(hunr).StaffSize
-                    maxstaff = CInt(40 * (dy / staffqty))
+                    staffsize = game.Data.HistoricalUnitObj(hunr).StaffSize
+                    maxstaff = CInt(40 * (staffsize / staffqty))
                     If maxstaff > 80 Then maxstaff = 80
                     If game.Data.UnitObj(unr).Historical > -1 Then
                         If game.Data.HistoricalUnitObj(hunr).StaffSize > 0 Then
@@ -260,12 +260,12 @@ Public Class PlayExtraWindowClass2
                     End If
                     ' The base bonus is taken back out so the tooltip can list the unmodified
                     ' staff bonus on its own line; in the example this is 28 - 8 = 20.
-                    commturnsheld = totalpotd - CInt(100 * game.Data.RuleVar(140) * Math.Min(1, staffpoints / staffqty))
+                    staffbonus = totalpotd - CInt(100 * game.Data.RuleVar(140) * Math.Min(1, staffpoints / staffqty))
                     ' This is the staff bonus after officer skill, recomputed for the tooltip
                     ' only. In the example, 1.1 × 20 gives 22. It must stay in step with totalpotr
                     ' above or the tooltip will not add up.
                     uy = CInt((100 + totalpotg) / 100 * (totalpotd - CInt(100 * game.Data.RuleVar(140) * Math.Min(1, staffpoints / staffqty))))
-                    Call AddMouse(New Rectangle(ux + 5, 103, 80, 30), "", "Total combat bonus for units" & vbCrLf & "under direct command of this officer." & vbCrLf & "Base bonus for full staff complement: " & Trim(Str(CInt(100 * game.Data.RuleVar(140) * Math.Min(1, staffpoints / staffqty)))) & "%." & vbCrLf & "Staff bonus (based on staff XP) is: " & Trim(Str(commturnsheld)) & "%. " & vbCrLf & "Staff bonus is increased with " & Trim(Str(totalpotg)) & "% for officer skill." & vbCrLf & "Resulting in a modified staff bonus of " & Trim(Str(uy)) & "%." & vbCrLf & "Base bonus and modified staff bonus are added up. " & vbCrLf & "And results in " & Trim(Str(totalpotr)) & "% total bonus.", -1)
+                    Call AddMouse(New Rectangle(ux + 5, 103, 80, 30), "", "Total combat bonus for units" & vbCrLf & "under direct command of this officer." & vbCrLf & "Base bonus for full staff complement: " & Trim(Str(CInt(100 * game.Data.RuleVar(140) * Math.Min(1, staffpoints / staffqty)))) & "%." & vbCrLf & "Staff bonus (based on staff XP) is: " & Trim(Str(staffbonus)) & "%. " & vbCrLf & "Staff bonus is increased with " & Trim(Str(totalpotg)) & "% for officer skill." & vbCrLf & "Resulting in a modified staff bonus of " & Trim(Str(uy)) & "%." & vbCrLf & "Base bonus and modified staff bonus are added up. " & vbCrLf & "And results in " & Trim(Str(totalpotr)) & "% total bonus.", -1)
                     Call DrawMod.DrawBlockGradient2(g, ux + 5, 140, 79, 20, game.BradatroCol1, game.BradatroCol2)
                     Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ux + 5, 141, 80, 19, -1, -1)
                     legendstring = game.Data.HistoricalUnitObj(hunr).PP.ToString
@@ -455,7 +455,7 @@ Public Class PlayExtraWindowClass2
         Dim unr As Integer
         Dim ty As Integer, sy As Integer, f As Integer, termp As Integer
         Dim bitmaphold As System.Drawing.Bitmap
-        Dim height As Integer
+        Dim spritenr As Integer
         Dim k As Integer
         Dim usefakeleader As Boolean
         Dim courseloc As Coordinate
@@ -468,7 +468,7 @@ Public Class PlayExtraWindowClass2
         Call DrawMod.DrawTextColouredBradatro(g, "ATTACKING", game.BradatroFont4, ux - 105, 140, Color.White, False)
         Call DrawMod.DrawTextColouredBradatro(g, "UNITS", game.BradatroFont4, ux - 85, 160, Color.White, False)
         a = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.TargetX, game.EditObj.TargetY).LandscapeType
-        height = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.TargetX, game.EditObj.TargetY).SpriteNr
+        spritenr = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.TargetX, game.EditObj.TargetY).SpriteNr
         f = -1
         ty = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.TargetX, game.EditObj.TargetY).UnitCounter
 
@@ -478,8 +478,8 @@ Public Class PlayExtraWindowClass2
             z = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.EditObj.TargetX, game.EditObj.TargetY).UnitList(b)
             If game.HandyFunctionsObj.CanWeSeeUnit(z, game.Data.Turn) > 0 Then f += 1
         Next b
-        If a > -1 And height > -1 And f > -1 Then
-            k = game.Data.LandscapeTypeObj(a).BasicPicID(height)
+        If a > -1 And spritenr > -1 And f > -1 Then
+            k = game.Data.LandscapeTypeObj(a).BasicPicID(spritenr)
             If True Then
                 Call DrawMod.DrawLeather(g, ux + 20, 5, 410, 110)
                 Call DrawMod.DrawBlockGradient2(g, ux + 20, 5, 399, 99, game.BradatroCol1, game.BradatroCol2)
@@ -519,7 +519,7 @@ Public Class PlayExtraWindowClass2
                 Next b
             End If
         Else
-            k = game.Data.LandscapeTypeObj(a).BasicPicID(height)
+            k = game.Data.LandscapeTypeObj(a).BasicPicID(spritenr)
             If True Then
                 Call DrawMod.DrawLeather(g, ux + 20, 5, 410, 110)
                 Call DrawMod.DrawBlockGradient2(g, ux + 20, 5, 399, 99, game.BradatroCol1, game.BradatroCol2)
@@ -569,7 +569,7 @@ Public Class PlayExtraWindowClass2
     Public Sub TroopTab(ByVal g As System.Drawing.Graphics)
         Dim unr As Integer
         Dim sectorloc As Integer
-        Dim b As Integer, a As Integer, loc As Integer, bz As Integer
+        Dim b As Integer, a As Integer, people As Integer, bz As Integer
         Dim modz As Single, e As Single, f As Single
         Dim HT As String
         Dim hs As String
@@ -607,7 +607,7 @@ Public Class PlayExtraWindowClass2
                 uyz = 15
                 a = game.Data.UnitObj(unr).SFList(b)
                 bz = game.Data.SFObj(a).Type
-                loc = game.Data.SFObj(a).People
+                people = game.Data.SFObj(a).People
                 d = game.Data.SFTypeObj(bz).PicSpriteID
                 ' The sprite comes from the type's default. A regime ExtraGraphicUse takes
                 ' precedence over the people's; when neither is set, the default stays. If several
@@ -617,9 +617,9 @@ Public Class PlayExtraWindowClass2
                         If game.Data.SFTypeObj(bz).ExtraCode(termp) = game.Data.RegimeObj(game.Data.UnitObj(unr).Regime).ExtraGraphicUse Then d = game.Data.SFTypeObj(bz).ExtraPicSpriteID(termp)
                     Next termp
                 Else
-                    If game.Data.PeopleObj(loc).ExtraGraphicUse > -1 Then
+                    If game.Data.PeopleObj(people).ExtraGraphicUse > -1 Then
                         For termp = 0 To game.Data.SFTypeObj(bz).ExtraCounter
-                            If game.Data.SFTypeObj(bz).ExtraCode(termp) = game.Data.PeopleObj(loc).ExtraGraphicUse Then d = game.Data.SFTypeObj(bz).ExtraPicSpriteID(termp)
+                            If game.Data.SFTypeObj(bz).ExtraCode(termp) = game.Data.PeopleObj(people).ExtraGraphicUse Then d = game.Data.SFTypeObj(bz).ExtraPicSpriteID(termp)
                         Next termp
                     End If
                 End If
@@ -635,7 +635,7 @@ Public Class PlayExtraWindowClass2
                             ' value is exact.
                             modz = CSng(unitrecon.y) / CSng(game.Data.RuleVar(56) - game.Data.RuleVar(55))
                             e = (1 - modz) * 2
-                            f = CSng(Rnd()) * e + modz
+                            f = Rnd() * e + modz
                             ' Int truncates toward zero. The displayed quantity is never below 1,
                             ' even when the fuzz rounds it down to 0.
                             hisqty = CInt(Int(f * hisqty))
@@ -703,7 +703,7 @@ Public Class PlayExtraWindowClass2
                             Call DrawMod.DrawSimplePart2(g, tBitmap, rect1, New System.Drawing.Rectangle(ux, uz + 20, 140, 80))
                         End If
                         'big sf mode 2 : than draw people
-                        d = game.Data.PeopleObj(loc).SidewaysSpriteID
+                        d = game.Data.PeopleObj(people).SidewaysSpriteID
                         rect1 = New System.Drawing.Rectangle(0, 0, 140, 80)
                         ' RuleVar(846) trims that many columns from the left of the people sprite.
                         ' The rest is drawn at its own width, so nothing is stretched. For
@@ -743,7 +743,7 @@ Public Class PlayExtraWindowClass2
                             Call DrawMod.DrawSimplePart2(g, tBitmap, rect1, New System.Drawing.Rectangle(ux, uz + 20, 140, 80))
                         End If
                         'small sf medium 3 : draw people over symbol but leave symbol as big as we can
-                        d = game.Data.PeopleObj(loc).SidewaysSpriteID
+                        d = game.Data.PeopleObj(people).SidewaysSpriteID
                         rect1 = New System.Drawing.Rectangle(0, 0, 140, 80)
                         If game.Data.RuleVar(846) > 0 Then
                             rect1.X = CInt(rect1.X + game.Data.RuleVar(846))
@@ -1116,7 +1116,7 @@ Public Class PlayExtraWindowClass2
         Dim c As Integer
         Dim z As Integer
         Dim legendstring As String
-        Dim uy As Integer = CInt((w - 1024) / 2)
+        Dim ux As Integer = CInt((w - 1024) / 2)
         c = 0
         If game.EditObj.UnitSelected > -1 Then
             ' c = 2 means allied and c = 1 means own; own overrides allied. Only own units get
@@ -1125,49 +1125,49 @@ Public Class PlayExtraWindowClass2
             If game.HandyFunctionsObj.IsAlliedOrSelf(game.Data.UnitObj(game.EditObj.UnitSelected).Regime, game.Data.Turn, False) = True Then c = 2
             If game.Data.UnitObj(game.EditObj.UnitSelected).Regime = game.Data.Turn Then c = 1
             If c > 0 Then
-                Call DrawMod.DrawBlockGradient2(g, uy + 325, 5, 94, 21, game.BradatroCol1, game.BradatroCol2)
-                Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, uy + 325, 5, 95, 22, -1, -1)
+                Call DrawMod.DrawBlockGradient2(g, ux + 325, 5, 94, 21, game.BradatroCol1, game.BradatroCol2)
+                Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ux + 325, 5, 95, 22, -1, -1)
                 ' The stored value is the defend percentage, and RETR shows 100 minus it. Clicks
                 ' cycle the stored value 0, 25, 50, 75, so the display runs 100, 75, 50, 25%.
                 legendstring = "RETR = " & Trim(Str(100 - game.Data.UnitObj(game.EditObj.UnitSelected).SODefendPercent)) & "%"
-                Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, uy + 340, 10, Color.White, False)
+                Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, ux + 340, 10, Color.White, False)
                 If c = 2 Then
                     z = 0
                 Else
                     z = 2
                 End If
-                Call AddMouse(New Rectangle(uy + 325, 5, 95, 22), "RETREAT PERCENTAGE", "If 50% unit is ordered to retreat if its losses reach 50%." & vbCrLf & "If 100% unit is ordered to fight to last man." & vbCrLf & "If 25% then unit retreats if losses reach 25%", z)
+                Call AddMouse(New Rectangle(ux + 325, 5, 95, 22), "RETREAT PERCENTAGE", "If 50% unit is ordered to retreat if its losses reach 50%." & vbCrLf & "If 100% unit is ordered to fight to last man." & vbCrLf & "If 25% then unit retreats if losses reach 25%", z)
 
 
                 'supply request percentage
-                Call DrawMod.DrawBlockGradient2(g, uy + 325, 30, 94, 21, game.BradatroCol1, game.BradatroCol2)
-                Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, uy + 325, 30, 95, 22, -1, -1)
+                Call DrawMod.DrawBlockGradient2(g, ux + 325, 30, 94, 21, game.BradatroCol1, game.BradatroCol2)
+                Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ux + 325, 30, 95, 22, -1, -1)
                 legendstring = "SUPL = " & Trim(Str(game.Data.UnitObj(game.EditObj.UnitSelected).SOSupReqPercent)) & "%"
-                Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, uy + 340, 35, Color.White, False)
+                Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, ux + 340, 35, Color.White, False)
                 If c = 2 Then
                     z = 0
                 Else
                     z = 3
                 End If
-                Call AddMouse(New Rectangle(uy + 325, 30, 95, 22), "SUPPLY REQUEST PERCENTAGE", "If 100% unit will ask all that it optimally needs." & vbCrLf & "If 50% only half of that." & vbCrLf & "At 50% the unit will not recover readiness.", z)
+                Call AddMouse(New Rectangle(ux + 325, 30, 95, 22), "SUPPLY REQUEST PERCENTAGE", "If 100% unit will ask all that it optimally needs." & vbCrLf & "If 50% only half of that." & vbCrLf & "At 50% the unit will not recover readiness.", z)
                 'supply request percentage ended
                 Dim dy As Integer
                 dy = 55
                 'begin code 3.5 intercept readiness stop
                 If game.HandyFunctionsObj.HasUnitAirSF(game.EditObj.UnitSelected, False, False, False) = True Then
-                    Call DrawMod.DrawBlockGradient2(g, uy + 325, dy, 94, 21, game.BradatroCol1, game.BradatroCol2)
-                    Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, uy + 325, dy, 95, 22, -1, -1)
+                    Call DrawMod.DrawBlockGradient2(g, ux + 325, dy, 94, 21, game.BradatroCol1, game.BradatroCol2)
+                    Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ux + 325, dy, 95, 22, -1, -1)
                     legendstring = "INTC = " & Trim(Str(game.Data.UnitObj(game.EditObj.UnitSelected).SOInterceptRdnStop)) & "%"
                     ' A value of 100 means the unit never intercepts. Clicks cycle 75, 50, 25, 100
                     ' and back to 75.
                     If game.Data.UnitObj(game.EditObj.UnitSelected).SOInterceptRdnStop = 100 Then legendstring = "DONT INTC"
-                    Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, uy + 340, dy + 5, Color.White, False)
+                    Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, ux + 340, dy + 5, Color.White, False)
                     If c = 2 Then
                         z = 0
                     Else
                         z = 4
                     End If
-                    Call AddMouse(New Rectangle(uy + 325, dy, 95, 22), "INTERCEPT PERCENTAGE", "If 75% unit will only intercept if at >75 readiness pts." & vbCrLf & "If 50% it will intercept if >50 readiness pts.", z)
+                    Call AddMouse(New Rectangle(ux + 325, dy, 95, 22), "INTERCEPT PERCENTAGE", "If 75% unit will only intercept if at >75 readiness pts." & vbCrLf & "If 50% it will intercept if >50 readiness pts.", z)
                     ' The next box moves down only when the intercept box was drawn, so REPL never
                     ' leaves a gap.
                     dy += 25
@@ -1175,16 +1175,16 @@ Public Class PlayExtraWindowClass2
                 'end code 3.5 intercept readiness stop
                 'begin code 3.1 replacement percentage
                 If game.Data.RuleVar(337) > 0 Then
-                    Call DrawMod.DrawBlockGradient2(g, uy + 325, dy, 94, 21, game.BradatroCol1, game.BradatroCol2)
-                    Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, uy + 325, dy, 95, 22, -1, -1)
+                    Call DrawMod.DrawBlockGradient2(g, ux + 325, dy, 94, 21, game.BradatroCol1, game.BradatroCol2)
+                    Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ux + 325, dy, 95, 22, -1, -1)
                     legendstring = "REPL = " & Trim(Str(game.Data.UnitObj(game.EditObj.UnitSelected).SOReplacementPercent)) & "%"
-                    Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, uy + 340, dy + 5, Color.White, False)
+                    Call DrawMod.DrawTextColouredBradatro(g, legendstring, game.BradatroFont5, ux + 340, dy + 5, Color.White, False)
                     If c = 2 Then
                         z = 0
                     Else
                         z = 4
                     End If
-                    Call AddMouse(New Rectangle(uy + 325, dy, 95, 22), "REPLACEMENT PERCENTAGE", "If 75% unit will only start requesting replacements if below 75%." & vbCrLf & "If 50% it will only start requesting replacements if below 50%" & vbCrLf & "If 0% it will never request replacements.", z)
+                    Call AddMouse(New Rectangle(ux + 325, dy, 95, 22), "REPLACEMENT PERCENTAGE", "If 75% unit will only start requesting replacements if below 75%." & vbCrLf & "If 50% it will only start requesting replacements if below 50%" & vbCrLf & "If 0% it will never request replacements.", z)
                 End If
                 'end code 3.1 replacement percentage
             End If
@@ -1199,7 +1199,7 @@ Public Class PlayExtraWindowClass2
         Dim ux As Integer, uy As Integer
         Dim bitmaphold As System.Drawing.Bitmap
         Dim usefakeleader As Boolean
-        Dim ty As Integer = CInt((w - 1024) / 2)
+        Dim tx As Integer = CInt((w - 1024) / 2)
         d = 0
         If game.EditObj.UnitSelected > -1 Then
             sectorloc = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).LandscapeType
@@ -1215,9 +1215,9 @@ Public Class PlayExtraWindowClass2
             Next a
             ' The panel is drawn only when at least one unit on the hex is visible.
             If sectorloc > -1 And termp > -1 And d > -1 Then
-                Call DrawMod.DrawLeather(g, ty + 20, 110, 410, 110)
-                Call DrawMod.DrawBlockGradient2(g, ty + 20, 110, 399, 99, game.BradatroCol1, game.BradatroCol2)
-                Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, ty + 20, 110, 400, 100, -1, -1)
+                Call DrawMod.DrawLeather(g, tx + 20, 110, 410, 110)
+                Call DrawMod.DrawBlockGradient2(g, tx + 20, 110, 399, 99, game.BradatroCol1, game.BradatroCol2)
+                Call DrawMod.DrawFrame(OwnBitmap, BackBitmap, g, tx + 20, 110, 400, 100, -1, -1)
                 limit = d
                 d = -1
                 b = game.Data.MapObj(game.EditObj.MapSelected).HexObj(game.SelectX, game.SelectY).UnitCounter
@@ -1227,10 +1227,10 @@ Public Class PlayExtraWindowClass2
                     If game.HandyFunctionsObj.CanWeSeeUnit(unr, game.Data.Turn) > 0 Then
                         d += 1
                         If d <= 7 Then
-                            ux = ty + 30 + d * 48
+                            ux = tx + 30 + d * 48
                             uy = 115
                         Else
-                            ux = ty + 30 + (d - 8) * 48
+                            ux = tx + 30 + (d - 8) * 48
                             uy = 160
                         End If
                         usefakeleader = False
@@ -1250,7 +1250,7 @@ Public Class PlayExtraWindowClass2
     End Sub
     Public Sub DrawUnitInfo(ByVal g As System.Drawing.Graphics, ByVal unr As Integer)
         Dim unitrecon As Coordinate
-        Dim i As Integer, ty As Integer
+        Dim i As Integer, tx As Integer
         Dim modz As Single, e As Single, f As Single
         Dim HT As String
         Dim tSize As System.Drawing.SizeF
@@ -1334,7 +1334,7 @@ Public Class PlayExtraWindowClass2
         i = 72
         ' The icon x starts 35 short of the first icon, because each icon advances it by 35 before
         ' drawing.
-        ty = CInt(ux + 72 - 35 + 4)
+        tx = ux + 72 - 35 + 4
         Call DrawMod.DrawBlock(g, ux + i, 50, 247, 2, game.BradatroCol3.R, game.BradatroCol3.G, game.BradatroCol3.B, 255)
         Do Until i >= 300
             Call DrawMod.DrawBlockGradient2(g, ux + i, 51, 2, 51, game.BradatroCol3, game.BradatroCol2)
@@ -1347,20 +1347,20 @@ Public Class PlayExtraWindowClass2
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 0 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONAP1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "ACTION POINTS", "Neccessary for movement and combat.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "ACTION POINTS", "Neccessary for movement and combat.", 0)
         HT = Trim(Str(game.Data.UnitObj(unr).SupplyConsume))
         If unitrecon.x = 2 Then HT = "?"
         If unitrecon.x < 2 Then HT = "?"
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 35 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONSU1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "SUPPLY CONSUMPTION", "Percentage of supply consumed for optimal functioning.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "SUPPLY CONSUMPTION", "Percentage of supply consumed for optimal functioning.", 0)
         delta = game.HandyFunctionsObj.GetBreakPercent(unr)
         vy = game.HandyFunctionsObj.GetPowerPtsAbsolute(unr, True, True)
         x = CInt(game.Data.RuleVar(307))
@@ -1380,10 +1380,10 @@ Public Class PlayExtraWindowClass2
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 70 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONIN1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "INTEGRITY", "If unit drops below " & Trim(Str(delta)) & "%" & vbCrLf & "it can break.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "INTEGRITY", "If unit drops below " & Trim(Str(delta)) & "%" & vbCrLf & "it can break.", 0)
         delta = game.HandyFunctionsObj.GetAverageRdn(unr)
         ' Readiness, experience and morale get the same recon-2 fuzz as the troop quantities, then
         ' are clamped to 0-100.
@@ -1391,7 +1391,7 @@ Public Class PlayExtraWindowClass2
             Call game.HandyFunctionsObj.RandomizeForUnit(unr, delta)
             modz = CSng(unitrecon.y) / CSng(game.Data.RuleVar(56) - game.Data.RuleVar(55))
             e = (1 - modz) * 2
-            f = CSng(Rnd()) * e + modz
+            f = Rnd() * e + modz
             delta = CInt(Int(f * delta))
             If delta < 0 Then delta = 0
             If delta > 100 Then delta = 100
@@ -1403,16 +1403,16 @@ Public Class PlayExtraWindowClass2
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 105 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONRD1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "READINESS", "Vital for offensive combat.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "READINESS", "Vital for offensive combat.", 0)
         delta = game.HandyFunctionsObj.GetAverageXp(unr)
         If unitrecon.x = 2 Then
             Call game.HandyFunctionsObj.RandomizeForUnit(unr, delta)
             modz = CSng(unitrecon.y) / CSng(game.Data.RuleVar(56) - game.Data.RuleVar(55))
             e = (1 - modz) * 2
-            f = CSng(Rnd()) * e + modz
+            f = Rnd() * e + modz
             delta = CInt(Int(f * delta))
             If delta < 0 Then delta = 0
             If delta > 100 Then delta = 100
@@ -1422,16 +1422,16 @@ Public Class PlayExtraWindowClass2
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 140 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONEX1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "EXPERIENCE", "Improves combat stats.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "EXPERIENCE", "Improves combat stats.", 0)
         delta = game.HandyFunctionsObj.GetAverageMor(unr)
         If unitrecon.x = 2 Then
             Call game.HandyFunctionsObj.RandomizeForUnit(unr, delta)
             modz = CSng(unitrecon.y) / CSng(game.Data.RuleVar(56) - game.Data.RuleVar(55))
             e = (1 - modz) * 2
-            f = CSng(Rnd()) * e + modz
+            f = Rnd() * e + modz
             delta = CInt(Int(f * delta))
             If delta < 0 Then delta = 0
             If delta > 100 Then delta = 100
@@ -1441,16 +1441,16 @@ Public Class PlayExtraWindowClass2
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 175 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONMO1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "MORALE", "High morale reduces chance on" & vbCrLf & "unit panicking.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "MORALE", "High morale reduces chance on" & vbCrLf & "unit panicking.", 0)
         delta = game.HandyFunctionsObj.GetAverageEntrench(unr)
         If unitrecon.x = 2 Then
             Call game.HandyFunctionsObj.RandomizeForUnit(unr, delta)
             modz = CSng(unitrecon.y) / CSng(game.Data.RuleVar(56) - game.Data.RuleVar(55))
             e = (1 - modz) * 2
-            f = CSng(Rnd()) * e + modz
+            f = Rnd() * e + modz
             delta = CInt(Int(f * delta))
             If delta < 0 Then delta = 0
             ' Entrenchment is clamped to 0-999 rather than 0-100, as its values run higher than
@@ -1462,10 +1462,10 @@ Public Class PlayExtraWindowClass2
         tSize = g.MeasureString(HT, game.BradatroFont8b)
         i = CInt(ux + 72 + 210 + 18 - tSize.Width / 2)
         Call DrawMod.DrawTextColouredBradatro(g, HT, game.BradatroFont8b, i, 78, Color.White, False)
-        ty += 35
+        tx += 35
         bitmaphold = BitmapStore.GetBitmap(game.ICONEN1, 0)
-        Call DrawMod.DrawSimple(g, bitmaphold, ty, 54)
-        Call AddMouse(New Rectangle(ty - 4, 50, 35, 50), "ENTRENCHMENT", "Improves defensive combat stats.", 0)
+        Call DrawMod.DrawSimple(g, bitmaphold, tx, 54)
+        Call AddMouse(New Rectangle(tx - 4, 50, 35, 50), "ENTRENCHMENT", "Improves defensive combat stats.", 0)
     End Sub
     Public Sub PopUpRefresh()
         ' HandCard is cleared on every popup close. A hand selection that now points past the end
