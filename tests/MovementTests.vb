@@ -1,10 +1,9 @@
 ' Tests of the move prediction: the hexes a unit can reach and what they cost it.
 Public Class MovementTests
 
-    <Fact>
-    Public Sub MovePredictionMarksReachableHexesWithTheirApCost()
+    ' Regime 0 on turn in round 1, owning and seeing the whole map; every hex costs 10 AP.
+    Private Shared Function OwnedMapGame() As GameClass
         Dim game As GameClass = TestGame.NewGame()
-        ' Regime 0 on turn in round 1, owning and seeing the whole map; every hex costs 10 AP.
         Dim data As DataClass = game.Data
         data.AddSFType()
         data.Round = 1
@@ -18,6 +17,13 @@ Public Class MovementTests
         For lt As Integer = 0 To data.LandscapeTypeCounter
             data.LandscapeTypeObj(lt).MoveCost(data.SFTypeObj(0).MoveType) = 10
         Next
+        Return game
+    End Function
+
+    <Fact>
+    Public Sub MovePredictionMarksReachableHexesWithTheirApCost()
+        Dim game As GameClass = OwnedMapGame()
+        Dim data As DataClass = game.Data
         ' A one-subformation unit at 10,10 with 25 AP: two steps and no third.
         Dim u As Integer = data.AddUnit(10, 10, 0)
         data.UnitObj(u).Regime = 0
@@ -51,20 +57,8 @@ Public Class MovementTests
 
     <Fact>
     Public Sub AnHqWithSupplyToHaulIsPricedAcrossAConnection()
-        Dim game As GameClass = TestGame.NewGame()
+        Dim game As GameClass = OwnedMapGame()
         Dim data As DataClass = game.Data
-        data.AddSFType()
-        data.Round = 1
-        data.Turn = 0
-        For x As Integer = 0 To 25
-            For y As Integer = 0 To 25
-                data.MapObj(0).HexObj(x, y).Regime = 0
-                data.MapObj(0).HexObj(x, y).SeeNow(0) = 1
-            Next
-        Next
-        For lt As Integer = 0 To data.LandscapeTypeCounter
-            data.LandscapeTypeObj(lt).MoveCost(data.SFTypeObj(0).MoveType) = 10
-        Next
         ' Hex 10,10 connects to 20,20, which is no side of it; the HQ there holds more supply than
         ' its troops carry.
         data.MapObj(0).HexObj(10, 10).ConnectionCount = 0
