@@ -230,19 +230,7 @@ Partial Public Class ProcessingClass
                 ' The counter only grows, so each new name uses a new number.
                 .UnitNumber += 1
             End With
-            s = Trim(Str(game.Data.RegimeObj(regnr).UnitNumber))
-            ' Numbers ending in 1, 2 or 3 get "st", "nd" or "rd", except 11 to 13. Every other number gets "th".
-            Dim un As Integer = game.Data.RegimeObj(regnr).UnitNumber
-            If un Mod 10 = 1 AndAlso un Mod 100 <> 11 Then
-                s &= "st"
-            ElseIf un Mod 10 = 2 AndAlso un Mod 100 <> 12 Then
-                s &= "nd"
-            ElseIf un Mod 10 = 3 AndAlso un Mod 100 <> 13 Then
-                s &= "rd"
-            Else
-                s &= "th"
-            End If
-            s = s & " " & game.Data.RegimeObj(regnr).UnitName
+            s = Ordinal(game.Data.RegimeObj(regnr).UnitNumber) & " " & game.Data.RegimeObj(regnr).UnitName
             game.Data.UnitObj(unr).Name = s
             ' Units that pointed to this former HQ are left with no HQ.
             For n As Integer = 0 To game.Data.UnitCounter
@@ -252,22 +240,23 @@ Partial Public Class ProcessingClass
             With game.Data.RegimeObj(regnr)
                 .HQNumber += 1
             End With
-            s = Trim(Str(game.Data.RegimeObj(regnr).HQNumber))
-            Dim hn As Integer = game.Data.RegimeObj(regnr).HQNumber
-            If hn Mod 10 = 1 AndAlso hn Mod 100 <> 11 Then
-                s &= "st"
-            ElseIf hn Mod 10 = 2 AndAlso hn Mod 100 <> 12 Then
-                s &= "nd"
-            ElseIf hn Mod 10 = 3 AndAlso hn Mod 100 <> 13 Then
-                s &= "rd"
-            Else
-                s &= "th"
-            End If
-            s = s & " " & game.Data.RegimeObj(regnr).HQName
+            s = Ordinal(game.Data.RegimeObj(regnr).HQNumber) & " " & game.Data.RegimeObj(regnr).HQName
             game.Data.UnitObj(unr).Name = s
 
         End If
         Return r
+    End Function
+
+    ''' <summary>
+    ''' nr with its ordinal suffix: numbers ending in 1, 2 or 3 get "st", "nd" or "rd", except 11
+    ''' to 13. Every other number gets "th".
+    ''' </summary>
+    Private Shared Function Ordinal(ByVal nr As Integer) As String
+        Dim s As String = Trim(Str(nr))
+        If nr Mod 10 = 1 AndAlso nr Mod 100 <> 11 Then Return s & "st"
+        If nr Mod 10 = 2 AndAlso nr Mod 100 <> 12 Then Return s & "nd"
+        If nr Mod 10 = 3 AndAlso nr Mod 100 <> 13 Then Return s & "rd"
+        Return s & "th"
     End Function
 #End Region
 
