@@ -454,13 +454,6 @@ Partial Public Class NewAIClass
                 If game.Data.UnitObj(u).TempCategory = 1 Then
                     tx = game.Data.UnitObj(u).X
                     ty = game.Data.UnitObj(u).Y
-                    ttx = game.Data.UnitObj(u).TempX
-                    tty = game.Data.UnitObj(u).TempY
-
-                    If ttx = -1 Then
-                        ttx = game.Data.UnitObj(u).X
-                        tty = game.Data.UnitObj(u).Y
-                    End If
 
                     ' A unit ending where it started predicts entrenchment with True, unless an
                     ' attack was planned for it.
