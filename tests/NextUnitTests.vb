@@ -5,6 +5,17 @@ Public Class NextUnitTests
     Private Const NEXTTIP As String = "Select the next unit that has not moved"
     Private Const PREVTIP As String = "Select the previous unit that has not moved"
 
+    ' Blue logs in and starts its turn with nothing selected; the play screen it then reaches.
+    Private Shared Function StartTurn(ByVal game As GameClass) As PlayScreenClass
+        game.HandyFunctionsObj.RedimStats()
+        game.EditObj.AutoSave = False
+        ReDim game.EditObj.TempValue(0)
+        game.EditObj.TempValue(0) = New MapMatrix2(game.Data.MapObj(0).MapWidth, game.Data.MapObj(0).MapHeight)
+        game.EditObj.UnitSelected = -1
+        GameLoopTests.LoginAndStart(New GameLoopScreenClass(game, game.FormRef))
+        Return New PlayScreenClass(game, game.FormRef)
+    End Function
+
     <Fact>
     Public Sub NextAndPrevStepThroughTheUnitsThatHaveNotMovedAndSkipTheMovedOne()
         ' Blue alone on a 40x30 map with divisions 0, 1 and 2 far apart; every hex costs 10 AP.
@@ -21,13 +32,7 @@ Public Class NextUnitTests
             data.SFObj(sf).Qty = 10
             data.SFObj(sf).Rdn = 100
         Next
-        game.HandyFunctionsObj.RedimStats()
-        game.EditObj.AutoSave = False
-        ReDim game.EditObj.TempValue(0)
-        game.EditObj.TempValue(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.EditObj.UnitSelected = -1
-        GameLoopTests.LoginAndStart(New GameLoopScreenClass(game, game.FormRef))
-        Dim play As New PlayScreenClass(game, game.FormRef)
+        Dim play As PlayScreenClass = StartTurn(game)
         Dim side As WindowClass = play.WindowList(FindWindow(Of PlayMainWindowClass)(play))
 
         ' NEXT with nothing selected takes division 0, which then moves.
@@ -64,13 +69,7 @@ Public Class NextUnitTests
         game.Data = data
         data.AddUnit(3, 3, 0)
         data.RemoveUnit(0, game)
-        game.HandyFunctionsObj.RedimStats()
-        game.EditObj.AutoSave = False
-        ReDim game.EditObj.TempValue(0)
-        game.EditObj.TempValue(0) = New MapMatrix2(data.MapObj(0).MapWidth, data.MapObj(0).MapHeight)
-        game.EditObj.UnitSelected = -1
-        GameLoopTests.LoginAndStart(New GameLoopScreenClass(game, game.FormRef))
-        Dim play As New PlayScreenClass(game, game.FormRef)
+        Dim play As PlayScreenClass = StartTurn(game)
         Assert.True(System.Threading.Tasks.Task.Run(Sub() ClickTip(play, NEXTTIP)).Wait(10000))
         Assert.True(System.Threading.Tasks.Task.Run(Sub() ClickTip(play, PREVTIP)).Wait(10000))
         Assert.Equal(-1, game.EditObj.UnitSelected)
