@@ -39,6 +39,7 @@ Partial Public Class DataClass
     Public Shared Function deserialize(ByVal fileloc As String) As DataClass
         Dim stream As New System.IO.FileStream(fileloc, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.None)
         Dim bin As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+        bin.Binder = New OwnTypesBinder
         GC.Collect()
         System.Windows.Forms.Application.DoEvents()
         Try
@@ -209,6 +210,22 @@ Partial Public Class DataClass
         EventPicName(EventPicCounter) = filename
         EventPicNr(EventPicCounter) = BitmapStore.AddFile(filename, False, False)
     End Sub
+
+    ''' <summary>
+    ''' A saved game or scenario holds only the game's own classes, so deserialize reads no other
+    ''' type that a file names.
+    ''' </summary>
+    Private Class OwnTypesBinder
+        Inherits SerializationBinder
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Dim own As System.Reflection.Assembly = GetType(DataClass).Assembly
+            If New System.Reflection.AssemblyName(assemblyName).Name = own.GetName().Name Then
+                Dim t As Type = own.GetType(typeName)
+                If Not t Is Nothing Then Return t
+            End If
+            Throw New SerializationException("Not a type of the game: " & typeName)
+        End Function
+    End Class
 
     Public Sub ChangeEventNr(ByVal oldnr As Int32, ByVal newnr As Int32)
         For a = 0 To ActionCardCounter
