@@ -306,7 +306,7 @@ Partial Public Class DataClass
             End Try
 
             Try
-                GameSlotNato = info.GetValue("RegimeSlotnato", GameSlotNato.GetType)
+                GameSlotNato = info.GetValue("GameSlotNato", GameSlotNato.GetType)
             Catch
                 GameSlotNato = New Integer(LocTypeGroup1 - 1) {}
             End Try
@@ -359,7 +359,7 @@ Partial Public Class DataClass
 
             RegimeSlotShow2 = info.GetValue("RegimeSlotShow2", RegimeSlotShow2.GetType)
             RegimeSlotNato = info.GetValue("RegimeSlotnato", RegimeSlotNato.GetType)
-            GameSlotNato = info.GetValue("RegimeSlotnato", GameSlotNato.GetType)
+            GameSlotNato = info.GetValue("GameSlotNato", GameSlotNato.GetType)
             GameSlotShow = info.GetValue("GameSlotShow", GameSlotShow.GetType)
             GameSlotShow2 = info.GetValue("GameSlotShow2", GameSlotShow2.GetType)
 
