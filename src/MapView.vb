@@ -75,10 +75,10 @@ End Class
     Public Height As Integer
     Public Value(,) As String = New String(0, 0) {}
 
-    Public Function Clone() As MapMatrix2
+    Public Function Clone() As MapMatrix2String
         Dim tclone As New MapMatrix2String(Width, Height)
         tclone.Value = CType(Value.Clone(), String(,))
-        Return CType(CObj(tclone), MapMatrix2)
+        Return tclone
     End Function
 
     Public Overridable Overloads Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext) Implements System.Runtime.Serialization.ISerializable.GetObjectData
@@ -112,10 +112,10 @@ End Class
     Public Height As Integer
     Public Value(,,) As Boolean = New Boolean(0, 0, 5) {}
 
-    Public Function Clone() As MapMatrix2
+    Public Function Clone() As MapMatrix2Plus6
         Dim tclone As New MapMatrix2Plus6(Width, Height)
         tclone.Value = CType(Value.Clone(), Boolean(,,))
-        Return CType(CObj(tclone), MapMatrix2)
+        Return tclone
     End Function
 
     Public Overridable Overloads Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext) Implements System.Runtime.Serialization.ISerializable.GetObjectData
@@ -146,10 +146,10 @@ End Class
     Public Height As Integer
     Public Value(,) As Boolean = New Boolean(0, 0) {}
 
-    Public Function Clone() As MapMatrix2
+    Public Function Clone() As MapMatrix2Boolean
         Dim tclone As New MapMatrix2Boolean(Width, Height)
         tclone.Value = CType(Value.Clone(), Boolean(,))
-        Return CType(CObj(tclone), MapMatrix2)
+        Return tclone
     End Function
 
     Public Overridable Overloads Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext) Implements System.Runtime.Serialization.ISerializable.GetObjectData
@@ -183,10 +183,10 @@ End Class
     Public Height As Integer
     Public Value(,) As Coordinate = New Coordinate(0, 0) {}
 
-    Public Function Clone() As MapMatrix2
+    Public Function Clone() As MapMatrix2Coordinate
         Dim tclone As New MapMatrix2Coordinate(Width, Height)
         tclone.Value = CType(Value.Clone(), Coordinate(,))
-        Return CType(CObj(tclone), MapMatrix2)
+        Return tclone
     End Function
 
     Public Overridable Overloads Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext) Implements System.Runtime.Serialization.ISerializable.GetObjectData
