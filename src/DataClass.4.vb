@@ -270,7 +270,7 @@ Partial Public Class DataClass
     Public Sub MoveRegimeHigher(ByVal regnr As Integer)
         AddRegime()
         ' After AddRegime, RegimeCounter - 1 is the old last index. For the last regime no swap
-        ' happens.
+        ' happens, and only the temporary slot is removed again.
         If regnr < RegimeCounter - 1 Then
             RegimeObj(RegimeCounter) = RegimeObj(regnr + 1)
             ChangeRegimeNr(regnr + 1, RegimeCounter)
@@ -283,6 +283,7 @@ Partial Public Class DataClass
         ' regnr, and RemoveRegime calls Kill on it. Both moved regimes reload their sprites
         ' afterwards.
         RemoveRegime(RegimeCounter)
+        If regnr >= RegimeCounter Then Exit Sub
         RegimeObj(regnr).LoadSprites()
         RegimeObj(regnr + 1).LoadSprites()
         ' ChangeRegimeNr does not touch the RegimeRel columns, so the two columns are swapped by
@@ -304,6 +305,7 @@ Partial Public Class DataClass
             RegimeObj(regnr) = RegimeObj(RegimeCounter)
         End If
         RemoveRegime(RegimeCounter)
+        If regnr <= 0 Then Exit Sub
         RegimeObj(regnr).LoadSprites()
         RegimeObj(regnr - 1).LoadSprites()
         For c2 As Integer = 0 To RegimeCounter

@@ -230,15 +230,15 @@ Partial Public Class DataClass
 
 
     Public Sub RemoveEvent(ByVal nr As Integer)
+        ChangeEventNr2(nr, -1)
         If nr < EventCounter Then
             For t As Integer = nr To EventCounter - 1
                 EventObj(t) = EventObj(t + 1)
                 ChangeEventNr2(t + 1, t)
             Next
         End If
-        ' When the last event is removed, the loop above is skipped and this sets its references
-        ' to -1. Otherwise the loop has already moved them down, and nothing still holds the old
-        ' top index.
+        ' References to the removed event are cleared to -1 first, as in RemoveLoc, so the shift
+        ' moves only those of the later events. Nothing still holds the old top index after it.
         ChangeEventNr2(EventCounter, -1)
         EventCounter -= 1
         If EventCounter <> -1 Then
@@ -428,7 +428,7 @@ Partial Public Class DataClass
 
     Public Sub AddItemType()
         For t As Integer = 0 To RegimeCounter
-            ReDim RegimeObj(t).SProd(ItemTypeCounter, Round + 1)
+            ReDim Preserve RegimeObj(t).SProd(RegimeObj(t).SProd.GetUpperBound(0), Round + 1)
             ReDim Preserve RegimeObj(t).SASProdLost(ItemTypeCounter)
         Next
 

@@ -61,6 +61,8 @@ Public Class DataTests
         data.AddLoc(5, 6, 0)
         data.LocObj(0).Name = "Riverton"
         data.MapObj(0).HexObj(5, 6).Location = 0
+        data.RegimeSlotNato(0) = 1
+        data.GameSlotNato(0) = 2
 
         ' A folder of its own: ZipFile and Unzip work through a temp.txt beside the file.
         Dim folder As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "datatests")
@@ -91,6 +93,43 @@ Public Class DataTests
         Assert.Equal(0, loaded.LocCounter)
         Assert.Equal("Riverton", loaded.LocObj(0).Name)
         Assert.Equal(0, loaded.MapObj(0).HexObj(5, 6).Location)
+        Assert.Equal(2, loaded.GameSlotNato(0))
+    End Sub
+
+    <Fact>
+    Public Sub RemovingMovingAndAddingKeepTheOtherEntriesAndTheirHistory()
+        Dim game As New GameClass(Nothing)
+        DrawMod.TGame = game
+        Dim data As DataClass = game.Data
+
+        ' A card that ran the removed event runs none; one that ran a later event follows it down.
+        data.AddEvent() : data.AddEvent() : data.AddEvent()
+        data.AddActionCard() : data.AddActionCard()
+        data.ActionCardObj(0).ExecuteEvent = 1
+        data.ActionCardObj(1).ExecuteEvent = 2
+        data.RemoveEvent(1)
+        Assert.Equal(-1, data.ActionCardObj(0).ExecuteEvent)
+        Assert.Equal(1, data.ActionCardObj(1).ExecuteEvent)
+
+        ' The last regime moved higher and the first moved lower stay where they are.
+        data.AddRegime()
+        data.RegimeObj(1).Name = "Blue"
+        data.MoveRegimeHigher(1)
+        data.MoveRegimeLower(0)
+        Assert.Equal(1, data.RegimeCounter)
+        Assert.Equal("Blue", data.RegimeObj(1).Name)
+
+        ' A new item type leaves the production history of the others.
+        data.Round = 1
+        data.AddItemType()
+        data.RegimeObj(1).SProd(0, 1) = 5
+        data.AddItemType()
+        Assert.Equal(5, data.RegimeObj(1).SProd(0, 1))
+
+        Assert.IsType(Of MapMatrix2String)(New MapMatrix2String(2, 2).Clone())
+        Assert.IsType(Of MapMatrix2Plus6)(New MapMatrix2Plus6(2, 2).Clone())
+        Assert.IsType(Of MapMatrix2Boolean)(New MapMatrix2Boolean(2, 2).Clone())
+        Assert.IsType(Of MapMatrix2Coordinate)(New MapMatrix2Coordinate(2, 2).Clone())
     End Sub
 
 End Class
