@@ -1182,7 +1182,7 @@ Public Class PlayExtraWindowClass2
                     If c = 2 Then
                         z = 0
                     Else
-                        z = 4
+                        z = 6
                     End If
                     Call AddMouse(New Rectangle(ux + 325, dy, 95, 22), "REPLACEMENT PERCENTAGE", "If 75% unit will only start requesting replacements if below 75%." & vbCrLf & "If 50% it will only start requesting replacements if below 50%" & vbCrLf & "If 0% it will never request replacements.", z)
                 End If
@@ -1697,6 +1697,21 @@ Public Class PlayExtraWindowClass2
                                     Return mousecheck
                                 End If
                             End If
+                        ElseIf checkvalue = 6 Then
+                            ' Only the selected unit changes. The cycle is 100, 75, 50, 0, then
+                            ' back to 100.
+                            If game.Data.UnitObj(game.EditObj.UnitSelected).SOReplacementPercent = 100 Then
+                                game.Data.UnitObj(game.EditObj.UnitSelected).SOReplacementPercent = 75
+                            ElseIf game.Data.UnitObj(game.EditObj.UnitSelected).SOReplacementPercent = 75 Then
+                                game.Data.UnitObj(game.EditObj.UnitSelected).SOReplacementPercent = 50
+                            ElseIf game.Data.UnitObj(game.EditObj.UnitSelected).SOReplacementPercent = 50 Then
+                                game.Data.UnitObj(game.EditObj.UnitSelected).SOReplacementPercent = 0
+                            Else
+                                game.Data.UnitObj(game.EditObj.UnitSelected).SOReplacementPercent = 100
+                            End If
+                            Call dostuff()
+                            mousecheck.SetFlag(True)
+                            Return mousecheck
                         ElseIf checkvalue = 5 Then
                             If game.Data.UnitObj(game.EditObj.UnitSelected).IsHQ = True Then
                                 cdialog = New System.Windows.Forms.ColorDialog

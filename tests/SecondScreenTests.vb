@@ -176,6 +176,24 @@ Public Class SecondScreenTests
     End Sub
 
     <Fact>
+    Public Sub TheReplacementBoxOfAnOwnUnitStepsItsReplacementPercentage()
+        Dim hq, enemy As Integer
+        Dim game As GameClass = SmallGame(hq, enemy)
+        game.Data.RuleVar(337) = 1
+        Dim screen As New PlayScreenClass2(game, game.FormRef)
+        screen.Paint()
+        Dim p As Point = HexPixel(Of MapWindowClass2)(screen, 5, 5)
+        screen.HandleMouseClick(p.X, p.Y, 1)
+        Dim nr As Integer = FindWindow(Of PlayExtraWindowClass2)(screen)
+        Dim panel As WindowClass = screen.WindowList(nr)
+        Dim r As Rectangle = panel.MouseRect(Array.IndexOf(panel.MouseTitle, "REPLACEMENT PERCENTAGE"))
+
+        Assert.True(screen.HandleMouseClick(screen.WindowX(nr) + r.X + r.Width \ 2, screen.WindowY(nr) + r.Y + r.Height \ 2, 1).flag)
+
+        Assert.Equal(75, game.Data.UnitObj(hq).SOReplacementPercent)
+    End Sub
+
+    <Fact>
     Public Sub AMoveOnTheMapMovesTheUnit()
         Dim hq, enemy As Integer
         Dim game As GameClass = SmallGame(hq, enemy)
