@@ -230,6 +230,8 @@ Partial Public Class DataClass
 
 
     Public Sub RemoveEvent(ByVal nr As Integer)
+        ' References to the removed event are cleared to -1 first, as in RemoveLoc, so the shift
+        ' moves only those of the later events.
         ChangeEventNr2(nr, -1)
         If nr < EventCounter Then
             For t As Integer = nr To EventCounter - 1
@@ -237,9 +239,6 @@ Partial Public Class DataClass
                 ChangeEventNr2(t + 1, t)
             Next
         End If
-        ' References to the removed event are cleared to -1 first, as in RemoveLoc, so the shift
-        ' moves only those of the later events. Nothing still holds the old top index after it.
-        ChangeEventNr2(EventCounter, -1)
         EventCounter -= 1
         If EventCounter <> -1 Then
             ReDim Preserve EventObj(EventCounter)
